@@ -1,0 +1,4 @@
+Partial Public Class FrmPurchaseInquir
+    Inherits System.Windows.Forms.Form
+
+End Class

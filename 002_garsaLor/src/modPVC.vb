@@ -1,0 +1,3 @@
+Module modPVC
+ Public Const PVC_ORDER_DOC_TYPE As String = "PVPO"
+End Module
