@@ -631,7 +631,7 @@ Public Class dsPurchaseIndent
         ''''''''Transaction Begins
         '''Filling Document Information
         ''Funtion to get Document Number
-        dblDocumentnumber = dsMis.Get_Doc_ID(mobjSqlConn, mobjSqlTrans, gstrCompCode, gStrLocationID, "PIN", gstrFinanialYearid, dtIndentDate)
+        dblDocumentnumber = dsMis.Get_Doc_ID(mobjSqlConn, mobjSqlTrans, gstrCompCode, gStrLocationID, "PIN", gstrFinanialYearid, dtIndentDate, "", "", "")
         dblDocumentnumber = CInt(dblDocumentnumber)
         Dim msgStr As String = ""
         Dim dsApp As dsApprovals

@@ -15,7 +15,7 @@ Public Function getBatchAlloc(ByVal strCompCode As String, ByVal strDocumentID A
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand
         Dim myAdapter As New SqlDataAdapter
@@ -143,7 +143,7 @@ Public Function getAllLocProdbatches(ByVal strDocumentID As String, ByVal strLoc
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand
         Dim myAdapter As New SqlDataAdapter
@@ -222,7 +222,7 @@ Public Function getAllLocProdbatches(ByVal strDocumentID As String, ByVal strLoc
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand
         Dim myAdapter As New SqlDataAdapter
@@ -291,7 +291,7 @@ Public Function cmdView_Click(ByVal strCompCode As String, ByVal strDocumentID A
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand
         Dim myAdapter As New SqlDataAdapter
@@ -375,7 +375,7 @@ End Function
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand()
         Dim myAdapter As New SqlDataAdapter
@@ -440,7 +440,7 @@ End Function
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand()
         Dim myAdapter As New SqlDataAdapter
@@ -515,7 +515,7 @@ Public Function GetProductList(ByVal strDocumentID As String) As String
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand()
         Dim myAdapter As New SqlDataAdapter
@@ -572,7 +572,7 @@ Public Function GetLocationList(ByVal strDocumentID As String, ByVal strProductI
         Dim strSelectCmd As String = ""
         Dim myData As New DataSet()
         Dim objError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         Dim myCommand As New SqlCommand()
         Dim myAdapter As New SqlDataAdapter
@@ -696,14 +696,14 @@ ByVal dstData As DataSet, _
         Dim strInsertCommand As String = ""
         Dim strError As String
         Dim ObjError As Exception = Nothing
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim objDbConnection As SqlConnection = objDataBase.dbConnection()
         ' BeginTransaction runs before the Try block, on a connection this method never opens. So
         ' dbConnection() must return an open connection. A failure here escapes without the
         ' ApplicationException wrapping.
         Dim objDbTransaction As SqlTransaction = objDbConnection.BeginTransaction
         Dim objDbCommand As New SqlCommand
-        Dim objMis As New dsMiscelleanous.dsMiscelleanous
+        Dim objMis As New dsMiscelleanous
         Try
 
             Dim DecDocumentNo As Double
@@ -1139,7 +1139,7 @@ ByVal dstData As DataSet, _
     Public Sub ChangeMailSetting(ByVal strStatus As String)
         Dim Sqlstr As String = ""
         Dim ObjError As Exception = Nothing
-        Dim ObjdataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim ObjdataBase As New DataBaseAccessSystem
         Dim ObjDbConnection As SqlConnection = ObjdataBase.dbConnection
         Dim ObjDbTransaction As SqlTransaction = ObjDbConnection.BeginTransaction
         Dim ObjSqlCommand As New SqlCommand
@@ -1207,7 +1207,7 @@ ByVal dstData As DataSet, _
         Dim EnableSSL As Boolean
         Dim Heading As String
 
-        Dim ObjdataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim ObjdataBase As New DataBaseAccessSystem
         Dim CredentialsDs As New DataSet
         Dim SqlCmd As New SqlClient.SqlCommand
         Dim SqlDataAd As New SqlClient.SqlDataAdapter
@@ -1536,7 +1536,7 @@ ByVal dstData As DataSet, _
     Public Function GetEmployeeId(ByVal HqId As String, _
                                      ByVal ObjConn As SqlConnection) As String
         Dim SqlCmd As New SqlClient.SqlCommand
-        Dim ObjdataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim ObjdataBase As New DataBaseAccessSystem
         Dim ObjError As Exception = Nothing
         Dim EmpCredentials As New DataSet
         Dim da As New SqlClient.SqlDataAdapter
@@ -1588,7 +1588,7 @@ ByVal dstData As DataSet, _
                                ByVal ObjConn As SqlConnection, ByRef EmployeeId1 As String) As String
 
         Dim SqlCmd As New SqlClient.SqlCommand
-        Dim ObjdataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim ObjdataBase As New DataBaseAccessSystem
         Dim ObjError As Exception = Nothing
         Dim MailIdDs As New DataSet
         Dim Da As New SqlClient.SqlDataAdapter
@@ -1625,7 +1625,7 @@ ByVal dstData As DataSet, _
     ''' </summary>
     Public Function GetDocDat(ByVal strCompanyID As String, ByVal strLocationID As String) As Date
         Dim SelectCommand As New SqlClient.SqlCommand()
-        Dim objDataBase As New DataBaseAccess.Core.DataBaseAccessSystem
+        Dim objDataBase As New DataBaseAccessSystem
         Dim dbConnection As SqlClient.SqlConnection = objDataBase.dbConnection()
         Dim dr As SqlClient.SqlDataReader = Nothing
         Dim strSelectCmd As String
