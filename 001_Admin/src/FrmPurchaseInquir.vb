@@ -76,6 +76,7 @@ Partial Public Class FrmPurchaseInquir
         dstStandard = New DataSet
         'Windows Form Designer
         InitializeComponent()
+        frm = True
         'Windows Form Designer
     End Sub
 

@@ -93,6 +93,7 @@ Partial Public Class FrmPurchaseQuotation
     ''' </summary>
     Public Sub New()
         InitializeComponent()
+        frm = True
     End Sub
 
     'Form overrides dispose to clean up the component list.

@@ -1,0 +1,3 @@
+Public Class FrmQuotationDetails
+    Inherits System.Windows.Forms.Form
+End Class

@@ -1,0 +1,2 @@
+Public Class bsPurchaseQuotation
+End Class

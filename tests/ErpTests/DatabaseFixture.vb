@@ -1,0 +1,79 @@
+Imports System.Configuration
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+
+''' <summary>
+''' Starts the SQL Server stand-in (stubs/SqlServer) on a free port with a fresh data folder,
+''' loads every catalog script of 002_garsaLor/db into it, and writes the connection strings
+''' that DataBaseAccessSystem reads into this test assembly's config.
+''' </summary>
+Public Class DatabaseFixture
+    Implements IDisposable
+
+    Public Shared ReadOnly Root As String = FindRoot()
+    Public Shared Port As Integer
+    Private ReadOnly server As Process
+    Private ReadOnly dataFolder As String
+
+    Public Sub New()
+        Port = FreePort()
+        dataFolder = Path.Combine(Path.GetTempPath(), "erp-tests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dataFolder)
+        Dim args = String.Format("""{0}"" --port {1} --data ""{2}""",
+            Path.Combine(Root, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll"), Port, dataFolder)
+        For Each script In Directory.GetFiles(Path.Combine(Root, "002_garsaLor", "db"), "*.sql")
+            args &= String.Format(" {0}=""{1}""", Path.GetFileNameWithoutExtension(script), script)
+        Next
+        Dim info As New ProcessStartInfo("dotnet", args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        server = Process.Start(info)
+        Do
+            Dim line = server.StandardOutput.ReadLine()
+            If line Is Nothing Then Throw New InvalidOperationException("The SQL Server stand-in stopped before listening.")
+            If line.StartsWith("listening") Then Exit Do
+        Loop
+        server.BeginOutputReadLine()
+
+        Dim map As New ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
+        Dim config = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None)
+        For Each pair In {"DataConnectionString=ERP", "DataConnectionString_JV_POSTING=ERP", "ReportDataConnection=ERP", "DataConnectionString_SND_POSTING=ERP_SND"}
+            Dim parts = pair.Split("="c)
+            config.AppSettings.Settings.Remove(parts(0))
+            config.AppSettings.Settings.Add(parts(0), ConnectionString(parts(1)))
+        Next
+        config.Save()
+        ConfigurationManager.RefreshSection("appSettings")
+    End Sub
+
+    Public Shared Function ConnectionString(catalog As String) As String
+        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=sa;Password=sa", Port, catalog)
+    End Function
+
+    Public Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim free = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Return free
+    End Function
+
+    Private Shared Function FindRoot() As String
+        Dim folder = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(folder, "ERP.slnx"))
+            folder = Path.GetDirectoryName(folder.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Return folder
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not server.HasExited Then server.Kill()
+        server.WaitForExit()
+        Directory.Delete(dataFolder, True)
+    End Sub
+End Class
+
+<CollectionDefinition("Database")>
+Public Class DatabaseCollection
+    Implements ICollectionFixture(Of DatabaseFixture)
+End Class
