@@ -199,4 +199,151 @@ Public Class dsMonthClose
         End If
         ex = Nothing
     End Function
+    ''' <summary>
+    ''' Lists the periods of comMonthMstr for one location and year, by module and PERIODID, with
+    ''' their LOCKED state. updateData takes the table back.
+    ''' </summary>
+    Public Function GetMonthsDetails(ByVal strLocationID As String, ByVal strYearID As String) As DataSet
+        Dim StrSql As String = ""
+        Dim ds As New DataSet
+        Dim ex As Exception = Nothing
+        Dim ObjDatabase As New DataBaseAccessSystem
+        Dim objCon As SqlClient.SqlConnection = ObjDatabase.dbConnection
+        Dim objCmd As New SqlClient.SqlCommand
+        Dim ObjDadapter As New SqlClient.SqlDataAdapter
+        Try
+            StrSql = "SELECT cast(comMonthMstr.YearPeriodID as varchar(50)) as YearPeriodID, cast(comMonthMstr.ModuleID as varchar(50)) as ModuleID,"
+            StrSql = StrSql & " comMonthMstr.NAME, comMonthMstr.FROMDATE, comMonthMstr.UPTO_DATE, comMonthMstr.PERIODID, comMonthMstr.LOCKED FROM comMonthMstr"
+            StrSql = StrSql & " where (comMonthMstr.LocationID = @LocationID) AND (comMonthMstr.YearPK = @YearPK)"
+            StrSql = StrSql & " ORDER BY comMonthMstr.ModuleID, comMonthMstr.PERIODID"
+            With objCmd
+                .Connection = objCon
+                .CommandType = CommandType.Text
+                .CommandText = StrSql
+                .Parameters.AddWithValue("@LocationID", If(strLocationID, ""))
+                .Parameters.AddWithValue("@YearPK", If(strYearID, ""))
+            End With
+            ObjDadapter.SelectCommand = objCmd
+            ObjDadapter.Fill(ds, "MonthDetails")
+            GetMonthsDetails = ds
+        Catch Ex2 As Exception
+            ds = Nothing
+            ex = Ex2
+        End Try
+        If objCon.State = ConnectionState.Open Then objCon.Close()
+        objCon = Nothing
+        ObjDatabase = Nothing
+        objCmd = Nothing
+        ObjDadapter = Nothing
+        If Not ex Is Nothing Then
+            Throw New System.ApplicationException(ex.Message & vbNewLine & TypeName(Me) & ":" & ex.TargetSite.Name)
+        End If
+    End Function
+    ''' <summary>
+    ''' Returns the location of comLocMstr that has both the given LocationID and Code.
+    ''' </summary>
+    Public Function FillLoc(ByVal strLocationID As String, ByVal StrLocCode As String) As DataSet
+        Dim ds As New DataSet
+        Dim ex As Exception = Nothing
+        Dim ObjDatabase As New DataBaseAccessSystem
+        Dim objCon As SqlClient.SqlConnection = ObjDatabase.dbConnection
+        Dim objCmd As New SqlClient.SqlCommand
+        Dim ObjDadapter As New SqlClient.SqlDataAdapter
+        Try
+            With objCmd
+                .Connection = objCon
+                .CommandType = CommandType.Text
+                .CommandText = "SELECT cast(LocationID as varchar(50)) as LocationID, Code, Name FROM comLocMstr where LocationID = @LocationID AND Code = @LocCode"
+                .Parameters.AddWithValue("@LocationID", If(strLocationID, ""))
+                .Parameters.AddWithValue("@LocCode", If(StrLocCode, ""))
+            End With
+            ObjDadapter.SelectCommand = objCmd
+            ObjDadapter.Fill(ds, "Location")
+            FillLoc = ds
+        Catch Ex2 As Exception
+            ds = Nothing
+            ex = Ex2
+        End Try
+        If objCon.State = ConnectionState.Open Then objCon.Close()
+        objCon = Nothing
+        ObjDatabase = Nothing
+        objCmd = Nothing
+        ObjDadapter = Nothing
+        If Not ex Is Nothing Then
+            Throw New System.ApplicationException(ex.Message & vbNewLine & TypeName(Me) & ":" & ex.TargetSite.Name)
+        End If
+    End Function
+    ''' <summary>
+    ''' Lists the years of comYearMstr for one location, by YearID.
+    ''' </summary>
+    Public Function FillYear(ByVal strLocationID As String) As DataSet
+        Dim ds As New DataSet
+        Dim ex As Exception = Nothing
+        Dim ObjDatabase As New DataBaseAccessSystem
+        Dim objCon As SqlClient.SqlConnection = ObjDatabase.dbConnection
+        Dim objCmd As New SqlClient.SqlCommand
+        Dim ObjDadapter As New SqlClient.SqlDataAdapter
+        Try
+            With objCmd
+                .Connection = objCon
+                .CommandType = CommandType.Text
+                .CommandText = "SELECT cast(YearPK as varchar(50)) as YearPK, cast(ModuleID as varchar(50)) as ModuleID, YearID, Name, LOCKED FROM comYearMstr where LocationID = @LocationID ORDER BY YearID"
+                .Parameters.AddWithValue("@LocationID", If(strLocationID, ""))
+            End With
+            ObjDadapter.SelectCommand = objCmd
+            ObjDadapter.Fill(ds, "Year")
+            FillYear = ds
+        Catch Ex2 As Exception
+            ds = Nothing
+            ex = Ex2
+        End Try
+        If objCon.State = ConnectionState.Open Then objCon.Close()
+        objCon = Nothing
+        ObjDatabase = Nothing
+        objCmd = Nothing
+        ObjDadapter = Nothing
+        If Not ex Is Nothing Then
+            Throw New System.ApplicationException(ex.Message & vbNewLine & TypeName(Me) & ":" & ex.TargetSite.Name)
+        End If
+    End Function
+    ''' <summary>
+    ''' Writes back the LOCKED state of each period in the table (as GetMonthsDetails gives it), keyed
+    ''' by YearPeriodID, all inside one transaction.
+    ''' </summary>
+    Public Function updateData(ByVal dsMonthClosing As DataTable) As String
+        Dim ex As Exception = Nothing
+        Dim ObjDatabase As New DataBaseAccessSystem
+        Dim objCon As SqlClient.SqlConnection = ObjDatabase.dbConnection
+        Dim objTran As SqlClient.SqlTransaction = objCon.BeginTransaction
+        Dim objCmd As New SqlClient.SqlCommand
+        Dim dr As DataRow
+        Try
+            With objCmd
+                .Connection = objCon
+                .CommandType = CommandType.Text
+                .CommandText = " update comMonthMstr set LOCKED = @Locked where YearPeriodID = @YearPeriodID"
+                .Transaction = objTran
+            End With
+            For Each dr In dsMonthClosing.Rows
+                objCmd.Parameters.Clear()
+                objCmd.Parameters.AddWithValue("@Locked", dr("LOCKED") & "")
+                objCmd.Parameters.AddWithValue("@YearPeriodID", dr("YearPeriodID") & "")
+                objCmd.ExecuteNonQuery()
+            Next
+            objTran.Commit()
+            updateData = "Saved Successfully"
+        Catch Ex1 As Exception
+            objTran.Rollback()
+            updateData = "Error"
+            ex = Ex1
+        End Try
+        If objCon.State = ConnectionState.Open Then objCon.Close()
+        objCon = Nothing
+        objTran = Nothing
+        ObjDatabase = Nothing
+        objCmd = Nothing
+        If Not ex Is Nothing Then
+            Throw New System.ApplicationException(ex.Message & vbNewLine & TypeName(Me) & ":" & ex.TargetSite.Name)
+        End If
+    End Function
 End Class

@@ -3,11 +3,12 @@ Imports garsaLor
 <Collection("Database")>
 Public Class CurrencyTests
     Private ReadOnly currency As New dsFaCurrency
+    Private ReadOnly company As String = Guid.NewGuid().ToString()
 
     Private Function NewCurrency() As Guid
         Dim id = Guid.NewGuid()
         Db.Execute("INSERT INTO Currency (CID, CurrencyID, Code, Name, Symbol, CompanyID, [DEFAULT]) " &
-                   "SELECT ISNULL(MAX(CID), 0) + 1, @p0, 'C1', 'First', '$', 'CO', 'N' FROM Currency", id)
+                   "SELECT ISNULL(MAX(CID), 0) + 1, @p0, 'C1', 'First', '$', @p1, 'N' FROM Currency", id, company)
         Return id
     End Function
 
@@ -19,7 +20,7 @@ Public Class CurrencyTests
     <Fact>
     Public Sub ListsCurrenciesInCidOrder()
         Dim id = NewCurrency()
-        For Each table In {currency.frmFaCurrency_Load("CO").Tables("FaCurrencyMstr"), currency.ShowCurrencyGrid().Tables("FaShowCurrencyGrid")}
+        For Each table In {currency.frmFaCurrency_Load(company).Tables("FaCurrencyMstr"), currency.ShowCurrencyGrid().Tables("FaShowCurrencyGrid")}
             Dim row = table.Select("CurrencyID = '" & id.ToString() & "'").Single()
             Assert.Equal("First", row("Name"))
             Assert.Equal(table.AsEnumerable().Select(Function(r) CInt(r("CID"))).OrderBy(Function(c) c), table.AsEnumerable().Select(Function(r) CInt(r("CID"))))
@@ -31,7 +32,7 @@ Public Class CurrencyTests
         NewCurrency()
         Dim last = CInt(Db.Query("SELECT MAX(CID) FROM Currency").Rows(0)(0))
         Dim code = Guid.NewGuid().ToString("N").Substring(0, 8)
-        Assert.Equal(" Data Saved Successfully", currency.cmdSave_Click("Added", code, "CO"))
+        Assert.Equal(" Data Saved Successfully", currency.cmdSave_Click("Added", code, company))
         Dim row = Db.Query("SELECT CID, Name, [DEFAULT] FROM Currency WHERE Code = @p0", code).Rows(0)
         Assert.Equal(last + 1, CInt(row("CID")))
         Assert.Equal("N", row("DEFAULT"))
@@ -40,14 +41,14 @@ Public Class CurrencyTests
     <Fact>
     Public Sub AddingToAnEmptyTableFailsAndInsertsNothing()
         Db.Execute("DELETE FROM Currency")
-        Assert.Throws(Of ApplicationException)(Function() currency.cmdSave_Click("None", "NONE", "CO"))
+        Assert.Throws(Of ApplicationException)(Function() currency.cmdSave_Click("None", "NONE", company))
         Assert.Equal(0, CInt(Db.Query("SELECT COUNT(*) FROM Currency").Rows(0)(0)))
     End Sub
 
     <Fact>
     Public Sub RenamesCurrency()
         Dim id = NewCurrency()
-        currency.cmdSaveEdit_Click("Renamed", "C2", "CO", id.ToString())
+        currency.cmdSaveEdit_Click("Renamed", "C2", company, id.ToString())
         Dim row = Db.Query("SELECT Code, Name FROM Currency WHERE CurrencyID = @p0", id).Rows(0)
         Assert.Equal("C2", row("Code"))
         Assert.Equal("Renamed", row("Name"))

@@ -3,6 +3,8 @@ Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Xml.Linq
 
 ''' <summary>
 ''' Starts the SQL Server stand-in (stubs/SqlServer) on a free port with a fresh data folder,
@@ -27,22 +29,30 @@ Public Class DatabaseFixture
             args &= String.Format(" {0}=""{1}""", Path.GetFileNameWithoutExtension(script), script)
         Next
         Dim info As New ProcessStartInfo("dotnet", args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        server = Process.Start(info)
-        Do
-            Dim line = server.StandardOutput.ReadLine()
-            If line Is Nothing Then Throw New InvalidOperationException("The SQL Server stand-in stopped before listening.")
-            If line.StartsWith("listening") Then Exit Do
-        Loop
+        Dim listening As New Threading.ManualResetEventSlim
+        server = New Process With {.StartInfo = info}
+        AddHandler server.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing AndAlso e.Data.StartsWith("listening") Then listening.Set()
+        server.Start()
         server.BeginOutputReadLine()
+        If Not listening.Wait(TimeSpan.FromMinutes(2)) Then
+            If Not server.HasExited Then server.Kill()
+            Throw New InvalidOperationException("The SQL Server stand-in did not start listening.")
+        End If
 
-        Dim map As New ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
-        Dim config = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None)
+        Dim configFile = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
+        Dim config = XDocument.Load(configFile)
+        Dim settings = config.Root.Element("appSettings")
+        settings.RemoveNodes()
         For Each pair In {"DataConnectionString=ERP", "DataConnectionString_JV_POSTING=ERP", "ReportDataConnection=ERP", "DataConnectionString_SND_POSTING=ERP_SND"}
             Dim parts = pair.Split("="c)
-            config.AppSettings.Settings.Remove(parts(0))
-            config.AppSettings.Settings.Add(parts(0), ConnectionString(parts(1)))
+            settings.Add(New XElement("add", New XAttribute("key", parts(0)), New XAttribute("value", ConnectionString(parts(1)))))
         Next
-        config.Save()
+        config.Save(configFile)
+        ' Mono keeps the configuration it loaded (the runner has read it already) and its
+        ' RefreshSection does nothing: drop the loaded one so that the next read opens the file.
+        Dim system = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        Dim loaded = system.GetType().GetField("cfg", BindingFlags.Instance Or BindingFlags.NonPublic)
+        If loaded IsNot Nothing Then loaded.SetValue(system, Nothing)
         ConfigurationManager.RefreshSection("appSettings")
     End Sub
 
