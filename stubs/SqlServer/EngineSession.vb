@@ -178,7 +178,6 @@ Partial Public Class Session
             Throw
         Catch ex As Exception When Not TypeOf ex Is SqlServerException
             Dim e2 As New SqlServerException(50000, "SQL Server stand-in: " & ex.Message) With {.Results = results}
-            If Environment.GetEnvironmentVariable("ENGINE_TRACE") = "1" Then Console.Error.WriteLine(ex.ToString())
             AbortIfXact()
             Throw e2
         Finally
@@ -223,7 +222,6 @@ Partial Public Class Session
             Return outcome
         Catch ex As Exception
             Dim e2 As New SqlServerException(50000, "SQL Server stand-in: " & ex.Message) With {.Results = results}
-            If Environment.GetEnvironmentVariable("ENGINE_TRACE") = "1" Then Console.Error.WriteLine(ex.ToString())
             AbortIfXact()
             Throw e2
         End Try

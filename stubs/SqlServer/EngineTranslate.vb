@@ -364,9 +364,16 @@ Partial Public Class Session
             End If
         End If
         src.SqlRef = QN(src.Alias)
-        scope.Sources.Add(src)
+        AddSource(scope, src)
         Return sql
     End Function
+
+    Private Shared Sub AddSource(scope As Scope, src As Source)
+        If scope.Sources.Any(Function(x) String.Equals(x.Alias, src.Alias, StringComparison.OrdinalIgnoreCase)) Then
+            Throw New SqlServerException(1013, $"The objects ""{src.Alias}"" and ""{src.Alias}"" in the FROM clause have the same exposed names. Use correlation names to distinguish them.")
+        End If
+        scope.Sources.Add(src)
+    End Sub
 
     Private Function ResolveColumn(ids As IList(Of Identifier), scope As Scope) As Expr
         Dim colName = ids(ids.Count - 1).Value
@@ -656,7 +663,7 @@ Partial Public Class Session
                         If c.Name = "" Then Throw New SqlServerException(8155, $"No column name was specified for column of '{als}'.")
                     Next
                 End If
-                scope.Sources.Add(New Source With {.Alias = als, .SqlRef = QN(als), .Cols = cols})
+                AddSource(scope, New Source With {.Alias = als, .SqlRef = QN(als), .Cols = cols})
                 Return "(" & sql & ") AS " & QN(als)
         End Select
         Throw NotSupported("the table source " & t.GetType().Name)

@@ -253,7 +253,7 @@ Public Module TypeConv
         Dim s = Convert.ToString(v, Inv)
         If target.IsGuid Then Return New SqlServerException(8169, "Conversion failed when converting from a character string to uniqueidentifier.")
         If target.IsDate Then Return New SqlServerException(241, "Conversion failed when converting date and/or time from character string.")
-        If target.IsDec Then Return New SqlServerException(8114, $"Error converting data type varchar to {target.Name}.")
+        If target.IsDec Then Return New SqlServerException(8114, $"Error converting data type varchar to numeric.")
         If target.IsFloat Then Return New SqlServerException(8114, $"Error converting data type varchar to {target.Name}.")
         Return New SqlServerException(245, $"Conversion failed when converting the varchar value '{s}' to data type {target.Name}.")
     End Function
@@ -435,6 +435,7 @@ Public Module TypeConv
                 If t.IsDec Then Return CDbl(Math.Round(CDec(v), Math.Min(28, t.Scale), MidpointRounding.AwayFromZero))
                 Return CDbl(v)
             End If
+            If t.IsDec AndAlso TypeOf v Is String AndAlso CStr(v).Trim() = "" Then Throw ConversionError(v, t)
             If Not TryNumber(v, n) Then Throw ConversionError(v, t)
             If t.IsDec Then Return CDbl(Math.Round(CDec(CDbl(n)), Math.Min(28, t.Scale), MidpointRounding.AwayFromZero))
             Return CDbl(n)

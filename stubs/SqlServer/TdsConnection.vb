@@ -1,4 +1,4 @@
-' Stand-in for Microsoft SQL Server: one client connection speaking TDS 7.1-7.4 as
+' Stand-in for Microsoft SQL Server: one client connection speaking TDS 7.1-7.4 (max types need 7.2+) as
 ' System.Data.SqlClient does (PRELOGIN, LOGIN7, SQL batches, RPC, transaction manager
 ' requests, attention), each on its own Session of the T-SQL engine.
 Imports System.IO
