@@ -498,7 +498,8 @@ CREATE TABLE comLocMstr (
     DocNoPrefix nvarchar(20) NULL,
     ARNoPrefix nvarchar(20) NULL,
     SND_LOC_ID nvarchar(50) NULL,
-    LotNoPrefix varchar(50) NULL
+    LotNoPrefix varchar(50) NULL,
+    GRNPrefix nvarchar(20) NULL
 )
 GO
 
@@ -726,7 +727,6 @@ CREATE TABLE SmplOrder (
     Designation nvarchar(100) NULL,
     OrderQty numeric(18,4) NULL,
     TotQty numeric(18,4) NULL,
-    ImportStatus nvarchar(50) NULL,
     PendingQty numeric(18,4) NULL,
     LOBID uniqueidentifier NULL
 )
@@ -944,10 +944,10 @@ CREATE TABLE PurchaseCharge (
     ISTax bit NULL,
     TaxCatg uniqueidentifier NULL,
     TaxValue numeric(18,4) NULL,
-    IsAdd bit NULL,
+    IsAdd int NULL,
     CompanyID uniqueidentifier NULL,
     AccountID uniqueidentifier NULL,
-    IsCosting bit NULL,
+    IsCosting char(1) NULL,
     IsCenvat bit NULL
 )
 GO
@@ -1003,7 +1003,8 @@ CREATE TABLE PurchaseOrderProduct (
     TaxForm varchar(50) NULL,
     BrandID uniqueidentifier NULL,
     UOMID uniqueidentifier NULL,
-    SEQID uniqueidentifier NULL
+    SEQID uniqueidentifier NULL,
+    sysdate datetime NULL
 )
 GO
 
@@ -1080,7 +1081,7 @@ CREATE TABLE GRNDefination (
     LedgerID uniqueidentifier NULL,
     ProductTypeID uniqueidentifier NULL,
     PurchaseAccountID uniqueidentifier NULL,
-    grnsamplingapprovalreqd varchar(1) NULL,
+    grnsamplingapprovalreqd varchar(10) NULL,
     InvCntlAccountID uniqueidentifier NULL,
     isCenvatReq bit NULL,
     GrnPrefix varchar(20) NULL
@@ -1896,7 +1897,7 @@ CREATE TABLE ExpCheckList (
 GO
 
 CREATE TABLE ExpProductPrice (
-    LOC_ID varchar(20) NULL,
+    LOC_ID varchar(50) NULL,
     Acc_ID varchar(50) NULL,
     PROD_ID varchar(50) NULL,
     Inst_Price numeric(18,4) NULL,
@@ -2111,7 +2112,8 @@ CREATE TABLE ProductionPlan (
     PlanQty numeric(18,4) NULL,
     ProductID uniqueidentifier NULL,
     ReqQty numeric(18,4) NULL,
-    SrNo int NULL
+    SrNo int NULL,
+    BatchSize numeric(18,4) NULL
 )
 GO
 
@@ -2336,7 +2338,8 @@ GO
 
 CREATE TABLE RegType (
     RegId uniqueidentifier NULL,
-    RegName nvarchar(200) NULL
+    RegName nvarchar(200) NULL,
+    RegType varchar(20) NULL
 )
 GO
 
@@ -2614,7 +2617,7 @@ CREATE TABLE rptmnufAllocation (
     Docno varchar(50) NULL,
     ExplosionOrder int NULL,
     IngredientState varchar(50) NULL,
-    ismain bit NULL,
+    ismain varchar(10) NULL,
     ItemCode varchar(50) NULL,
     ItemID varchar(50) NULL,
     ItemName nvarchar(200) NULL,
@@ -3278,6 +3281,11 @@ INSERT INTO comParameter (ParamName, ParamValue) VALUES ('CredentialPASSWORD', '
 INSERT INTO comParameter (ParamName, ParamValue) VALUES ('CredentialPORT', '25')
 INSERT INTO comParameter (ParamName, ParamValue) VALUES ('CredentialHOST', 'localhost')
 INSERT INTO comParameter (ParamName, ParamValue) VALUES ('EnableSsl', 'False')
+-- read by dsFaPurchaseBooking.CmdSave_Click (CBool of the value: a missing row fails every booking)
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('AutoCalculateDueDateInPurchaseBooking', 'False')
+-- read by dsGRNSampling.Get_ARNumber (dsORR.InsertData and other new lots): 'Y' numbers lots by calendar year
+-- without the location prefix, any other value by location prefix and financial year; without the row no number is made
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('IsARNoSpecific', 'N')
 GO
 
 -- read by dsCustomer.InsertData through comParameter 'gStrMainAccountID': the customers' control account
@@ -3307,7 +3315,7 @@ INSERT INTO FaDocTypeMstr (DocType, Description, RevDocType, UserDocType, isBank
 INSERT INTO FaDocTypeMstr (DocType, Description, RevDocType, UserDocType, isBank, TaxReq, IsMatching, isMenuItem, isSystem, isimport) VALUES ('PBPO', 'Purchase Booking against PO', NULL, 'PBPO', 0, 'Y', 1, 1, 0, 0)
 INSERT INTO faDocTypeStatusMapping (DocType, Status) VALUES ('SJV', 'V')
 INSERT INTO faDocTypeStatusMapping (DocType, Status) VALUES ('PSJV', 'V')
-INSERT INTO faDocTypeStatusMapping (DocType, Status) VALUES ('DNCS', 'V')
+INSERT INTO faDocTypeStatusMapping (DocType, Status) VALUES ('DNCS', 'N')
 INSERT INTO faDocTypeStatusMapping (DocType, Status) VALUES ('RDNV', 'V')
 INSERT INTO faDocTypeStatusMapping (DocType, Status) VALUES ('PBGR', 'N')
 INSERT INTO faDocTypeStatusMapping (DocType, Status) VALUES ('PBPO', 'N')
@@ -3370,6 +3378,25 @@ INSERT INTO ComParameter (ParamName, ParamValue) VALUES ('SampleInvoiceEmail', '
 -- read by dsSupplierForm.getSupplierCode: CDbl() of this value is the number of leading characters of
 -- the supplier name put in a new supplier code (0: none); without a row the conversion fails.
 INSERT INTO ComParameter (ParamName, ParamValue) VALUES ('SupplierCodeChar', '0')
+GO
+
+-- read by dsExportInvoice.GetAvlBatches and InsertInvoice ('gStrExportStoreId': the store export stock is
+-- issued from), dsExportInvoice.InsertInvoice and dsExportOrderProcess.UpdateLrDetails ('gStrExportLobId':
+-- the LOB of the export postings' cost analysis, the one dsExportOrderProcess.ReverseInvoice names) and
+-- dsExportOrderProcess.UpdateLrDetails ('gStrFreight', 'gStrInsurance': the accounts an invoice's freight and
+-- insurance are credited to); without the rows these jobs fail on an empty value
+INSERT INTO Store (StoreID, Code, Name) VALUES ('7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A01', 'EXP', 'Export store')
+INSERT INTO faChartOfAccounts (AccountID, AccountCode, AccountName, Type, AccountType, isCtrlAccount, isSystem) VALUES ('7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A02', 'EXPSALES', 'EXPORT SALES', 'G', 'GLDR', 0, 1)
+INSERT INTO faChartOfAccounts (AccountID, AccountCode, AccountName, Type, AccountType, isCtrlAccount, isSystem) VALUES ('7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A03', 'EXPFRT', 'EXPORT FREIGHT', 'G', 'GLDR', 0, 1)
+INSERT INTO faChartOfAccounts (AccountID, AccountCode, AccountName, Type, AccountType, isCtrlAccount, isSystem) VALUES ('7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A04', 'EXPINS', 'EXPORT INSURANCE', 'G', 'GLDR', 0, 1)
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('gStrExportStoreId', '7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A01')
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('gStrExportLobId', 'BCA0926A-FAE0-11D7-A0FB-0000E873C734')
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('gStrFreight', '7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A03')
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('gStrInsurance', '7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A04')
+-- read by dsExportInvoice.InsertInvoice (faSndElementMapping with LOC_ID 'FA01' or '', LOB_ID '' or 'OR06',
+-- TAX_BASE '' or 'ALL', DocType 'ININ'): the account the invoice value (SND element '01') is credited to;
+-- without a mapping the invoice is refused
+INSERT INTO faSndElementMapping (ACCOUNTID, ELEMENT_ID, LOC_ID, LOB_ID, TAX_BASE, DocType) VALUES ('7E3A61C2-5B4D-4F0E-9A71-2C8D3E5F6A02', '01', '', '', '', 'ININ')
 GO
 
 -- read by dsSAMTransfer.FillProductCombo and dsStockAdjustment.FillProNReaNAR (CodeType joined by this
@@ -3452,6 +3479,39 @@ GO
 
 -- read by dsEMRM.FillStoNPltnRea (extra material request reasons)
 INSERT INTO CodeType (CodeTypeID, Name) VALUES ('881ED522-901B-4215-94E7-5F48684CE8DD', 'EMR Reason')
+GO
+
+-- read by dsPhysical.InsertData (CodeType.Name like '%Reason Code for EMCM%'): the reason its count lines
+-- are posted under; without a code the post fails
+INSERT INTO CodeType (CodeTypeID, Name) VALUES ('5B0E7C41-2D6A-4C1E-9F3B-7A1D2E4C6B01', 'Reason Code for EMCM')
+INSERT INTO Code (CodeID, CodeTypeID, Code, Name, IsSystem) VALUES ('5B0E7C41-2D6A-4C1E-9F3B-7A1D2E4C6B02', '5B0E7C41-2D6A-4C1E-9F3B-7A1D2E4C6B01', 'EMCM', 'Physical count difference', 1)
+-- read by dsPhysical.InsertData, dsSamQuantity.InsertData, dsStockAdjustment.InsertData ('SAM-Qty'),
+-- dsSAMTransfer.InsertData ('SAM-AR Trn'), dsISTM.InsertData ('ISTN'), dsPtn.InsertData ('PTN'):
+-- the ProductionDocument.TypeID of the documents they post
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('5B0E7C41-2D6A-4C1E-9F3B-7A1D2E4C6B03', 'SAM-Qty', 'Stock adjustment of quantity', 1)
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('5B0E7C41-2D6A-4C1E-9F3B-7A1D2E4C6B04', 'SAM-AR Trn', 'Stock transfer between lots', 1)
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('5B0E7C41-2D6A-4C1E-9F3B-7A1D2E4C6B05', 'ISTN', 'Inter-store transfer note', 1)
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('5B0E7C41-2D6A-4C1E-9F3B-7A1D2E4C6B06', 'PTN', 'Product transfer note', 1)
+GO
+
+-- read by dsISTM.CmdsndTransfer_Click_Qty and dsProductHold.CmdsndTransfer_Click_Qty (lobID 'F0D8FCC4-...'):
+-- the line of business whose SND code the stock transfers are posted under; without the row the posting fails
+IF NOT EXISTS (SELECT * FROM comLineOfBusiness WHERE LOBID = 'F0D8FCC4-1834-4CB2-A9B0-32C9996CEA20')
+    INSERT INTO comLineOfBusiness (LOBID, LOBCODE, LOBNAME, snd_lob_ID) VALUES ('F0D8FCC4-1834-4CB2-A9B0-32C9996CEA20', 'PH', 'Pharma', 'PH')
+GO
+
+-- read by dsOAR.InsertData ('OAR'), dsORR.InsertData ('ORR'), dsOLRM.InsertData ('OLRM'), dsEMRM.InsertData ('EMRM'):
+-- the ProductionDocument.TypeID of the documents they post
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A01', 'OAR', 'Transfer to reject store', 1)
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A02', 'ORR', 'Return from reject store', 1)
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A03', 'OLRM', 'Material return from production', 1)
+INSERT INTO Code (CodeID, Code, Name, IsSystem) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A04', 'EMRM', 'Extra material request', 1)
+GO
+
+-- read by dsProductionDeclaration.FinalDeclaration (comParameter 'lobforFGS', read with ExecuteScalar().ToString, so the
+-- row must exist): the pharma group (ProductArWIP.StandardID) given to the finished goods of a QC-checked transfer
+INSERT INTO Code (CodeID, CodeTypeID, Code, Name, IsSystem) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A05', 'C1DA23E5-0C94-11D6-B36F-0050BA899FDD', 'FGS', 'Finished goods standard', 1)
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('lobforFGS', '6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A05')
 GO
 
 -- read by dsSpEmployee.CmdSave_Click (new employee, employee details and address numbers) and
@@ -3741,7 +3801,7 @@ GO
 -- called by dsFaPurchaseBooking.cmdViewItems_click (PO booking items; @DocIDs: PO DocumentIDs, comma separated)
 CREATE PROCEDURE spFaGetPurchaseBookingPoItem @DocIDs varchar(8000) AS
 BEGIN
-    SELECT cast(PurchaseOrder.DocumentID as varchar(50)) AS StockDocumentID, Document.UserDocumentNumber AS PoNo, Document.UserDocumentNumber AS GRNNo,
+    SELECT cast(NULL as varchar(50)) AS StockDocumentID, Document.UserDocumentNumber AS PoNo, Document.UserDocumentNumber AS GRNNo,
         cast(PurchaseOrderProduct.ProductID as varchar(50)) AS ProductID, Product.Code AS ProductCode, Product.Name AS ProductName,
         cast(PurchaseOrder.PurchaseOrderID as varchar(50)) AS PurchaseOrderID,
         isnull(PurchaseOrderProduct.Quantity, 0) - isnull(PurchaseOrderProduct.BillQty, 0) AS ChallanQty,
@@ -3759,7 +3819,7 @@ GO
 -- called by dsFaPurchaseBooking.cmdViewItems_click (PO booking charges)
 CREATE PROCEDURE spFaGetPurchaseBookingPoBillElem @DocIDs varchar(8000), @import int AS
 BEGIN
-    SELECT cast(PurchaseOrder.DocumentID as varchar(50)) AS StockDocumentID, cast(PurchaseOrderProduct.ProductID as varchar(50)) AS ProductID,
+    SELECT cast(NULL as varchar(50)) AS StockDocumentID, cast(PurchaseOrderProduct.ProductID as varchar(50)) AS ProductID,
         cast(PurchaseOrder.PurchaseOrderID as varchar(50)) AS PurchaseOrderID, cast(PurchaseOrder.PurchaseOrderID as varchar(50)) AS amendPoID,
         cast(PurchaseCharge.PurchaseChargeID as varchar(50)) AS PurchaseChargeID, PurchaseCharge.Name AS PurchaseChargeName, PurchaseCharge.ISTax AS isTax,
         ProductType.Name AS ProductType, cast(faChargesMstr.AccountID as varchar(50)) AS AccountID, faChargesMstr.DebitCredit,
@@ -4379,8 +4439,8 @@ GO
 -- called by dsExportOrder.FillSalesOrder
 -- Export sales orders (Document type 'EXSO' with their ExpSalesOrder header), newest first. The
 -- caller passes its filter as one text; plain T-SQL cannot run that text, so an order is kept when
--- the text is blank or names the order's DocumentID, UserDocumentNumber, LocationID or customer
--- (AccountID).
+-- the text is blank or names the order's DocumentID, LocationID or customer (AccountID), or its
+-- UserDocumentNumber in quotes (so that a number is not found inside an ID).
 CREATE PROCEDURE SpEXPSalesOrder
     @Filter varchar(8000)
 AS
@@ -4402,7 +4462,7 @@ BEGIN
            OR CHARINDEX(CAST(d.DocumentID AS varchar(36)), @Filter) > 0
            OR CHARINDEX(CAST(d.LocationID AS varchar(36)), @Filter) > 0
            OR CHARINDEX(CAST(so.AccountID AS varchar(36)), @Filter) > 0
-           OR (d.UserDocumentNumber <> '' AND CHARINDEX(d.UserDocumentNumber, @Filter) > 0))
+           OR (d.UserDocumentNumber <> '' AND CHARINDEX('''' + d.UserDocumentNumber + '''', @Filter) > 0))
     ORDER BY d.DocumentDate DESC, d.DocumentNumber DESC
 END
 GO

@@ -720,7 +720,7 @@ Public Class dsExportOrderProcess
                 strSQLQuery = strSQLQuery & " ,Port_Discharge,Final_Destination,Airway_BillNO,Bill_Date,Country,Prod_Register"
                 strSQLQuery = strSQLQuery & " ,Letter_Credit_No,Container_NO,Seal_NO,Shipping_Mark,Box_Name,Payment_Term,Drawback_No,Terms_Shipment,LC_No,LC_Date,Insurance"
                 strSQLQuery = strSQLQuery & " ,Nett_Weight,Gross_Weight,HS_Code,PALLETS"
-                strSQLQuery = strSQLQuery & " from ExpInvoice where DocumentID='" & strSalesInvoicNo & "'"
+                strSQLQuery = strSQLQuery & " from ExpInvoice where InvoiceID='" & strSalesInvoicNo & "'"
 
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection

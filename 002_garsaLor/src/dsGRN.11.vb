@@ -310,7 +310,7 @@ Partial Public Class dsGRN
                             mstrQuery = mstrQuery & " " & drStock("StoreID") & ","
                         End If
 
-                        mstrQuery = mstrQuery & "'" & strLocationID & "',"
+                        mstrQuery = mstrQuery & "'" & mstrLocationID & "',"
 
                         If drStock("StdID") = "" Then
                             mstrQuery = mstrQuery & " Null,"

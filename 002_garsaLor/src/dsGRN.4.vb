@@ -294,7 +294,7 @@ Partial Public Class dsGRN
                     If Trim(.Item("ReturnTypeID")) <> "" Then
                         lstrSQLString = lstrSQLString & " '" & .Item("ReturnTypeID") & "',"
                     Else
-                        lstrSQLString = lstrSQLString & "Null"
+                        lstrSQLString = lstrSQLString & "Null,"
                     End If
 
                     If Trim(.Item("Manufacturer")) <> "" Then

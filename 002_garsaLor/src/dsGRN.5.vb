@@ -44,7 +44,7 @@ Partial Public Class dsGRN
                 .Parameters.AddWithValue("@ArNewID", If(strNewID, ""))
                 .Parameters.AddWithValue("@ArLocationID", If(strLocationID, ""))
                 .Parameters.AddWithValue("@ArItemID", dRow.Item("ItemID"))
-                .Parameters.AddWithValue("@ArStoreID", dRow.Item("StoreID"))
+                .Parameters.AddWithValue("@ArStoreID", dRow.Item("StoreID").ToString().Trim("'"c))
                 .Parameters.AddWithValue("@ArInTransitStockID", dRow.Item("InTransitStockID"))
                 ' If no stock row matches InTransitStockID, nothing is inserted, but the new ID is
                 ' still returned.

@@ -533,7 +533,7 @@ Public Class dsGRNSampling
                 .CommandText = "select ParamValue from Comparameter where ParamName ='SameLOTARNumber'"
                 .Connection = objConn
                 .Transaction = objTrans
-                StrArnospName = objCom.ExecuteScalar
+                strYN = objCom.ExecuteScalar
             End With
 
             ' Every row of the first table is processed and YN is not read here, so the caller

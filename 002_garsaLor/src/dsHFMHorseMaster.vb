@@ -90,7 +90,7 @@ Public Class dsHFMHorseMaster
             strsql &= ",  " & IIf(DsDetails.Tables(0).Rows(0).Item("Weight") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Weight"), "'", "''")) & "'", "Null")
             strsql &= ",  " & IIf(DsDetails.Tables(0).Rows(0).Item("height") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Height"), "'", "''")) & "'", "Null")
             strsql &= ",  " & IIf(DsDetails.Tables(0).Rows(0).Item("Age") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Age"), "'", "''")) & "'", "Null")
-            strsql &= ",  " & IIf(Not IsDBNull(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")), "'" & CDate(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")).ToString("MM/dd/yyyy") & "'", "Null")
+            strsql &= ",  " & If(Not IsDBNull(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")), "'" & CDate(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")).ToString("MM/dd/yyyy") & "'", "Null")
             strsql &= ",  " & IIf(DsDetails.Tables(0).Rows(0).Item("GroupID") <> "", "'" & Replace(Convert.ToString(DsDetails.Tables(0).Rows(0).Item("GroupID")), "'", "''") & "'", "Null")
             strsql &= " )"
 
@@ -152,7 +152,7 @@ Public Class dsHFMHorseMaster
             strsql &= ", [Weight] = " & IIf(DsDetails.Tables(0).Rows(0).Item("Weight") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Weight"), "'", "''")) & "'", "Null")
             strsql &= ", [Height] = " & IIf(DsDetails.Tables(0).Rows(0).Item("Height") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Height"), "'", "''")) & "'", "Null")
             strsql &= ", [Age] = " & IIf(DsDetails.Tables(0).Rows(0).Item("Age") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Age"), "'", "''")) & "'", "Null")
-            strsql &= ", [Purchasedate] = " & IIf(Not IsDBNull(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")), "'" & CDate(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")).ToString("MM/dd/yyyy") & "'", "Null")
+            strsql &= ", [Purchasedate] = " & If(Not IsDBNull(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")), "'" & CDate(DsDetails.Tables(0).Rows(0).Item("PurchaseDate")).ToString("MM/dd/yyyy") & "'", "Null")
             strsql &= ", [GroupID] = " & IIf(DsDetails.Tables(0).Rows(0).Item("GroupID") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("GroupID"), "'", "''")) & "'", "Null")
 
             strsql &= " WHERE [HorseID] = '" & Replace(Convert.ToString(DsDetails.Tables(0).Rows(0).Item("HorseID")), "'", "''") & "'"

@@ -217,12 +217,12 @@ Public Class dsHfmHorseGrpMstr
                 strsql &= " WHERE [GroupID] = '" & Replace(Convert.ToString(DsDetails.Tables(0).Rows(0).Item("CodeID")), "'", "''") & "'"
             Else
 
-                strsql = "UPDATE Code SET "
+                strsql = "UPDATE ActivityMaster SET "
                 strsql &= "  [Code] = " & IIf(DsDetails.Tables(0).Rows(0).Item("Code") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Code"), "'", "''")) & "'", "Null")
                 strsql &= ", [Name] = " & IIf(DsDetails.Tables(0).Rows(0).Item("Name") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Name"), "'", "''")) & "'", "Null")
                 strsql &= " "
 
-                strsql &= " WHERE [CodeID] = '" & Replace(Convert.ToString(DsDetails.Tables(0).Rows(0).Item("CodeID")), "'", "''") & "'"
+                strsql &= " WHERE [ActivityID] = '" & Replace(Convert.ToString(DsDetails.Tables(0).Rows(0).Item("CodeID")), "'", "''") & "'"
             End If
 
             With aCommand

@@ -699,7 +699,7 @@ Public Class dsIndentInquiry
             End If
         Catch objException
         End Try
-
+        GetDocDate = objDataSet
         objDataSet = Nothing
         objDataAdapter = Nothing
         DbCommand = Nothing

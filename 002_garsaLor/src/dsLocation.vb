@@ -122,8 +122,8 @@ Public Class dsLocation
                     strSQL += "[EndDate]='" & CDate(drLocation("EndDate")).ToString("MM/dd/yyyy") & "',"
 
                 End If
-                strSQL += "[IsActive]='" & (Replacequotes(CType(dsCompany.Tables(0).Rows(i)("IsActive"), String))) & "',"
-                strSQL += "[Show]='" & (Replacequotes(CType(dsCompany.Tables(0).Rows(i)("Show"), String))) & "',"
+                strSQL += "[IsActive]='" & (Replacequotes(IIf(dsCompany.Tables(0).Rows(i)("IsActive"), "Y", "N"))) & "',"
+                strSQL += "[Show]='" & (Replacequotes(IIf(dsCompany.Tables(0).Rows(i)("Show"), "Y", "N"))) & "',"
                 strSQL += "[Fax]='" & Replacequotes(drLocation("Fax")) & "',"
                 strSQL += "[Email]='" & Replacequotes(drLocation("Email")) & "',"
                 strSQL += "[Pin]='" & Replacequotes(drLocation("Pin")) & "',"
@@ -268,7 +268,7 @@ Public Class dsLocation
 
                 End If
 
-                strSQL += "'" & (Replacequotes(CType(dsComapny.Tables(0).Rows(i)("ISACTIVE"), String))) & "',"
+                strSQL += "'" & (Replacequotes(IIf(dsComapny.Tables(0).Rows(i)("ISACTIVE"), "Y", "N"))) & "',"
                 strSQL += "'" & Replacequotes(drLocation("Fax")) & "',"
                 strSQL += "'" & Replacequotes(drLocation("Email")) & "',"
                 strSQL += "'" & Replacequotes(drLocation("PIN")) & "',"
@@ -276,7 +276,7 @@ Public Class dsLocation
 
                 strSQL += "'" & Replacequotes(LocId) & "',"
                 strSQL += "'" & Replacequotes(drLocation("Code")) & "',"
-                strSQL += "'" & Replacequotes(CType(dsComapny.Tables(0).Rows(i)("SHOW"), String)) & "')"
+                strSQL += "'" & Replacequotes(IIf(dsComapny.Tables(0).Rows(i)("SHOW"), "Y", "N")) & "')"
 
                 With cmd
                     .CommandType = CommandType.Text

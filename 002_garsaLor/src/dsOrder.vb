@@ -86,7 +86,7 @@ Public Class dsOrder
      For i As Integer = 0 To dsInsert.Tables(0).Rows.Count - 1
       With dsInsert.Tables(0).Rows(i)
        strQuery = ""
-       strQuery = " INSERT INTO PVCOrderDetails (DocumenId,CompanyId,LocationId,LobId,ProdutId,Quantity) VALUES ("
+       strQuery = " INSERT INTO PVCOrderDetails (DocumentId,CompanyId,LocationId,LobId,ProdutId,Quantity) VALUES ("
        strQuery &= "'" & strDocId & "'"
        strQuery &= ",@CompanyId"
        strQuery &= ",@LocationId"

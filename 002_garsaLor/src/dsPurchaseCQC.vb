@@ -31,9 +31,9 @@ Public Class dsPurchaseCQC
            If Not CBool(IsBrowsing) Then
                sSQL = " select Cast(Product.ProductID as Varchar(50)) as ProductID,Name,Code from Product "
                ' Trim turns Nothing into "", so Nothing or blank lists every product. Any other
-               ' value is compared with Product.ProductID.
+               ' value is compared with Product.ProductTypeID.
                If Trim(strProducttypeID) <> "" Then
-                   sSQL = sSQL & " where Product.ProductID = @ProductID "
+                   sSQL = sSQL & " where Product.ProductTypeID = @ProductID "
                    sqlCmd.Parameters.AddWithValue("@ProductID", strProducttypeID)
                End If
                sSQL = sSQL & " Order by Name"

@@ -269,7 +269,7 @@ Partial Public Class dsPurchaseOrder
                 ' This must run before the PurchaseOrderProduct delete below. Its subquery reads
                 ' those product rows to pick the indent rows, so once the products are gone it
                 ' matches nothing.
-                strSQLString = "delete from PurchaseOrderProductIndent Where PurchaseOrderProductIndentID in (Select PurchaseOrderProductID from PurchaseOrderProduct WHERE PurchaseOrderID=@PurchaseOrderID) "
+                strSQLString = "delete from PurchaseOrderProductIndent Where PurchaseOrderProductID in (Select PurchaseOrderProductID from PurchaseOrderProduct WHERE PurchaseOrderID=@PurchaseOrderID) "
                 sqlCommand.Parameters.AddWithValue("@PurchaseOrderID", ptoDocID)
                 With sqlCommand
                     .Connection = dbConnection

@@ -532,7 +532,7 @@ Public Class dsPurchaseQuotation
             If Trim(strQuotationID) <> "" Then
                 strSql = strSql & " AND Quotation.QuotationID = @QuotationID"
             End If
-            strSql = strSql & "ORDER BY QuotationProductCharge.Sr_No"
+            strSql = strSql & " ORDER BY QuotationProductCharge.Sr_No"
             With objOleDbCommand
                 .CommandText = strSql
                 .CommandType = CommandType.Text
@@ -1061,7 +1061,7 @@ Public Class dsPurchaseQuotation
                 For Each DrRowItem In DsUpdate.Tables("QuotationProduct").Rows
                     If DsValidate.Tables(0).Rows.Count > 0 Then
                         If DrRowItem.Item("QuotationProductID") <> "" Then
-                            DsValidate.Tables(0).DefaultView.RowFilter = "QuotationProductID=" & DrRowItem.Item("QuotationProductID") & ""
+                            DsValidate.Tables(0).DefaultView.RowFilter = "QuotationProductID='" & DrRowItem.Item("QuotationProductID") & "'"
                             If DsValidate.Tables(0).DefaultView.Count > 0 Then
                                 ObjOdbcCommand.Parameters.Clear()
                                 AddParameter(ObjOdbcCommand, "@PurchaseInquiryProductID", DsValidate.Tables(0).DefaultView(0).Item("PurchaseInquiryProductID"))
@@ -1102,10 +1102,10 @@ Public Class dsPurchaseQuotation
                     If DsUpdate.Tables("Details").Rows.Count > 0 Then
                         If DrRowItem.Item("StandardID") <> "" Then
                             DsUpdate.Tables("Details").DefaultView.RowFilter = ""
-                            DsUpdate.Tables("Details").DefaultView.RowFilter = " ProductID = " & DrRowItem.Item("ProductID") & " And StandardID = " & DrRowItem.Item("StandardID") & ""
+                            DsUpdate.Tables("Details").DefaultView.RowFilter = " ProductID = '" & DrRowItem.Item("ProductID") & "' And StandardID = '" & DrRowItem.Item("StandardID") & "'"
                         Else
                             DsUpdate.Tables("Details").DefaultView.RowFilter = ""
-                            DsUpdate.Tables("Details").DefaultView.RowFilter = "ProductID=" & DrRowItem.Item("ProductID") & ""
+                            DsUpdate.Tables("Details").DefaultView.RowFilter = "ProductID='" & DrRowItem.Item("ProductID") & "'"
                         End If
                         If DsUpdate.Tables("Details").DefaultView.Count > 0 Then
                             strPOId = objMISDocs.GetNewID(dbConnection, sqlTrans)
@@ -1158,10 +1158,10 @@ Public Class dsPurchaseQuotation
                         If DsUpdate.Tables("Charges").Rows.Count > 0 Then
                             If DrRowItem.Item("StandardID") <> "" Then
                                 DsUpdate.Tables("Charges").DefaultView.RowFilter = ""
-                                DsUpdate.Tables("Charges").DefaultView.RowFilter = " ProductID = " & DrRowItem.Item("ProductID") & " And StandardID = " & DrRowItem.Item("StandardID") & ""
+                                DsUpdate.Tables("Charges").DefaultView.RowFilter = " ProductID = '" & DrRowItem.Item("ProductID") & "' And StandardID = '" & DrRowItem.Item("StandardID") & "'"
                             Else
                                 DsUpdate.Tables("Charges").DefaultView.RowFilter = ""
-                                DsUpdate.Tables("Charges").DefaultView.RowFilter = "ProductID=" & DrRowItem.Item("ProductID") & ""
+                                DsUpdate.Tables("Charges").DefaultView.RowFilter = "ProductID='" & DrRowItem.Item("ProductID") & "'"
                             End If
                             If DsUpdate.Tables("Charges").DefaultView.Count > 0 Then
                                 For iCount As Integer = 0 To DsUpdate.Tables("Charges").DefaultView.Count - 1

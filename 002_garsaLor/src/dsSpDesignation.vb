@@ -191,7 +191,7 @@ Public Class dsSpDesignation
             Dim drRowDesig As DataRow = dstFlx.Tables("DesigTable").Rows(0)
 
             ' A null or empty DesignationID means a new record, otherwise the row is an edit.
-            If IsDBNull(drRowDesig("DesignationID")) Or drRowDesig("DesignationID") = "" Then
+            If IsDBNull(drRowDesig("DesignationID")) OrElse drRowDesig("DesignationID") = "" Then
                 cmd.Parameters.Clear()
                 ' The new key comes from the server's newid() inside the same transaction, before
                 ' the insert uses it.

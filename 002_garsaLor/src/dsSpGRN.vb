@@ -1221,7 +1221,7 @@ Public Class dsSpGRN
             strSQL = strSQL & " [DocumentType], [BookID], [DocumentDate], [DocumentNumber], [UserDocumentNumber],"
             strSQL = strSQL & " [DueDate], [ReconcilationDate], [CurrencyID], [ExchangeRate], [Remarks],"
             strSQL = strSQL & " [ReferenceID], [IsRecurring],[Preparedby],[PreparedDate]) VALUES("
-            strSQL = strSQL & " @DocumentID, @CompanyID,'SAQ',"
+            strSQL = strSQL & " @DocumentID, @CompanyID, @LocationID, NULL, @YearID, 'SAQ',"
             strSQL = strSQL & " NULL, "
             strSQL = strSQL & " @DocumentDate, @DocumentNumber,"
             strSQL = strSQL & " @DocumentNumber, "
@@ -1239,6 +1239,8 @@ Public Class dsSpGRN
                 .Transaction = sqlTrans
                 .Parameters.Add("@DocumentID", SqlDbType.VarChar).Value = DocumentID
                 .Parameters.Add("@CompanyID", SqlDbType.VarChar).Value = DsDetails.Tables("Document").Rows(0).Item("CompanyID").ToString
+                .Parameters.Add("@LocationID", SqlDbType.VarChar).Value = DsDetails.Tables("Document").Rows(0).Item("LocationID").ToString
+                .Parameters.Add("@YearID", SqlDbType.VarChar).Value = DsDetails.Tables("Document").Rows(0).Item("YearID").ToString
                 .Parameters.Add("@DocumentDate", SqlDbType.VarChar).Value = CDate(DsDetails.Tables("Document").Rows(0).Item("DocumentDate")).ToString("MM/dd/yyyy")
                 .Parameters.Add("@DocumentNumber", SqlDbType.VarChar).Value = dblDocNumber
                 .Parameters.Add("@Remarks", SqlDbType.VarChar).Value = DsDetails.Tables("Document").Rows(0).Item("Remarks").ToString

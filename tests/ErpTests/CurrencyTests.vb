@@ -20,7 +20,7 @@ Public Class CurrencyTests
     <Fact>
     Public Sub ListsCurrenciesInCidOrder()
         Dim id = NewCurrency()
-        For Each table In {currency.frmFaCurrency_Load(company).Tables("FaCurrencyMstr"), currency.ShowCurrencyGrid().Tables("FaShowCurrencyGrid")}
+        For Each table As DataTable In {currency.frmFaCurrency_Load(company).Tables("FaCurrencyMstr"), currency.ShowCurrencyGrid().Tables("FaShowCurrencyGrid")}
             Dim row = table.Select("CurrencyID = '" & id.ToString() & "'").Single()
             Assert.Equal("First", row("Name"))
             Assert.Equal(table.AsEnumerable().Select(Function(r) CInt(r("CID"))).OrderBy(Function(c) c), table.AsEnumerable().Select(Function(r) CInt(r("CID"))))

@@ -25,7 +25,7 @@ Public Class DatabaseFixture
         Directory.CreateDirectory(dataFolder)
         Dim args = String.Format("""{0}"" --port {1} --data ""{2}""",
             Path.Combine(Root, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll"), Port, dataFolder)
-        For Each script In Directory.GetFiles(Path.Combine(Root, "002_garsaLor", "db"), "*.sql")
+        For Each script As String In Directory.GetFiles(Path.Combine(Root, "002_garsaLor", "db"), "*.sql")
             args &= String.Format(" {0}=""{1}""", Path.GetFileNameWithoutExtension(script), script)
         Next
         Dim info As New ProcessStartInfo("dotnet", args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
@@ -43,7 +43,7 @@ Public Class DatabaseFixture
         Dim config = XDocument.Load(configFile)
         Dim settings = config.Root.Element("appSettings")
         settings.RemoveNodes()
-        For Each pair In {"DataConnectionString=ERP", "DataConnectionString_JV_POSTING=ERP", "ReportDataConnection=ERP", "DataConnectionString_SND_POSTING=ERP_SND"}
+        For Each pair As String In {"DataConnectionString=ERP", "DataConnectionString_JV_POSTING=ERP", "ReportDataConnection=ERP", "DataConnectionString_SND_POSTING=ERP_SND"}
             Dim parts = pair.Split("="c)
             settings.Add(New XElement("add", New XAttribute("key", parts(0)), New XAttribute("value", ConnectionString(parts(1)))))
         Next

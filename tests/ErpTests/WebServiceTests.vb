@@ -89,7 +89,7 @@ Public Class WebServiceTests
     <Fact>
     Public Sub ClosesYearAfterPeriod12()
         Const Closed = "Month end and Year end applied Successfully. Please log in with the next accounting year the next time"
-        For Each viaAsync In {False, True}
+        For Each viaAsync As Boolean In {False, True}
             Dim location = NewId(), moduleId = NewId()
             Dim year1 = AddYear(location, moduleId, 1, 12)
             Dim year2 = AddYear(location, moduleId, 2, 0)
@@ -121,7 +121,7 @@ Public Class WebServiceTests
                     AddHandler monthClose.GetMonthsDetailsCompleted, Sub(s, e) raise(e)
                     monthClose.GetMonthsDetailsAsync(location, year1(0))
                 End Sub).Result}
-        For Each ds In months
+        For Each ds As DataSet In months
             Dim rows = ds.Tables("MonthDetails").AsEnumerable()
             Assert.Equal(Enumerable.Range(1, 12), rows.Select(Function(r) CInt(r("PERIODID"))))
             Assert.Equal({"P3"}, rows.Where(Function(r) r("LOCKED") = "N").Select(Function(r) CStr(r("NAME"))))
@@ -133,7 +133,7 @@ Public Class WebServiceTests
                     AddHandler monthClose.FillLocCompleted, Sub(s, e) raise(e)
                     monthClose.FillLocAsync(location, code)
                 End Sub).Result}
-        For Each ds In locations
+        For Each ds As DataSet In locations
             Assert.Equal("Works", ds.Tables("Location").Rows.Cast(Of DataRow).Single()("Name"))
         Next
 
@@ -143,7 +143,7 @@ Public Class WebServiceTests
                     AddHandler monthClose.FillYearCompleted, Sub(s, e) raise(e)
                     monthClose.FillYearAsync(location)
                 End Sub).Result}
-        For Each ds In years
+        For Each ds As DataSet In years
             Assert.Equal({1, 2}, ds.Tables("Year").AsEnumerable().Select(Function(r) CInt(r("YearID"))))
         Next
     End Sub
@@ -176,7 +176,7 @@ Public Class WebServiceTests
         Db.Execute("INSERT INTO Product (ProductID, Code, Name, UnitID) VALUES (@p0, @p1, 'Bulk', @p2)", productId, NewId().Substring(0, 8), unitId)
         Db.Execute("INSERT INTO Plant (PlantID, Code, Name, LocationID) VALUES (@p0, 'PL', 'Plant', @p1)", plantId, location)
         Db.Execute("INSERT INTO ProductPlant (PlantProductID, PlantID, SemiProductID, BatchSize) VALUES (@p0, @p1, @p2, 1000)", NewId(), plantId, productId)
-        For Each batch In {"B1", "B2"}
+        For Each batch As String In {"B1", "B2"}
             Dim documentId = NewId()
             Db.Execute("INSERT INTO Document (DocumentID, DocumentType, LocationID) VALUES (@p0, @p1, @p2)", documentId, formTag, location)
             Db.Execute("INSERT INTO ProductionOrder (ProductionOrderID, SemiProductID, PlantID, DocumentID, BatchNo, ContractorBatchNo, StatusProduction, ActualProductionQty, ActualYeild) " &
@@ -197,7 +197,7 @@ Public Class WebServiceTests
         Dim toApprove = Function(order As DataRow)
                             Dim ds As New DataSet
                             Dim table = ds.Tables.Add("Approve")
-                            For Each column In {"ProdOrdId", "yn", "BatchNo", "BatchSize"}
+                            For Each column As String In {"ProdOrdId", "yn", "BatchNo", "BatchSize"}
                                 table.Columns.Add(column)
                             Next
                             table.Rows.Add(order("ProductionOrderID"), "Y", order("BatchNo"), order("BatchSize"))
@@ -209,7 +209,7 @@ Public Class WebServiceTests
                 AddHandler approve.UpdateDataCompleted, Sub(s, e) raise(e)
                 approve.UpdateDataAsync(toApprove(batches.Rows(1)))
             End Sub).Result)
-        For Each order In batches.Rows.Cast(Of DataRow)
+        For Each order As DataRow In batches.Rows.Cast(Of DataRow)
             Assert.Equal("PrdnApp", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", order("ProductionOrderID")).Rows(0)(0))
         Next
         Assert.Equal(0, approve.OpenBatches(formTag, location).Tables("Approve").Rows.Count)
@@ -230,7 +230,7 @@ Public Class WebServiceTests
     Private Shared Function Sheet(masters As String(), goodCode As String, badCode As String) As DataSet
         Dim ds As New DataSet
         Dim table = ds.Tables.Add("Product")
-        For Each column In {"Code", "Name", "ProductType", "ProductClass", "Unit"}
+        For Each column As String In {"Code", "Name", "ProductType", "ProductClass", "Unit"}
             table.Columns.Add(column)
         Next
         table.Rows.Add(goodCode, "Name " & goodCode, masters(0), masters(1), masters(2))
@@ -250,7 +250,7 @@ Public Class WebServiceTests
                     AddHandler import.cmdValidate_ClickCompleted, Sub(s, e) raise(e)
                     import.cmdValidate_ClickAsync(products)
                 End Sub).Result}
-        For Each ds In results
+        For Each ds As DataSet In results
             Dim good = ds.Tables(0).Rows(0), bad = ds.Tables(0).Rows(1)
             Assert.Equal("", good("Remarks"))
             Assert.Equal(masters(3), good("ProductTypeID").ToString().ToLowerInvariant())
@@ -264,12 +264,12 @@ Public Class WebServiceTests
         Dim masters = AddMasters()
         Dim plantId = NewId(), plantCode = NewId().Substring(0, 8)
         Db.Execute("INSERT INTO Plant (PlantID, Code, Name) VALUES (@p0, @p1, 'Plant')", plantId, plantCode)
-        For Each viaAsync In {False, True}
+        For Each viaAsync As Boolean In {False, True}
             Dim good = NewId().Substring(0, 8), bad = NewId().Substring(0, 8)
             Dim products = Sheet(masters, good, bad)
             Dim plants As New DataSet
             Dim table = plants.Tables.Add("ProductPlant")
-            For Each column In {"ProductCode", "PlantCode", "BatchSize"}
+            For Each column As String In {"ProductCode", "PlantCode", "BatchSize"}
                 table.Columns.Add(column)
             Next
             table.Rows.Add(good, plantCode, "250")
