@@ -1297,7 +1297,7 @@ CREATE TABLE ProductMaterial (
     PurchaseMinTolerance numeric(18,4) NULL,
     RetestDays int NULL,
     SamplingQuantity numeric(18,4) NULL,
-    RoundOffValue numeric(18,4) NULL,
+    RoundOffValue int NULL,
     UpperCoverNorm numeric(18,4) NULL,
     LowerCoverNorm numeric(18,4) NULL,
     IsArRequired bit NULL,
@@ -3449,8 +3449,9 @@ GO
 INSERT INTO ProductType (ProductTypeID, Code, Name, ProductTypeDefination) VALUES ('50CCFEEB-EDBE-11D7-8C65-0008A141D63A', 'FG', 'Finished Goods', 'FG')
 GO
 
--- read by dsBOMStages.FillCombo (semi-finished outputs)
-INSERT INTO ProductType (ProductTypeID, Code, Name, ProductTypeDefination) VALUES ('B9B2C0C0-8383-48D2-B9F2-EEDB06AD6DD5', 'SF', 'Semi Finished', 'SF')
+-- read by dsBOMStages.FillCombo (semi-finished outputs) and dsProductionRelease.GetLotNumber (Prefix, the
+-- middle part of a released stage's lot number: a NULL prefix fails the release)
+INSERT INTO ProductType (ProductTypeID, Code, Name, ProductTypeDefination, Prefix) VALUES ('B9B2C0C0-8383-48D2-B9F2-EEDB06AD6DD5', 'SF', 'Semi Finished', 'SF', 'SF')
 GO
 
 -- read by dsProductionApprove.Check_MLRecovered (stages that recover mother liquor)
@@ -3512,6 +3513,12 @@ GO
 -- row must exist): the pharma group (ProductArWIP.StandardID) given to the finished goods of a QC-checked transfer
 INSERT INTO Code (CodeID, CodeTypeID, Code, Name, IsSystem) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A05', 'C1DA23E5-0C94-11D6-B36F-0050BA899FDD', 'FGS', 'Finished goods standard', 1)
 INSERT INTO comParameter (ParamName, ParamValue) VALUES ('lobforFGS', '6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A05')
+GO
+
+-- read by dsProductionRelease.ApproveBMR (CodeType.Name = 'WIP Store'): the store type of the location's WIP
+-- store, where a released stage's lot is kept
+INSERT INTO CodeType (CodeTypeID, Name) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A06', 'WIP Store')
+INSERT INTO Code (CodeID, CodeTypeID, Code, Name, IsSystem) VALUES ('6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A07', '6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A06', 'WIP', 'WIP STORE', 1)
 GO
 
 -- read by dsSpEmployee.CmdSave_Click (new employee, employee details and address numbers) and

@@ -296,6 +296,7 @@ Public Class dsProductHold
                 .Connection = objSQLConnection
                 objDataAdapter.SelectCommand = objSQLCommand
                 objDataAdapter.Fill(objDataSet, "Store")
+                fillStore = objDataSet
             End With
         Catch objException As Exception
             ex = objException

@@ -35,7 +35,8 @@ Public Class TableInfo
     Public Cols As New List(Of ColInfo)
     Public IdentityCol As ColInfo
     Public Function FindCol(n As String) As ColInfo
-        Return Cols.FirstOrDefault(Function(c) String.Equals(c.Name, n, StringComparison.OrdinalIgnoreCase))
+        n = n.TrimEnd(" "c)
+        Return Cols.FirstOrDefault(Function(c) String.Equals(c.Name.TrimEnd(" "c), n, StringComparison.OrdinalIgnoreCase))
     End Function
 End Class
 
@@ -107,8 +108,8 @@ Partial Public Class Session
         Me.catalog = catalog
         spid = Threading.Interlocked.Increment(spidSeq)
         Directory.CreateDirectory(dataFolder)
-        Dim path = IO.Path.Combine(dataFolder, catalog & ".db")
-        conn = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = path, .Pooling = False, .DefaultTimeout = 60}.ToString())
+        Dim path = CatalogPath(dataFolder, catalog)
+        conn = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = path, .Pooling = False, .DefaultTimeout = 10}.ToString())
         conn.Open()
         RawExec("PRAGMA busy_timeout = 10000")
         RawExec("PRAGMA journal_mode = WAL")
@@ -231,10 +232,11 @@ Partial Public Class Session
         CheckTranState()
         If xactAbort AndAlso tranCount > 0 Then
             Try
-                RawExec("ROLLBACK")
+                If txStarted Then TxExec("ROLLBACK")
             Catch
             End Try
             tranCount = 0
+            txStarted = False
             savepoints.Clear()
         End If
     End Sub
@@ -260,13 +262,14 @@ Partial Public Class Session
     End Sub
 
     Public Sub Reset()
-        If tranCount > 0 Then
+        If txStarted Then
             Try
-                RawExec("ROLLBACK")
+                TxExec("ROLLBACK")
             Catch
             End Try
         End If
         tranCount = 0
+        txStarted = False
         savepoints.Clear()
         Dim temps As New List(Of String)
         Using cmd = conn.CreateCommand()
@@ -296,7 +299,7 @@ Partial Public Class Session
 
     Public Shared Sub LoadScript(dataFolder As String, catalog As String, scriptPath As String)
         Directory.CreateDirectory(dataFolder)
-        Dim path = IO.Path.Combine(dataFolder, catalog & ".db")
+        Dim path = CatalogPath(dataFolder, catalog)
         For Each f In {path, path & "-wal", path & "-shm"}
             If File.Exists(f) Then File.Delete(f)
         Next
@@ -332,7 +335,7 @@ Partial Public Class Session
     Public Sub Dispose() Implements IDisposable.Dispose
         If conn Is Nothing Then Return
         Try
-            If tranCount > 0 Then RawExec("ROLLBACK")
+            If txStarted Then TxExec("ROLLBACK")
         Catch
         End Try
         conn.Dispose()
@@ -340,6 +343,14 @@ Partial Public Class Session
     End Sub
 
     ' ------------------------------------------------------------------ plumbing
+
+    ''' <summary>dataFolder/catalog.db; catalog names are case-insensitive, as in SQL Server.</summary>
+    Private Shared Function CatalogPath(dataFolder As String, catalog As String) As String
+        For Each f In Directory.GetFiles(dataFolder, "*.db")
+            If String.Equals(IO.Path.GetFileNameWithoutExtension(f), catalog, StringComparison.OrdinalIgnoreCase) Then Return f
+        Next
+        Return IO.Path.Combine(dataFolder, catalog & ".db")
+    End Function
 
     Private Sub Enter()
         deferredErrors.Clear()
@@ -411,6 +422,7 @@ Partial Public Class Session
     End Sub
 
     Private Sub RawExec(sql As String)
+        EnsureTx()
         Using cmd = conn.CreateCommand()
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
@@ -455,10 +467,35 @@ Partial Public Class Session
     End Function
 
     Private Sub CheckTranState()
-        If tranCount > 0 AndAlso SQLitePCL.raw.sqlite3_get_autocommit(conn.Handle) <> 0 Then
+        If txStarted AndAlso SQLitePCL.raw.sqlite3_get_autocommit(conn.Handle) <> 0 Then
             tranCount = 0
+            txStarted = False
             savepoints.Clear()
         End If
+    End Sub
+
+    ''' <summary>A T-SQL transaction takes SQLite's write lock only at its first change, so a
+    ''' transaction that only reads (or is begun and left) blocks no other session; reads
+    ''' before that see the latest committed rows, as READ COMMITTED does.</summary>
+    Private txStarted As Boolean
+
+    Private Sub EnsureTx()
+        If tranCount > 0 AndAlso Not txStarted Then
+            Try
+                TxExec("BEGIN IMMEDIATE")
+            Catch ex As SqliteException
+                Throw MapError(ex, "BEGIN")
+            End Try
+            txStarted = True
+        End If
+    End Sub
+
+    ''' <summary>Transaction control, run as it is.</summary>
+    Private Sub TxExec(sql As String)
+        Using cmd = conn.CreateCommand()
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+        End Using
     End Sub
 
     ''' <summary>Runs a query; storage values of every row.</summary>
@@ -487,6 +524,7 @@ Partial Public Class Session
     End Function
 
     Private Function RunNonQuery(sql As String) As Integer
+        EnsureTx()
         Try
             Using cmd = MakeCommand(sql)
                 Return cmd.ExecuteNonQuery()
@@ -723,7 +761,6 @@ Partial Public Class Session
                 End If
             Case TypeOf st Is WhileStatement
                 Dim w = DirectCast(st, WhileStatement)
-                Dim guard = 0
                 While EvalBool(w.Predicate)
                     Try
                         ExecStatement(w.Statement)
@@ -731,7 +768,6 @@ Partial Public Class Session
                         Exit While
                     Catch ex As ContinueSignal
                     End Try
-                    guard += 1
                 End While
             Case TypeOf st Is BreakStatement : Throw New BreakSignal()
             Case TypeOf st Is ContinueStatement : Throw New ContinueSignal()
@@ -764,7 +800,6 @@ Partial Public Class Session
                 If Not IsNullValue(n.Item1) AndAlso CLng(n.Item1) <> 0 Then Throw NotSupported("SET ROWCOUNT other than 0")
             Case TypeOf st Is BeginTransactionStatement
                 BeginTran()
-                Dim nm = DirectCast(st, BeginTransactionStatement).Name
             Case TypeOf st Is CommitTransactionStatement : CommitTran()
             Case TypeOf st Is RollbackTransactionStatement
                 Dim nm = DirectCast(st, RollbackTransactionStatement).Name
@@ -846,7 +881,6 @@ Partial Public Class Session
             Case TypeOf st Is ExecuteStatement : ExecExecute(DirectCast(st, ExecuteStatement).ExecuteSpecification)
             Case TypeOf st Is TryCatchStatement
                 Dim tc = DirectCast(st, TryCatchStatement)
-                Dim countBefore = results.Count
                 tryDepth += 1
                 Try
                     ExecStatements(tc.TryStatements)
@@ -1129,7 +1163,6 @@ Partial Public Class Session
         NoteTemp(name)
         RunNonQuery("CREATE " & If(temp, "TEMP ", "") & "TABLE " & QN(name) & " (" & String.Join(", ", cols) & ")")
         tableCache.Clear()
-        Dim paramsSaved = curParams
         Dim q2 = TQuery(sel.QueryExpression, Nothing, True)
         Dim n = RunNonQuery(prefix & "INSERT INTO " & QN(name) & " SELECT * FROM (" & q2.Sql & ")")
         AddCount(n)
@@ -1254,7 +1287,6 @@ Partial Public Class Session
                 names.Add(QN(cols(i).Name))
                 sels.Add(AssignConv(New Expr(QN("__c" & i), q.Cols(i).Type), cols(i).Type))
             Next
-            Dim ordinal = 0
             For Each m In missing
                 names.Add(QN(m.Name))
                 If m.Identity Then
@@ -1323,10 +1355,10 @@ Partial Public Class Session
         Dim prefix = ""
         If upd.WithCtesAndXmlNamespaces IsNot Nothing Then prefix = WithCtes(New SelectStatement With {.WithCtesAndXmlNamespaces = upd.WithCtesAndXmlNamespaces})
         Dim tname = TargetName(spec.Target)
-        Dim ti As TableInfo
+        Dim ti As TableInfo = Nothing
         Dim scope As New Scope(Nothing)
         Dim fromSql As String
-        Dim targetSrc As Source
+        Dim targetSrc As Source = Nothing
         If spec.FromClause IsNot Nothing Then
             fromSql = String.Join(", ", spec.FromClause.TableReferences.Select(Function(t) TableRef(t, scope)))
             Dim tmp As String = Nothing
@@ -1549,9 +1581,6 @@ Partial Public Class Session
                 decl &= " DEFAULT " & Lit(If(IsNullValue(dflt), If(TypeFromRef(cd.DataType, 1).IsNum, CObj(0L), ""), dflt))
             End If
             RunNonQuery("ALTER TABLE " & If(ti.IsTemp, "temp.", "main.") & QN(ti.Name) & " ADD COLUMN " & decl)
-            If defaults.ContainsKey(cd.ColumnIdentifier.Value) AndAlso Not decl.EndsWith(" NOT NULL") Then
-                ' existing rows take the default only WITH VALUES; new rows always
-            End If
         Next
         For Each tc In a.Definition.TableConstraints
             If TypeOf tc Is UniqueConstraintDefinition Then
@@ -1594,12 +1623,9 @@ Partial Public Class Session
     ' ------------------------------------------------------------------ transactions
 
     Private Sub BeginTran()
+        CheckTranState()
         If tranCount = 0 Then
-            Try
-                RawExec("BEGIN IMMEDIATE")
-            Catch ex As SqliteException
-                Throw MapError(ex, "BEGIN")
-            End Try
+            txStarted = False
             savepoints.Clear()
         End If
         tranCount += 1
@@ -1610,12 +1636,16 @@ Partial Public Class Session
         If tranCount = 0 Then Throw New SqlServerException(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         tranCount -= 1
         If tranCount = 0 Then
-            Try
-                RawExec("COMMIT")
-            Catch ex As SqliteException
-                CheckTranState()
-                Throw MapError(ex, "COMMIT")
-            End Try
+            If txStarted Then
+                Try
+                    TxExec("COMMIT")
+                Catch ex As SqliteException
+                    tranCount = 1
+                    CheckTranState()
+                    Throw MapError(ex, "COMMIT")
+                End Try
+            End If
+            txStarted = False
             savepoints.Clear()
         End If
     End Sub
@@ -1624,18 +1654,20 @@ Partial Public Class Session
         CheckTranState()
         If tranCount = 0 Then Throw New SqlServerException(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         If name IsNot Nothing AndAlso savepoints.Contains(name, StringComparer.OrdinalIgnoreCase) Then
-            RawExec("ROLLBACK TO " & QN(name))
+            TxExec("ROLLBACK TO " & QN(name))
             Return
         End If
-        RawExec("ROLLBACK")
+        If txStarted Then TxExec("ROLLBACK")
         tranCount = 0
+        txStarted = False
         savepoints.Clear()
     End Sub
 
     Private Sub SaveTran(name As String)
         CheckTranState()
         If tranCount = 0 Then Throw New SqlServerException(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.")
-        RawExec("SAVEPOINT " & QN(name))
+        EnsureTx()
+        TxExec("SAVEPOINT " & QN(name))
         savepoints.Add(name)
     End Sub
 

@@ -36,8 +36,10 @@ Public Class Source
     Public SqlRef As String
     Public Cols As List(Of SrcCol)
     Public Function FindCol(name As String) As SrcCol
+        ' names compare as SQL Server compares them: case and trailing spaces aside
+        name = name.TrimEnd(" "c)
         For Each c In Cols
-            If String.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase) Then Return c
+            If String.Equals(c.Name.TrimEnd(" "c), name, StringComparison.OrdinalIgnoreCase) Then Return c
         Next
         Return Nothing
     End Function
@@ -300,7 +302,7 @@ Partial Public Class Session
             End If
         End If
         If so.ServerIdentifier IsNot Nothing Then Throw NotSupported("linked servers")
-        Return so.BaseIdentifier.Value
+        Return so.BaseIdentifier.Value.TrimEnd(" "c)
     End Function
 
     Private Function SysObjectsSql() As String
@@ -376,8 +378,8 @@ Partial Public Class Session
     End Sub
 
     Private Function ResolveColumn(ids As IList(Of Identifier), scope As Scope) As Expr
-        Dim colName = ids(ids.Count - 1).Value
-        Dim qual As String = If(ids.Count >= 2, ids(ids.Count - 2).Value, Nothing)
+        Dim colName = ids(ids.Count - 1).Value.TrimEnd(" "c)
+        Dim qual As String = If(ids.Count >= 2, ids(ids.Count - 2).Value.TrimEnd(" "c), Nothing)
         Dim s = scope
         While s IsNot Nothing
             Dim found As Source = Nothing, fc As SrcCol = Nothing
@@ -563,8 +565,7 @@ Partial Public Class Session
                     If cr.MultiPartIdentifier IsNot Nothing AndAlso cr.MultiPartIdentifier.Identifiers.Count = 1 Then
                         Dim nm = cr.MultiPartIdentifier.Identifiers(0).Value
                         Dim idx = r.Cols.FindIndex(Function(c) String.Equals(c.Name, nm, StringComparison.OrdinalIgnoreCase))
-                        Dim isSourceCol = scope.Sources.Any(Function(s) s.FindCol(nm) IsNot Nothing)
-                        If idx >= 0 AndAlso (positional OrElse Not isSourceCol OrElse True) Then
+                        If idx >= 0 Then
                             item = (idx + 1).ToString() & OrderColl(r.Cols(idx).Type)
                         End If
                     End If
@@ -614,7 +615,7 @@ Partial Public Class Session
             Case TypeOf t Is NamedTableReference
                 Dim n = DirectCast(t, NamedTableReference)
                 Dim name = TableKeyName(n.SchemaObject)
-                Return NamedSource(name, n.SchemaObject.SchemaIdentifier?.Value, n.Alias?.Value, scope)
+                Return NamedSource(name, n.SchemaObject.SchemaIdentifier?.Value, n.Alias?.Value?.TrimEnd(" "c), scope)
             Case TypeOf t Is VariableTableReference
                 Dim v = DirectCast(t, VariableTableReference)
                 Return NamedSource(v.Variable.Name, Nothing, If(v.Alias?.Value, v.Variable.Name), scope)
@@ -709,7 +710,6 @@ Partial Public Class Session
                     If sq.Cols.Count <> 1 Then Throw New SqlServerException(116, "Only one expression can be specified in the select list when the subquery is not introduced with EXISTS.")
                     Dim st = sq.Cols(0).Type
                     If e.Type.IsGuid AndAlso Not st.IsGuid Then
-                        body = "SELECT __guid(" & QN(If(sq.Cols(0).Name = "", "__c0", sq.Cols(0).Name)) & ") FROM (" & TQuery(ip.Subquery.QueryExpression, scope, True).Sql & ")"
                         body = "SELECT __guid(""__c0"") FROM (" & TQuery(ip.Subquery.QueryExpression, scope, True).Sql & ")"
                     ElseIf e.Type.IsDate AndAlso Not st.IsDate Then
                         body = "SELECT __dt(""__c0"") FROM (" & TQuery(ip.Subquery.QueryExpression, scope, True).Sql & ")"
@@ -1165,9 +1165,9 @@ Partial Public Class Session
     Private Function AssignConvLoose(e As Expr, t As TType) As String
         If e.Type.IsNull Then Return e.Sql
         If t.IsStr Then
-            If e.Type.IsStr Then Return e.Sql
-            If e.IsLiteral Then Return Lit(ToText(e.Literal, e.Type))
-            Return CastExpr(e, TType.VarChar(-1), -1).Sql
+            ' the replacement takes the first argument's type: char(n) padded, varchar(n) cut
+            If e.Type.IsStr AndAlso t.Name <> "char" AndAlso t.Name <> "nchar" AndAlso (t.MaxLength = -1 OrElse (e.Type.MaxLength > 0 AndAlso e.Type.MaxLength <= t.MaxLength)) Then Return e.Sql
+            Return CastExpr(e, t, -1).Sql
         End If
         If t.IsNum AndAlso e.Type.IsNum Then Return e.Sql
         Return AssignConv(e, t)

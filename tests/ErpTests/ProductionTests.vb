@@ -96,6 +96,35 @@ Friend Module ProductionRows
         Return id
     End Function
 
+    ''' <summary>The issue screen's lines as its material ticket and pick list print them (user in table Document).</summary>
+    Public Function TicketLines(user As String) As DataSet
+        Dim data As New DataSet
+        Dim columns = {"ProductionOrderID", "DocumentID", "ProductID", "ProductCode", "ProductName", "StageName", "ItemID", "ItemCode", "ItemName", "ItemOldCode", "ArNo",
+                       "PharmaGrpNo", "PharmaGrp", "UOM", "Qty", "IsType", "ProductarID", "StoreID", "StoreName", "LandedRate", "PlantID", "ProductPackID", "StageID",
+                       "WorkOrderNo", "BatchNo", "BatchQty", "BalQty", "ProductNo", "Stage", "PharmaGroup", "Store", "ItemNo", "IssueQty", "UserName"}
+        Dim line = Into(data, Table("Product", columns)).NewRow()
+        For Each column In columns
+            line(column) = "x"
+        Next
+        For Each number In {"Qty", "LandedRate", "BatchQty", "BalQty", "IssueQty"}
+            line(number) = "3"
+        Next
+        line("PharmaGrp") = ""
+        line("ProductPackID") = ""
+        line("UserName") = user
+        data.Tables("Product").Rows.Add(line)
+        Into(data, Table("Document", "UserName")).Rows.Add(user)
+        Return data
+    End Function
+
+    ''' <summary>Makes the location a manufacturing one of the company, its year 2023 the planning year.</summary>
+    Public Sub ManufacturingLocation(location As Guid, company As Guid, year As Guid)
+        Dim type = NewId()
+        Db.Execute("INSERT INTO LocationType (LocationTypeID, Name, Code) VALUES (@p0, 'Manufacturing', 'M')", type)
+        Db.Execute("UPDATE comLocMstr SET CompanyID = @p1, LocType = @p2, Name = 'Plant' WHERE LocationID = @p0", location, company, type)
+        Db.Execute("UPDATE comYearMstr SET YearID = 2023 WHERE YearPK = @p0", year)
+    End Sub
+
     Public Function Table(name As String, ParamArray columns() As String) As DataTable
         Dim t As New DataTable(name)
         For Each c In columns
@@ -465,6 +494,17 @@ Public Class ProductionBmrReviewTests
         Assert.Equal(2, Count("SELECT COUNT(*) FROM rptmnufAllocation WHERE UserName = @p0", user))
         Assert.Equal(2, New dsBMRReview().GetBMRAlloc(result).Tables("BMRAlloc").Rows.Count)
     End Sub
+    <Fact>
+    Public Sub AllocatesAlternateItemWhenTheMainOneIsOutOfStock()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), alternate = NewProduct("Alt " & Tag())
+        Dim line = AddInput(stage, item, 5D)
+        Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, 1)", line, alternate)
+        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Dim allocated = result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lot.ToString(), allocated("ProductArID").ToString(), True)
+        Assert.Equal(5D, CDec(allocated("AllocatedQty")))
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -621,6 +661,10 @@ Public Class ProductionSnopBulkPlanTests
         Db.Execute("INSERT INTO SnopVersion (SnopVerID, DocumentID, Version, YearPeriodID) VALUES (@p0, @p1, 0, @p2)", version, document, month)
         Db.Execute("INSERT INTO SnopDPRProduct (SnopDPRProductID, SnopVerID, ProductID, MonthID, Type, L1) VALUES (NEWID(), @p0, @p1, @p2, 1, 10)", version, pack, month)
         NewLot(location, product, NewStore(location), "AR" & Tag(), 5D)
+        ManufacturingLocation(location, company, year)
+        Dim form = bulk.frmSnopBulkPlan_Load(company.ToString(), year.ToString())
+        Assert.Equal(location.ToString(), form.Tables("Location").Rows.Cast(Of DataRow).Single()("LocationID").ToString(), True)
+        Assert.Single(form.Tables("Month").Rows)
         Dim grid = bulk.gridLoad(location.ToString(), month.ToString(), company.ToString()).Tables("BulkPlan")
         Dim line = grid.Rows.Cast(Of DataRow).Single()
         Assert.Equal(20D, CDec(line("Reqt")))
@@ -652,6 +696,8 @@ Public Class ProductionSnopPackPlanTests
         Db.Execute("INSERT INTO SnopVersion (SnopVerID, DocumentID, Version, YearPeriodID) VALUES (@p0, @p1, 0, @p2)", version, document, month)
         Db.Execute("INSERT INTO SnopDPRProduct (SnopDPRProductID, SnopVerID, ProductID, MonthID, Type, L1, L2) VALUES (NEWID(), @p0, @p1, @p2, 1, 10, 5)", version, pack, month)
         NewLot(location, pack, NewStore(location), "AR" & Tag(), 4D)
+        ManufacturingLocation(location, company, year)
+        Assert.Single(packs.frmSnopPackPlan_Load(company.ToString(), year.ToString()).Tables("Location").Rows)
         Dim grid = packs.gridLoad(location.ToString(), month.ToString(), company.ToString()).Tables("PackPlan")
         Assert.Equal(11D, CDec(grid.Rows.Cast(Of DataRow).Single()("ToBeProduced")))
         Dim data As New DataSet
@@ -677,13 +723,19 @@ Public Class ProductionEmrmTests
     Private ReadOnly bom As Guid = NewBom(plant, product, stage)
 
     <Fact>
-    Public Sub ListsStoresPlantsAndBatchesInProduction()
+    Public Sub ListsStoresPlantsBatchesAndIssuedLots()
         Dim store = NewStore(location), order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn")
         Dim lists = emrm.FillStoNPltnRea(location.ToString())
         Assert.Single(lists.Tables("Store").Rows)
         Assert.Single(lists.Tables("Plant").Rows)
         Dim batches = emrm.FillPronBatch(plant.ToString(), "BMR").Tables("Batch")
         Assert.Equal(order.ToString(), batches.Rows.Cast(Of DataRow).Single()("ProductionOrderID").ToString(), True)
+        Dim item = NewProduct("Raw " & Tag()), lot = NewLot(location, item, store, "AR" & Tag(), 10D), reference = NewId()
+        Db.Execute("UPDATE Code SET CodeTypeID = '6D16B89E-0A36-11D6-B36B-0050BA899FDD' WHERE CodeID = (SELECT UnitID FROM Product WHERE ProductID = @p0)", item)
+        Db.Execute("INSERT INTO StockWip (StockWipID, DocumentID, PlantID, ProductionOrderID, BomStageID, ProductID, ProductArID, Source, InQuantity, OutQuantity, Status, RefDocID) VALUES (NEWID(), NEWID(), @p0, @p1, @p2, @p3, @p4, 'I', 8, 3, 'Updated', @p5)", plant, order, stage, item, lot, reference)
+        Dim issued = emrm.FillPronAr(order.ToString(), product.ToString(), reference.ToString())
+        Assert.Equal(item.ToString(), issued.Tables("Item").Rows.Cast(Of DataRow).Single()("ItemID").ToString(), True)
+        Assert.Equal(5D, CDec(issued.Tables("AR").Rows.Cast(Of DataRow).Single()("Diff")))
     End Sub
 
     <Fact>
@@ -770,6 +822,25 @@ Public Class ProductionDeclarationTests
         Assert.Equal(20.0, declaration.GetWipCost(order.ToString()))
         Assert.False(declaration.ValidateBomstage(order.ToString(), stage.ToString()))
         Assert.Equal("Issue", declaration.GetProductionOrderStatus(order.ToString()).Tables("temp").Rows(0)("StatusIssue"))
+        Dim lossType = NewId()
+        Db.Execute("INSERT INTO CodeType (CodeTypeID, Name) VALUES (@p0, 'ProcessLossReason')", lossType)
+        Dim loss = NewCode("Spill", lossType)
+        Assert.Single(declaration.FillCombo().Tables("ProcessLossReason").Select("CodeID = '" & loss.ToString().ToUpper() & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub NeedsQcWhenTransfersOfQcTypesWereMade()
+        Dim order = IssuedOrder(), checkedType = NewId()
+        Db.Execute("INSERT INTO PTNType (PTNTypeID, Name, isQcReq) VALUES (@p0, 'QC', 1)", checkedType)
+        Dim addTransfer = Sub()
+                              Dim transfer = NewId()
+                              Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID) VALUES (NEWID(), @p0, @p1)", transfer, order)
+                              Db.Execute("INSERT INTO PTNData (PTNDataID, PtnTypeID, DocumentID, Quantity) VALUES (NEWID(), @p0, @p1, 5)", checkedType, transfer)
+                          End Sub
+        Assert.False(declaration.IsQcReq(order.ToString()))
+        addTransfer()
+        addTransfer()
+        Assert.True(declaration.IsQcReq(order.ToString()))
     End Sub
 
     <Fact>
@@ -793,5 +864,491 @@ Public Class ProductionDeclarationTests
         Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID, ProductID, Status) VALUES (NEWID(), @p0, @p1, @p2, 'NEW')", transfer, order, product)
         Assert.Equal("Successfull", declaration.FinalDeclaration(#1/20/2024#, product.ToString(), batch, order.ToString(), "100", errors, ""))
         Assert.Equal("PrdnEnd", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionApproveTests
+    Private ReadOnly approve As New dsProductionApprove
+    Private ReadOnly company As Guid = NewId(), location As Guid = NewId()
+    Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
+    Private stage As Guid
+    Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+
+    <Fact>
+    Public Sub ListsApprovedBatchesAndPostsThem()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "PrdnApp")
+        Dim listed = approve.CloseBatches("BMR", location.ToString()).Tables("Approve")
+        Assert.Equal(order.ToString(), listed.Rows.Cast(Of DataRow).Single()("ProductionOrderID").ToString(), True)
+        Dim data As New DataSet
+        Into(data, Table("Approve", "ProdOrdId")).Rows.Add(order.ToString())
+        Assert.Equal(" Approved Successfully", approve.UpdateData_New(data))
+    End Sub
+
+    <Fact>
+    Public Sub WritesOffWipBalanceUnlessMotherLiquorIsRecovered()
+        Dim item = NewProduct("Raw " & Tag()), lot = NewLot(location, item, NewStore(location), "AR" & Tag(), 50D)
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), recovering = NewOrder(company, location, plant, product, bom, "BMR")
+        For Each one In {order, recovering}
+            Db.Execute("INSERT INTO StockWip (StockWipID, DocumentID, PlantID, ProductionOrderID, BomStageID, ProductID, ProductArID, Source, InQuantity, OutQuantity, Status) VALUES (NEWID(), NEWID(), @p0, @p1, @p2, @p3, @p4, 'I', 10, 4, 'Updated')", plant, one, stage, item, lot)
+        Next
+        Db.Execute("INSERT INTO ProductionOrderStage (ProductionOrderStageID, ProductionOrderID, BOMStageID, ProductID) VALUES (NEWID(), @p0, @p1, @p2)", recovering, stage, NewProduct("Liquor " & Tag(), "ML"))
+        Db.Execute("UPDATE Product SET ProductTypeID = 'ABF5400F-D5D5-4A31-BAFF-4F860423AF3D' WHERE ProductID = (SELECT ProductID FROM ProductionOrderStage WHERE ProductionOrderID = @p0)", recovering)
+        Using connection = New DataBaseAccessSystem().dbConnection()
+            Dim transaction = connection.BeginTransaction()
+            Assert.False(approve.Check_MLRecovered(connection, transaction, order.ToString()))
+            Assert.True(approve.Check_MLRecovered(connection, transaction, recovering.ToString()))
+            Assert.Equal("SUCCESSFUL", approve.UpdateWipItem(connection, transaction, order.ToString()))
+            Assert.Equal("SUCCESSFUL", approve.UpdateWipItem(connection, transaction, recovering.ToString()))
+            transaction.Commit()
+        End Using
+        Assert.Equal(6D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'K'", order).Rows(0)(0)))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'K'", recovering))
+    End Sub
+    <Fact>
+    Public Sub CostsPackLotFromBulkAndPackingIssues()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn"), batch = Db.Query("SELECT BatchNo FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0).ToString()
+        Dim store = NewStore(location), raw = NewProduct("Raw " & Tag()), carton = NewProduct("Carton " & Tag(), "PM"), pack = NewProduct("Pack " & Tag(), "FG"), packStage As Guid
+        Dim packBom = NewBom(plant, pack, packStage)
+        Db.Execute("INSERT INTO ProductionOrderStage (ProductionOrderStageID, ProductionOrderID, BOMStageID) VALUES (NEWID(), @p0, @p1)", order, stage)
+        Db.Execute("INSERT INTO ProductionOrderProduct (ProductionOrderProductID, ProductionOrderID, ProductID, BomId, PlanQuantity, ActualQuantity, Status) VALUES (NEWID(), @p0, @p1, @p2, 40, 40, 'Approved')", order, pack, packBom)
+        Db.Execute("INSERT INTO ProductPack (ProductPackID, SemiProductID, ProductID, PackSize) VALUES (NEWID(), @p0, @p1, 2)", product, pack)
+        For Each used In {New Object() {stage, raw, NewLot(location, raw, store, "AR" & Tag(), 50D, 2D), 10}, New Object() {packStage, carton, NewLot(location, carton, store, "AR" & Tag(), 50D, 4D), 5}}
+            Db.Execute("INSERT INTO StockWip (StockWipID, DocumentID, PlantID, ProductionOrderID, BomStageID, ProductID, ProductArID, Source, InQuantity, OutQuantity, Status) VALUES (NEWID(), NEWID(), @p0, @p1, @p2, @p3, @p4, 'I', 0, @p5, 'Updated')", plant, order, used(0), used(1), used(2), used(3))
+        Next
+        Dim packLot = NewLot(location, pack, store, batch, 40D, 0D)
+        Using connection = New DataBaseAccessSystem().dbConnection()
+            Dim transaction = connection.BeginTransaction()
+            Assert.Equal("Successfull", approve.GetCost(connection, transaction, order.ToString(), batch, "100"))
+            transaction.Commit()
+        End Using
+        Assert.Equal(0.9D, CDec(Db.Query("SELECT LandedRate FROM ProductAr WHERE ProductArID = @p0", packLot).Rows(0)(0)))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionReleaseTests
+    Private ReadOnly release As New dsProductionRelease
+    Private ReadOnly company As Guid = NewId(), year As Guid, location As Guid = NewLocation(year)
+    Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
+    Private stage As Guid
+    Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+
+    Private Function DeclaredStage(ByRef order As Guid) As Guid
+        order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn")
+        Db.Execute("UPDATE ProductionOrder SET StatusIssue = 'Issue' WHERE ProductionOrderID = @p0", order)
+        Dim id = NewId()
+        Db.Execute("INSERT INTO ProductionOrderStage (ProductionOrderStageID, ProductionOrderID, BOMStageID, ProductonQuantity, EquivalentQuantity, Status) VALUES (@p0, @p1, @p2, 100, 95, 'Declared')", id, order, stage)
+        Return id
+    End Function
+
+    Private Function Form(type As String) As DataSet
+        Dim data As New DataSet
+        Into(data, Table("Doc", "DocType", "LocationID", "CompanyID", "YearID", "LoginDate", "DocumentDate", "UserName", "LOBID", "CurrencyID")) _
+            .Rows.Add(type, location.ToString(), company.ToString(), year.ToString(), #1/20/2024#, #1/20/2024#, "boss", NewId().ToString(), NewId().ToString())
+        Return data
+    End Function
+
+    <Fact>
+    Public Sub ListsDeclaredStagesForRelease()
+        Dim order As Guid, stageLine = DeclaredStage(order)
+        Dim listed = release.cmdView_Click(Form("BMR")).Tables("BMRBatchDetails")
+        Assert.Equal(stageLine.ToString(), listed.Rows.Cast(Of DataRow).Single()("ProductionOrderStageID").ToString(), True)
+    End Sub
+
+    <Fact>
+    Public Sub SendsDeclaredStageToSamplingUnderNewLot()
+        Dim order As Guid, stageLine = DeclaredStage(order)
+        Dim output = NewProduct("Wet " & Tag(), "SF")
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 95)", stage, output)
+        Dim store = NewStore(location, "6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A07")
+        Dim data = Form("BMR")
+        Into(data, Table("Approve", "ProductionOrderStageID", "ProductionOrderID", "Status", "SampleQty", "BomID", "BomStageID", "StageOrder", "PlantID")) _
+            .Rows.Add(stageLine.ToString(), order.ToString(), "Sampling", "2", bom.ToString(), stage.ToString(), "1", plant.ToString())
+        Dim errors As String = ""
+        release.cmdApprove_Click(data, "", errors, "tester")
+        Assert.Equal("Sampling", Db.Query("SELECT Status FROM ProductionOrderStage WHERE ProductionOrderStageID = @p0", stageLine).Rows(0)(0))
+        Dim lot = Db.Query("SELECT ArNumber, StoreID FROM ProductArWIP WHERE GRNDocumentID = @p0", stageLine).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("L2024-SF-0001", lot("ArNumber"))
+        Assert.Equal(store, lot("StoreID"))
+        Assert.Equal(2D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'S'", order).Rows(0)(0)))
+    End Sub
+    <Fact>
+    Public Sub ApprovesTransferredPacks()
+        Dim pack = NewProduct("Pack " & Tag(), "FG"), store = NewStore(location), stock = NewId()
+        Dim lot = NewLot(location, pack, store, "AR" & Tag(), 0D)
+        Db.Execute("UPDATE ProductAr SET Status = 'New' WHERE ProductArID = @p0", lot)
+        Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, ProductArID, StoreID, InQuantity, OutQuantity, Source, Status, IsPosted) VALUES (@p0, NEWID(), @p1, @p2, @p3, 40, 0, 'P', 'New', 0)", stock, pack, lot, store)
+        Dim data = Form("PTN")
+        Into(data, Table("Approve", "StockID", "ProductArID", "Status", "Quantity")).Rows.Add(stock.ToString(), lot.ToString(), "Approved", "40")
+        Dim errors As String = ""
+        release.cmdApprove_Click(data, "", errors, "tester")
+        Assert.Equal("Updated", Db.Query("SELECT Status FROM Stock WHERE StockID = @p0", stock).Rows(0)(0))
+        Dim approved = Db.Query("SELECT Status, ApprovedQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)
+        Assert.Equal("Approved", approved("Status"))
+        Assert.Equal(40D, CDec(approved("ApprovedQty")))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionHoldTests
+    Private ReadOnly holds As New dsProductHold
+    Private ReadOnly company As Guid = NewId(), location As Guid = NewId(), store As Guid = NewStore(location)
+    Private ReadOnly item As Guid = NewProduct("Item " & Tag()), lot As Guid = NewLot(location, item, store, "AR" & Tag(), 10D)
+
+    Private Function Lookup() As DataSet
+        Dim data As New DataSet
+        Into(data, Table("Form", "LocationID", "Companyid", "ProductTypeID", "LobID", "ProductID", "StoreID")) _
+            .Rows.Add(location.ToString(), company.ToString(), Db.Query("SELECT ProductTypeID FROM Product WHERE ProductID = @p0", item).Rows(0)(0).ToString(), "", item.ToString(), store.ToString())
+        Return data
+    End Function
+
+    <Fact>
+    Public Sub ListsProductsStoresAndLotsThenHoldsALot()
+        Assert.Single(holds.frmProductHold_Load(Lookup()).Tables("Store").Rows)
+        Assert.Single(holds.cmdGetProduct_Click(Lookup()).Tables("product").Rows)
+        Assert.Single(holds.fillStore(Lookup()).Tables("Store").Rows)
+        Assert.Single(holds.cmdView_Click(Lookup()).Tables("Available").Rows)
+        Dim data As New DataSet
+        Into(data, Table("Hold", "HOLD", "productarid")).Rows.Add(True, lot.ToString())
+        holds.CmdHoldRelease_Click(data)
+        Dim view = holds.cmdView_Click(Lookup())
+        Assert.Empty(view.Tables("Available").Rows)
+        Assert.Equal(lot.ToString(), view.Tables("Hold").Rows.Cast(Of DataRow).Single()("productarid").ToString(), True)
+    End Sub
+
+    <Fact>
+    Public Sub HoldsPartOfALotThenReleasesIt()
+        Dim hold = Function(sender As String, quantity As Decimal)
+                       Dim data As New DataSet
+                       Into(data, Table("HoldRelease", "productid", "StandardID", "productarid", "Storeid", "LocationID", "Sender", "HoldRelease", "Cost")) _
+                           .Rows.Add(item.ToString(), DBNull.Value, lot.ToString(), store.ToString(), location.ToString(), sender, quantity, quantity * 2)
+                       DocumentRow(data, company, location, "BHLD").Table.Columns.Add("PreparedBy", GetType(String), "'tester'")
+                       Return holds.CmdHoldRelease_Click_Qty(data)
+                   End Function
+        hold("CmdHold", 4D)
+        Assert.Equal(4D, CDec(holds.cmdView_Click_Qty(Lookup()).Tables("Hold").Rows.Cast(Of DataRow).Single()("Qty")))
+        hold("CmdRelease", 3D)
+        Assert.Equal(1D, CDec(Db.Query("SELECT HoldQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
+        Assert.Equal(4D, CDec(Db.Query("SELECT SUM(OutQuantity) FROM Stock WHERE ProductArID = @p0 AND Source = 'H'", lot).Rows(0)(0)))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionChangePharmaTests
+    Private ReadOnly change As New dsChangePharma
+
+    <Fact>
+    Public Sub MovesLotQuantityToNewPharmaGroup()
+        Dim company = NewId(), location = NewId(), store = NewStore(location), item = NewProduct("Item " & Tag())
+        Dim lot = NewLot(location, item, store, "AR" & Tag(), 10D, 3D)
+        Dim group = NewCode("IP " & Tag(), New Guid("C1DA23E5-0C94-11D6-B36F-0050BA899FDD"))
+        Assert.Single(change.FillCombo(location.ToString()).Tables("Item").Rows)
+        Assert.Single(change.FillArNumber(item.ToString(), location.ToString(), store.ToString()).Tables(0).Rows)
+        Assert.Single(change.FillStandardCombo("").Tables(0).Select("CodeID = '" & group.ToString() & "'"))
+        Dim data As New DataSet
+        Dim document = DocumentRow(data, company, location, "CPG")
+        data.Tables("Document").Columns.Add("UserName")
+        document("UserName") = "tester"
+        Into(data, Table("Data", "ChangeType", "StoreID", "ProductID", "ProductArID", "AVlQty", "NoOfCont", "NewPharmaID", "TransferQty", "StandardID", "LandedRate")) _
+            .Rows.Add("CPG", store.ToString(), item.ToString(), lot.ToString(), 10, 1, group.ToString(), 4, DBNull.Value, 3)
+        Assert.Equal("Data Of Document Number 1 Is Successfully Saved.", change.InsertData(data, "tester"))
+        Assert.Equal(4D, CDec(Db.Query("SELECT OutQuantity FROM Stock WHERE ProductArID = @p0", lot).Rows(0)(0)))
+        Assert.Equal(12D, CDec(Db.Query("SELECT Cost FROM Stock WHERE StandardID = @p0", group).Rows(0)(0)))
+        Dim listed = change.GetDetails(company.ToString(), "CPG", location.ToString()).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(4D, CDec(listed("TransferQty")))
+    End Sub
+    <Fact>
+    Public Sub OldSaveMovesLotQuantityToNewLotUnderGivenArNumber()
+        Dim company = NewId(), location = NewId(), store = NewStore(location), item = NewProduct("Item " & Tag()), oldAr = "AR" & Tag(), newAr = "NA" & Tag()
+        Dim lot = NewLot(location, item, store, oldAr, 10D, 3D)
+        Dim group = NewCode("IP " & Tag(), New Guid("C1DA23E5-0C94-11D6-B36F-0050BA899FDD"))
+        Dim data As New DataSet
+        Dim document = DocumentRow(data, company, location, "CPG")
+        data.Tables("Document").Columns.AddRange({New DataColumn("UserName"), New DataColumn("LoginDate")})
+        document("UserName") = "tester"
+        document("LoginDate") = #1/15/2024#
+        Into(data, Table("Data", "ChangeType", "StoreID", "ProductID", "ProductArID", "AVlQty", "NoOfCont", "NewPharmaID", "TransferQty", "StandardID", "LandedRate", "NewArNumber", "OldArNo", "SamplingQty", "ArDate", "ApprovedDate")) _
+            .Rows.Add("CPG", store.ToString(), item.ToString(), lot.ToString(), 10, 1, group.ToString(), 4, NewCode("BP " & Tag()).ToString(), 3, newAr, oldAr, 0, #1/2/2024#, #1/2/2024#)
+        Assert.Equal("Data Of Document Number 1 Is Successfully Saved.", change.InsertDataOld(data, "tester"))
+        Assert.Equal(oldAr, Db.Query("SELECT OldArNumber FROM ProductAr WHERE ArNumber = @p0", newAr).Rows(0)(0))
+        Assert.Equal(4D, CDec(Db.Query("SELECT OutQuantity FROM Stock WHERE ProductArID = @p0", lot).Rows(0)(0)))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionBprProposeTests
+    Private ReadOnly propose As New dsBPRPropose
+    Private ReadOnly company As Guid = NewId(), location As Guid = NewId()
+    Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
+    Private stage As Guid
+    Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+    Private ReadOnly pack As Guid = NewProduct("Pack " & Tag(), "FG")
+    Private packStage As Guid
+    Private ReadOnly packBom As Guid = NewBom(plant, pack, packStage)
+
+    Private Function Proposal(order As Guid, packs As String) As DataSet
+        Dim data As New DataSet
+        Dim document = DocumentRow(data, company, location, "BPR")
+        data.Tables("Document").Columns.AddRange({New DataColumn("UserID"), New DataColumn("DocumentNumber")})
+        document("UserID") = "tester"
+        Into(data, Table("Pack", "ID", "ProductionOrderID", "ProductionOrderProductID", "PackID", "BomID", "NoOfPacks", "Remarks", "Status")) _
+            .Rows.Add(order.ToString(), order.ToString(), "", pack.ToString(), packBom.ToString(), packs, "first", "New")
+        Return data
+    End Function
+
+    <Fact>
+    Public Sub ProposesPackingOfABatchEditsAndRecallsIt()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved")
+        Assert.Equal(order.ToString(), propose.Fillbatch(location.ToString()).Tables("Batch").Rows.Cast(Of DataRow).Single()("ProductionOrderID").ToString(), True)
+        Dim errors As String = ""
+        Assert.Equal("Document No.  1 Inserted Successfully", propose.InsertData(Proposal(order, "40"), "", errors))
+        Dim listed = propose.OpenBPR(company.ToString(), location.ToString(), "", "").Tables("Document").Rows.Cast(Of DataRow).Single()
+        Dim document = listed("DocumentID").ToString()
+        Assert.Equal("New", propose.Status(pack.ToString(), packBom.ToString(), order.ToString()))
+        Assert.Equal(40D, CDec(propose.openBPRData(company.ToString(), location.ToString(), document).Tables("Details").Rows.Cast(Of DataRow).Single()("PlanQuantity")))
+        Dim edit = Proposal(order, "60")
+        edit.Tables("Document").Rows(0)("DocumentNumber") = "1"
+        edit.Tables("Pack").Rows(0)("ProductionOrderProductID") = document
+        Assert.Equal("Document No.  1 Updated Successfully", propose.UpdateData(edit, "", "", errors))
+        Assert.Equal(60D, CDec(Db.Query("SELECT PlanQuantity FROM ProductionOrderProduct WHERE DocumentID = @p0", document).Rows(0)(0)))
+        Assert.Equal("BPR has been recalled sucessfully Successfully", propose.RecallBmr(document, "", #1/20/2024#))
+        Assert.Equal("Rcll", propose.Status(pack.ToString(), packBom.ToString(), order.ToString()))
+    End Sub
+    <Fact>
+    Public Sub ExplodesPackingBomForProposedPacks()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved"), carton = NewProduct("Carton " & Tag(), "PM")
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Dim errors As String = ""
+        propose.InsertData(Proposal(order, "45"), "", errors)
+        Dim needs = propose.BPRReview(location.ToString(), company.ToString(), "'" & order.ToString() & "'").Tables("BOMPM").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(carton.ToString(), needs("ItemID").ToString(), True)
+        Assert.Equal(9D, CDec(needs("Quantity")))
+        Db.Execute("INSERT INTO ProductionOrderStage (ProductionOrderStageID, ProductionOrderID, BOMStageID, ProductonQuantity, EquivalentQuantity, SampleQty) VALUES (NEWID(), @p0, @p1, 100, 95, 5)", order, stage)
+        Assert.Equal(90D, CDec(propose.cmdViewClick(company.ToString(), location.ToString(), order.ToString()).Tables("BMR").Rows.Cast(Of DataRow).Single()("TotalQty")))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionBprApproveTests
+    Private ReadOnly approve As Object = BprApprove()
+    Private ReadOnly company As Guid = NewId(), location As Guid = NewId()
+    Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
+    Private stage As Guid
+    Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+    Private ReadOnly pack As Guid = NewProduct("Pack " & Tag(), "FG")
+    Private packStage As Guid
+    Private ReadOnly packBom As Guid = NewBom(plant, pack, packStage)
+
+    ''' <summary>A produced batch (100 of the bulk in WIP at its last stage) and a packing line of it.</summary>
+    Private Function PackingLine(packs As Integer, ByRef order As Guid) As Guid
+        order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn")
+        Db.Execute("UPDATE ProductionOrder SET StatusIssue = 'Approved' WHERE ProductionOrderID = @p0", order)
+        Db.Execute("INSERT INTO ProductPack (ProductPackID, SemiProductID, ProductID, PackSize) VALUES (NEWID(), @p0, @p1, 2)", product, pack)
+        Db.Execute("INSERT INTO StockWip (StockWipID, DocumentID, PlantID, ProductionOrderID, BomStageID, ProductID, Source, InQuantity, OutQuantity, Status) VALUES (NEWID(), NEWID(), @p0, @p1, @p2, @p3, 'P', 100, 0, 'Updated')", plant, order, stage, product)
+        Dim document = NewId(), line = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate, DocumentNumber, UserDocumentNumber) VALUES (@p0, @p1, @p2, 'BPR', '2024-01-15', 4, '4')", document, company, location)
+        Db.Execute("INSERT INTO ProductionOrderProduct (ProductionOrderProductID, ProductionOrderID, ProductID, BomId, PlanQuantity, Status, DocumentID) VALUES (@p0, @p1, @p2, @p3, @p4, 'New', @p5)", line, order, pack, packBom, packs, document)
+        Return line
+    End Function
+
+    <Fact>
+    Public Sub ApprovesPackingMovingBulkFromBatchToPacking()
+        Dim order As Guid, line = PackingLine(40, order)
+        Dim listed As DataSet = approve.GetData("", company.ToString(), location.ToString(), #1/20/2024#)
+        Assert.Single(listed.Tables("ProductionProduct").Select("ProductionorderproductID = '" & line.ToString().ToUpper() & "'"))
+        Assert.Equal("Validated", approve.ValidateApprovalofBPR("'" & line.ToString() & "'"))
+        Dim data As New DataSet
+        Into(data, Table("BPRApprove", "WorkOrderNO", "SFGNAME", "FGNAME", "BatchNo", "PlanQuantity")).Rows.Add("7", "Semi", "Pack", "B1", "40")
+        Dim errors As String = ""
+        Assert.Equal("BPR Approve Sucessfully", approve.ApproveBPR(data, #1/20/2024#, "'" & line.ToString() & "'", "", errors))
+        Assert.Equal("Approved", Db.Query("SELECT Status FROM ProductionOrderProduct WHERE ProductionOrderProductID = @p0", line).Rows(0)(0))
+        Assert.Equal(80D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND BomStageID = @p1 AND OutQuantity > 0", order, stage).Rows(0)(0)))
+        Assert.Equal(80D, CDec(Db.Query("SELECT InQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND BomStageID = @p1", order, packStage).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub RefusesPackingMoreThanTheBatchMade()
+        Dim order As Guid, line = PackingLine(60, order)
+        Assert.StartsWith("Please check the StockWIP of 4 Available Qty is 100", approve.ValidateApprovalofBPR("'" & line.ToString() & "'"))
+    End Sub
+    <Fact>
+    Public Sub ExplodesPackingLinesLessWhatWasIssued()
+        Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM")
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Dim lot = NewLot(location, carton, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim filter = "'" & line.ToString() & "'"
+        Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, filter)
+        Assert.Equal(9D, CDec(exploded.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+        Db.Execute("INSERT INTO ProductionOrderAllocation (ProductionOrderAllocationID, ProductionOrderID, ProductID, ProductArID, AllocatedQuantity, IssuedQty, Status, DocumentID) " &
+                   "SELECT NEWID(), ProductionOrderID, @p1, @p2, 4, 4, 'Issue', DocumentID FROM ProductionOrderProduct WHERE ProductionOrderProductID = @p0", line, carton, lot)
+        Dim outstanding As DataSet = BprApprove().ExplodeBomPM("", location.ToString(), #1/20/2024#, filter)
+        Assert.Equal(5D, CDec(outstanding.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+    End Sub
+    <Fact>
+    Public Sub IssueScreenExplodesPackingLinesAndLoadsLots()
+        Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM")
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Dim lot = NewLot(location, carton, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim issue As New dsBMRIssue
+        Dim exploded = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & line.ToString() & "'")
+        Assert.Equal(9D, CDec(exploded.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+        Using connection = New DataBaseAccessSystem().dbConnection()
+            issue.CopyProductArToTemp(location.ToString(), connection)
+        End Using
+        Assert.Single(exploded.Tables("ProductAr").Select("ProductArID = '" & lot.ToString().ToUpper() & "'"))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionBprIssueTests
+    Private ReadOnly issue As New dsBPRIssue
+    Private ReadOnly company As Guid = NewId(), location As Guid = NewId()
+    Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
+    Private stage As Guid
+    Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+    Private ReadOnly pack As Guid = NewProduct("Pack " & Tag(), "FG")
+    Private packStage As Guid
+    Private ReadOnly packBom As Guid = NewBom(plant, pack, packStage)
+
+    <Fact>
+    Public Sub AllocatesAndIssuesCartonsForApprovedPacking()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn"), carton = NewProduct("Carton " & Tag(), "PM")
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Dim lot = NewLot(location, carton, NewStore(location), "AR" & Tag(), 50D)
+        Dim document = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate, DocumentNumber, UserDocumentNumber) VALUES (@p0, @p1, @p2, 'BPR', '2024-01-15', 4, '4')", document, company, location)
+        Db.Execute("INSERT INTO ProductionOrderProduct (ProductionOrderProductID, ProductionOrderID, ProductID, BomId, PlanQuantity, Status, DocumentID) VALUES (NEWID(), @p0, @p1, @p2, 45, 'Approved', @p3)", order, pack, packBom, document)
+        Assert.Equal({"4"}, issue.GetData(company.ToString(), location.ToString(), "").Tables("Data").AsEnumerable().Select(Function(r) r("BPR_NO").ToString()).Distinct())
+        Dim allocation = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'").Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lot.ToString(), allocation("ProductArID").ToString(), True)
+        Assert.Equal(9D, CDec(allocation("AllocatedQty")))
+        Dim data As New DataSet
+        Into(data, Table("Document", "UserName", "LoginDate")).Rows.Add("storeman", #1/20/2024#)
+        Into(data, Table("Product", "IsType", "ArNo", "ProductArID", "Qty", "DocumentID", "ItemID", "PharmaGrpNo", "StoreID", "LandedRate", "PlantID", "ProductionOrderID", "StageID", "ProductPackID")) _
+            .Rows.Add("PM", allocation("ArNumber"), lot.ToString(), "9", document.ToString(), carton.ToString(), "", allocation("StoreID"), "2", plant.ToString(), order.ToString(), packStage.ToString(), pack.ToString())
+        Dim errors As String = ""
+        Assert.Equal("Data Updated Successfully", issue.UpdateData(data, location.ToString(), "", errors))
+        Assert.Equal(9D, CDec(Db.Query("SELECT AllocatedQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
+        Assert.Equal(18D, CDec(Db.Query("SELECT Cost FROM Stock WHERE ProductArID = @p0 AND Source = 'I'", lot).Rows(0)(0)))
+        Assert.Equal(9D, CDec(Db.Query("SELECT InQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND ProductArID = @p1", order, lot).Rows(0)(0)))
+        issue.UpdateIssueStat("'" & order.ToString() & "'")
+        Assert.Equal("IssueEnd", Db.Query("SELECT StatusIssue FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
+        Assert.Empty(issue.GetAllocData("'" & order.ToString() & "'").Tables("Allocation").Rows)
+        Db.Execute("UPDATE ProductionOrderAllocation SET IssuedQty = 5 WHERE ProductionOrderID = @p0", order)
+        Assert.Equal(5D, CDec(issue.GetAllocData("'" & order.ToString() & "'").Tables("Allocation").Rows.Cast(Of DataRow).Single()("IssuedQty")))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionIssuePrintTests
+    <Fact>
+    Public Sub PrintsBmrMaterialTicketAndPickList()
+        Dim user = Tag()
+        Assert.Equal("rptMunfMatTicket", New dsBMRIssue().CmdMatTkt_Click(TicketLines(user), "BMR Issue"))
+        Assert.Equal(3D, CDec(Db.Query("SELECT Qty FROM rptMunfMatTicket WHERE Username = @p0", user).Rows(0)(0)))
+        Call New dsBMRIssue().CmdPickList_Click(TicketLines(user))
+        Assert.Equal(3D, CDec(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", user).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub PrintsBprMaterialTicketAndPickList()
+        Dim user = Tag()
+        Call New dsBPRIssue().CmdMatTkt_Click(TicketLines(user))
+        Assert.Equal(3D, CDec(Db.Query("SELECT Qty FROM rptMunfMatTicket WHERE Username = @p0", user).Rows(0)(0)))
+        Call New dsBPRIssue().CmdPickList_Click(TicketLines(user))
+        Assert.Equal(3D, CDec(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", user).Rows(0)(0)))
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionBmrIssueTests
+    Private ReadOnly issue As New dsBMRIssue
+    Private ReadOnly company As Guid = NewId(), location As Guid = NewId()
+    Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
+    Private stage As Guid
+    Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+
+    <Fact>
+    Public Sub IssuesApprovedAllocationToTheBatch()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR")
+        Db.Execute("UPDATE ProductionOrder SET StatusIssue = 'Approved' WHERE ProductionOrderID = @p0", order)
+        Dim item = NewProduct("Raw " & Tag()), store = NewStore(location), lot = NewLot(location, item, store, "AR" & Tag(), 50D, 2D)
+        Db.Execute("INSERT INTO ProductionOrderAllocation (ProductionOrderAllocationID, ProductionOrderID, BomStageID, ProductID, ProductArID, StoreID, AllocatedQuantity, IssuedQty, Status) VALUES (NEWID(), @p0, @p1, @p2, @p3, @p4, 10, 0, 'New')", order, stage, item, lot, store)
+        Assert.Single(issue.GetData(company.ToString(), location.ToString(), "BMRFormulationIssue").Tables("Data").Rows)
+        Dim line = issue.GetAllocData("'" & order.ToString() & "'", location.ToString(), #1/20/2024#, "BMR").Tables("Allocation").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(10D, CDec(line("AllocatedQuantity")))
+        Dim data As New DataSet
+        Into(data, Table("Document", "CompanyID", "LocationID", "YearID", "LoginDate", "CurrencyID", "ExchangeRate", "UserName")) _
+            .Rows.Add(company.ToString(), location.ToString(), NewId().ToString(), #1/20/2024#, NewId().ToString(), "1", "storeman")
+        Into(data, Table("Product", "IsType", "ArNo", "DocumentID", "ItemID", "LandedRate", "PharmaGrp", "PharmaGrpNo", "PlantID", "ProductArID", "ProductPackID", "ProductionOrderID", "Qty", "StageID", "StoreID")) _
+            .Rows.Add("RM", line("ArNumber"), line("DocumentID"), item.ToString(), "2", "", "", plant.ToString(), lot.ToString(), "", order.ToString(), "10", stage.ToString(), store.ToString())
+        Dim errors As String = ""
+        Assert.Equal("Data Updated Successfully", issue.UpdateData(data, location.ToString(), "", errors))
+        Assert.Equal(10D, CDec(Db.Query("SELECT IssuedQty FROM ProductionOrderAllocation WHERE ProductionOrderID = @p0", order).Rows(0)(0)))
+        Assert.Equal("Issue", Db.Query("SELECT StatusIssue FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
+        Assert.Equal(20D, CDec(Db.Query("SELECT s.Cost FROM Stock s JOIN Document d ON d.DocumentID = s.DocumentID WHERE s.ProductArID = @p0 AND d.DocumentType = 'PIS'", lot).Rows(0)(0)))
+        Assert.Empty(issue.GetAllocData("'" & order.ToString() & "'", location.ToString(), #1/20/2024#, "BMR").Tables("Allocation").Rows)
+        issue.UpdateIssueStat(order.ToString(), "BMR")
+        Assert.Equal("IssueEnd", Db.Query("SELECT StatusIssue FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
+    End Sub
+    <Fact>
+    Public Sub ListsAllocationsWithTheWaterStillToIssue()
+        Dim water = New Guid("00000000-0000-0000-0000-000000000000")
+        Db.Execute("INSERT INTO Product (ProductID, Code, Name, ProductTypeID, UnitID, StoreUOM, IsActive) SELECT @p0, 'WATER', 'Water', @p1, @p2, @p2, 1 WHERE NOT EXISTS (SELECT 1 FROM Product WHERE ProductID = @p0)", water, NewType("RM"), NewCode("L"))
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR")
+        Db.Execute("UPDATE ProductionOrder SET StatusIssue = 'Approved', CapicityRate = 2 WHERE ProductionOrderID = @p0", order)
+        Dim item = NewProduct("Raw " & Tag()), store = NewStore(location, PlantStore), lot = NewLot(location, item, store, "AR" & Tag(), 50D, 2D)
+        NewLot(location, water, store, "AR" & Tag(), 500D, 0D)
+        AddInput(stage, item, 3D)
+        AddInput(stage, water, 5D, 2)
+        Db.Execute("INSERT INTO ProductionOrderAllocation (ProductionOrderAllocationID, ProductionOrderID, BomStageID, ProductID, ProductArID, StoreID, AllocatedQuantity, IssuedQty, Status) VALUES (NEWID(), @p0, @p1, @p2, @p3, @p4, 6, 0, 'New')", order, stage, item, lot, store)
+        Dim lines = issue.GetAllocData("'" & order.ToString() & "'", location.ToString(), #1/20/2024#, "").Tables("Allocation")
+        Assert.Equal({6D, 10D}, lines.AsEnumerable().Select(Function(r) CDec(r("AllocatedQuantity"))).ToArray())
+        Dim added = lines.Rows(1)
+        Assert.Equal(Db.Query("SELECT Name FROM Store WHERE StoreID = @p0", store).Rows(0)(0), added("StoreName"))
+        Assert.Equal(Db.Query("SELECT DocumentID FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0).ToString(), added("DocumentID").ToString(), True)
+    End Sub
+End Class
+
+<Collection("Database")>
+Public Class ProductionOlrmTests
+    Private ReadOnly olrm As New dsOLRM
+    Private ReadOnly company As Guid = NewId(), location As Guid = NewId()
+    Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
+    Private stage As Guid
+    Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+
+    <Fact>
+    Public Sub ListsRejectStoresAndBatchesInProduction()
+        Dim store = NewStore(location, RejectType), order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn")
+        Assert.Equal(store.ToString(), olrm.FillCombo(location.ToString()).Tables("Store").Rows.Cast(Of DataRow).Single()("StoreID").ToString(), True)
+        Assert.Equal(order.ToString(), olrm.FillBatchCombo(plant.ToString(), "", "").Tables("BatchNo").Rows.Cast(Of DataRow).Single()("ProductionOrderId").ToString(), True)
+        Assert.Single(olrm.FillProductNameCombo(plant.ToString(), order.ToString(), "BMR").Tables("Product").Rows)
+    End Sub
+
+    <Fact>
+    Public Sub ReturnsLeftoverMaterialToItsLot()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn"), store = NewStore(location, RejectType), item = NewProduct("Raw " & Tag()), ar = "AR" & Tag()
+        Dim lot = NewLot(location, item, store, ar, 10D, 2D)
+        Dim data As New DataSet
+        Dim document = DocumentRow(data, company, location, "OLR")
+        data.Tables("Document").Columns.AddRange({New DataColumn("LoginDate"), New DataColumn("UserName")})
+        document("LoginDate") = #1/15/2024#
+        document("UserName") = "tester"
+        Into(data, Table("Hdr", "StoreID", "PlantID", "ProductID", "ProductionOrderID", "RefDocID", "BatchNo")) _
+            .Rows.Add(store.ToString(), plant.ToString(), product.ToString(), order.ToString(), Db.Query("SELECT DocumentID FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0).ToString(), "B1")
+        Into(data, Table("Details", "ARID", "ARNo", "ItemID", "PharmaID", "Qty", "LandedRate", "ReasonID")).Rows.Add(lot.ToString(), ar, item.ToString(), "", "3", "2", "")
+        Assert.Equal("Doc No: 1 Inserted Successfully", olrm.InsertData(data, "tester"))
+        Assert.Equal(3D, CDec(Db.Query("SELECT InQuantity FROM Stock WHERE ProductArID = @p0 AND Source = 'J'", lot).Rows(0)(0)))
+        Assert.Single(olrm.OpenOLRM(company.ToString(), "Document.LocationID = '" & location.ToString() & "'").Tables("Hdr").Rows)
     End Sub
 End Class
