@@ -179,3 +179,16 @@ CREATE TABLE sndStockLedger (
 )
 GO
 
+
+-- read by dsProductHold.CmdsndTransfer_Click_Qty and dsISTM.CmdsndTransfer_Click_Qty on the SND posting connection
+-- (lobID 'F0D8FCC4-...'): the SND code of the line of business the stock transfers are posted under
+CREATE TABLE comLineOfBusiness (
+    LOBID uniqueidentifier NOT NULL PRIMARY KEY,
+    LOBCODE nvarchar(50) NULL,
+    LOBNAME nvarchar(200) NULL,
+    snd_lob_ID varchar(20) NULL
+)
+GO
+
+INSERT INTO comLineOfBusiness (LOBID, LOBCODE, LOBNAME, snd_lob_ID) VALUES ('F0D8FCC4-1834-4CB2-A9B0-32C9996CEA20', 'PH', 'Pharma', 'PH')
+GO

@@ -190,7 +190,6 @@ Partial Public Class Session
                       End Function)
         ' strings
         Reg("__len", Function(a) If(Nul(a(0)), Nothing, CLng(Txt(a(0)).TrimEnd(" "c).Length)))
-        Reg("__datalength", Function(a) If(Nul(a(0)), Nothing, If(TypeOf a(0) Is Byte(), CLng(DirectCast(a(0), Byte()).Length), CLng(Txt(a(0)).Length))))
         Reg("__left", Function(a)
                           If Nul(a(0)) OrElse Nul(a(1)) Then Return Nothing
                           Dim s = Txt(a(0)), n = CInt(Lng(a(1)))
@@ -220,16 +219,6 @@ Partial Public Class Session
                                If find = "" OrElse st > s.Length Then Return 0L
                                Return CLng(s.IndexOf(find, CInt(st - 1), StringComparison.OrdinalIgnoreCase) + 1)
                            End Function)
-        Reg("__patindex", Function(a)
-                              If Nul(a(0)) OrElse Nul(a(1)) Then Return Nothing
-                              Dim p = Txt(a(0)), s = Txt(a(1))
-                              For i = 0 To s.Length - 1
-                                  For j = s.Length To i Step -1
-                                      If LikeMatch(s.Substring(i, j - i), p.TrimStart("%"c).TrimEnd("%"c), Nothing) Then Return CLng(i + 1)
-                                  Next
-                              Next
-                              Return 0L
-                          End Function)
         Reg("__replace", Function(a)
                              If Nul(a(0)) OrElse Nul(a(1)) OrElse Nul(a(2)) Then Return Nothing
                              Dim s = Txt(a(0)), f = Txt(a(1))
@@ -242,19 +231,10 @@ Partial Public Class Session
                                If n < 0 Then Return Nothing
                                Return New StringBuilder().Insert(0, Txt(a(0)), CInt(n)).ToString()
                            End Function)
-        Reg("__reverse", Function(a) If(Nul(a(0)), Nothing, New String(Txt(a(0)).Reverse().ToArray())))
         Reg("__ltrim", Function(a) If(Nul(a(0)), Nothing, Txt(a(0)).TrimStart(" "c)))
         Reg("__rtrim", Function(a) If(Nul(a(0)), Nothing, Txt(a(0)).TrimEnd(" "c)))
-        Reg("__trim", Function(a) If(Nul(a(0)), Nothing, Txt(a(0)).Trim(" "c)))
         Reg("__upper", Function(a) If(Nul(a(0)), Nothing, Txt(a(0)).ToUpperInvariant()))
         Reg("__lower", Function(a) If(Nul(a(0)), Nothing, Txt(a(0)).ToLowerInvariant()))
-        Reg("__stuff", Function(a)
-                           If Nul(a(0)) OrElse Nul(a(1)) OrElse Nul(a(2)) Then Return Nothing
-                           Dim s = Txt(a(0)), st = CInt(Lng(a(1))), ln = CInt(Lng(a(2)))
-                           If st < 1 OrElse st > s.Length Then Return Nothing
-                           Dim rest = If(st - 1 + ln >= s.Length, "", s.Substring(st - 1 + ln))
-                           Return s.Substring(0, st - 1) & If(Nul(a(3)), "", Txt(a(3))) & rest
-                       End Function)
         Reg("__str", Function(a)
                          If Nul(a(0)) Then Return Nothing
                          Dim v = Dbl(a(0))
@@ -269,27 +249,6 @@ Partial Public Class Session
                          End If
                          Return s.PadLeft(len)
                      End Function)
-        Reg("__concat", Function(a)
-                            Dim sb As New StringBuilder()
-                            For Each x In a
-                                If Not Nul(x) Then sb.Append(Txt(x))
-                            Next
-                            Return sb.ToString()
-                        End Function)
-        Reg("__xmlesc", Function(a) If(Nul(a(0)), Nothing, Txt(a(0)).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace(vbCr, "&#x0D;")))
-        Reg("__char", Function(a) If(Nul(a(0)), Nothing, ChrW(CInt(Lng(a(0)))).ToString()))
-        Reg("__ascii", Function(a) If(Nul(a(0)) OrElse Txt(a(0)) = "", Nothing, CLng(AscW(Txt(a(0))(0)))))
-        Reg("__quotename", Function(a) If(Nul(a(0)), Nothing, "[" & Txt(a(0)).Replace("]", "]]") & "]"))
-        Reg("__format", Function(a)
-                            If Nul(a(0)) OrElse Nul(a(1)) Then Return Nothing
-                            Dim fmt = Txt(a(1))
-                            Dim culture = If(a.Length > 2 AndAlso Not Nul(a(2)), New CultureInfo(Txt(a(2))), New CultureInfo("en-US"))
-                            Dim v = a(0)
-                            Dim srcType = If(a.Length > 3 AndAlso Not Nul(a(3)), ParseTypeText(Txt(a(3))), Nothing)
-                            Dim o = If(srcType IsNot Nothing, FromStorage(v, srcType), v)
-                            If TypeOf o Is IFormattable Then Return DirectCast(o, IFormattable).ToString(fmt, culture)
-                            Return Txt(o)
-                        End Function)
         ' numbers
         Reg("__round", Function(a)
                            If Nul(a(0)) OrElse Nul(a(1)) Then Return Nothing
@@ -325,41 +284,9 @@ Partial Public Class Session
                          If TypeOf n Is Long Then Return Math.Abs(CLng(n))
                          Return Math.Abs(CDbl(n))
                      End Function)
-        Reg("__sign", Function(a)
-                          If Nul(a(0)) Then Return Nothing
-                          Dim n = Num(a(0))
-                          If TypeOf n Is Long Then Return CLng(Math.Sign(CLng(n)))
-                          Return CDbl(Math.Sign(CDbl(n)))
-                      End Function)
-        Reg("__power", Function(a)
-                           If Nul(a(0)) OrElse Nul(a(1)) Then Return Nothing
-                           Dim n = Num(a(0))
-                           Dim r = Math.Pow(CDbl(n), Dbl(a(1)))
-                           If TypeOf n Is Long Then Return CLng(Math.Truncate(r))
-                           Return r
-                       End Function)
         Reg("__sqrt", Function(a) If(Nul(a(0)), Nothing, Math.Sqrt(Dbl(a(0)))))
-        Reg("__square", Function(a) If(Nul(a(0)), Nothing, Dbl(a(0)) * Dbl(a(0))))
-        Reg("__exp", Function(a) If(Nul(a(0)), Nothing, Math.Exp(Dbl(a(0)))))
-        Reg("__log", Function(a) If(Nul(a(0)), Nothing, If(a.Length > 1 AndAlso Not Nul(a(1)), Math.Log(Dbl(a(0)), Dbl(a(1))), Math.Log(Dbl(a(0))))))
-        Reg("__log10", Function(a) If(Nul(a(0)), Nothing, Math.Log10(Dbl(a(0)))))
-        Reg("__pi", Function(a) Math.PI)
-        Reg("__isnumeric", Function(a)
-                               If Nul(a(0)) Then Return 0L
-                               If TypeOf a(0) Is Long OrElse TypeOf a(0) Is Double Then Return 1L
-                               Dim s = Txt(a(0)).Trim()
-                               Dim d As Double
-                               Return If(s <> "" AndAlso Double.TryParse(s, NumberStyles.Float Or NumberStyles.AllowThousands Or NumberStyles.AllowCurrencySymbol, Inv, d), 1L, 0L)
-                           End Function)
-        Reg("__isdate", Function(a)
-                            If Nul(a(0)) Then Return 0L
-                            Dim d As DateTime
-                            Dim s = Txt(a(0))
-                            Return If(s.Trim() <> "" AndAlso TryParseDate(s, d) AndAlso d.Year >= 1753, 1L, 0L)
-                        End Function)
         ' dates
         Reg("__getdate", Function(a) DateText(DateTime.Now))
-        Reg("__getutcdate", Function(a) DateText(DateTime.UtcNow))
         Reg("__newid", Function(a) System.Guid.NewGuid().ToString("D").ToUpperInvariant())
         Reg("__dateadd", Function(a)
                              If Nul(a(1)) OrElse Nul(a(2)) Then Return Nothing
@@ -400,27 +327,6 @@ Partial Public Class Session
                               If Nul(a(1)) Then Return Nothing
                               Return CLng(DatePartOf(NormPart(CStr(a(0))), DateArg(a(1))))
                           End Function)
-        Reg("__datename", Function(a)
-                              If Nul(a(1)) Then Return Nothing
-                              Dim part = NormPart(CStr(a(0)))
-                              Dim d = DateArg(a(1))
-                              If part = "month" Then Return d.ToString("MMMM", Inv)
-                              If part = "weekday" Then Return d.ToString("dddd", Inv)
-                              Return DatePartOf(part, d).ToString(Inv)
-                          End Function)
-        Reg("__eomonth", Function(a)
-                             If Nul(a(0)) Then Return Nothing
-                             Dim d = DateArg(a(0))
-                             If a.Length > 1 AndAlso Not Nul(a(1)) Then d = d.AddMonths(CInt(Lng(a(1))))
-                             Return DateText(New DateTime(d.Year, d.Month, DateTime.DaysInMonth(d.Year, d.Month)))
-                         End Function)
-        Reg("__datefromparts", Function(a)
-                                   If Nul(a(0)) OrElse Nul(a(1)) OrElse Nul(a(2)) Then Return Nothing
-                                   Return DateText(New DateTime(CInt(Lng(a(0))), CInt(Lng(a(1))), CInt(Lng(a(2)))))
-                               End Function)
-        Reg("__raise", Function(a)
-                           Throw New SqlServerException(CInt(Lng(a(0))), Txt(a(1)))
-                       End Function)
     End Sub
 
     ''' <summary>Reads "decimal(18,2)", "varchar(50)", "int" as a type.</summary>

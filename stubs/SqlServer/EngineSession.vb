@@ -2,7 +2,7 @@
 ' SQL Server's session, catalog and batch execution). Each catalog is one SQLite database
 ' (dataFolder/catalog.db); each session has its own SQLite connection. Batches are parsed with
 ' ScriptDom; queries and data changes are translated to SQLite SQL (EngineTranslate.vb) and the
-' procedural statements (variables, IF, WHILE, EXEC, TRY/CATCH, transactions) run here.
+' procedural statements (variables, IF, WHILE, EXEC, transactions) run here.
 
 Imports System.IO
 Imports System.Text
@@ -30,8 +30,6 @@ End Class
 Public Class TableInfo
     Public Name As String
     Public IsTemp As Boolean
-    Public IsView As Boolean
-    Public ViewSql As String
     Public Cols As New List(Of ColInfo)
     Public IdentityCol As ColInfo
     Public Function FindCol(n As String) As ColInfo
@@ -42,16 +40,9 @@ End Class
 
 Friend Class Frame
     Public Vars As New Dictionary(Of String, VarInfo)(StringComparer.OrdinalIgnoreCase)
-    Public Cursors As New Dictionary(Of String, CursorState)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>Procedures and dynamic SQL drop the #temp tables they made when they end.</summary>
     Public DropsTemps As Boolean
     Public TempTables As New List(Of String)
-End Class
-
-Friend Class CursorState
-    Public Query As SelectStatement
-    Public Rows As List(Of Object())
-    Public Pos As Integer
 End Class
 
 ''' <summary>An error of RAISERROR: it ends no statement but its own.</summary>
@@ -65,7 +56,6 @@ End Class
 Friend Class ReturnSignal
     Inherits Exception
     Public Value As Integer
-    Public Obj As Object
 End Class
 Friend Class BreakSignal
     Inherits Exception
@@ -85,20 +75,11 @@ Partial Public Class Session
     Private noCount As Boolean
     ''' <summary>LoadScript: the script's USE names the catalog being loaded, whatever it is called.</summary>
     Private loadingScript As Boolean
-    Private xactAbort As Boolean
-    Private lastRowCount As Integer
-    Private lastError As Integer
-    Private lastIdentity As Object = DBNull.Value
-    Private fetchStatus As Integer = -1
     Private nestLevel As Integer
-    Private caughtError As SqlServerException
-    Private dateOrderSetting As String = "mdy"
     Private results As New List(Of StatementResult)
     Private scriptText As String
     Private tableVarSeq As Integer
     Private savepoints As New List(Of String)
-    Private Shared spidSeq As Integer = 50
-    Private ReadOnly spid As Integer
 
     Private tableCache As New Dictionary(Of String, TableInfo)(StringComparer.OrdinalIgnoreCase)
     Private schemaVersion As Long = -1
@@ -106,7 +87,6 @@ Partial Public Class Session
     Public Sub New(dataFolder As String, catalog As String)
         Me.dataFolder = dataFolder
         Me.catalog = catalog
-        spid = Threading.Interlocked.Increment(spidSeq)
         Directory.CreateDirectory(dataFolder)
         Dim path = CatalogPath(dataFolder, catalog)
         conn = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = path, .Pooling = False, .DefaultTimeout = 10}.ToString())
@@ -116,9 +96,6 @@ Partial Public Class Session
         RegisterFunctions()
         RegisterSessionFunctions()
         RawExec("CREATE TABLE IF NOT EXISTS __procs (name TEXT PRIMARY KEY COLLATE NOCASE, body TEXT)")
-        RawExec("CREATE TABLE IF NOT EXISTS __triggers (name TEXT PRIMARY KEY COLLATE NOCASE, tbl TEXT COLLATE NOCASE, events TEXT, body TEXT, disabled INTEGER DEFAULT 0)")
-        RawExec("CREATE TABLE IF NOT EXISTS __funcs (name TEXT PRIMARY KEY COLLATE NOCASE, body TEXT)")
-        RawExec("CREATE TABLE IF NOT EXISTS __views (name TEXT PRIMARY KEY COLLATE NOCASE, body TEXT)")
         RawExec("CREATE TABLE IF NOT EXISTS __defaults (tbl TEXT COLLATE NOCASE, col TEXT COLLATE NOCASE, expr TEXT, PRIMARY KEY (tbl, col))")
         RawExec("CREATE TEMP TABLE IF NOT EXISTS __tdefaults (tbl TEXT COLLATE NOCASE, col TEXT COLLATE NOCASE, expr TEXT, PRIMARY KEY (tbl, col))")
     End Sub
@@ -134,7 +111,6 @@ Partial Public Class Session
                             If v.Value Is Nothing Then v.Value = DBNull.Value
                             Return Nothing
                         End Function)
-        Reg("__udf", Function(a) CallScalarFunction(a))
         Reg("__objname", Function(a) If(Nul(a(0)), Nothing, ObjName(Txt(a(0)))))
     End Sub
 
@@ -175,11 +151,11 @@ Partial Public Class Session
             Return results
         Catch ex As SqlServerException
             ex.Results = results
-            AbortIfXact()
+            CheckTranState()
             Throw
         Catch ex As Exception When Not TypeOf ex Is SqlServerException
             Dim e2 As New SqlServerException(50000, "SQL Server stand-in: " & ex.Message) With {.Results = results}
-            AbortIfXact()
+            CheckTranState()
             Throw e2
         Finally
             EndFrame(fr)
@@ -217,29 +193,16 @@ Partial Public Class Session
             Return outcome
         Catch ex As SqlServerException
             ex.Results = results
-            AbortIfXact()
+            CheckTranState()
             Throw
         Catch ex As ReturnSignal
             Return outcome
         Catch ex As Exception
             Dim e2 As New SqlServerException(50000, "SQL Server stand-in: " & ex.Message) With {.Results = results}
-            AbortIfXact()
+            CheckTranState()
             Throw e2
         End Try
     End Function
-
-    Private Sub AbortIfXact()
-        CheckTranState()
-        If xactAbort AndAlso tranCount > 0 Then
-            Try
-                If txStarted Then TxExec("ROLLBACK")
-            Catch
-            End Try
-            tranCount = 0
-            txStarted = False
-            savepoints.Clear()
-        End If
-    End Sub
 
     Public Sub BeginTransaction()
         Enter()
@@ -284,16 +247,7 @@ Partial Public Class Session
         RawExec("DELETE FROM temp.__tdefaults")
         frames.Clear()
         deferredErrors.Clear()
-        triggerStack.Clear()
-        funcReturnType = Nothing
-        DropTvfTables()
         noCount = False
-        xactAbort = False
-        dateOrderSetting = "mdy"
-        lastIdentity = DBNull.Value
-        lastRowCount = 0
-        lastError = 0
-        caughtError = Nothing
         tableCache.Clear()
     End Sub
 
@@ -354,9 +308,6 @@ Partial Public Class Session
 
     Private Sub Enter()
         deferredErrors.Clear()
-        tryDepth = 0
-        If tvfTables.Count > 0 Then DropTvfTables()
-        TypeConv.DateOrder = dateOrderSetting
         Dim v As Long
         Using cmd = conn.CreateCommand()
             cmd.CommandText = "PRAGMA schema_version"
@@ -556,25 +507,7 @@ Partial Public Class Session
                 If r.Read() Then realName = r.GetString(0) : isTemp = r.GetInt64(1) = 1
             End Using
         End Using
-        If realName Is Nothing Then
-            Dim body As String = Nothing
-            Using cmd = conn.CreateCommand()
-                cmd.CommandText = "SELECT name, body FROM main.__views WHERE name = $n"
-                cmd.Parameters.AddWithValue("$n", name)
-                Using r = cmd.ExecuteReader()
-                    If r.Read() Then realName = r.GetString(0) : body = r.GetString(1)
-                End Using
-            End Using
-            If realName Is Nothing OrElse name.StartsWith("__") Then Return Nothing
-            ti = New TableInfo With {.Name = realName, .IsView = True, .ViewSql = body}
-            Dim vq = ViewQuery(ti)
-            For Each c In vq.Cols
-                ti.Cols.Add(New ColInfo With {.Name = c.Name, .Type = c.Type})
-            Next
-            tableCache(name) = ti
-            Return ti
-        End If
-        If realName.StartsWith("__") Then Return Nothing
+        If realName Is Nothing OrElse realName.StartsWith("__") Then Return Nothing
         ti = New TableInfo With {.Name = realName, .IsTemp = isTemp}
         Using cmd = conn.CreateCommand()
             cmd.CommandText = $"SELECT name, type, ""notnull"" FROM pragma_table_info($n, {If(isTemp, "'temp'", "'main'")}) ORDER BY cid"
@@ -601,44 +534,6 @@ Partial Public Class Session
         End Using
         tableCache(name) = ti
         Return ti
-    End Function
-
-    Private viewStack As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-
-    Private Function ViewQuery(ti As TableInfo) As QueryOut
-        If viewStack.Contains(ti.Name) Then Throw New SqlServerException(50000, $"View '{ti.Name}' refers to itself.")
-        viewStack.Add(ti.Name)
-        Try
-            Dim frag = ParseText(ti.ViewSql)
-            Dim cv = frag.Batches(0).Statements(0)
-            Dim sel As SelectStatement
-            Dim colNames As IList(Of Identifier)
-            If TypeOf cv Is ViewStatementBody Then
-                sel = DirectCast(cv, ViewStatementBody).SelectStatement
-                colNames = DirectCast(cv, ViewStatementBody).Columns
-            Else
-                Throw New SqlServerException(50000, "Bad view text for " & ti.Name)
-            End If
-            Dim saved = ctes
-            ctes = New Dictionary(Of String, QueryOut)(StringComparer.OrdinalIgnoreCase)
-            Try
-                Dim q = TQuery(sel.QueryExpression, Nothing, colNames IsNot Nothing AndAlso colNames.Count > 0)
-                If colNames IsNot Nothing AndAlso colNames.Count > 0 Then
-                    Dim sels As New List(Of String)
-                    Dim cols As New List(Of SrcCol)
-                    For i = 0 To colNames.Count - 1
-                        sels.Add(QN("__c" & i) & " AS " & QN(colNames(i).Value))
-                        cols.Add(New SrcCol(colNames(i).Value, q.Cols(i).Type))
-                    Next
-                    Return New QueryOut With {.Sql = "SELECT " & String.Join(", ", sels) & " FROM (" & q.Sql & ")", .Cols = cols}
-                End If
-                Return q
-            Finally
-                ctes = saved
-            End Try
-        Finally
-            viewStack.Remove(ti.Name)
-        End Try
     End Function
 
     Private Function ParseText(sql As String) As TSqlScript
@@ -677,7 +572,6 @@ Partial Public Class Session
     End Function
 
     Private Sub AddCount(n As Integer)
-        lastRowCount = n
         If Not noCount Then results.Add(New StatementResult With {.RowCount = n})
     End Sub
 
@@ -692,13 +586,11 @@ Partial Public Class Session
         curParams = New Dictionary(Of String, Object)
         Try
             ExecStatementInner(st)
-            If Not (TypeOf st Is IfStatement OrElse TypeOf st Is BeginEndBlockStatement OrElse TypeOf st Is WhileStatement OrElse TypeOf st Is TryCatchStatement) Then lastError = 0
         Catch ex As SqlServerException
             If ex.LineNumber <= 1 AndAlso st.StartLine > 0 Then ex.LineNumber = st.StartLine
-            lastError = ex.Number
-            If tryDepth = 0 AndAlso Not xactAbort AndAlso EndsStatementOnly(ex) Then
+            If EndsStatementOnly(ex) Then
                 ' as in SQL Server, this error ends the statement, not the batch: the error
-                ' goes to the client when the batch ends and @@ERROR tells the code after it
+                ' goes to the client when the batch ends
                 deferredErrors.Add(ex)
                 Return
             End If
@@ -715,7 +607,6 @@ Partial Public Class Session
         Return TypeOf ex Is RaisedError
     End Function
 
-    Private tryDepth As Integer
     Private deferredErrors As New List(Of SqlServerException)
 
     ''' <summary>Ends a public call: the first deferred error, if any, goes to the client.</summary>
@@ -774,11 +665,6 @@ Partial Public Class Session
             Case TypeOf st Is BeginEndBlockStatement : ExecStatements(DirectCast(st, BeginEndBlockStatement).StatementList)
             Case TypeOf st Is ReturnStatement
                 Dim r = DirectCast(st, ReturnStatement)
-                If funcReturnType IsNot Nothing Then
-                    If r.Expression Is Nothing Then Throw New ReturnSignal With {.Obj = DBNull.Value}
-                    Dim fx = EvalExpr(TExpr(r.Expression, Nothing))
-                    Throw New ReturnSignal With {.Obj = If(IsNullValue(fx.Item1), DBNull.Value, ConvertValue(fx.Item1, funcReturnType, fx.Item2, -1, True))}
-                End If
                 Dim val = 0
                 If r.Expression IsNot Nothing Then
                     Dim x = EvalExpr(TExpr(r.Expression, Nothing))
@@ -790,10 +676,10 @@ Partial Public Class Session
             Case TypeOf st Is PredicateSetStatement
                 Dim p = DirectCast(st, PredicateSetStatement)
                 If p.Options.HasFlag(SetOptions.NoCount) Then noCount = p.IsOn
-                If p.Options.HasFlag(SetOptions.XactAbort) Then xactAbort = p.IsOn
-            Case TypeOf st Is SetIdentityInsertStatement, TypeOf st Is SetTransactionIsolationLevelStatement, TypeOf st Is SetCommandStatement, TypeOf st Is SetErrorLevelStatement
-                ExecSetCommand(st)
-            Case TypeOf st Is SetOnOffStatement, TypeOf st Is SetTextSizeStatement, TypeOf st Is SetStatisticsStatement
+                If p.Options.HasFlag(SetOptions.XactAbort) AndAlso p.IsOn Then Throw NotSupported("SET XACT_ABORT ON")
+            Case TypeOf st Is SetCommandStatement
+                Throw NotSupported("SET " & String.Join(", ", DirectCast(st, SetCommandStatement).Commands.Select(Function(c) If(TypeOf c Is GeneralSetCommand, DirectCast(c, GeneralSetCommand).CommandType.ToString().ToUpperInvariant(), c.GetType().Name))))
+            Case TypeOf st Is SetIdentityInsertStatement, TypeOf st Is SetTransactionIsolationLevelStatement, TypeOf st Is SetErrorLevelStatement, TypeOf st Is SetOnOffStatement, TypeOf st Is SetTextSizeStatement, TypeOf st Is SetStatisticsStatement
                 ' session options with no bearing on the stand-in's results
             Case TypeOf st Is SetRowCountStatement
                 Dim n = EvalExpr(TExpr(DirectCast(st, SetRowCountStatement).NumberRows, Nothing))
@@ -811,7 +697,7 @@ Partial Public Class Session
                 Dim d = DirectCast(st, DropTableStatement)
                 For Each o In d.Objects
                     Dim ti = GetTable(TableKeyName(o))
-                    If ti Is Nothing OrElse ti.IsView Then
+                    If ti Is Nothing Then
                         If d.IsIfExists Then Continue For
                         Throw New SqlServerException(3701, $"Cannot drop the table '{o.BaseIdentifier.Value}', because it does not exist or you do not have permission.")
                     End If
@@ -822,17 +708,6 @@ Partial Public Class Session
                 RunNonQuery("DELETE FROM " & QN(ti.Name))
             Case TypeOf st Is AlterTableAddTableElementStatement : ExecAlterAdd(DirectCast(st, AlterTableAddTableElementStatement))
             Case TypeOf st Is AlterTableDropTableElementStatement : ExecAlterDrop(DirectCast(st, AlterTableDropTableElementStatement))
-            Case TypeOf st Is AlterTableTriggerModificationStatement
-                Dim a = DirectCast(st, AlterTableTriggerModificationStatement)
-                SetTriggersEnabled(RequireTable(a.SchemaObjectName), a.TriggerEnforcement = TriggerEnforcement.Enable, a.All, a.TriggerNames.Select(Function(x) x.Value))
-            Case TypeOf st Is EnableDisableTriggerStatement
-                Dim a = DirectCast(st, EnableDisableTriggerStatement)
-                If a.TriggerObject Is Nothing OrElse a.TriggerObject.Name Is Nothing Then Throw NotSupported("database and server triggers")
-                SetTriggersEnabled(RequireTable(a.TriggerObject.Name), a.TriggerEnforcement = TriggerEnforcement.Enable, a.All, a.TriggerNames.Select(Function(x) x.BaseIdentifier.Value))
-            Case TypeOf st Is CreateTriggerStatement, TypeOf st Is AlterTriggerStatement, TypeOf st Is CreateOrAlterTriggerStatement
-                StoreTrigger(st)
-            Case TypeOf st Is DropTriggerStatement
-                DropTriggers(DirectCast(st, DropTriggerStatement))
             Case TypeOf st Is AlterTableConstraintModificationStatement
                 RequireTable(DirectCast(st, AlterTableConstraintModificationStatement).SchemaObjectName)
             Case TypeOf st Is CreateIndexStatement : ExecCreateIndex(DirectCast(st, CreateIndexStatement))
@@ -851,75 +726,14 @@ Partial Public Class Session
                 If TypeOf st Is AlterProcedureStatement AndAlso Not exists Then Throw New SqlServerException(208, $"Invalid object name '{nm}'.")
                 RunNonQuery("INSERT OR REPLACE INTO main.__procs (name, body) VALUES (" & Lit(nm) & ", " & Lit(TextOf(st)) & ")")
                 procCache.Remove(nm)
-            Case TypeOf st Is CreateFunctionStatement, TypeOf st Is AlterFunctionStatement, TypeOf st Is CreateOrAlterFunctionStatement
-                StoreFunction(st)
-            Case TypeOf st Is DropFunctionStatement
-                DropFunctions(DirectCast(st, DropFunctionStatement))
             Case TypeOf st Is DropProcedureStatement
                 Dim d = DirectCast(st, DropProcedureStatement)
                 For Each o In d.Objects
                     Dim n = RunNonQuery("DELETE FROM main.__procs WHERE name = " & Lit(o.BaseIdentifier.Value))
                     If n = 0 AndAlso Not d.IsIfExists Then Throw New SqlServerException(3701, $"Cannot drop the procedure '{o.BaseIdentifier.Value}', because it does not exist or you do not have permission.")
                 Next
-            Case TypeOf st Is CreateViewStatement, TypeOf st Is AlterViewStatement, TypeOf st Is CreateOrAlterViewStatement
-                Dim v = DirectCast(st, ViewStatementBody)
-                Dim nm = v.SchemaObjectName.BaseIdentifier.Value
-                If TypeOf st Is CreateViewStatement AndAlso (GetTable(nm) IsNot Nothing) Then Throw New SqlServerException(2714, $"There is already an object named '{nm}' in the database.")
-                Dim text = TextOf(st)
-                Dim probe As New TableInfo With {.Name = nm, .IsView = True, .ViewSql = text}
-                Dim saved = scriptText
-                ViewQuery(probe)
-                scriptText = saved
-                RunNonQuery("INSERT OR REPLACE INTO main.__views (name, body) VALUES (" & Lit(nm) & ", " & Lit(text) & ")")
-                tableCache.Clear()
-            Case TypeOf st Is DropViewStatement
-                For Each o In DirectCast(st, DropViewStatement).Objects
-                    Dim n = RunNonQuery("DELETE FROM main.__views WHERE name = " & Lit(o.BaseIdentifier.Value))
-                    If n = 0 AndAlso Not DirectCast(st, DropViewStatement).IsIfExists Then Throw New SqlServerException(3701, $"Cannot drop the view '{o.BaseIdentifier.Value}', because it does not exist or you do not have permission.")
-                Next
-                tableCache.Clear()
             Case TypeOf st Is ExecuteStatement : ExecExecute(DirectCast(st, ExecuteStatement).ExecuteSpecification)
-            Case TypeOf st Is TryCatchStatement
-                Dim tc = DirectCast(st, TryCatchStatement)
-                tryDepth += 1
-                Try
-                    ExecStatements(tc.TryStatements)
-                    tryDepth -= 1
-                Catch ex As SqlServerException
-                    tryDepth -= 1
-                    Dim saved = caughtError
-                    caughtError = ex
-                    Try
-                        ExecStatements(tc.CatchStatements)
-                    Finally
-                        caughtError = saved
-                    End Try
-                End Try
             Case TypeOf st Is RaiseErrorStatement : ExecRaiserror(DirectCast(st, RaiseErrorStatement))
-            Case TypeOf st Is ThrowStatement
-                Dim t = DirectCast(st, ThrowStatement)
-                If t.ErrorNumber Is Nothing Then
-                    If caughtError Is Nothing Then Throw New SqlServerException(10704, "To rethrow an error, a THROW statement must be used inside a CATCH block.")
-                    Throw caughtError
-                End If
-                Dim num = CInt(EvalExpr(TExpr(t.ErrorNumber, Nothing)).Item1)
-                Dim msg = Txt(EvalExpr(TExpr(t.Message, Nothing)).Item1)
-                Throw New SqlServerException(num, msg)
-            Case TypeOf st Is DeclareCursorStatement
-                Dim d = DirectCast(st, DeclareCursorStatement)
-                frames.Peek().Cursors(d.Name.Value) = New CursorState With {.Query = d.CursorDefinition.Select}
-            Case TypeOf st Is OpenCursorStatement
-                Dim c = GetCursor(DirectCast(st, OpenCursorStatement).Cursor)
-                Dim qo = TQuery(c.Query.QueryExpression, Nothing)
-                c.Rows = RunQuery(qo.Sql)
-                c.Pos = 0
-                cursorTypes(c) = qo.Cols
-            Case TypeOf st Is FetchCursorStatement : ExecFetch(DirectCast(st, FetchCursorStatement))
-            Case TypeOf st Is CloseCursorStatement
-                GetCursor(DirectCast(st, CloseCursorStatement).Cursor).Rows = Nothing
-            Case TypeOf st Is DeallocateCursorStatement
-                Dim cr = DirectCast(st, DeallocateCursorStatement).Cursor
-                frames.Peek().Cursors.Remove(cr.Name.Value)
             Case TypeOf st Is UseStatement
                 Dim db = DirectCast(st, UseStatement).DatabaseName.Value
                 If Not db.Equals(catalog, StringComparison.OrdinalIgnoreCase) AndAlso Not loadingScript Then Throw NotSupported("USE of another database ('" & db & "')")
@@ -938,85 +752,16 @@ Partial Public Class Session
         Return x.Value
     End Function
 
-    Private cursorTypes As New Dictionary(Of CursorState, List(Of SrcCol))
-
-    Private Function GetCursor(c As CursorId) As CursorState
-        Dim cs As CursorState = Nothing
-        If Not frames.Peek().Cursors.TryGetValue(c.Name.Value, cs) Then Throw New SqlServerException(16916, $"A cursor with the name '{c.Name.Value}' does not exist.")
-        Return cs
-    End Function
-
-    Private Sub ExecFetch(f As FetchCursorStatement)
-        Dim c = GetCursor(f.Cursor)
-        If c.Rows Is Nothing Then Throw New SqlServerException(16917, "Cursor is not open.")
-        If f.FetchType IsNot Nothing AndAlso f.FetchType.Orientation <> FetchOrientation.Next AndAlso f.FetchType.Orientation <> FetchOrientation.None Then Throw NotSupported("FETCH " & f.FetchType.Orientation.ToString())
-        If c.Pos >= c.Rows.Count Then
-            fetchStatus = -1
-            Return
-        End If
-        Dim row = c.Rows(c.Pos)
-        c.Pos += 1
-        fetchStatus = 0
-        Dim types = cursorTypes(c)
-        If f.IntoVariables Is Nothing OrElse f.IntoVariables.Count = 0 Then
-            results.Add(MakeResult(types, New List(Of Object()) From {row}))
-            Return
-        End If
-        For i = 0 To f.IntoVariables.Count - 1
-            Dim v = FindVar(f.IntoVariables(i).Name)
-            If v Is Nothing Then Throw New SqlServerException(137, $"Must declare the scalar variable ""{f.IntoVariables(i).Name}"".")
-            v.Value = If(IsNullValue(row(i)), DBNull.Value, ConvertValue(row(i), v.Type, types(i).Type, -1, True))
-        Next
-    End Sub
-
-    Private Sub ExecSetCommand(st As TSqlStatement)
-        If TypeOf st Is SetCommandStatement Then
-            For Each c In DirectCast(st, SetCommandStatement).Commands
-                If TypeOf c Is GeneralSetCommand AndAlso DirectCast(c, GeneralSetCommand).CommandType = GeneralSetCommandType.DateFormat Then
-                    Dim p = DirectCast(c, GeneralSetCommand).Parameter
-                    Dim v = If(TypeOf p Is StringLiteral, DirectCast(p, StringLiteral).Value, If(TypeOf p Is IdentifierLiteral, DirectCast(p, IdentifierLiteral).Value, p.ToString())).ToLowerInvariant()
-                    If v = "dym" OrElse v = "myd" OrElse v = "ydm" Then Throw NotSupported("SET DATEFORMAT " & v)
-                    If v = "dmy" OrElse v = "mdy" OrElse v = "ymd" Then
-                        dateOrderSetting = v
-                        TypeConv.DateOrder = v
-                    Else
-                        Throw NotSupported("SET DATEFORMAT " & v)
-                    End If
-                ElseIf TypeOf c Is GeneralSetCommand AndAlso DirectCast(c, GeneralSetCommand).CommandType = GeneralSetCommandType.Language Then
-                    Dim p = DirectCast(c, GeneralSetCommand).Parameter
-                    Dim v = If(TypeOf p Is StringLiteral, DirectCast(p, StringLiteral).Value, If(TypeOf p Is IdentifierLiteral, DirectCast(p, IdentifierLiteral).Value, p.ToString())).ToLowerInvariant()
-                    Select Case v
-                        Case "us_english", "english" : dateOrderSetting = "mdy"
-                        Case "british" : dateOrderSetting = "dmy"
-                        Case Else : Throw NotSupported("SET LANGUAGE " & v)
-                    End Select
-                    TypeConv.DateOrder = dateOrderSetting
-                End If
-            Next
-        End If
-    End Sub
-
     Private Sub ExecRaiserror(r As RaiseErrorStatement)
+        If r.OptionalParameters IsNot Nothing AndAlso r.OptionalParameters.Count > 0 Then Throw NotSupported("RAISERROR with arguments")
         Dim msgV = EvalExpr(TExpr(r.FirstParameter, Nothing))
         Dim sev = CInt(EvalExpr(TExpr(r.SecondParameter, Nothing)).Item1)
         Dim state = CInt(EvalExpr(TExpr(r.ThirdParameter, Nothing)).Item1)
-        Dim msg As String
-        Dim num = 50000
-        If TypeOf msgV.Item1 Is Long Then
-            num = CInt(msgV.Item1)
-            msg = $"Error {num}"
-        Else
-            msg = Txt(msgV.Item1)
-        End If
-        Dim args = If(r.OptionalParameters, New List(Of ScalarExpression)).Select(Function(p) EvalExpr(TExpr(p, Nothing)).Item1).ToList()
-        Dim ai = 0
-        msg = Text.RegularExpressions.Regex.Replace(msg, "%[-+ 0#]*\d*(\.\d+)?(l|h|I64)?[sdiuxXo]", Function(m)
-                                                                                                          If ai >= args.Count Then Return "(null)"
-                                                                                                          Dim v = args(ai) : ai += 1
-                                                                                                          Return If(IsNullValue(v), "(null)", Txt(v))
-                                                                                                      End Function)
+        If TypeOf msgV.Item1 Is Long Then Throw NotSupported("RAISERROR with a message number")
+        Dim msg = Txt(msgV.Item1)
+        If msg.Contains("%") Then Throw NotSupported("RAISERROR with a format string")
         If sev <= 10 Then Return
-        Dim ex As New RaisedError(num, msg) With {.Severity = sev, .State = state}
+        Dim ex As New RaisedError(50000, msg) With {.Severity = sev, .State = state}
         Throw ex
     End Sub
 
@@ -1090,34 +835,8 @@ Partial Public Class Session
         Return res
     End Function
 
-    Private Function WithCtes(sel As SelectStatement) As String
-        Dim w = sel.WithCtesAndXmlNamespaces
-        If w Is Nothing OrElse w.CommonTableExpressions Is Nothing OrElse w.CommonTableExpressions.Count = 0 Then Return ""
-        Dim parts As New List(Of String)
-        For Each c In w.CommonTableExpressions
-            Dim nm = c.ExpressionName.Value
-            If c.Columns IsNot Nothing AndAlso c.Columns.Count > 0 Then
-                Dim qo = TQuery(c.QueryExpression, Nothing, True)
-                Dim cols As New List(Of SrcCol)
-                Dim sels As New List(Of String)
-                For i = 0 To c.Columns.Count - 1
-                    cols.Add(New SrcCol(c.Columns(i).Value, qo.Cols(i).Type))
-                    sels.Add(QN("__c" & i) & " AS " & QN(c.Columns(i).Value))
-                Next
-                parts.Add(QN(nm) & " AS (SELECT " & String.Join(", ", sels) & " FROM (" & qo.Sql & "))")
-                ctes(nm) = New QueryOut With {.Cols = cols}
-            Else
-                Dim qo = TQuery(c.QueryExpression, Nothing)
-                parts.Add(QN(nm) & " AS (" & qo.Sql & ")")
-                ctes(nm) = qo
-            End If
-        Next
-        Return "WITH " & String.Join(", ", parts) & " "
-    End Function
-
     Private Sub ExecSelect(sel As SelectStatement)
-        ctes.Clear()
-        Dim prefix = WithCtes(sel)
+        If sel.WithCtesAndXmlNamespaces IsNot Nothing Then Throw NotSupported("WITH (common table expressions)")
         Dim isAssign = TypeOf sel.QueryExpression Is QuerySpecification AndAlso DirectCast(sel.QueryExpression, QuerySpecification).SelectElements.Any(Function(x) TypeOf x Is SelectSetVariable)
         If isAssign Then
             If DirectCast(sel.QueryExpression, QuerySpecification).SelectElements.Any(Function(x) Not TypeOf x Is SelectSetVariable) Then
@@ -1130,25 +849,21 @@ Partial Public Class Session
             Finally
                 assignMode = False
             End Try
-            Dim rows = RunQuery(prefix & qo.Sql)
-            lastRowCount = rows.Count
+            RunQuery(qo.Sql)
             Return
         End If
         If sel.Into IsNot Nothing Then
-            ExecSelectInto(sel, prefix)
-            ctes.Clear()
+            ExecSelectInto(sel)
             Return
         End If
         Dim q = TQuery(sel.QueryExpression, Nothing)
-        Dim data = RunQuery(prefix & q.Sql)
-        ctes.Clear()
+        Dim data = RunQuery(q.Sql)
         Dim res = MakeResult(q.Cols, data)
-        lastRowCount = data.Count
         If noCount Then res.RowCount = -1
         results.Add(res)
     End Sub
 
-    Private Sub ExecSelectInto(sel As SelectStatement, prefix As String)
+    Private Sub ExecSelectInto(sel As SelectStatement)
         Dim name = TableKeyName(sel.Into)
         If GetTable(name) IsNot Nothing Then Throw New SqlServerException(2714, $"There is already an object named '{name}' in the database.")
         Dim q = TQuery(sel.QueryExpression, Nothing, True)
@@ -1164,7 +879,7 @@ Partial Public Class Session
         RunNonQuery("CREATE " & If(temp, "TEMP ", "") & "TABLE " & QN(name) & " (" & String.Join(", ", cols) & ")")
         tableCache.Clear()
         Dim q2 = TQuery(sel.QueryExpression, Nothing, True)
-        Dim n = RunNonQuery(prefix & "INSERT INTO " & QN(name) & " SELECT * FROM (" & q2.Sql & ")")
+        Dim n = RunNonQuery("INSERT INTO " & QN(name) & " SELECT * FROM (" & q2.Sql & ")")
         AddCount(n)
     End Sub
 
@@ -1217,14 +932,9 @@ Partial Public Class Session
     Private Sub ExecInsert(ins As InsertStatement)
         Dim spec = ins.InsertSpecification
         If spec.OutputClause IsNot Nothing OrElse spec.OutputIntoClause IsNot Nothing Then Throw NotSupported("INSERT ... OUTPUT")
-        ctes.Clear()
-        Dim prefix = ""
-        If ins.WithCtesAndXmlNamespaces IsNot Nothing Then
-            prefix = WithCtes(New SelectStatement With {.WithCtesAndXmlNamespaces = ins.WithCtesAndXmlNamespaces})
-        End If
+        If ins.WithCtesAndXmlNamespaces IsNot Nothing Then Throw NotSupported("WITH (common table expressions)")
         Dim aliasName As String = Nothing
         Dim ti = TargetTable(spec.Target, aliasName)
-        If ti.IsView Then Throw NotSupported("INSERT into a view")
         Dim cols As New List(Of ColInfo)
         If spec.Columns IsNot Nothing AndAlso spec.Columns.Count > 0 Then
             For Each c In spec.Columns
@@ -1236,19 +946,12 @@ Partial Public Class Session
         Else
             cols = ti.Cols.Where(Function(c) Not c.Identity).ToList()
         End If
-        Dim trigs = TriggersFor(ti, "insert")
-        Dim rowidBefore As Object = Nothing
-        If trigs.Count > 0 Then
-            Dim keep = curParams
-            rowidBefore = Scalar("SELECT COALESCE(MAX(rowid), 0) FROM " & QN(ti.Name))
-            curParams = keep
-        End If
         Dim missing = ti.Cols.Where(Function(c) Not cols.Contains(c) AndAlso (c.Identity OrElse c.DefaultSql IsNot Nothing)).ToList()
         Dim total = 0
         If TypeOf spec.InsertSource Is ValuesInsertSource Then
             Dim vs = DirectCast(spec.InsertSource, ValuesInsertSource)
             If vs.IsDefaultValues Then
-                total += InsertRow(ti, New List(Of ColInfo), New List(Of String), ti.Cols.Where(Function(c) c.Identity OrElse c.DefaultSql IsNot Nothing).ToList(), prefix)
+                Throw NotSupported("INSERT ... DEFAULT VALUES")
             Else
                 Dim multi = vs.RowValues.Count > 1
                 If multi Then RawExec("SAVEPOINT __stmt")
@@ -1266,7 +969,7 @@ Partial Public Class Session
                                 rs.Add(AssignConv(TExpr(rv.ColumnValues(i), Nothing), cols(i).Type))
                             End If
                         Next
-                        total += InsertRow(ti, rc, rs, miss, prefix)
+                        total += InsertRow(ti, rc, rs, miss)
                     Next
                     If multi Then RawExec("RELEASE __stmt")
                 Catch
@@ -1295,37 +998,17 @@ Partial Public Class Session
                     sels.Add(DefaultSqlFor(m, ti))
                 End If
             Next
-            Dim sql = prefix & "INSERT INTO " & QN(ti.Name) & " (" & String.Join(", ", names) & ") SELECT " & String.Join(", ", sels) & " FROM (" & q.Sql & ")"
+            Dim sql = "INSERT INTO " & QN(ti.Name) & " (" & String.Join(", ", names) & ") SELECT " & String.Join(", ", sels) & " FROM (" & q.Sql & ")"
             total = RunNonQuery(sql)
         ElseIf TypeOf spec.InsertSource Is ExecuteInsertSource Then
-            Dim saved = results
-            results = New List(Of StatementResult)
-            Try
-                ExecExecute(DirectCast(spec.InsertSource, ExecuteInsertSource).Execute)
-            Finally
-                Dim got = results
-                results = saved
-                saved = got
-            End Try
-            For Each r In saved.Where(Function(x) x.Columns IsNot Nothing)
-                For Each row In r.Rows
-                    Dim rs As New List(Of String)
-                    For i = 0 To cols.Count - 1
-                        rs.Add(AddParam(ConvertValue(ToStorageAny(row(i)), cols(i).Type, TType.OfValue(row(i)), -1, False)))
-                    Next
-                    total += InsertRow(ti, cols, rs, missing, "")
-                Next
-            Next
+            Throw NotSupported("INSERT ... EXEC")
         Else
             Throw NotSupported("this INSERT source")
         End If
-        If ti.IdentityCol IsNot Nothing Then lastIdentity = Scalar($"SELECT MAX({QN(ti.IdentityCol.Name)}) FROM {QN(ti.Name)}")
-        If trigs.Count > 0 Then RunWithTriggers(ti, "inserted-since", Nothing, CStr(Convert.ToString(rowidBefore, Inv)), Nothing, trigs)
-        ctes.Clear()
         AddCount(total)
     End Sub
 
-    Private Function InsertRow(ti As TableInfo, cols As List(Of ColInfo), vals As List(Of String), missing As List(Of ColInfo), prefix As String) As Integer
+    Private Function InsertRow(ti As TableInfo, cols As List(Of ColInfo), vals As List(Of String), missing As List(Of ColInfo)) As Integer
         Dim names = cols.Select(Function(c) QN(c.Name)).ToList()
         Dim vs = New List(Of String)(vals)
         For Each m In missing
@@ -1333,8 +1016,7 @@ Partial Public Class Session
             names.Add(QN(m.Name))
             vs.Add(DefaultSqlFor(m, ti))
         Next
-        If names.Count = 0 Then Return RunNonQuery(prefix & "INSERT INTO " & QN(ti.Name) & " DEFAULT VALUES")
-        Return RunNonQuery(prefix & "INSERT INTO " & QN(ti.Name) & " (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", vs) & ")")
+        Return RunNonQuery("INSERT INTO " & QN(ti.Name) & " (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", vs) & ")")
     End Function
 
     ''' <summary>For UPDATE/DELETE with a FROM clause: finds the FROM source that is the target.</summary>
@@ -1351,9 +1033,7 @@ Partial Public Class Session
         Dim spec = upd.UpdateSpecification
         If spec.OutputClause IsNot Nothing OrElse spec.OutputIntoClause IsNot Nothing Then Throw NotSupported("UPDATE ... OUTPUT")
         Dim limit = TopLimit(spec.TopRowFilter)
-        ctes.Clear()
-        Dim prefix = ""
-        If upd.WithCtesAndXmlNamespaces IsNot Nothing Then prefix = WithCtes(New SelectStatement With {.WithCtesAndXmlNamespaces = upd.WithCtesAndXmlNamespaces})
+        If upd.WithCtesAndXmlNamespaces IsNot Nothing Then Throw NotSupported("WITH (common table expressions)")
         Dim tname = TargetName(spec.Target)
         Dim ti As TableInfo = Nothing
         Dim scope As New Scope(Nothing)
@@ -1378,7 +1058,6 @@ Partial Public Class Session
             fromSql = NamedSource(If(TypeOf spec.Target Is VariableTableReference, DirectCast(spec.Target, VariableTableReference).Variable.Name, ti.Name), Nothing, aliasName, scope)
             targetSrc = scope.Sources.Last()
         End If
-        If ti.IsView Then Throw NotSupported("UPDATE of a view")
         Dim sets As New List(Of String), vals As New List(Of String)
         Dim varSets As New List(Of Tuple(Of VarInfo, Integer))
         For Each sc In spec.SetClauses
@@ -1401,19 +1080,14 @@ Partial Public Class Session
         Dim where = If(spec.WhereClause IsNot Nothing, " WHERE " & TBool(spec.WhereClause.SearchCondition, scope), "")
         If spec.WhereClause IsNot Nothing AndAlso spec.WhereClause.Cursor IsNot Nothing Then Throw NotSupported("WHERE CURRENT OF")
         Dim sql As String
-        Dim rowidSelect As String
         If spec.FromClause Is Nothing AndAlso limit = "" Then
-            rowidSelect = prefix & "SELECT " & targetSrc.SqlRef & ".rowid FROM " & fromSql & where
-            sql = prefix & "UPDATE " & fromSql & " SET " & String.Join(", ", sets.Select(Function(s, i) s & " = " & vals(i))) & where
+            sql = "UPDATE " & fromSql & " SET " & String.Join(", ", sets.Select(Function(s, i) s & " = " & vals(i))) & where
         Else
             Dim inner = "SELECT " & targetSrc.SqlRef & ".rowid AS ""__rid""" & String.Concat(vals.Select(Function(v, i) ", " & v & " AS " & QN("__v" & i))) & " FROM " & fromSql & where & limit
-            rowidSelect = prefix & "SELECT ""__rid"" FROM (" & inner & ")"
-            sql = prefix & "UPDATE " & QN(ti.Name) & " SET " & String.Join(", ", sets.Select(Function(s, i) s & " = ""__u""." & QN("__v" & i))) &
+            sql = "UPDATE " & QN(ti.Name) & " SET " & String.Join(", ", sets.Select(Function(s, i) s & " = ""__u""." & QN("__v" & i))) &
                   " FROM (" & inner & ") AS ""__u"" WHERE " & QN(ti.Name) & ".rowid = ""__u"".""__rid"""
         End If
-        Dim trigs = TriggersFor(ti, "update")
-        Dim n = If(trigs.Count > 0, RunWithTriggers(ti, "update", sql, rowidSelect, sets.Select(Function(x) x.Trim(ChrW(34))), trigs), RunNonQuery(sql))
-        ctes.Clear()
+        Dim n = RunNonQuery(sql)
         AddCount(n)
     End Sub
 
@@ -1445,15 +1119,12 @@ Partial Public Class Session
     Private Sub ExecDelete(del As DeleteStatement)
         Dim spec = del.DeleteSpecification
         If spec.OutputClause IsNot Nothing OrElse spec.OutputIntoClause IsNot Nothing Then Throw NotSupported("DELETE ... OUTPUT")
-        Dim limit = TopLimit(spec.TopRowFilter)
-        ctes.Clear()
-        Dim prefix = ""
-        If del.WithCtesAndXmlNamespaces IsNot Nothing Then prefix = WithCtes(New SelectStatement With {.WithCtesAndXmlNamespaces = del.WithCtesAndXmlNamespaces})
+        If spec.TopRowFilter IsNot Nothing Then Throw NotSupported("DELETE TOP")
+        If del.WithCtesAndXmlNamespaces IsNot Nothing Then Throw NotSupported("WITH (common table expressions)")
         Dim tname = TargetName(spec.Target)
         Dim scope As New Scope(Nothing)
         Dim ti As TableInfo = Nothing
         Dim sql As String
-        Dim rowidSelect As String
         If spec.FromClause IsNot Nothing Then
             Dim fromSql = String.Join(", ", spec.FromClause.TableReferences.Select(Function(t) TableRef(t, scope)))
             Dim src As Source = Nothing
@@ -1467,25 +1138,16 @@ Partial Public Class Session
                 End If
             End If
             Dim where = If(spec.WhereClause IsNot Nothing, " WHERE " & TBool(spec.WhereClause.SearchCondition, scope), "")
-            rowidSelect = prefix & "SELECT " & src.SqlRef & ".rowid FROM " & fromSql & where & limit
-            sql = prefix & "DELETE FROM " & QN(ti.Name) & " WHERE rowid IN (SELECT " & src.SqlRef & ".rowid FROM " & fromSql & where & limit & ")"
+            sql = "DELETE FROM " & QN(ti.Name) & " WHERE rowid IN (SELECT " & src.SqlRef & ".rowid FROM " & fromSql & where & ")"
         Else
             Dim aliasName As String = Nothing
             ti = TargetTable(spec.Target, aliasName)
             Dim fromSql = NamedSource(If(TypeOf spec.Target Is VariableTableReference, DirectCast(spec.Target, VariableTableReference).Variable.Name, ti.Name), Nothing, aliasName, scope)
             Dim where = If(spec.WhereClause IsNot Nothing, " WHERE " & TBool(spec.WhereClause.SearchCondition, scope), "")
-            rowidSelect = prefix & "SELECT " & scope.Sources.Last().SqlRef & ".rowid FROM " & fromSql & where & limit
-            If limit = "" Then
-                sql = prefix & "DELETE FROM " & fromSql & where
-            Else
-                sql = prefix & "DELETE FROM " & QN(ti.Name) & " WHERE rowid IN (SELECT " & scope.Sources.Last().SqlRef & ".rowid FROM " & fromSql & where & limit & ")"
-            End If
+            sql = "DELETE FROM " & fromSql & where
         End If
         If spec.WhereClause IsNot Nothing AndAlso spec.WhereClause.Cursor IsNot Nothing Then Throw NotSupported("WHERE CURRENT OF")
-        If ti.IsView Then Throw NotSupported("DELETE from a view")
-        Dim trigs = TriggersFor(ti, "delete")
-        Dim n = If(trigs.Count > 0, RunWithTriggers(ti, "delete", sql, rowidSelect, New String() {}, trigs), RunNonQuery(sql))
-        ctes.Clear()
+        Dim n = RunNonQuery(sql)
         AddCount(n)
     End Sub
 
@@ -1558,7 +1220,6 @@ Partial Public Class Session
     End Sub
 
     Private Sub DropTable(ti As TableInfo)
-        If Not ti.IsTemp Then RunNonQuery("DELETE FROM main.__triggers WHERE tbl = " & Lit(ti.Name))
         RunNonQuery("DROP TABLE " & If(ti.IsTemp, "temp.", "main.") & QN(ti.Name))
         RunNonQuery($"DELETE FROM {If(ti.IsTemp, "temp.__tdefaults", "main.__defaults")} WHERE tbl = {Lit(ti.Name)}")
         tableCache.Clear()

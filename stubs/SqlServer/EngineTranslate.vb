@@ -29,7 +29,7 @@ Public Class SrcCol
     End Sub
 End Class
 
-''' <summary>A table, view or derived table in a FROM clause.</summary>
+''' <summary>A table or derived table in a FROM clause.</summary>
 Public Class Source
     Public [Alias] As String
     Public TableName As String
@@ -58,8 +58,6 @@ Public Class QueryOut
     Public Sql As String
     Public Cols As New List(Of SrcCol)
     Public HasOrderOrLimit As Boolean
-    ''' <summary>SELECT @v = ...: the variables assigned, in column order.</summary>
-    Public Assigns As List(Of String)
 End Class
 
 Partial Public Class Session
@@ -68,8 +66,6 @@ Partial Public Class Session
     Private curParams As New Dictionary(Of String, Object)
     ''' <summary>In SELECT @v = ..., variables are read and written row by row.</summary>
     Private assignMode As Boolean
-    ''' <summary>Common table expressions visible to the statement being translated.</summary>
-    Private ctes As New Dictionary(Of String, QueryOut)(StringComparer.OrdinalIgnoreCase)
 
     Private Shared Function QN(name As String) As String
         Return """" & name.Replace("""", """""") & """"
@@ -306,64 +302,35 @@ Partial Public Class Session
     End Function
 
     Private Function SysObjectsSql() As String
-        Return "(SELECT m.name AS name, m.rowid AS id, m.rowid AS object_id, 1 AS schema_id, CASE m.type WHEN 'table' THEN 'U' ELSE 'X' END AS xtype, CASE m.type WHEN 'table' THEN 'U' ELSE 'X' END AS type, 0 AS parent_obj, 1 AS uid, '" & DateText(New DateTime(2000, 1, 1)) & "' AS crdate FROM main.sqlite_master m WHERE m.type = 'table' AND m.name NOT LIKE '\_\_%' ESCAPE '\' AND m.name NOT LIKE 'sqlite%' " &
-               "UNION ALL SELECT t.name, 1000000 + t.rowid, 1000000 + t.rowid, 1, 'U', 'U', 0, 1, '" & DateText(New DateTime(2000, 1, 1)) & "' FROM temp.sqlite_master t WHERE t.type = 'table' AND t.name LIKE '#%' " &
-               "UNION ALL SELECT v.name, 2000000 + v.rowid, 2000000 + v.rowid, 1, 'V', 'V', 0, 1, '" & DateText(New DateTime(2000, 1, 1)) & "' FROM main.__views v " &
-               "UNION ALL SELECT p.name, 3000000 + p.rowid, 3000000 + p.rowid, 1, 'P', 'P', 0, 1, '" & DateText(New DateTime(2000, 1, 1)) & "' FROM main.__procs p " &
-               "UNION ALL SELECT g.name, 5000000 + g.rowid, 5000000 + g.rowid, 1, 'TR', 'TR', (SELECT m2.rowid FROM main.sqlite_master m2 WHERE m2.type = 'table' AND m2.name = g.tbl COLLATE NOCASE), 1, '" & DateText(New DateTime(2000, 1, 1)) & "' FROM main.__triggers g " &
-               "UNION ALL SELECT f.name, 4000000 + f.rowid, 4000000 + f.rowid, 1, 'FN', 'FN', 0, 1, '" & DateText(New DateTime(2000, 1, 1)) & "' FROM main.__funcs f)"
+        Return "(SELECT m.name AS name, m.rowid AS id, CASE m.type WHEN 'table' THEN 'U' ELSE 'X' END AS xtype, CASE m.type WHEN 'table' THEN 'U' ELSE 'X' END AS type, 0 AS parent_obj, 1 AS uid, '" & DateText(New DateTime(2000, 1, 1)) & "' AS crdate FROM main.sqlite_master m WHERE m.type = 'table' AND m.name NOT LIKE '\_\_%' ESCAPE '\' AND m.name NOT LIKE 'sqlite%' " &
+               "UNION ALL SELECT t.name, 1000000 + t.rowid, 'U', 'U', 0, 1, '" & DateText(New DateTime(2000, 1, 1)) & "' FROM temp.sqlite_master t WHERE t.type = 'table' AND t.name LIKE '#%' " &
+               "UNION ALL SELECT p.name, 3000000 + p.rowid, 'P', 'P', 0, 1, '" & DateText(New DateTime(2000, 1, 1)) & "' FROM main.__procs p)"
     End Function
 
     Private Shared ReadOnly SysObjectCols As New List(Of SrcCol) From {
-        New SrcCol("name", New TType("nvarchar", 0, 0, 128)), New SrcCol("id", TType.Int), New SrcCol("object_id", TType.Int), New SrcCol("schema_id", TType.Int), New SrcCol("xtype", New TType("char", 0, 0, 2)),
+        New SrcCol("name", New TType("nvarchar", 0, 0, 128)), New SrcCol("id", TType.Int), New SrcCol("xtype", New TType("char", 0, 0, 2)),
         New SrcCol("type", New TType("char", 0, 0, 2)), New SrcCol("parent_obj", TType.Int), New SrcCol("uid", New TType("smallint")), New SrcCol("crdate", TType.DateTimeT)}
 
-    ''' <summary>Adds a table, view or table variable to the scope and gives its FROM text.</summary>
+    ''' <summary>Adds a table or table variable to the scope and gives its FROM text.</summary>
     Private Function NamedSource(name As String, schemaName As String, aliasName As String, scope As Scope) As String
         Dim src As New Source With {.Alias = If(aliasName, name), .TableName = name}
         Dim sql As String
-        Dim cte As QueryOut = Nothing
         If name.StartsWith("@") Then
             Dim v = FindVar(name)
             If v Is Nothing OrElse v.TableName Is Nothing Then Throw New SqlServerException(1087, $"Must declare the table variable ""{name}"".")
             Dim ti = GetTable(v.TableName)
             src.Cols = ti.Cols.Select(Function(c) New SrcCol(c.Name, c.Type)).ToList()
             sql = QN(ti.Name) & " AS " & QN(src.Alias)
-        ElseIf schemaName Is Nothing AndAlso TriggerTableName(name) IsNot Nothing Then
-            Dim ti = GetTable(TriggerTableName(name))
-            src.Cols = ti.Cols.Select(Function(c) New SrcCol(c.Name, c.Type)).ToList()
-            sql = QN(ti.Name) & " AS " & QN(src.Alias)
-        ElseIf schemaName Is Nothing AndAlso ctes.TryGetValue(name, cte) Then
-            src.Cols = cte.Cols
-            sql = QN(name) & " AS " & QN(src.Alias)
-        ElseIf String.Equals(schemaName, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase) AndAlso (name.Equals("TABLES", StringComparison.OrdinalIgnoreCase) OrElse name.Equals("COLUMNS", StringComparison.OrdinalIgnoreCase)) Then
-            Dim nv = New TType("nvarchar", 0, 0, 128)
-            If name.Equals("TABLES", StringComparison.OrdinalIgnoreCase) Then
-                src.Cols = New List(Of SrcCol) From {New SrcCol("TABLE_CATALOG", nv), New SrcCol("TABLE_SCHEMA", nv), New SrcCol("TABLE_NAME", nv), New SrcCol("TABLE_TYPE", New TType("varchar", 0, 0, 10))}
-                sql = $"(SELECT {Lit(catalog)} AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, name AS TABLE_NAME, 'BASE TABLE' AS TABLE_TYPE FROM main.sqlite_master WHERE type = 'table' AND name NOT LIKE '\_\_%' ESCAPE '\' AND name NOT LIKE 'sqlite%' UNION ALL SELECT {Lit(catalog)}, 'dbo', name, 'VIEW' FROM main.__views) AS " & QN(src.Alias)
-            Else
-                src.Cols = New List(Of SrcCol) From {New SrcCol("TABLE_CATALOG", nv), New SrcCol("TABLE_SCHEMA", nv), New SrcCol("TABLE_NAME", nv), New SrcCol("COLUMN_NAME", nv), New SrcCol("ORDINAL_POSITION", TType.Int), New SrcCol("IS_NULLABLE", New TType("varchar", 0, 0, 3)), New SrcCol("DATA_TYPE", nv)}
-                sql = $"(SELECT {Lit(catalog)} AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name AS TABLE_NAME, c.name AS COLUMN_NAME, c.cid + 1 AS ORDINAL_POSITION, CASE WHEN c.""notnull"" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE, substr(c.type, 1, instr(c.type || ' ', ' ') - 1) AS DATA_TYPE FROM main.sqlite_master m, pragma_table_info(m.name) c WHERE m.type = 'table' AND m.name NOT LIKE '\_\_%' ESCAPE '\' AND m.name NOT LIKE 'sqlite%') AS " & QN(src.Alias)
-            End If
-        ElseIf name.Equals("sysobjects", StringComparison.OrdinalIgnoreCase) OrElse (String.Equals(schemaName, "sys", StringComparison.OrdinalIgnoreCase) AndAlso {"objects", "tables", "procedures", "views"}.Contains(name.ToLowerInvariant())) Then
+        ElseIf String.Equals(schemaName, "sys", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(schemaName, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase) Then
+            Throw NotSupported("the catalog view " & schemaName & "." & name)
+        ElseIf name.Equals("sysobjects", StringComparison.OrdinalIgnoreCase) Then
             src.Cols = SysObjectCols
-            Dim filter = ""
-            Select Case name.ToLowerInvariant()
-                Case "tables" : filter = " WHERE xtype = 'U'"
-                Case "procedures" : filter = " WHERE xtype = 'P'"
-                Case "views" : filter = " WHERE xtype = 'V'"
-            End Select
-            sql = If(filter = "", SysObjectsSql(), "(SELECT * FROM " & SysObjectsSql() & filter & ")") & " AS " & QN(src.Alias)
+            sql = SysObjectsSql() & " AS " & QN(src.Alias)
         Else
             Dim ti = GetTable(name)
             If ti Is Nothing Then Throw New SqlServerException(208, $"Invalid object name '{If(schemaName IsNot Nothing, schemaName & ".", "")}{name}'.")
             src.Cols = ti.Cols.Select(Function(c) New SrcCol(c.Name, c.Type)).ToList()
-            If ti.IsView Then
-                Dim vq = ViewQuery(ti)
-                sql = "(" & vq.Sql & ") AS " & QN(src.Alias)
-            Else
-                sql = QN(ti.Name) & " AS " & QN(src.Alias)
-            End If
+            sql = QN(ti.Name) & " AS " & QN(src.Alias)
         End If
         src.SqlRef = QN(src.Alias)
         AddSource(scope, src)
@@ -430,12 +397,8 @@ Partial Public Class Session
             Dim a = TQuery(bq.FirstQueryExpression, parent, positional)
             Dim b = TQuery(bq.SecondQueryExpression, parent, positional)
             If a.Cols.Count <> b.Cols.Count Then Throw New SqlServerException(205, "All queries combined using a UNION, INTERSECT or EXCEPT operator must have an equal number of expressions in their target lists.")
-            Dim op As String
-            Select Case bq.BinaryQueryExpressionType
-                Case BinaryQueryExpressionType.Union : op = If(bq.All, " UNION ALL ", " UNION ")
-                Case BinaryQueryExpressionType.Except : op = " EXCEPT "
-                Case Else : op = " INTERSECT "
-            End Select
+            If bq.BinaryQueryExpressionType <> BinaryQueryExpressionType.Union Then Throw NotSupported(bq.BinaryQueryExpressionType.ToString().ToUpperInvariant())
+            Dim op = If(bq.All, " UNION ALL ", " UNION ")
             Dim r As New QueryOut
             r.Sql = Member(a) & op & Member(b)
             For i = 0 To a.Cols.Count - 1
@@ -531,8 +494,6 @@ Partial Public Class Session
                 e = CompoundAssign(sv.AssignmentKind, New Expr("__getvar(" & Lit(v.Name) & ")", v.Type), e)
                 items.Add($"__setvar({Lit(v.Name)}, {e.Sql}, {Lit(e.Type.ToString())}) AS {QN("__c" & r.Cols.Count)}")
                 r.Cols.Add(New SrcCol(v.Name, v.Type))
-                If r.Assigns Is Nothing Then r.Assigns = New List(Of String)
-                r.Assigns.Add(v.Name)
             Else
                 Throw NotSupported("the select element " & el.GetType().Name)
             End If
@@ -595,17 +556,7 @@ Partial Public Class Session
             If qs.TopRowFilter Is Nothing Then sb.Append(" LIMIT ").Append(TExpr(qs.OffsetClause.FetchExpression, scope).Sql)
             sb.Append(" OFFSET ").Append(TExpr(qs.OffsetClause.OffsetExpression, scope).Sql)
         End If
-        If qs.ForClause IsNot Nothing Then
-            ' FOR XML PATH('') over one unnamed column: the values joined into one string
-            Dim xf = TryCast(qs.ForClause, XmlForClause)
-            If xf Is Nothing OrElse xf.Options.Count <> 1 OrElse xf.Options(0).OptionKind.ToString() <> "Path" OrElse xf.Options(0).Value Is Nothing OrElse xf.Options(0).Value.Value <> "" OrElse r.Cols.Count <> 1 OrElse r.Cols(0).Name <> "" Then
-                Throw NotSupported("FOR XML other than PATH('') over one unnamed column")
-            End If
-            r.Sql = "SELECT group_concat(__xmlesc(""__c0""), '') AS ""__c0"" FROM (" & sb.ToString() & ")"
-            r.Cols(0) = New SrcCol("", TType.NVarChar(-1))
-            r.HasOrderOrLimit = False
-            Return r
-        End If
+        If qs.ForClause IsNot Nothing Then Throw NotSupported("FOR XML / FOR BROWSE")
         r.Sql = sb.ToString()
         Return r
     End Function
@@ -640,8 +591,6 @@ Partial Public Class Session
                 Dim b = TableRef(j.SecondTableReference, scope)
                 If TypeOf j.SecondTableReference Is JoinTableReference Then b = "(" & b & ")"
                 Return a & " CROSS JOIN " & b
-            Case TypeOf t Is SchemaObjectFunctionTableReference
-                Return TableFunctionSource(DirectCast(t, SchemaObjectFunctionTableReference), scope)
             Case TypeOf t Is JoinParenthesisTableReference
                 Return "(" & TableRef(DirectCast(t, JoinParenthesisTableReference).Join, scope) & ")"
             Case TypeOf t Is QueryDerivedTable
@@ -733,29 +682,8 @@ Partial Public Class Session
                 Dim lo = TExpr(t.SecondExpression, scope), hi = TExpr(t.ThirdExpression, scope)
                 Dim s = "(" & CompareSql(a, lo, ">=") & " AND " & CompareSql(a, hi, "<=") & ")"
                 Return If(t.TernaryExpressionType = BooleanTernaryExpressionType.NotBetween, "(NOT " & s & ")", s)
-            Case TypeOf b Is UpdateCall
-                Return If(TriggerUpdated(DirectCast(b, UpdateCall).Identifier.Value), "1", "0")
             Case TypeOf b Is ExistsPredicate
                 Return "EXISTS (" & TQuery(DirectCast(b, ExistsPredicate).Subquery.QueryExpression, scope).Sql & ")"
-            Case TypeOf b Is SubqueryComparisonPredicate
-                Dim sp = DirectCast(b, SubqueryComparisonPredicate)
-                Dim e = TExpr(sp.Expression, scope)
-                Dim sq = TQuery(sp.Subquery.QueryExpression, scope, True)
-                Dim op As String
-                Select Case sp.ComparisonType
-                    Case BooleanComparisonType.Equals : op = "="
-                    Case BooleanComparisonType.GreaterThan : op = ">"
-                    Case BooleanComparisonType.LessThan : op = "<"
-                    Case BooleanComparisonType.GreaterThanOrEqualTo : op = ">="
-                    Case BooleanComparisonType.LessThanOrEqualTo : op = "<="
-                    Case Else : op = "<>"
-                End Select
-                Dim inner = New Expr("""__s"".""__c0""", sq.Cols(0).Type)
-                Dim cmp = CompareSql(e, inner, op)
-                If sp.SubqueryComparisonPredicateType = SubqueryComparisonPredicateType.All Then
-                    Return "(NOT EXISTS (SELECT 1 FROM (" & sq.Sql & ") AS ""__s"" WHERE NOT " & cmp & " OR ""__s"".""__c0"" IS NULL))"
-                End If
-                Return "(EXISTS (SELECT 1 FROM (" & sq.Sql & ") AS ""__s"" WHERE " & cmp & "))"
         End Select
         Throw NotSupported("the condition " & b.GetType().Name)
     End Function
@@ -918,9 +846,6 @@ Partial Public Class Session
                 Dim thens = c.WhenClauses.Select(Function(w) TExpr(w.ThenExpression, scope)).ToList()
                 Dim els = If(c.ElseExpression IsNot Nothing, TExpr(c.ElseExpression, scope), Nothing)
                 Return CaseSql(conds, thens, els)
-            Case TypeOf e Is IIfCall
-                Dim c = DirectCast(e, IIfCall)
-                Return CaseSql(New List(Of String) From {TBool(c.Predicate, scope)}, New List(Of Expr) From {TExpr(c.ThenExpression, scope)}, TExpr(c.ElseExpression, scope))
             Case TypeOf e Is CoalesceExpression
                 Dim xs = DirectCast(e, CoalesceExpression).Expressions.Select(Function(x) TExpr(x, scope)).ToList()
                 Dim t As TType = TType.NullT
@@ -942,10 +867,6 @@ Partial Public Class Session
                 Dim f = DirectCast(e, RightFunctionCall)
                 Dim a = TExpr(f.Parameters(0), scope)
                 Return New Expr("__right(" & a.Sql & ", " & TExpr(f.Parameters(1), scope).Sql & ")", StrResult(a.Type))
-            Case TypeOf e Is ParameterlessCall
-                Dim p = DirectCast(e, ParameterlessCall)
-                If p.ParameterlessCallType = ParameterlessCallType.CurrentTimestamp Then Return New Expr("__getdate()", TType.DateTimeT)
-                Return LitExpr("dbo", New TType("nvarchar", 0, 0, 128))
             Case TypeOf e Is FunctionCall
                 Return TFunc(DirectCast(e, FunctionCall), scope)
         End Select
@@ -979,17 +900,7 @@ Partial Public Class Session
 
     Private Function GlobalVar(name As String) As Expr
         Select Case name.ToUpperInvariant()
-            Case "@@ROWCOUNT" : Return LitExpr(CLng(lastRowCount), TType.Int)
-            Case "@@ERROR" : Return LitExpr(CLng(lastError), TType.Int)
-            Case "@@IDENTITY" : Return New Expr(AddParam(lastIdentity), New TType("numeric", 38, 0))
             Case "@@TRANCOUNT" : Return LitExpr(CLng(tranCount), TType.Int)
-            Case "@@FETCH_STATUS" : Return LitExpr(CLng(fetchStatus), TType.Int)
-            Case "@@SPID" : Return LitExpr(CLng(spid), New TType("smallint"))
-            Case "@@VERSION" : Return LitExpr("Microsoft SQL Server stand-in (SQLite)", TType.NVarChar(300))
-            Case "@@SERVERNAME" : Return LitExpr(Environment.MachineName, TType.NVarChar(128))
-            Case "@@DATEFIRST" : Return LitExpr(7L, New TType("tinyint"))
-            Case "@@LANGUAGE" : Return LitExpr("us_english", TType.NVarChar(128))
-            Case "@@NESTLEVEL" : Return LitExpr(CLng(nestLevel), TType.Int)
         End Select
         Throw NotSupported(name)
     End Function
@@ -997,7 +908,6 @@ Partial Public Class Session
     Private Shared Function AggType(name As String, t As TType) As TType
         Select Case name
             Case "COUNT" : Return TType.Int
-            Case "COUNT_BIG" : Return TType.BigInt
             Case "SUM"
                 If t.IsInt AndAlso t.Name <> "bigint" Then Return TType.Int
                 If t.Name = "bigint" Then Return TType.BigInt
@@ -1013,20 +923,6 @@ Partial Public Class Session
         Return t
     End Function
 
-    Private Function OverSql(o As OverClause, scope As Scope) As String
-        If o Is Nothing Then Return ""
-        Dim parts As New List(Of String)
-        If o.Partitions IsNot Nothing AndAlso o.Partitions.Count > 0 Then parts.Add("PARTITION BY " & String.Join(", ", o.Partitions.Select(Function(p) TExpr(p, scope).Sql)))
-        If o.OrderByClause IsNot Nothing Then
-            parts.Add("ORDER BY " & String.Join(", ", o.OrderByClause.OrderByElements.Select(Function(ob)
-                                                                                                  Dim x = TExpr(ob.Expression, scope)
-                                                                                                  Return x.Sql & OrderColl(x.Type) & If(ob.SortOrder = SortOrder.Descending, " DESC", "")
-                                                                                              End Function)))
-        End If
-        If o.WindowFrameClause IsNot Nothing Then Throw NotSupported("window frames")
-        Return " OVER (" & String.Join(" ", parts) & ")"
-    End Function
-
     Private Function DatePartName(e As ScalarExpression) As String
         If TypeOf e Is ColumnReferenceExpression Then Return DirectCast(e, ColumnReferenceExpression).MultiPartIdentifier.Identifiers.Last().Value
         If TypeOf e Is Literal Then Return DirectCast(e, Literal).Value
@@ -1035,45 +931,36 @@ Partial Public Class Session
 
     Private Function TFunc(f As FunctionCall, scope As Scope) As Expr
         Dim name = f.FunctionName.Value.ToUpperInvariant()
-        If f.CallTarget IsNot Nothing Then
-            Dim u = TUserFunction(f, scope)
-            If u IsNot Nothing Then Return u
-            Throw New SqlServerException(4121, $"Cannot find either column ""{f.CallTarget.ToString()}"" or the user-defined function or aggregate ""{f.FunctionName.Value}"", or the name is ambiguous.")
-        End If
+        If f.CallTarget IsNot Nothing Then Throw NotSupported("user-defined functions")
         Dim ps = f.Parameters
         Dim A = Function(i As Integer) TExpr(ps(i), scope)
         Dim args = Function() String.Join(", ", ps.Select(Function(p) TExpr(p, scope).Sql))
         Select Case name
-            Case "COUNT", "COUNT_BIG", "SUM", "AVG", "MIN", "MAX"
+            Case "COUNT", "SUM", "AVG", "MIN", "MAX"
                 Dim distinct = f.UniqueRowFilter = UniqueRowFilter.Distinct
                 Dim x = A(0)
                 Dim inner As String = If(x.Sql = "*", "*", If(x.Type.IsStr AndAlso (name = "SUM" OrElse name = "AVG"), "__num(" & x.Sql & ")", x.Sql))
-                Dim fn = If(name = "COUNT_BIG", "COUNT", name)
-                Dim sql = fn.ToLowerInvariant() & "(" & If(distinct, "DISTINCT ", "") & inner & ")" & OverSql(f.OverClause, scope)
+                If f.OverClause IsNot Nothing Then Throw NotSupported("OVER")
+                Dim sql = name.ToLowerInvariant() & "(" & If(distinct, "DISTINCT ", "") & inner & ")"
                 Dim t = AggType(name, x.Type)
                 If name = "AVG" AndAlso (t.IsInt) Then sql = "CAST(" & sql & " AS INTEGER)"
                 If (name = "SUM" OrElse name = "AVG") AndAlso t.IsDec Then sql = "round(" & sql & ", " & Math.Min(t.Scale, 15) & ")"
                 If name = "SUM" AndAlso x.Type.IsBit Then Throw New SqlServerException(8117, "Operand data type bit is invalid for sum operator.")
-                If (name = "MIN" OrElse name = "MAX") AndAlso x.Type.IsStr AndAlso x.ColName Is Nothing Then sql = fn.ToLowerInvariant() & "(" & If(distinct, "DISTINCT ", "") & inner & " COLLATE TSQL)" & OverSql(f.OverClause, scope)
+                If (name = "MIN" OrElse name = "MAX") AndAlso x.Type.IsStr AndAlso x.ColName Is Nothing Then sql = name.ToLowerInvariant() & "(" & If(distinct, "DISTINCT ", "") & inner & " COLLATE TSQL)"
                 Return New Expr(sql, t)
-            Case "ROW_NUMBER", "RANK", "DENSE_RANK"
-                Return New Expr(name.ToLowerInvariant() & "()" & OverSql(f.OverClause, scope), TType.BigInt)
             Case "ISNULL"
                 Dim a0 = A(0), a1 = A(1)
                 Dim t = If(a0.Type.IsNull, a1.Type, a0.Type)
                 Dim second = If(a0.Type.IsNull, a1.Sql, AssignConvLoose(a1, t))
                 Return New Expr("COALESCE(" & a0.Sql & ", " & second & ")", t)
             Case "NEWID" : Return New Expr("__newid()", TType.Guid)
-            Case "GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP" : Return New Expr("__getdate()", TType.DateTimeT)
-            Case "GETUTCDATE", "SYSUTCDATETIME" : Return New Expr("__getutcdate()", TType.DateTimeT)
+            Case "GETDATE" : Return New Expr("__getdate()", TType.DateTimeT)
             Case "LEN" : Return New Expr("__len(" & A(0).Sql & ")", TType.Int)
-            Case "DATALENGTH" : Return New Expr("__datalength(" & A(0).Sql & ")", TType.Int)
             Case "SUBSTRING"
                 Dim a0 = A(0)
                 Return New Expr($"__substring({a0.Sql}, {A(1).Sql}, {A(2).Sql})", StrResult(a0.Type))
             Case "CHARINDEX" : Return New Expr("__charindex(" & args() & ")", TType.Int)
-            Case "PATINDEX" : Return New Expr("__patindex(" & args() & ")", TType.Int)
-            Case "UPPER", "LOWER", "LTRIM", "RTRIM", "TRIM", "REVERSE"
+            Case "UPPER", "LOWER", "LTRIM", "RTRIM"
                 Dim a0 = A(0)
                 Return New Expr("__" & name.ToLowerInvariant() & "(" & a0.Sql & ")", StrResult(a0.Type))
             Case "REPLACE"
@@ -1083,53 +970,23 @@ Partial Public Class Session
                 Dim a0 = A(0)
                 Return New Expr("__replicate(" & args() & ")", If(a0.Type.IsUnicode, TType.NVarChar(4000), TType.VarChar(8000)))
             Case "SPACE" : Return New Expr("__replicate(' ', " & A(0).Sql & ")", TType.VarChar(8000))
-            Case "STUFF"
-                Dim a0 = A(0)
-                Return New Expr("__stuff(" & args() & ")", StrResult(a0.Type))
             Case "STR" : Return New Expr("__str(" & args() & ")", New TType("varchar", 0, 0, 10))
-            Case "CONCAT" : Return New Expr("__concat(" & args() & ")", TType.VarChar(8000))
-            Case "CHAR", "NCHAR" : Return New Expr("__char(" & A(0).Sql & ")", New TType(If(name = "CHAR", "char", "nchar"), 0, 0, 1))
-            Case "ASCII", "UNICODE" : Return New Expr("__ascii(" & A(0).Sql & ")", TType.Int)
-            Case "QUOTENAME" : Return New Expr("__quotename(" & A(0).Sql & ")", TType.NVarChar(258))
-            Case "FORMAT"
-                Dim a0 = A(0)
-                Return New Expr($"__format({a0.Sql}, {A(1).Sql}, {If(ps.Count > 2, A(2).Sql, "NULL")}, {Lit(a0.Type.ToString())})", TType.NVarChar(4000))
             Case "ROUND"
                 Dim a0 = A(0)
                 Dim t = If(a0.Type.IsStr, TType.Float, If(a0.Type.IsInt OrElse a0.Type.IsBit, a0.Type, a0.Type))
                 Return New Expr("__round(" & args() & ")", t)
-            Case "FLOOR", "CEILING", "ABS", "SIGN"
+            Case "FLOOR", "CEILING", "ABS"
                 Dim a0 = A(0)
                 Dim t = If(a0.Type.IsStr, TType.Float, a0.Type)
                 If (name = "FLOOR" OrElse name = "CEILING") AndAlso t.IsDec Then t = New TType(t.Name, t.Precision, 0)
                 Return New Expr("__" & name.ToLowerInvariant() & "(" & a0.Sql & ")", t)
-            Case "POWER"
-                Dim a0 = A(0)
-                Return New Expr("__power(" & args() & ")", If(a0.Type.IsStr, TType.Float, a0.Type))
-            Case "SQRT", "SQUARE", "EXP", "LOG", "LOG10", "PI"
-                Return New Expr("__" & name.ToLowerInvariant() & "(" & args() & ")", TType.Float)
-            Case "ISNUMERIC" : Return New Expr("__isnumeric(" & A(0).Sql & ")", TType.Int)
-            Case "ISDATE" : Return New Expr("__isdate(" & A(0).Sql & ")", TType.Int)
+            Case "SQRT" : Return New Expr("__sqrt(" & A(0).Sql & ")", TType.Float)
             Case "DATEADD"
                 Dim d = A(2)
                 Return New Expr($"__dateadd({Lit(DatePartName(ps(0)))}, {CoerceTo(A(1), TType.Int)}, {d.Sql})", If(d.Type.IsDate, d.Type, TType.DateTimeT))
             Case "DATEDIFF" : Return New Expr($"__datediff({Lit(DatePartName(ps(0)))}, {A(1).Sql}, {A(2).Sql})", TType.Int)
             Case "DATEPART" : Return New Expr($"__datepart({Lit(DatePartName(ps(0)))}, {A(1).Sql})", TType.Int)
-            Case "DATENAME" : Return New Expr($"__datename({Lit(DatePartName(ps(0)))}, {A(1).Sql})", TType.NVarChar(30))
             Case "YEAR", "MONTH", "DAY" : Return New Expr($"__datepart({Lit(name.ToLowerInvariant())}, {A(0).Sql})", TType.Int)
-            Case "EOMONTH" : Return New Expr("__eomonth(" & args() & ")", New TType("date"))
-            Case "DATEFROMPARTS" : Return New Expr("__datefromparts(" & args() & ")", New TType("date"))
-            Case "SCOPE_IDENTITY" : Return New Expr(AddParam(lastIdentity), New TType("numeric", 38, 0))
-            Case "IDENT_CURRENT"
-                Dim tn = A(0)
-                If Not tn.IsLiteral Then Throw NotSupported("IDENT_CURRENT of a non-constant name")
-                Dim ti = GetTable(ObjName(CStr(tn.Literal)))
-                If ti Is Nothing OrElse ti.IdentityCol Is Nothing Then Return New Expr("NULL", New TType("numeric", 38, 0))
-                Return New Expr($"(SELECT MAX({QN(ti.IdentityCol.Name)}) FROM {QN(ti.Name)})", New TType("numeric", 38, 0))
-            Case "DB_NAME" : Return LitExpr(catalog, TType.NVarChar(128))
-            Case "USER_NAME", "SUSER_SNAME", "SUSER_NAME", "CURRENT_USER", "SYSTEM_USER" : Return LitExpr("dbo", TType.NVarChar(128))
-            Case "HOST_NAME" : Return LitExpr(Environment.MachineName, TType.NVarChar(128))
-            Case "APP_NAME" : Return LitExpr("", TType.NVarChar(128))
             Case "OBJECT_ID"
                 Dim a0 = A(0)
                 Dim nm = If(a0.IsLiteral, Lit(ObjName(CStr(a0.Literal))), "__objname(" & a0.Sql & ")")
@@ -1140,25 +997,15 @@ Partial Public Class Session
                 Dim prop = CStr(a1.Literal).ToLowerInvariant()
                 Dim cond As String
                 Select Case prop
-                    Case "isusertable", "istable" : cond = """__o"".xtype = 'U'"
-                    Case "isprocedure" : cond = """__o"".xtype = 'P'"
-                    Case "isview" : cond = """__o"".xtype = 'V'"
-                    Case "istrigger" : cond = """__o"".xtype = 'TR'"
+                    Case "isusertable" : cond = """__o"".xtype = 'U'"
                     Case "execistriggerdisabled"
-                        Return New Expr($"(SELECT g.disabled FROM main.__triggers g WHERE 5000000 + g.rowid = {a0.Sql})", TType.Int)
+                        ' the stand-in has no triggers: no object is one
+                        Return New Expr("NULL", TType.Int)
                     Case Else : Throw NotSupported("OBJECTPROPERTY " & prop)
                 End Select
                 Return New Expr($"(SELECT CASE WHEN {cond} THEN 1 ELSE 0 END FROM {SysObjectsSql()} AS ""__o"" WHERE ""__o"".id = {a0.Sql})", TType.Int)
-            Case "ERROR_MESSAGE" : Return New Expr(AddParam(If(caughtError?.Message, CObj(DBNull.Value))), TType.NVarChar(4000))
-            Case "ERROR_NUMBER" : Return New Expr(AddParam(If(caughtError Is Nothing, CObj(DBNull.Value), CLng(caughtError.Number))), TType.Int)
-            Case "ERROR_SEVERITY" : Return New Expr(AddParam(If(caughtError Is Nothing, CObj(DBNull.Value), CLng(caughtError.Severity))), TType.Int)
-            Case "ERROR_STATE" : Return New Expr(AddParam(If(caughtError Is Nothing, CObj(DBNull.Value), CLng(caughtError.State))), TType.Int)
-            Case "ERROR_LINE" : Return New Expr(AddParam(If(caughtError Is Nothing, CObj(DBNull.Value), CLng(caughtError.LineNumber))), TType.Int)
-            Case "ERROR_PROCEDURE" : Return New Expr("NULL", TType.NVarChar(128))
         End Select
-        Dim uf = TUserFunction(f, scope)
-        If uf IsNot Nothing Then Return uf
-        Throw New SqlServerException(195, $"'{f.FunctionName.Value}' is not a recognized built-in function name.")
+        Throw NotSupported("the function " & name)
     End Function
 
     ''' <summary>ISNULL's second argument as the first argument's type.</summary>

@@ -237,16 +237,8 @@ Public Module TypeConv
     Public ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
     Public Const StoreDateFormat As String = "yyyy-MM-dd HH:mm:ss.fff"
 
-    ''' <summary>How strings are read as dates: "mdy" (us_english), "dmy" or "ymd".</summary>
-    <ThreadStatic> Public DateOrder As String
-
     Public Function IsNullValue(v As Object) As Boolean
         Return v Is Nothing OrElse TypeOf v Is DBNull
-    End Function
-
-    Public Function TypeLabel(t As TType) As String
-        If t Is Nothing Then Return "varchar"
-        Return t.Name
     End Function
 
     Public Function ConversionError(v As Object, target As TType) As SqlServerException
@@ -287,7 +279,7 @@ Public Module TypeConv
         If s Is Nothing Then Return False
         s = System.Text.RegularExpressions.Regex.Replace(s.Trim(), "\s+", " ")
         If s = "" Then d = New DateTime(1900, 1, 1) : Return True
-        If order Is Nothing Then order = If(DateOrder, "mdy")
+        If order Is Nothing Then order = "mdy"
         Dim st = DateTimeStyles.AllowWhiteSpaces
         If DateTime.TryParseExact(s, DateFormatsIso, Inv, st, d) Then
             If d.Year < 1753 AndAlso s.Length <= 12 AndAlso s.Contains(":") Then d = New DateTime(1900, 1, 1) + d.TimeOfDay

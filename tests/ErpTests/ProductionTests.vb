@@ -125,6 +125,19 @@ Friend Module ProductionRows
         Db.Execute("UPDATE comYearMstr SET YearID = 2023 WHERE YearPK = @p0", year)
     End Sub
 
+    ''' <summary>Runs SQL on the SND posting catalog.</summary>
+    Public Function Snd(sql As String, ParamArray values() As Object) As DataTable
+        Dim result As New DataTable
+        Using connection As New SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP_SND")), command As New SqlClient.SqlCommand(sql, connection)
+            For i = 0 To values.Length - 1
+                command.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            connection.Open()
+            result.Load(command.ExecuteReader())
+        End Using
+        Return result
+    End Function
+
     Public Function Table(name As String, ParamArray columns() As String) As DataTable
         Dim t As New DataTable(name)
         For Each c In columns
@@ -295,7 +308,7 @@ Public Class ProductionOrrTests
         Assert.False(orr.Exists_ArNo(location.ToString(), "L23R0002"))
     End Sub
 
-    <Fact(Skip:="stand-in: [LandedRate ] (/tmp/standin_issues/Production.md 1)")>
+    <Fact>
     Public Sub ReturnsRejectedLotUnderNewArNumber()
         Dim year As Guid, location = NewLocation(year), item = NewProduct("Item " & Tag()), oldAr = "AR" & Tag()
         Dim usual = NewStore(location), reject = NewStore(location, RejectType)
@@ -350,6 +363,21 @@ Public Class ProductionBmrProposeTests
         Assert.Equal("New", order("StatusProduction"))
         Assert.Equal(100D, CDec(Db.Query("SELECT ProductonQuantity FROM ProductionOrderStage WHERE ProductionOrderID = @p0 AND BOMStageID = @p1", order("ProductionOrderID"), stage).Rows(0)(0)))
         Assert.True(propose.isBatchExisting(batch))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsProposalSettingsAndMailRecipients()
+        Db.Execute("INSERT INTO comParameter (ParamName, ParamValue) SELECT 'BMRTolerance', '2.5' WHERE NOT EXISTS (SELECT 1 FROM comParameter WHERE ParamName = 'BMRTolerance')")
+        Db.Execute("INSERT INTO comParameter (ParamName, ParamValue) SELECT 'AllowBMRBatchEntry', 'Y' WHERE NOT EXISTS (SELECT 1 FROM comParameter WHERE ParamName = 'AllowBMRBatchEntry')")
+        Dim user = Tag()
+        Db.Execute("INSERT INTO comUserMstr (UserID, FullName, Email, YN) VALUES (@p0, 'Planner', 'planner@localhost', 'y')", user)
+        Dim bpr As New dsBPRPropose
+        Assert.Equal(2.5, propose.GetBMRTolerance())
+        Assert.Equal(2.5, bpr.GetBMRTolerance())
+        Assert.True(propose.CheckBatchEntry())
+        Assert.True(bpr.CheckBatchEntry())
+        Assert.Single(propose.FrmEmail_Load().Tables("Email").Select("UserID = '" & user & "'"))
+        Assert.Single(bpr.FrmEmail_Load().Tables("Email").Select("UserID = '" & user & "'"))
     End Sub
 End Class
 
@@ -418,6 +446,7 @@ Public Class ProductionBmrApproveTests
         Dim listed = approve.GetData("", company.ToString(), location.ToString(), #1/20/2024#).Tables("Production")
         Assert.Equal(order.ToString(), listed.Rows.Cast(Of DataRow).Single()("ProductionOrderID").ToString(), True)
         Assert.Empty(approve.GetData("", company.ToString(), location.ToString(), #1/5/2024#).Tables("Production").Rows)
+        Assert.False(approve.GetBatchNoAuto())
     End Sub
 
     <Fact>
@@ -434,6 +463,19 @@ Public Class ProductionBmrApproveTests
         Assert.Equal(30D, CDec(Db.Query("SELECT AllocatedQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
         Assert.Equal(30D, CDec(Db.Query("SELECT AllocatedQuantity FROM ProductionOrderAllocation WHERE ProductionOrderID = @p0", order).Rows(0)(0)))
         Assert.True(approve.Exists_BatchNo(plant.ToString(), data.Tables("BMR").Rows(0)("BatchNo").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub UndoesApprovalWhenALotNoLongerHoldsItsAllocation()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), store = NewStore(location)
+        Dim lot = NewLot(location, item, store, "AR" & Tag(), 20D)
+        Dim data = Approval(order, "BN" & Tag())
+        data.Tables("BMRAllocation").Rows.Add(order.ToString(), stage.ToString(), item.ToString(), DBNull.Value, lot.ToString(), store.ToString(), "30")
+        data.Tables("Shortage").Rows.Add("0", plant.ToString())
+        Dim errors As String = ""
+        Assert.Throws(Of ApplicationException)(Function() approve.BMRAllocation(data, "", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'", "", errors))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM ProductionOrderAllocation WHERE ProductionOrderID = @p0", order))
+        Assert.Equal("New", Db.Query("SELECT StatusIssue FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
     End Sub
 
     <Fact>
@@ -469,6 +511,7 @@ Public Class ProductionBmrReviewTests
     Private ReadOnly bom As Guid = NewBom(plant, product, stage)
 
     Public Sub New()
+        ' cmdExport makes a dsBPRApprove page.
         BprApprove()
     End Sub
 
@@ -494,6 +537,7 @@ Public Class ProductionBmrReviewTests
         Assert.Equal(2, Count("SELECT COUNT(*) FROM rptmnufAllocation WHERE UserName = @p0", user))
         Assert.Equal(2, New dsBMRReview().GetBMRAlloc(result).Tables("BMRAlloc").Rows.Count)
     End Sub
+
     <Fact>
     Public Sub AllocatesAlternateItemWhenTheMainOneIsOutOfStock()
         Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), alternate = NewProduct("Alt " & Tag())
@@ -504,6 +548,17 @@ Public Class ProductionBmrReviewTests
         Dim allocated = result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
         Assert.Equal(lot.ToString(), allocated("ProductArID").ToString(), True)
         Assert.Equal(5D, CDec(allocated("AllocatedQty")))
+    End Sub
+
+    <Fact>
+    Public Sub SumsOpenGoodsReceiptsOfAnItemByStatus()
+        Dim item = NewProduct("Raw " & Tag()), receipt = NewId(), stock = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, LocationID, DocumentType, Status) VALUES (@p0, @p1, 'GRN', 'Open')", receipt, location)
+        Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, InQuantity, OutQuantity) VALUES (@p0, @p1, @p2, 12, 0)", stock, receipt, item)
+        Db.Execute("INSERT INTO StockPurchase (StockPurchaseID, StockID, Status) VALUES (NEWID(), @p0, 'Sampling')", stock)
+        Dim received = New dsBMRReview().GetQty(item.ToString(), location.ToString()).Tables("Stock").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("Sampling", received("Status"))
+        Assert.Equal(12D, CDec(received("InQuantity")))
     End Sub
 End Class
 
@@ -616,7 +671,7 @@ Public Class ProductionPlanningDrpTests
     Private ReadOnly drp As New dsPlanningDRP
 
     <Fact>
-    Public Sub PlansDistributionFindsAndReopensIt()
+    Public Sub PlansDistributionFindsReopensAndRevisesIt()
         Dim company = NewId(), year As Guid, location = NewLocation(year), lob = NewId(), month = NewId(), user = Tag(), parameter = New Random().Next(100000, 999999)
         Db.Execute("INSERT INTO comLineOfBusiness (LOBID, LOBNAME, CompanyID) VALUES (@p0, 'Pharma', @p1)", lob, company)
         Db.Execute("INSERT INTO comMonthMstr (YearPeriodID, YearPK, PeriodID, Name, LocationID) VALUES (@p0, @p1, 1, 'April', @p2)", month, year, location)
@@ -642,8 +697,17 @@ Public Class ProductionPlanningDrpTests
         Assert.Equal("Data saved successfully", drp.CmdSave_Click(data))
         Assert.Equal(1, drp.ValiDate(location.ToString(), month.ToString(), lob.ToString()))
         Dim found = drp.cmdFind_Click("", month.ToString(), lob.ToString(), "", company.ToString()).Tables("List").Rows.Cast(Of DataRow).Single()
-        Dim opened = drp.dgList_CellDoubleClick(found("DocumentID").ToString()).Tables("DRP").Rows.Cast(Of DataRow).Single()
-        Assert.Equal(40D, CDec(opened("L1")))
+        Dim opened = drp.dgList_CellDoubleClick(found("DocumentID").ToString()).Tables("DRP")
+        Assert.Equal(40D, CDec(opened.Rows.Cast(Of DataRow).Single()("L1")))
+        opened.Rows(0)("L1") = 55
+        document("DocumentID") = found("DocumentID").ToString()
+        data.Tables("Document").Columns.Add("DocumentNumber")
+        document("DocumentNumber") = found("DocumentNumber")
+        data.Tables("snopVersion").Rows(0).ItemArray = {found("SnopVerID").ToString(), found("DocumentID").ToString(), 0, month.ToString()}
+        data.Tables.Remove("DRP")
+        data.Tables.Add(opened.Copy())
+        Assert.Equal("Data saved successfully", drp.CmdSave_Click(data))
+        Assert.Equal(55D, CDec(drp.dgList_CellDoubleClick(found("DocumentID").ToString()).Tables("DRP").Rows.Cast(Of DataRow).Single()("L1")))
     End Sub
 End Class
 
@@ -788,6 +852,21 @@ Public Class ProductionEmrmApproveTests
         Assert.Equal(3D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE DocumentID = @p0 AND ProductArID = @p1", document, lot).Rows(0)(0)))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM Stock WHERE DocumentID = @p0 AND IsPosted = 1", document))
     End Sub
+
+    <Fact>
+    Public Sub RejectsExtraIssueAndFreesWhatItHeld()
+        Dim location = NewId(), item = NewProduct("Raw " & Tag()), store = NewStore(location), document = NewId()
+        Dim lot = NewLot(location, item, store, "AR" & Tag(), 10D)
+        Db.Execute("UPDATE ProductAr SET AllocatedQty = 4 WHERE ProductArID = @p0", lot)
+        Db.Execute("INSERT INTO Document (DocumentID, LocationID, DocumentType, DocumentDate) VALUES (@p0, @p1, 'EMC', '2024-01-12')", document, location)
+        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, FromStoreID, Status) VALUES (NEWID(), @p0, @p1, 'NEW')", document, store)
+        Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, ProductArID, StoreID, InQuantity, OutQuantity, Source, Status, IsPosted) VALUES (NEWID(), @p0, @p1, @p2, @p3, 0, 4, 'C', 'NEW', 0)", document, item, lot, store)
+        Dim data As New DataSet
+        Into(data, Table("Document", "DocStatus", "DocumentID", "LoginDate", "UserName")).Rows.Add("New", document.ToString(), #1/20/2024#, "boss")
+        Assert.Equal("Data Is Approve Successfully..", approve.UpdateData(data, "Reject"))
+        Assert.Equal("REJECTED", Db.Query("SELECT Status FROM ProductionDocument WHERE DocumentID = @p0", document).Rows(0)(0))
+        Assert.Equal(0D, CDec(Db.Query("SELECT AllocatedQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -905,6 +984,7 @@ Public Class ProductionApproveTests
         Assert.Equal(6D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'K'", order).Rows(0)(0)))
         Assert.Equal(0, Count("SELECT COUNT(*) FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'K'", recovering))
     End Sub
+
     <Fact>
     Public Sub CostsPackLotFromBulkAndPackingIssues()
         Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn"), batch = Db.Query("SELECT BatchNo FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0).ToString()
@@ -923,6 +1003,31 @@ Public Class ProductionApproveTests
             transaction.Commit()
         End Using
         Assert.Equal(0.9D, CDec(Db.Query("SELECT LandedRate FROM ProductAr WHERE ProductArID = @p0", packLot).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub PostsTransferredPacksToSalesStockOnApproval()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "PrdnApp"), sndLocation = Tag(), sndProduct = Tag(), sndLob = Tag(), sndCompany = Tag(), lob = NewId()
+        Db.Execute("UPDATE ProductionOrder SET ManufacturingDate = '2024-01-10', ExpiryDate = '2025-12-31' WHERE ProductionOrderID = @p0", order)
+        Db.Execute("INSERT INTO comCompanyMstr (CompanyID, CompanyName, Snd_Com_Id) VALUES (@p0, 'Maker', @p1)", company, sndCompany)
+        Db.Execute("INSERT INTO comLocMstr (LocationID, LocName, CompanyID, SND_LOC_ID) VALUES (@p0, 'Plant', @p1, @p2)", location, company, sndLocation)
+        Db.Execute("INSERT INTO comLineOfBusiness (LOBID, LOBNAME, snd_lob_ID) VALUES (@p0, 'Pharma', @p1)", lob, sndLob)
+        Dim pack = NewProduct("Pack " & Tag(), "PM")
+        Db.Execute("UPDATE Product SET ProductTypeID = '50CCFEEB-EDBE-11D7-8C65-0008A141D63A', SND_PROD_ID = @p1, LOBID = @p2 WHERE ProductID = @p0", pack, sndProduct, lob)
+        Dim lot = NewLot(location, pack, NewStore(location), "AR" & Tag(), 12D), transfer = NewId(), stock = NewId(), bsr = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate) VALUES (@p0, @p1, @p2, 'PTN', '2024-01-18')", transfer, company, location)
+        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID, Status) VALUES (NEWID(), @p0, @p1, 'Updated')", transfer, order)
+        Db.Execute("INSERT INTO PTNType (PTNTypeID, Name) VALUES (@p0, 'BSR TRANSFER')", bsr)
+        Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, ProductArID, InQuantity, OutQuantity) VALUES (@p0, @p1, @p2, @p3, 12, 0)", stock, transfer, pack, lot)
+        Db.Execute("INSERT INTO PTNData (PTNDataID, PtnTypeID, DocumentID, StockID, ProductID, Quantity) VALUES (NEWID(), @p0, @p1, @p2, @p3, 12)", bsr, transfer, stock, pack)
+        Snd("INSERT INTO SndHOLocation (LOC_ID, LOC_ACC_ID, COM_ID, LOC_STATE) VALUES (@p0, 'ACC1', @p1, 'MH')", sndLocation, sndCompany)
+        Snd("INSERT INTO sndhoaccountingyear (Year_ID, year_begin, year_end) VALUES ('2324', '2023-04-01', '2024-03-31')")
+        Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4, MRP, NRP, UED) VALUES (@p0, @p1, 'B1', 'MH', 7, 10, 9, 8)", sndProduct, sndLocation)
+        Dim data As New DataSet
+        Into(data, Table("Approve", "ProdOrdId")).Rows.Add(order.ToString())
+        Assert.Equal(" Approved Successfully", approve.UpdateData_New(data))
+        Assert.Equal(12D, CDec(Snd("SELECT IN_QTY FROM sndStockLedger WHERE PROD_ID = @p0 AND LOC_ID = @p1", sndProduct, sndLocation).Rows(0)(0)))
+        Assert.Single(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0 AND DOC_TYPE = 'TGRN'", sndLocation).Rows)
     End Sub
 End Class
 
@@ -973,6 +1078,7 @@ Public Class ProductionReleaseTests
         Assert.Equal(store, lot("StoreID"))
         Assert.Equal(2D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'S'", order).Rows(0)(0)))
     End Sub
+
     <Fact>
     Public Sub ApprovesTransferredPacks()
         Dim pack = NewProduct("Pack " & Tag(), "FG"), store = NewStore(location), stock = NewId()
@@ -1032,6 +1138,27 @@ Public Class ProductionHoldTests
         Assert.Equal(1D, CDec(Db.Query("SELECT HoldQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
         Assert.Equal(4D, CDec(Db.Query("SELECT SUM(OutQuantity) FROM Stock WHERE ProductArID = @p0 AND Source = 'H'", lot).Rows(0)(0)))
     End Sub
+
+    <Fact>
+    Public Sub PostsHeldQuantityToSalesStockUnlessTheBatchHasNoRate()
+        Dim sndLocation = Tag(), sndProduct = Tag(), ar = Db.Query("SELECT ArNumber FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0).ToString()
+        Db.Execute("INSERT INTO comLocMstr (LocationID, LocName, SND_LOC_ID) VALUES (@p0, 'Depot', @p1)", location, sndLocation)
+        Db.Execute("UPDATE Product SET SND_PROD_ID = @p1 WHERE ProductID = @p0", item, sndProduct)
+        Db.Execute("UPDATE ProductAr SET MfgDate = '2023-12-01', ExpiryDate = '2025-11-30' WHERE ProductArID = @p0", lot)
+        Snd("INSERT INTO SndHOLocation (LOC_ID, LOC_ACC_ID, COM_ID, LOC_STATE) VALUES (@p0, 'ACC1', 'C1', 'MH')", sndLocation)
+        Snd("INSERT INTO sndhoaccountingyear (Year_ID, year_begin, year_end) VALUES ('2324', '2023-04-01', '2024-03-31')")
+        Dim transfer = Function()
+                           Dim data As New DataSet
+                           Into(data, Table("HoldRelease", "ProductID", "ProductArID", "locationID", "DOC_DATE", "Arnumber", "HoldRelease")) _
+                               .Rows.Add(item.ToString(), lot.ToString(), location.ToString(), #1/20/2024#, ar, 4)
+                           Return holds.CmdsndTransfer_Click_Qty(data)
+                       End Function
+        Assert.Equal("Please define Batch Rate in SND", transfer())
+        Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4, MRP, NRP, UED) VALUES (@p0, @p1, @p2, 'MH', 7, 10, 9, 8)", sndProduct, sndLocation, ar)
+        transfer()
+        Assert.Equal(4D, CDec(Snd("SELECT IN_QTY FROM sndStockLedger WHERE PROD_ID = @p0 AND LOC_ID = @p1", sndProduct, sndLocation).Rows(0)(0)))
+        Assert.Single(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0 AND DOC_TYPE = 'TGRN'", sndLocation).Rows)
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -1058,6 +1185,7 @@ Public Class ProductionChangePharmaTests
         Dim listed = change.GetDetails(company.ToString(), "CPG", location.ToString()).Tables(0).Rows.Cast(Of DataRow).Single()
         Assert.Equal(4D, CDec(listed("TransferQty")))
     End Sub
+
     <Fact>
     Public Sub OldSaveMovesLotQuantityToNewLotUnderGivenArNumber()
         Dim company = NewId(), location = NewId(), store = NewStore(location), item = NewProduct("Item " & Tag()), oldAr = "AR" & Tag(), newAr = "NA" & Tag()
@@ -1101,6 +1229,8 @@ Public Class ProductionBprProposeTests
     Public Sub ProposesPackingOfABatchEditsAndRecallsIt()
         Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved")
         Assert.Equal(order.ToString(), propose.Fillbatch(location.ToString()).Tables("Batch").Rows.Cast(Of DataRow).Single()("ProductionOrderID").ToString(), True)
+        Assert.Single(propose.FillCombo(location.ToString()).Tables("Plant").Rows)
+        Assert.Equal(2, propose.FillBomNPack(product.ToString(), plant.ToString()).Tables("BOMProd").Rows.Count)
         Dim errors As String = ""
         Assert.Equal("Document No.  1 Inserted Successfully", propose.InsertData(Proposal(order, "40"), "", errors))
         Dim listed = propose.OpenBPR(company.ToString(), location.ToString(), "", "").Tables("Document").Rows.Cast(Of DataRow).Single()
@@ -1115,6 +1245,7 @@ Public Class ProductionBprProposeTests
         Assert.Equal("BPR has been recalled sucessfully Successfully", propose.RecallBmr(document, "", #1/20/2024#))
         Assert.Equal("Rcll", propose.Status(pack.ToString(), packBom.ToString(), order.ToString()))
     End Sub
+
     <Fact>
     Public Sub ExplodesPackingBomForProposedPacks()
         Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved"), carton = NewProduct("Carton " & Tag(), "PM")
@@ -1174,6 +1305,7 @@ Public Class ProductionBprApproveTests
         Dim order As Guid, line = PackingLine(60, order)
         Assert.StartsWith("Please check the StockWIP of 4 Available Qty is 100", approve.ValidateApprovalofBPR("'" & line.ToString() & "'"))
     End Sub
+
     <Fact>
     Public Sub ExplodesPackingLinesLessWhatWasIssued()
         Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM")
@@ -1189,6 +1321,7 @@ Public Class ProductionBprApproveTests
         Dim outstanding As DataSet = BprApprove().ExplodeBomPM("", location.ToString(), #1/20/2024#, filter)
         Assert.Equal(5D, CDec(outstanding.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
     End Sub
+
     <Fact>
     Public Sub IssueScreenExplodesPackingLinesAndLoadsLots()
         Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM")
@@ -1203,6 +1336,20 @@ Public Class ProductionBprApproveTests
             issue.CopyProductArToTemp(location.ToString(), connection)
         End Using
         Assert.Single(exploded.Tables("ProductAr").Select("ProductArID = '" & lot.ToString().ToUpper() & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub AllocatesAlternateCartonWhenTheMainOneIsOutOfStock()
+        Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM"), alternate = NewProduct("Alt " & Tag(), "PM")
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        Dim input = AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 2, 1)", input, alternate)
+        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
+        Dim allocated = exploded.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lot.ToString(), allocated("ProductArID").ToString(), True)
+        Assert.Equal(9D, CDec(allocated("AllocatedQty")))
     End Sub
 End Class
 
@@ -1300,6 +1447,7 @@ Public Class ProductionBmrIssueTests
         issue.UpdateIssueStat(order.ToString(), "BMR")
         Assert.Equal("IssueEnd", Db.Query("SELECT StatusIssue FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
     End Sub
+
     <Fact>
     Public Sub ListsAllocationsWithTheWaterStillToIssue()
         Dim water = New Guid("00000000-0000-0000-0000-000000000000")
