@@ -73,8 +73,6 @@ Partial Public Class Session
     Private frames As New Stack(Of Frame)
     Private tranCount As Integer
     Private noCount As Boolean
-    ''' <summary>LoadScript: the script's USE names the catalog being loaded, whatever it is called.</summary>
-    Private loadingScript As Boolean
     Private nestLevel As Integer
     Private results As New List(Of StatementResult)
     Private scriptText As String
@@ -260,7 +258,6 @@ Partial Public Class Session
         Dim text = File.ReadAllText(scriptPath)
         Dim lines = text.Replace(vbCrLf, vbLf).Split(ChrW(10))
         Using s As New Session(dataFolder, catalog)
-            s.loadingScript = True
             Dim sb As New StringBuilder()
             Dim startLine = 1
             For i = 0 To lines.Length
@@ -707,17 +704,7 @@ Partial Public Class Session
                 Dim ti = RequireTable(DirectCast(st, TruncateTableStatement).TableName)
                 RunNonQuery("DELETE FROM " & QN(ti.Name))
             Case TypeOf st Is AlterTableAddTableElementStatement : ExecAlterAdd(DirectCast(st, AlterTableAddTableElementStatement))
-            Case TypeOf st Is AlterTableDropTableElementStatement : ExecAlterDrop(DirectCast(st, AlterTableDropTableElementStatement))
-            Case TypeOf st Is AlterTableConstraintModificationStatement
-                RequireTable(DirectCast(st, AlterTableConstraintModificationStatement).SchemaObjectName)
             Case TypeOf st Is CreateIndexStatement : ExecCreateIndex(DirectCast(st, CreateIndexStatement))
-            Case TypeOf st Is DropIndexStatement
-                For Each c In DirectCast(st, DropIndexStatement).DropIndexClauses
-                    Dim dc = TryCast(c, DropIndexClause)
-                    If dc Is Nothing Then Throw NotSupported("this DROP INDEX form")
-                    Dim ti = RequireTable(dc.Object)
-                    RawExec("DROP INDEX IF EXISTS " & If(ti.IsTemp, "temp.", "") & QN(ti.Name & "$" & dc.Index.Value))
-                Next
             Case TypeOf st Is CreateProcedureStatement, TypeOf st Is AlterProcedureStatement, TypeOf st Is CreateOrAlterProcedureStatement
                 Dim p = DirectCast(st, ProcedureStatementBody)
                 Dim nm = p.ProcedureReference.Name.BaseIdentifier.Value
@@ -726,19 +713,8 @@ Partial Public Class Session
                 If TypeOf st Is AlterProcedureStatement AndAlso Not exists Then Throw New SqlServerException(208, $"Invalid object name '{nm}'.")
                 RunNonQuery("INSERT OR REPLACE INTO main.__procs (name, body) VALUES (" & Lit(nm) & ", " & Lit(TextOf(st)) & ")")
                 procCache.Remove(nm)
-            Case TypeOf st Is DropProcedureStatement
-                Dim d = DirectCast(st, DropProcedureStatement)
-                For Each o In d.Objects
-                    Dim n = RunNonQuery("DELETE FROM main.__procs WHERE name = " & Lit(o.BaseIdentifier.Value))
-                    If n = 0 AndAlso Not d.IsIfExists Then Throw New SqlServerException(3701, $"Cannot drop the procedure '{o.BaseIdentifier.Value}', because it does not exist or you do not have permission.")
-                Next
             Case TypeOf st Is ExecuteStatement : ExecExecute(DirectCast(st, ExecuteStatement).ExecuteSpecification)
             Case TypeOf st Is RaiseErrorStatement : ExecRaiserror(DirectCast(st, RaiseErrorStatement))
-            Case TypeOf st Is UseStatement
-                Dim db = DirectCast(st, UseStatement).DatabaseName.Value
-                If Not db.Equals(catalog, StringComparison.OrdinalIgnoreCase) AndAlso Not loadingScript Then Throw NotSupported("USE of another database ('" & db & "')")
-            Case TypeOf st Is GrantStatement, TypeOf st Is RevokeStatement, TypeOf st Is DenyStatement
-                ' permissions are not modelled: every session may do everything
             Case TypeOf st Is GoToStatement, TypeOf st Is LabelStatement
                 Throw NotSupported("GOTO and labels")
             Case Else
@@ -1260,21 +1236,6 @@ Partial Public Class Session
         tableCache.Clear()
     End Sub
 
-    Private Sub ExecAlterDrop(a As AlterTableDropTableElementStatement)
-        Dim ti = RequireTable(a.SchemaObjectName)
-        For Each el In a.AlterTableDropTableElements
-            If el.TableElementType = TableElementType.Column Then
-                RunNonQuery("ALTER TABLE " & If(ti.IsTemp, "temp.", "main.") & QN(ti.Name) & " DROP COLUMN " & QN(el.Name.Value))
-                RunNonQuery($"DELETE FROM {If(ti.IsTemp, "temp.__tdefaults", "main.__defaults")} WHERE tbl = {Lit(ti.Name)} AND col = {Lit(el.Name.Value)}")
-            ElseIf el.TableElementType = TableElementType.Constraint OrElse el.TableElementType = TableElementType.NotSpecified Then
-                RawExec("DROP INDEX IF EXISTS " & If(ti.IsTemp, "temp.", "") & QN(ti.Name & "$" & el.Name.Value))
-            Else
-                Throw NotSupported("ALTER TABLE DROP " & el.TableElementType.ToString())
-            End If
-        Next
-        tableCache.Clear()
-    End Sub
-
     Private Sub ExecCreateIndex(ci As CreateIndexStatement)
         Dim ti = RequireTable(ci.OnName)
         Dim cols = ci.Columns.Select(Function(c) QN(c.Column.MultiPartIdentifier.Identifiers.Last().Value) & If(c.SortOrder = SortOrder.Descending, " DESC", "")).ToList()
@@ -1438,10 +1399,6 @@ Partial Public Class Session
         Dim pname = pr.ProcedureReference.ProcedureReference.Name.BaseIdentifier.Value
         If pname.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
             ExecSpExecuteSql(pr.Parameters)
-            Return
-        End If
-        If pname.Equals("sp_addextendedproperty", StringComparison.OrdinalIgnoreCase) OrElse pname.Equals("sp_updateextendedproperty", StringComparison.OrdinalIgnoreCase) OrElse pname.Equals("sp_dropextendedproperty", StringComparison.OrdinalIgnoreCase) Then
-            ' descriptions only: nothing the stand-in keeps
             Return
         End If
         Dim args As New List(Of ProcArg)

@@ -387,7 +387,8 @@ Partial Public Class Session
         If TypeOf q Is QueryParenthesisExpression Then
             Dim qp = DirectCast(q, QueryParenthesisExpression)
             Dim inner = TQuery(qp.QueryExpression, parent, positional)
-            If qp.OrderByClause IsNot Nothing OrElse qp.OffsetClause IsNot Nothing Then
+            If qp.OffsetClause IsNot Nothing Then Throw NotSupported("OFFSET ... FETCH")
+            If qp.OrderByClause IsNot Nothing Then
                 Return WrapOrder(inner, qp.OrderByClause, parent)
             End If
             Return inner
@@ -552,10 +553,7 @@ Partial Public Class Session
             sb.Append(" LIMIT ").Append(CoerceTo(TExpr(qs.TopRowFilter.Expression, scope), TType.BigInt))
             r.HasOrderOrLimit = True
         End If
-        If qs.OffsetClause IsNot Nothing Then
-            If qs.TopRowFilter Is Nothing Then sb.Append(" LIMIT ").Append(TExpr(qs.OffsetClause.FetchExpression, scope).Sql)
-            sb.Append(" OFFSET ").Append(TExpr(qs.OffsetClause.OffsetExpression, scope).Sql)
-        End If
+        If qs.OffsetClause IsNot Nothing Then Throw NotSupported("OFFSET ... FETCH")
         If qs.ForClause IsNot Nothing Then Throw NotSupported("FOR XML / FOR BROWSE")
         r.Sql = sb.ToString()
         Return r
