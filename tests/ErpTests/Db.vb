@@ -3,8 +3,17 @@ Imports System.Data.SqlClient
 ''' <summary>Makes and reads the rows a test needs, on the stand-in's catalogs.</summary>
 Public Module Db
     Public Function Query(sql As String, ParamArray values() As Object) As DataTable
+        Return Run("ERP", sql, values)
+    End Function
+
+    ''' <summary>Runs SQL on the SND posting catalog.</summary>
+    Public Function Snd(sql As String, ParamArray values() As Object) As DataTable
+        Return Run("ERP_SND", sql, values)
+    End Function
+
+    Private Function Run(catalog As String, sql As String, values() As Object) As DataTable
         Dim table As New DataTable
-        Using connection As New SqlConnection(DatabaseFixture.ConnectionString("ERP")), command As New SqlCommand(sql, connection)
+        Using connection As New SqlConnection(DatabaseFixture.ConnectionString(catalog)), command As New SqlCommand(sql, connection)
             For i = 0 To values.Length - 1
                 command.Parameters.AddWithValue("@p" & i, values(i))
             Next

@@ -1009,18 +1009,6 @@ Public Class MastersProductSndTests
 
     Private Shared ReadOnly Numbers As New Random()
 
-    Private Shared Function Snd(sql As String, ParamArray values() As Object) As DataTable
-        Dim table As New DataTable
-        Using connection As New SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP_SND")), command As New SqlClient.SqlCommand(sql, connection)
-            For i = 0 To values.Length - 1
-                command.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            connection.Open()
-            table.Load(command.ExecuteReader())
-        End Using
-        Return table
-    End Function
-
     Private Shared Function NewExportProduct(name As String, Optional combi As String = "N") As String
         Dim id = CStr(Numbers.Next(100000000, 999999999))
         Db.Execute("INSERT INTO SndHoProduct (PROD_ID, PROD_CODE, PROD_NAME, COMPOSITE, BATCH_ITEM, ISCOMBI_PACK, ISACTIVE) VALUES (@p0, 'E', @p1, 'N', 'N', @p2, 'Y')", id, name, combi)

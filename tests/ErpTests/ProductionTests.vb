@@ -125,19 +125,6 @@ Friend Module ProductionRows
         Db.Execute("UPDATE comYearMstr SET YearID = 2023 WHERE YearPK = @p0", year)
     End Sub
 
-    ''' <summary>Runs SQL on the SND posting catalog.</summary>
-    Public Function Snd(sql As String, ParamArray values() As Object) As DataTable
-        Dim result As New DataTable
-        Using connection As New SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP_SND")), command As New SqlClient.SqlCommand(sql, connection)
-            For i = 0 To values.Length - 1
-                command.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            connection.Open()
-            result.Load(command.ExecuteReader())
-        End Using
-        Return result
-    End Function
-
     Public Function Table(name As String, ParamArray columns() As String) As DataTable
         Dim t As New DataTable(name)
         For Each c In columns

@@ -99,19 +99,6 @@ Public MustInherit Class StoresRows
         Return stock
     End Function
 
-    ''' <summary>Runs a statement on the SND posting catalog.</summary>
-    Protected Shared Function Snd(sql As String, ParamArray values() As Object) As DataTable
-        Dim result As New DataTable
-        Using connection As New System.Data.SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP_SND")), command As New System.Data.SqlClient.SqlCommand(sql, connection)
-            For i = 0 To values.Length - 1
-                command.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            connection.Open()
-            result.Load(command.ExecuteReader())
-        End Using
-        Return result
-    End Function
-
     Protected Shared Function Quoted(id As Guid) As String
         Return "'" & id.ToString() & "'"
     End Function
