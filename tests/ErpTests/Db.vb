@@ -23,6 +23,15 @@ Public Module Db
         Return table
     End Function
 
+    ''' <summary>A table of text columns, as the screens hand their grids to the ds classes.</summary>
+    Public Function Table(name As String, ParamArray columns() As String) As DataTable
+        Dim result As New DataTable(name)
+        For Each column As String In columns
+            result.Columns.Add(column)
+        Next
+        Return result
+    End Function
+
     Public Sub Execute(sql As String, ParamArray values() As Object)
         Query(sql, values)
     End Sub

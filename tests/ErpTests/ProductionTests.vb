@@ -125,14 +125,6 @@ Friend Module ProductionRows
         Db.Execute("UPDATE comYearMstr SET YearID = 2023 WHERE YearPK = @p0", year)
     End Sub
 
-    Public Function Table(name As String, ParamArray columns() As String) As DataTable
-        Dim t As New DataTable(name)
-        For Each c In columns
-            t.Columns.Add(c)
-        Next
-        Return t
-    End Function
-
     Public Function Into(data As DataSet, t As DataTable) As DataTable
         data.Tables.Add(t)
         Return t

@@ -54,14 +54,6 @@ Public MustInherit Class PurchaseRows
         Return document
     End Function
 
-    Public Shared Function Table(name As String, ParamArray columns() As String) As DataTable
-        Dim result As New DataTable(name)
-        For Each column In columns
-            result.Columns.Add(column)
-        Next
-        Return result
-    End Function
-
     ''' <summary>A table whose named columns hold dates; the others hold text.</summary>
     Public Shared Function DatedTable(name As String, dates() As String, ParamArray columns() As String) As DataTable
         Dim result = Table(name, columns)

@@ -160,14 +160,6 @@ Public MustInherit Class SalesRows
         End Function
     End Class
 
-    Protected Shared Function Table(name As String, ParamArray columns() As String) As DataTable
-        Dim result As New DataTable(name)
-        For Each column In columns
-            result.Columns.Add(column)
-        Next
-        Return result
-    End Function
-
     Protected Shared Function Wrap(ParamArray tables() As DataTable) As DataSet
         Dim data As New DataSet
         For Each t In tables

@@ -102,14 +102,6 @@ Public MustInherit Class StoresRows
     Protected Shared Function Quoted(id As Guid) As String
         Return "'" & id.ToString() & "'"
     End Function
-
-    Protected Shared Function Table(name As String, ParamArray columns() As String) As DataTable
-        Dim t As New DataTable(name)
-        For Each c In columns
-            t.Columns.Add(c)
-        Next
-        Return t
-    End Function
 End Class
 
 <Collection("Database")>
