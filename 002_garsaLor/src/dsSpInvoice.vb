@@ -1529,9 +1529,9 @@ ByVal dstData As DataSet, _
         End Try
     End Function
     ''' <summary>
-    ''' Looks up the active employee on the parent of the given hierarchy node. Returns '' when the
-    ''' parent has no active employee. Returns Nothing when the node has no parent row, because the
-    ''' function then ends without a Return.
+    ''' Looks up the active employee on the parent of the given hierarchy node. When the parent has no
+    ''' active employee, the search moves one level up. Returns Nothing when the node has no parent
+    ''' row, because the function then ends without a Return.
     ''' </summary>
     Public Function GetEmployeeId(ByVal HqId As String, _
                                      ByVal ObjConn As SqlConnection) As String
