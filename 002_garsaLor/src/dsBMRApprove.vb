@@ -794,7 +794,7 @@ Public Class dsBMRApprove
                 End If
                 If dsDocument.Tables("ProductionRecovery").Rows.Count > 0 Then
                     For nLoop As Integer = 0 To dsDocument.Tables("ProductionRecovery").Rows.Count - 1
-                        StrSQL = " Update ProductionRecoveryData Set ReuseQty = isnull(ReuseQty,0y)+ "
+                        StrSQL = " Update ProductionRecoveryData Set ReuseQty = isnull(ReuseQty,0)+ "
                         StrSQL = StrSQL & " @ReuseQty"
                         StrSQL = StrSQL & " Where ProductionRecoveryData.ProductID = @ProductID"
                         StrSQL = StrSQL & " And ProductionRecoveryData.ProductionOrderId = @ProductionOrderID"
