@@ -445,6 +445,24 @@ Public Class ProductionBmrApproveTests
     End Sub
 
     <Fact>
+    Public Sub ApprovesBmrReusingRecoveredMaterial()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), store = NewStore(location)
+        Dim lot = NewLot(location, item, store, "AR" & Tag(), 50D)
+        Dim recovered = NewProduct("Liquor " & Tag()), recovery = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, DocumentType, LocationID) VALUES (@p0, 'PRR', @p1)", recovery, location)
+        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID) VALUES (NEWID(), @p0, @p1)", recovery, order)
+        Db.Execute("INSERT INTO ProductionRecoveryData (DocumentID, ProductID, ProductionOrderId, ReuseQty, StoreID, ExpiryDate) VALUES (@p0, @p1, @p2, 4, @p3, @p4)", recovery, recovered, order, store, #6/30/2025#)
+        Dim data = Approval(order, "BN" & Tag())
+        data.Tables("BMRAllocation").Rows.Add(order.ToString(), stage.ToString(), item.ToString(), DBNull.Value, lot.ToString(), store.ToString(), "30")
+        data.Tables("Shortage").Rows.Add("0", plant.ToString())
+        Dim errors As String = ""
+        Assert.Equal("BMR Approve Sucessfully", approve.BMRAllocation(data, "", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'", "", errors))
+        Assert.Equal(4D, CDec(Db.Query("SELECT OutQuantity FROM Stock WHERE DocumentID = @p0 AND ProductID = @p1", recovery, recovered).Rows(0)(0)))
+        Assert.Equal(8D, CDec(Db.Query("SELECT ReuseQty FROM ProductionRecoveryData WHERE DocumentID = @p0", recovery).Rows(0)(0)))
+        Assert.Equal(#6/30/2025#, Db.Query("SELECT ExpiryDate FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub UndoesApprovalWhenALotNoLongerHoldsItsAllocation()
         Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), store = NewStore(location)
         Dim lot = NewLot(location, item, store, "AR" & Tag(), 20D)
