@@ -8,9 +8,8 @@ Public Class TdsReader
     Private ReadOnly data As Byte()
     Public Position As Integer
 
-    Public Sub New(data As Byte(), Optional start As Integer = 0)
+    Public Sub New(data As Byte())
         Me.data = data
-        Position = start
     End Sub
 
     Public ReadOnly Property Length As Integer
@@ -74,11 +73,6 @@ Public Class TdsReader
     ''' <summary>B_VARCHAR: a byte of characters, then UTF-16.</summary>
     Public Function ReadBVarChar() As String
         Return ReadUnicode(ReadByte())
-    End Function
-
-    ''' <summary>US_VARCHAR: two bytes of characters, then UTF-16.</summary>
-    Public Function ReadUsVarChar() As String
-        Return ReadUnicode(ReadUInt16())
     End Function
 End Class
 

@@ -1,4 +1,4 @@
-' Stand-in for Microsoft SQL Server: one client connection speaking TDS 7.1-7.4 (max types need 7.2+) as
+' Stand-in for Microsoft SQL Server: one client connection speaking TDS 7.4 as
 ' System.Data.SqlClient does (PRELOGIN, LOGIN7, SQL batches, RPC, transaction manager
 ' requests, attention), each on its own Session of the T-SQL engine.
 Imports System.IO
@@ -65,12 +65,6 @@ Public Class TdsConnection
         Me.dataFolder = dataFolder
         spid = Threading.Interlocked.Increment(lastSpid)
     End Sub
-
-    Private ReadOnly Property Is72 As Boolean
-        Get
-            Return tdsVersion >= &H72000000UI
-        End Get
-    End Property
 
     ''' <summary>Serves the client until it disconnects.</summary>
     Public Sub Run()
@@ -270,8 +264,8 @@ Public Class TdsConnection
             WriteEnvChange(w, ENV_RESETACK, New Byte() {}, New Byte() {})
         End If
         Dim r As New TdsReader(payload)
-        ' ALL_HEADERS (TDS 7.2 and later): skipped; one session per connection holds the transaction
-        If Is72 AndAlso payload.Length >= 4 Then
+        ' ALL_HEADERS: skipped; one session per connection holds the transaction
+        If payload.Length >= 4 Then
             Dim total = BitConverter.ToInt32(payload, 0)
             If total >= 4 AndAlso total <= payload.Length Then r.Position = total
         End If
@@ -318,7 +312,7 @@ Public Class TdsConnection
             Dim types As New List(Of TdsTypeInfo)()
             While Not r.AtEnd
                 Dim b = r.PeekByte()
-                If b = &HFF OrElse b = &H80 OrElse b = &HFE Then Exit While
+                If b = &HFF OrElse b = &HFE Then Exit While
                 Dim p As New SqlParameterValue With {.Name = r.ReadBVarChar()}
                 Dim flags = r.ReadByte()
                 Dim ti = TdsTypeInfo.Read(r)
@@ -387,27 +381,16 @@ Public Class TdsConnection
                     session.BeginTransaction()
                     SyncTransaction(w, False)
                 Case 7 ' TM_COMMIT_XACT
-                    TransactionName(r)
-                    Dim flags = If(r.AtEnd, CByte(0), r.ReadByte())
                     session.Commit()
                     SyncTransaction(w, False)
-                    If (flags And 1) <> 0 Then
-                        session.BeginTransaction()
-                        SyncTransaction(w, False)
-                    End If
                 Case 8 ' TM_ROLLBACK_XACT
                     Dim name = TransactionName(r)
-                    Dim flags = If(r.AtEnd, CByte(0), r.ReadByte())
                     If name <> "" Then
                         session.ExecuteBatch("ROLLBACK TRANSACTION [" & name.Replace("]", "]]") & "]", New List(Of SqlParameterValue)())
                     Else
                         session.Rollback()
                     End If
                     SyncTransaction(w, True)
-                    If (flags And 1) <> 0 Then
-                        session.BeginTransaction()
-                        SyncTransaction(w, False)
-                    End If
                 Case 9 ' TM_SAVE_XACT
                     session.SaveTransaction(TransactionName(r))
                 Case Else
@@ -481,7 +464,7 @@ Public Class TdsConnection
         w.WriteByte(token)
         w.WriteUInt16(status)
         w.WriteUInt16(curCmd)
-        If Is72 Then w.WriteInt64(rowCount) Else w.WriteInt32(CInt(rowCount))
+        w.WriteInt64(rowCount)
     End Sub
 
     Private Sub WriteError(w As TdsWriter, ex As SqlServerException, Optional procName As String = "")
@@ -497,7 +480,7 @@ Public Class TdsConnection
         e.WriteUsVarChar(message)
         e.WriteBVarChar(Environment.MachineName)
         e.WriteBVarChar(procName)
-        If Is72 Then e.WriteInt32(line) Else e.WriteUInt16(line)
+        e.WriteInt32(line)
         WriteToken(w, TOK_ERROR, e)
     End Sub
 
@@ -518,12 +501,12 @@ Public Class TdsConnection
                     String.Equals(If(o.Name, "").TrimStart("@"c), bare, StringComparison.OrdinalIgnoreCase))
                 If found IsNot Nothing Then value = found.Value
             End If
-            Dim ti = types(i).ForOutput()
+            Dim ti = types(i)
             w.WriteByte(TOK_RETURNVALUE)
             w.WriteUInt16(i)
             w.WriteBVarChar(p.Name)
             w.WriteByte(1)
-            If Is72 Then w.WriteUInt32(0) Else w.WriteUInt16(0)
+            w.WriteUInt32(0)
             w.WriteUInt16(1)
             ti.WriteTypeInfo(w)
             Try
@@ -551,7 +534,7 @@ Public Class TdsConnection
                 For c = 0 To result.Columns.Count - 1
                     Dim ti = TdsTypeInfo.ForColumn(result.Columns(c), rows, c)
                     types.Add(ti)
-                    If Is72 Then w.WriteUInt32(0) Else w.WriteUInt16(0)
+                    w.WriteUInt32(0)
                     w.WriteUInt16(&H9) ' nullable, updatable unknown
                     ti.WriteTypeInfo(w)
                     w.WriteBVarChar(result.Columns(c).Name)

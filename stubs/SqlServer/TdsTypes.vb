@@ -6,40 +6,19 @@ Imports System.Text
 
 ''' <summary>One TYPE_INFO of the TDS protocol.</summary>
 Public Class TdsTypeInfo
-    Public Const NULLTYPE As Byte = &H1F
-    Public Const INT1 As Byte = &H30
-    Public Const BIT As Byte = &H32
-    Public Const INT2 As Byte = &H34
-    Public Const INT4 As Byte = &H38
-    Public Const DATETIM4 As Byte = &H3A
-    Public Const FLT4 As Byte = &H3B
-    Public Const MONEY As Byte = &H3C
-    Public Const DATETIM8 As Byte = &H3D
-    Public Const FLT8 As Byte = &H3E
-    Public Const MONEY4 As Byte = &H7A
-    Public Const INT8 As Byte = &H7F
     Public Const GUIDTYPE As Byte = &H24
     Public Const INTNTYPE As Byte = &H26
-    Public Const DATENTYPE As Byte = &H28
-    Public Const TIMENTYPE As Byte = &H29
-    Public Const DATETIME2NTYPE As Byte = &H2A
-    Public Const DATETIMEOFFSETNTYPE As Byte = &H2B
     Public Const BITNTYPE As Byte = &H68
     Public Const DECIMALNTYPE As Byte = &H6A
     Public Const NUMERICNTYPE As Byte = &H6C
     Public Const FLTNTYPE As Byte = &H6D
     Public Const MONEYNTYPE As Byte = &H6E
     Public Const DATETIMNTYPE As Byte = &H6F
-    Public Const IMAGETYPE As Byte = &H22
-    Public Const TEXTTYPE As Byte = &H23
     Public Const NTEXTTYPE As Byte = &H63
     Public Const BIGVARBINTYPE As Byte = &HA5
     Public Const BIGVARCHRTYPE As Byte = &HA7
-    Public Const BIGBINARYTYPE As Byte = &HAD
     Public Const BIGCHARTYPE As Byte = &HAF
     Public Const NVARCHARTYPE As Byte = &HE7
-    Public Const NCHARTYPE As Byte = &HEF
-    Public Const XMLTYPE As Byte = &HF1
 
     ''' <summary>SQL_Latin1_General_CP1_CI_AS (code page 1252).</summary>
     Public Shared ReadOnly DefaultCollation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
@@ -59,13 +38,13 @@ Public Class TdsTypeInfo
 
     Public ReadOnly Property IsUnicode As Boolean
         Get
-            Return Type = NVARCHARTYPE OrElse Type = NCHARTYPE OrElse Type = NTEXTTYPE OrElse Type = XMLTYPE
+            Return Type = NVARCHARTYPE OrElse Type = NTEXTTYPE
         End Get
     End Property
 
     Public ReadOnly Property IsString As Boolean
         Get
-            Return IsUnicode OrElse Type = BIGVARCHRTYPE OrElse Type = BIGCHARTYPE OrElse Type = TEXTTYPE
+            Return IsUnicode OrElse Type = BIGVARCHRTYPE OrElse Type = BIGCHARTYPE
         End Get
     End Property
 
@@ -97,59 +76,28 @@ Public Class TdsTypeInfo
                     Case 8 : Return "bigint"
                     Case Else : Return "int"
                 End Select
-            Case INT1 : Return "tinyint"
-            Case INT2 : Return "smallint"
-            Case INT4 : Return "int"
-            Case INT8 : Return "bigint"
-            Case BITNTYPE, BIT : Return "bit"
+            Case BITNTYPE : Return "bit"
             Case FLTNTYPE : Return If(Length = 4, "real", "float")
-            Case FLT4 : Return "real"
-            Case FLT8 : Return "float"
-            Case MONEYNTYPE, MONEY, MONEY4 : Return "money"
-            Case DATETIMNTYPE, DATETIM8, DATETIM4, DATENTYPE, DATETIME2NTYPE, DATETIMEOFFSETNTYPE : Return "datetime"
-            Case TIMENTYPE : Return "varchar"
+            Case MONEYNTYPE : Return "money"
+            Case DATETIMNTYPE : Return "datetime"
             Case GUIDTYPE : Return "uniqueidentifier"
             Case DECIMALNTYPE : Return "decimal"
             Case NUMERICNTYPE : Return "numeric"
             Case BIGVARCHRTYPE : Return "varchar"
             Case BIGCHARTYPE : Return "char"
-            Case NVARCHARTYPE, XMLTYPE : Return "nvarchar"
-            Case NCHARTYPE : Return "nchar"
-            Case TEXTTYPE : Return "text"
+            Case NVARCHARTYPE : Return "nvarchar"
             Case NTEXTTYPE : Return "ntext"
-            Case BIGVARBINTYPE, BIGBINARYTYPE, IMAGETYPE : Return "varbinary"
+            Case BIGVARBINTYPE : Return "varbinary"
             Case Else : Return "nvarchar"
         End Select
     End Function
 
     ''' <summary>Characters for strings (-1 for max), bytes for binaries.</summary>
     Public Function SqlMaxLength() As Integer
-        If IsPlp OrElse Type = TEXTTYPE OrElse Type = NTEXTTYPE OrElse Type = IMAGETYPE Then Return -1
-        If Type = NVARCHARTYPE OrElse Type = NCHARTYPE Then Return Length \ 2
-        If IsString OrElse Type = BIGVARBINTYPE OrElse Type = BIGBINARYTYPE Then Return Length
+        If IsPlp OrElse Type = NTEXTTYPE Then Return -1
+        If Type = NVARCHARTYPE Then Return Length \ 2
+        If IsString OrElse Type = BIGVARBINTYPE Then Return Length
         Return 0
-    End Function
-
-    ''' <summary>The same type in a form that may be sent back (RETURNVALUE): nullable, no text/ntext/image.</summary>
-    Public Function ForOutput() As TdsTypeInfo
-        Select Case Type
-            Case INT1 : Return Fixed(INTNTYPE, 1)
-            Case INT2 : Return Fixed(INTNTYPE, 2)
-            Case INT4 : Return Fixed(INTNTYPE, 4)
-            Case INT8 : Return Fixed(INTNTYPE, 8)
-            Case BIT : Return Fixed(BITNTYPE, 1)
-            Case FLT4 : Return Fixed(FLTNTYPE, 4)
-            Case FLT8 : Return Fixed(FLTNTYPE, 8)
-            Case MONEY, MONEY4 : Return Fixed(MONEYNTYPE, 8)
-            Case DATETIM8, DATETIM4, DATENTYPE, DATETIME2NTYPE, DATETIMEOFFSETNTYPE : Return Fixed(DATETIMNTYPE, 8)
-            Case MONEYNTYPE : Return Fixed(MONEYNTYPE, 8)
-            Case DATETIMNTYPE : Return Fixed(DATETIMNTYPE, 8)
-            Case TEXTTYPE, TIMENTYPE : Return New TdsTypeInfo With {.Type = BIGVARCHRTYPE, .IsPlp = True, .Collation = If(Collation, DefaultCollation)}
-            Case NTEXTTYPE, XMLTYPE : Return New TdsTypeInfo With {.Type = NVARCHARTYPE, .IsPlp = True, .Collation = If(Collation, DefaultCollation)}
-            Case IMAGETYPE : Return New TdsTypeInfo With {.Type = BIGVARBINTYPE, .IsPlp = True}
-            Case NULLTYPE : Return New TdsTypeInfo With {.Type = NVARCHARTYPE, .Length = 8000, .Collation = DefaultCollation}
-            Case Else : Return Me
-        End Select
     End Function
 
     ' ---------------------------------------------------------------- reading (RPC parameters)
@@ -157,40 +105,25 @@ Public Class TdsTypeInfo
     Public Shared Function Read(r As TdsReader) As TdsTypeInfo
         Dim ti As New TdsTypeInfo With {.Type = r.ReadByte()}
         Select Case ti.Type
-            Case NULLTYPE : ti.Length = 0
-            Case INT1, BIT : ti.Length = 1
-            Case INT2 : ti.Length = 2
-            Case INT4, DATETIM4, FLT4, MONEY4 : ti.Length = 4
-            Case INT8, MONEY, DATETIM8, FLT8 : ti.Length = 8
             Case GUIDTYPE, INTNTYPE, BITNTYPE, FLTNTYPE, MONEYNTYPE, DATETIMNTYPE
                 ti.Length = r.ReadByte()
-            Case DECIMALNTYPE, NUMERICNTYPE, &H37, &H3F
+                If ti.Length = 4 AndAlso (ti.Type = MONEYNTYPE OrElse ti.Type = DATETIMNTYPE) Then
+                    Throw New NotSupportedException(If(ti.Type = MONEYNTYPE, "smallmoney", "smalldatetime") & " parameters are not supported by this stand-in")
+                End If
+            Case DECIMALNTYPE, NUMERICNTYPE
                 ti.Length = r.ReadByte()
                 ti.Precision = r.ReadByte()
                 ti.Scale = r.ReadByte()
-            Case DATENTYPE
-                ti.Length = 3
-            Case TIMENTYPE, DATETIME2NTYPE, DATETIMEOFFSETNTYPE
-                ti.Scale = r.ReadByte()
-            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE, NCHARTYPE
+            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE
                 ti.Length = r.ReadUInt16()
                 ti.IsPlp = ti.Length = &HFFFF
                 ti.Collation = r.ReadBytes(5)
-            Case BIGVARBINTYPE, BIGBINARYTYPE
+            Case BIGVARBINTYPE
                 ti.Length = r.ReadUInt16()
                 ti.IsPlp = ti.Length = &HFFFF
-            Case TEXTTYPE, NTEXTTYPE
+            Case NTEXTTYPE
                 ti.Length = r.ReadInt32()
                 ti.Collation = r.ReadBytes(5)
-            Case IMAGETYPE
-                ti.Length = r.ReadInt32()
-            Case XMLTYPE
-                If r.ReadByte() <> 0 Then
-                    r.ReadBVarChar()
-                    r.ReadBVarChar()
-                    r.ReadUsVarChar()
-                End If
-                ti.IsPlp = True
             Case Else
                 Throw New NotSupportedException("TDS data type 0x" & ti.Type.ToString("X2") & " is not supported by this stand-in")
         End Select
@@ -214,14 +147,10 @@ Public Class TdsTypeInfo
     Public Function ReadValue(r As TdsReader) As Object
         Dim len As Integer
         Select Case Type
-            Case NULLTYPE : Return DBNull.Value
-            Case INT1, BIT, INT2, INT4, INT8, DATETIM4, FLT4, MONEY, DATETIM8, FLT8, MONEY4
-                len = Length
-            Case GUIDTYPE, INTNTYPE, BITNTYPE, FLTNTYPE, MONEYNTYPE, DATETIMNTYPE, DECIMALNTYPE, NUMERICNTYPE, &H37, &H3F,
-                 DATENTYPE, TIMENTYPE, DATETIME2NTYPE, DATETIMEOFFSETNTYPE
+            Case GUIDTYPE, INTNTYPE, BITNTYPE, FLTNTYPE, MONEYNTYPE, DATETIMNTYPE, DECIMALNTYPE, NUMERICNTYPE
                 len = r.ReadByte()
                 If len = 0 Then Return DBNull.Value
-            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE, NCHARTYPE, BIGVARBINTYPE, BIGBINARYTYPE, XMLTYPE
+            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE, BIGVARBINTYPE
                 Dim bytes As Byte()
                 If IsPlp Then
                     bytes = ReadPlp(r)
@@ -232,72 +161,41 @@ Public Class TdsTypeInfo
                     bytes = r.ReadBytes(len)
                 End If
                 Return BytesToValue(bytes)
-            Case TEXTTYPE, NTEXTTYPE, IMAGETYPE
+            Case NTEXTTYPE
                 len = r.ReadInt32()
                 If len = -1 Then Return DBNull.Value
                 Return BytesToValue(r.ReadBytes(len))
         End Select
         Dim b = r.ReadBytes(len)
         Select Case Type
-            Case INT1, INTNTYPE, INT2, INT4, INT8
+            Case INTNTYPE
                 Select Case len
                     Case 1 : Return b(0)
                     Case 2 : Return BitConverter.ToInt16(b, 0)
                     Case 4 : Return BitConverter.ToInt32(b, 0)
                     Case Else : Return BitConverter.ToInt64(b, 0)
                 End Select
-            Case BIT, BITNTYPE : Return b(0) <> 0
-            Case FLT4, FLT8, FLTNTYPE
+            Case BITNTYPE : Return b(0) <> 0
+            Case FLTNTYPE
                 If len = 4 Then Return BitConverter.ToSingle(b, 0)
                 Return BitConverter.ToDouble(b, 0)
-            Case MONEY, MONEY4, MONEYNTYPE
-                If len = 4 Then Return BitConverter.ToInt32(b, 0) / 10000D
+            Case MONEYNTYPE
                 Dim hi = CLng(BitConverter.ToInt32(b, 0))
                 Dim lo = CLng(BitConverter.ToUInt32(b, 4))
                 Return ((hi << 32) Or lo) / 10000D
-            Case DATETIM8, DATETIM4, DATETIMNTYPE
-                If len = 4 Then
-                    Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
-                End If
+            Case DATETIMNTYPE
                 Return DecodeDateTime(BitConverter.ToInt32(b, 0), BitConverter.ToUInt32(b, 4))
             Case GUIDTYPE : Return New Guid(b)
-            Case DECIMALNTYPE, NUMERICNTYPE, &H37, &H3F
+            Case DECIMALNTYPE, NUMERICNTYPE
                 Return DecodeDecimal(b, Scale)
-            Case DATENTYPE
-                Return New DateTime(1, 1, 1).AddDays(ReadUInt(b, 0, 3))
-            Case TIMENTYPE
-                Return TimeFromBytes(b, 0, len).ToString()
-            Case DATETIME2NTYPE, DATETIMEOFFSETNTYPE
-                Dim tlen = len - 3 - If(Type = DATETIMEOFFSETNTYPE, 2, 0)
-                Dim t = TimeFromBytes(b, 0, tlen)
-                Dim d = New DateTime(1, 1, 1).AddDays(ReadUInt(b, tlen, 3)).Add(t)
-                If Type = DATETIMEOFFSETNTYPE Then d = d.AddMinutes(BitConverter.ToInt16(b, tlen + 3))
-                Return d
         End Select
         Return DBNull.Value
     End Function
 
     Private Function BytesToValue(bytes As Byte()) As Object
-        If Type = XMLTYPE Then Return Encoding.Unicode.GetString(bytes).TrimStart(ChrW(&HFEFF))
         If IsUnicode Then Return Encoding.Unicode.GetString(bytes)
         If IsString Then Return AnsiEncoding().GetString(bytes)
         Return bytes
-    End Function
-
-    Private Shared Function ReadUInt(b As Byte(), start As Integer, count As Integer) As Long
-        Dim v As Long = 0
-        For i = count - 1 To 0 Step -1
-            v = (v << 8) Or b(start + i)
-        Next
-        Return v
-    End Function
-
-    Private Function TimeFromBytes(b As Byte(), start As Integer, count As Integer) As TimeSpan
-        Dim units = ReadUInt(b, start, count)
-        For i = Scale To 6
-            units *= 10
-        Next
-        Return TimeSpan.FromTicks(units)
     End Function
 
     Public Shared Function DecodeDateTime(days As Integer, ticks300 As UInteger) As DateTime
@@ -334,10 +232,10 @@ Public Class TdsTypeInfo
                 w.WriteByte(17)
                 w.WriteByte(Precision)
                 w.WriteByte(Scale)
-            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE, NCHARTYPE
+            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE
                 w.WriteUInt16(If(IsPlp, &HFFFF, Length))
                 w.WriteBytes(If(Collation, DefaultCollation))
-            Case BIGVARBINTYPE, BIGBINARYTYPE
+            Case BIGVARBINTYPE
                 w.WriteUInt16(If(IsPlp, &HFFFF, Length))
             Case Else
                 Throw New NotSupportedException("cannot send TDS type 0x" & Type.ToString("X2"))
@@ -348,7 +246,7 @@ Public Class TdsTypeInfo
     Public Sub WriteValue(w As TdsWriter, value As Object)
         Dim isNull = value Is Nothing OrElse TypeOf value Is DBNull
         Select Case Type
-            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE, NCHARTYPE, BIGVARBINTYPE, BIGBINARYTYPE
+            Case BIGVARCHRTYPE, BIGCHARTYPE, NVARCHARTYPE, BIGVARBINTYPE
                 If isNull Then
                     If IsPlp Then w.WriteUInt64(&HFFFFFFFFFFFFFFFFUL) Else w.WriteUInt16(&HFFFF)
                     Return
@@ -426,7 +324,7 @@ Public Class TdsTypeInfo
     End Sub
 
     Private Function ValueBytes(value As Object) As Byte()
-        If Type = BIGVARBINTYPE OrElse Type = BIGBINARYTYPE Then
+        If Type = BIGVARBINTYPE Then
             If TypeOf value Is Byte() Then Return DirectCast(value, Byte())
             If TypeOf value Is Guid Then Return DirectCast(value, Guid).ToByteArray()
             If TypeOf value Is String Then Return Encoding.Unicode.GetBytes(DirectCast(value, String))
@@ -501,7 +399,6 @@ Public Class TdsTypeInfo
 
     Public Shared Function ToDateTime(v As Object) As DateTime
         If TypeOf v Is DateTime Then Return DirectCast(v, DateTime)
-        If TypeOf v Is DateTimeOffset Then Return DirectCast(v, DateTimeOffset).DateTime
         If TypeOf v Is String Then
             Dim s = DirectCast(v, String).Trim()
             Dim d As DateTime
@@ -536,7 +433,6 @@ Public Class TdsTypeInfo
         Dim t = If(col.SqlType, "").Trim().ToLowerInvariant()
         Dim p = t.IndexOf("("c)
         If p >= 0 Then t = t.Substring(0, p).Trim()
-        If t = "" OrElse t = "sql_variant" Then t = InferType(rows, index)
         Select Case t
             Case "int" : Return Fixed(INTNTYPE, 4)
             Case "bigint" : Return Fixed(INTNTYPE, 8)
@@ -545,8 +441,8 @@ Public Class TdsTypeInfo
             Case "bit" : Return Fixed(BITNTYPE, 1)
             Case "float" : Return Fixed(FLTNTYPE, 8)
             Case "real" : Return Fixed(FLTNTYPE, 4)
-            Case "money", "smallmoney" : Return Fixed(MONEYNTYPE, 8)
-            Case "datetime", "smalldatetime", "date", "datetime2", "datetimeoffset" : Return Fixed(DATETIMNTYPE, 8)
+            Case "money" : Return Fixed(MONEYNTYPE, 8)
+            Case "datetime" : Return Fixed(DATETIMNTYPE, 8)
             Case "uniqueidentifier" : Return Fixed(GUIDTYPE, 16)
             Case "decimal", "numeric"
                 Dim ti As New TdsTypeInfo With {.Type = If(t = "numeric", NUMERICNTYPE, DECIMALNTYPE), .Length = 17,
@@ -577,25 +473,27 @@ Public Class TdsTypeInfo
                 Next
                 If ti.Scale > ti.Precision Then ti.Precision = Math.Min(38, ti.Scale + 1)
                 Return ti
-            Case "varbinary", "binary", "image", "timestamp", "rowversion"
+            Case "varbinary"
                 Dim ti As New TdsTypeInfo With {.Type = BIGVARBINTYPE}
                 Dim need = MaxBytes(rows, index, ti)
-                If col.MaxLength < 0 OrElse t = "image" OrElse need > 8000 Then
+                If col.MaxLength < 0 OrElse need > 8000 Then
                     ti.IsPlp = True
                 Else
                     ti.Length = Math.Max(1, Math.Max(Math.Min(col.MaxLength, 8000), need))
                 End If
                 Return ti
-            Case Else
+            Case "varchar", "nvarchar", "char", "nchar", "text", "ntext"
                 ' every string type goes as nvarchar (nvarchar(max) where longer than 4000)
                 Dim ti As New TdsTypeInfo With {.Type = NVARCHARTYPE, .Collation = DefaultCollation}
                 Dim need = MaxBytes(rows, index, ti)
-                If col.MaxLength < 0 OrElse col.MaxLength > 4000 OrElse t = "text" OrElse t = "ntext" OrElse t = "xml" OrElse need > 8000 Then
+                If col.MaxLength < 0 OrElse col.MaxLength > 4000 OrElse t = "text" OrElse t = "ntext" OrElse need > 8000 Then
                     ti.IsPlp = True
                 Else
                     ti.Length = Math.Max(2, Math.Max(col.MaxLength * 2, need))
                 End If
                 Return ti
+            Case Else
+                Throw New NotSupportedException("result column type " & t & " is not supported by this stand-in")
         End Select
     End Function
 
@@ -607,25 +505,5 @@ Public Class TdsTypeInfo
             max = Math.Max(max, ti.ValueBytes(v).Length)
         Next
         Return max
-    End Function
-
-    Private Shared Function InferType(rows As List(Of Object()), index As Integer) As String
-        For Each row In rows
-            Dim v = row(index)
-            If v Is Nothing OrElse TypeOf v Is DBNull Then Continue For
-            If TypeOf v Is Integer Then Return "int"
-            If TypeOf v Is Long Then Return "bigint"
-            If TypeOf v Is Short Then Return "smallint"
-            If TypeOf v Is Byte Then Return "tinyint"
-            If TypeOf v Is Boolean Then Return "bit"
-            If TypeOf v Is Decimal Then Return "decimal"
-            If TypeOf v Is Double Then Return "float"
-            If TypeOf v Is Single Then Return "real"
-            If TypeOf v Is DateTime Then Return "datetime"
-            If TypeOf v Is Guid Then Return "uniqueidentifier"
-            If TypeOf v Is Byte() Then Return "varbinary"
-            Return "nvarchar"
-        Next
-        Return "nvarchar"
     End Function
 End Class

@@ -11,23 +11,12 @@ Imports System.Web
 Imports System.Web.Hosting
 
 Module Program
-    Private root As String
     Private host As Host
-    Private ReadOnly hostLock As New Object
-
-    ''' <summary>The web application's host; a new one when the old one's domain was unloaded (as
-    ''' ASP.NET does when bin/ or Web.config changes).</summary>
-    Private Function Renew(ByVal stale As Host) As Host
-        SyncLock hostLock
-            If host Is stale Then host = CType(ApplicationHost.CreateApplicationHost(GetType(Host), "/", root), Host)
-            Return host
-        End SyncLock
-    End Function
 
     Function Main(ByVal args() As String) As Integer
         Dim port As Integer = 9000
         Dim address As String = "0.0.0.0"
-        root = Directory.GetCurrentDirectory()
+        Dim root As String = Directory.GetCurrentDirectory()
         Dim nonstop As Boolean = False
         Dim i As Integer = 0
         While i < args.Length
@@ -44,7 +33,7 @@ Module Program
         End While
         root = Path.GetFullPath(root)
 
-        Renew(Nothing)
+        host = CType(ApplicationHost.CreateApplicationHost(GetType(Host), "/", root), Host)
 
         Dim listener As New HttpListener
         Dim bindHost As String = If(address = "0.0.0.0", "*", address)
@@ -95,17 +84,10 @@ Module Program
             Next
             Dim query As String = request.Url.Query
             If query.StartsWith("?") Then query = query.Substring(1)
-            Dim process = Function(current As Host) current.Process(request.HttpMethod, request.Url.AbsolutePath, query,
+            Dim answer As Answer = host.Process(request.HttpMethod, request.Url.AbsolutePath, query,
                                                 "HTTP/" & request.ProtocolVersion.ToString(), headers.ToArray(), body,
                                                 request.RemoteEndPoint.Address.ToString(), request.RemoteEndPoint.Port,
                                                 request.LocalEndPoint.Address.ToString(), request.LocalEndPoint.Port)
-            Dim served As Host = host
-            Dim answer As Answer
-            Try
-                answer = process(served)
-            Catch ex As AppDomainUnloadedException
-                answer = process(Renew(served))
-            End Try
             Dim response As HttpListenerResponse = context.Response
             response.StatusCode = answer.Status
             If Not String.IsNullOrEmpty(answer.Description) Then response.StatusDescription = answer.Description
@@ -271,26 +253,12 @@ Public Class WorkerRequest
     Public Overrides Sub SendResponseFromMemory(ByVal data As Byte(), ByVal length As Integer)
         output.Write(data, 0, length)
     End Sub
+    ' Files are sent only for static content; the web services answer from memory.
     Public Overrides Sub SendResponseFromFile(ByVal filename As String, ByVal offset As Long, ByVal length As Long)
-        Using file As New FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.Read)
-            CopyRange(file, offset, length)
-        End Using
+        Throw New NotSupportedException("serving files is not supported by this stand-in")
     End Sub
     Public Overrides Sub SendResponseFromFile(ByVal handle As IntPtr, ByVal offset As Long, ByVal length As Long)
-        Using file As New FileStream(New Microsoft.Win32.SafeHandles.SafeFileHandle(handle, False), FileAccess.Read)
-            CopyRange(file, offset, length)
-        End Using
-    End Sub
-    Private Sub CopyRange(ByVal file As Stream, ByVal offset As Long, ByVal length As Long)
-        file.Seek(offset, SeekOrigin.Begin)
-        Dim buffer(8191) As Byte
-        Dim left As Long = If(length < 0, file.Length - offset, length)
-        While left > 0
-            Dim read As Integer = file.Read(buffer, 0, CInt(Math.Min(buffer.Length, left)))
-            If read <= 0 Then Exit While
-            output.Write(buffer, 0, read)
-            left -= read
-        End While
+        Throw New NotSupportedException("serving files is not supported by this stand-in")
     End Sub
     Public Overrides Sub FlushResponse(ByVal finalFlush As Boolean)
     End Sub
