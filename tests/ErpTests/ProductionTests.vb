@@ -513,6 +513,11 @@ Public Class ProductionBmrReviewTests
     End Sub
 
     <Fact>
+    Public Sub ReadsDatesDayFirst()
+        Assert.Equal(#12/31/2023#, New dsBMRReview().ConvertToDate("31/12/2023"))
+    End Sub
+
+    <Fact>
     Public Sub ExplodesBomAndAllocatesOldestLotsFirst()
         Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), store = NewStore(location, PlantStore)
         Db.Execute("UPDATE ProductionOrder SET CapicityRate = 2 WHERE ProductionOrderID = @p0", order)
@@ -1420,6 +1425,17 @@ Public Class ProductionBmrIssueTests
     Private ReadOnly plant As Guid = NewPlant(location), product As Guid = NewProduct("Semi " & Tag(), "SP")
     Private stage As Guid
     Private ReadOnly bom As Guid = NewBom(plant, product, stage)
+
+    <Fact>
+    Public Sub GivesTheLotsPharmaGroup()
+        Dim lot = NewLot(location, NewProduct("Raw " & Tag()), NewStore(location), "AR" & Tag(), 5D), group = NewId()
+        Db.Execute("UPDATE ProductAr SET StandardID = @p0 WHERE ProductArID = @p1", group, lot)
+        Using connection As New SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP"))
+            connection.Open()
+            Assert.Equal(group.ToString(), issue.GetPharmaID(lot.ToString(), connection), True)
+            Assert.Equal("", issue.GetPharmaID(NewId().ToString(), connection))
+        End Using
+    End Sub
 
     <Fact>
     Public Sub IssuesApprovedAllocationToTheBatch()
