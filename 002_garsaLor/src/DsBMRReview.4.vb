@@ -353,7 +353,7 @@ Partial Public Class dsBMRReview
                                 Tmprow1 = DsDetails.Tables("BMRAllocationLog").NewRow
                                 Tmprow1("ProductID") = DsDetails.Tables("BOM").Rows(i).Item("ProductID")
                                 Tmprow1("ItemID") = DsDetails.Tables("BOM").Rows(i).Item("ItemID")
-                                Tmprow1("ProductArID") = DsDetails.Tables("ProductAr").Rows(iArRow).Item("ProductArID")
+                                Tmprow1("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ProductArID")
                                 Tmprow1("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("MM/dd/yyyy") & " and the expiry date of the item is " & DtTmpExpiryDate.ToString("dd/MM/yyyy") & ""
                                 DsDetails.Tables("BMRAllocationLog").Rows.Add(Tmprow1)
 

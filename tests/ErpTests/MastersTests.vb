@@ -318,6 +318,17 @@ Public Class MastersDataBaseAccessSystemTests
             Assert.Equal("ERP_SND", connection.Database)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub JvPostingConnectionOpensOnItsCatalog()
+        Using connection = New DataBaseAccessSystem().dbConnection_JV_POSTING()
+            Assert.Equal(ConnectionState.Open, connection.State)
+            Using command As New SqlClient.SqlCommand("SELECT COUNT(*) FROM faChartOfAccounts", connection)
+                Assert.True(CInt(command.ExecuteScalar()) >= 0)
+            End Using
+            Assert.Equal("ERP", connection.Database)
+        End Using
+    End Sub
 End Class
 
 <Collection("Database")>

@@ -553,6 +553,24 @@ Public Class ProductionBmrReviewTests
     End Sub
 
     <Fact>
+    Public Sub LogsReservedAlternateLotExpiringBeforeTheBatch()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), alternate = NewProduct("Alt " & Tag()), reserve = NewId()
+        Db.Execute("UPDATE ProductionOrder SET ExpiryDate = '2025-06-30' WHERE ProductionOrderID = @p0", order)
+        Dim first = NewProduct("Raw " & Tag()), store = NewStore(location, PlantStore)
+        AddInput(stage, first, 2D)
+        NewLot(location, first, store, "AR" & Tag(), 50D)
+        Dim line = AddInput(stage, item, 5D, 2)
+        Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, 1)", line, alternate)
+        Dim lot = NewLot(location, alternate, NewStore(location), "AR" & Tag(), 50D)
+        Db.Execute("UPDATE ProductAr SET ExpiryDate = '2025-01-31', Hold = 0 WHERE ProductArID = @p0", lot)
+        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", reserve, lot)
+        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Dim logged = result.Tables("BMRAllocationLog").Select("LogData = 'Below Expiry : Expiry date of the product is 06/30/2025 and the expiry date of the item is 31/01/2025'")
+        Assert.Equal(lot.ToString(), logged.Single()("ProductArID").ToString(), True)
+    End Sub
+
+    <Fact>
     Public Sub SumsOpenGoodsReceiptsOfAnItemByStatus()
         Dim item = NewProduct("Raw " & Tag()), receipt = NewId(), stock = NewId()
         Db.Execute("INSERT INTO Document (DocumentID, LocationID, DocumentType, Status) VALUES (@p0, @p1, 'GRN', 'Open')", receipt, location)
@@ -907,6 +925,18 @@ Public Class ProductionDeclarationTests
         Db.Execute("INSERT INTO CodeType (CodeTypeID, Name) VALUES (@p0, 'ProcessLossReason')", lossType)
         Dim loss = NewCode("Spill", lossType)
         Assert.Single(declaration.FillCombo().Tables("ProcessLossReason").Select("CodeID = '" & loss.ToString().ToUpper() & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheNextStageOfAStageMakingAWipItem()
+        Dim nextStage = NewId()
+        Db.Execute("INSERT INTO BOMStage (BOMStageID, BomID, StageID, StageOrder, StageYeild) VALUES (@p0, @p1, @p2, 2, 100)", nextStage, bom, NewCode("Drying"))
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity, IsMain, IngredientState) VALUES (NEWID(), @p0, @p1, 'OUTPUT', 90, 1, 'WIP Item')", stage, NewProduct("Wet " & Tag(), "SF"))
+        Using connection = New DataBaseAccessSystem().dbConnection()
+            Dim transaction = connection.BeginTransaction()
+            Assert.Equal(nextStage.ToString(), declaration.GetBOMStageID(connection, transaction, stage.ToString(), 2), True)
+            transaction.Commit()
+        End Using
     End Sub
 
     <Fact>
@@ -1394,6 +1424,70 @@ Public Class ProductionBprIssueTests
         Assert.Empty(issue.GetAllocData("'" & order.ToString() & "'").Tables("Allocation").Rows)
         Db.Execute("UPDATE ProductionOrderAllocation SET IssuedQty = 5 WHERE ProductionOrderID = @p0", order)
         Assert.Equal(5D, CDec(issue.GetAllocData("'" & order.ToString() & "'").Tables("Allocation").Rows.Cast(Of DataRow).Single()("IssuedQty")))
+    End Sub
+
+    ''' <summary>An approved packing of 45 (9 cartons) whose cartons lie in two lots: 4.1234 expiring first, then 50.</summary>
+    Private Function CartonNeeds(ByRef first As Guid, ByRef second As Guid) As Guid
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn"), carton = NewProduct("Carton " & Tag(), "PM"), store = NewStore(location), document = NewId()
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        first = NewLot(location, carton, store, "AR" & Tag(), 4.1234D)
+        second = NewLot(location, carton, store, "AR" & Tag(), 50D)
+        Db.Execute("UPDATE ProductAr SET ExpiryDate = '2025-01-31' WHERE ProductArID = @p0", first)
+        Db.Execute("UPDATE ProductAr SET ExpiryDate = '2026-01-31' WHERE ProductArID = @p0", second)
+        Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate, DocumentNumber, UserDocumentNumber) VALUES (@p0, @p1, @p2, 'BPR', '2024-01-15', 4, '4')", document, company, location)
+        Db.Execute("INSERT INTO ProductionOrderProduct (ProductionOrderProductID, ProductionOrderID, ProductID, BomId, PlanQuantity, Status, DocumentID) VALUES (NEWID(), @p0, @p1, @p2, 45, 'Approved', @p3)", order, pack, packBom, document)
+        Return order
+    End Function
+
+    ''' <summary>Allocates again on one connection with the company round-off (2 places) set, then puts the setting back.</summary>
+    Private Shared Sub AllocateWithRoundOff(allocate As Action(Of SqlClient.SqlConnection))
+        Dim old = Db.Query("SELECT ParamValue FROM comParameter WHERE ParamName = 'RoundOffValue'")
+        Db.Execute("DELETE FROM comParameter WHERE ParamName = 'RoundOffValue'")
+        Db.Execute("INSERT INTO comParameter (ParamName, ParamValue) VALUES ('RoundOffValue', '2')")
+        Try
+            Using connection = New DataBaseAccessSystem().dbConnection()
+                allocate(connection)
+            End Using
+        Finally
+            Db.Execute("DELETE FROM comParameter WHERE ParamName = 'RoundOffValue'")
+            If old.Rows.Count > 0 Then Db.Execute("INSERT INTO comParameter (ParamName, ParamValue) VALUES ('RoundOffValue', @p0)", old.Rows(0)(0))
+        End Try
+    End Sub
+
+    Private Shared Function Allocated(data As DataSet) As String()
+        Return data.Tables("BMRAllocation").Select("ItemRoundOffValue = '2'").Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0.####") & "/" & CDec(r("TotAllocatedQty")).ToString("0.####")).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub RoundsLotTotalsToTheCompanyDefaultWhenTheItemHasNone()
+        Dim first, second As Guid, order = CartonNeeds(first, second)
+        Dim screen = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'")
+        screen.Tables("BOMPM").Rows(0)("ItemRoundOffValue") = DBNull.Value
+        AllocateWithRoundOff(Sub(connection)
+                                 issue.GetRoundOffvalue(connection)
+                                 issue.CopyProductArToTemp(location.ToString(), connection)
+                             End Sub)
+        Assert.Equal({first.ToString() & "=4.1234/4.12", second.ToString() & "=4.8766/4.88"}, Allocated(screen))
+    End Sub
+
+    <Fact>
+    Public Sub BmrIssueAllocatesNeedsAcrossLotsInExpiryOrder()
+        BprApprove()
+        Dim first, second As Guid, order = CartonNeeds(first, second)
+        Dim needs = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'").Tables("BOMPM").Copy()
+        needs.Rows(0)("ItemRoundOffValue") = DBNull.Value
+        Dim bmr As New dsBMRIssue
+        Dim line = Db.Query("SELECT ProductionOrderProductID FROM ProductionOrderProduct WHERE ProductionOrderID = @p0", order).Rows(0)(0).ToString()
+        Dim screen = bmr.ExplodeBomPM(location.ToString(), company.ToString(), "'" & line & "'")
+        screen.Tables.Remove("BMRAllocation")
+        screen.Tables.Add(needs)
+        AllocateWithRoundOff(Sub(connection)
+                                 bmr.GetRoundOffvalue(connection)
+                                 bmr.CopyProductArToTemp(location.ToString(), connection)
+                             End Sub)
+        Assert.Equal({first.ToString() & "=4.1234/4.12", second.ToString() & "=4.8766/4.88"}, Allocated(screen))
     End Sub
 End Class
 
