@@ -23,21 +23,11 @@ Public Class DatabaseFixture
         Port = FreePort()
         dataFolder = Path.Combine(Path.GetTempPath(), "erp-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dataFolder)
-        Dim args = String.Format("""{0}"" --port {1} --data ""{2}""",
-            Path.Combine(Root, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll"), Port, dataFolder)
+        Dim args = String.Format("--port {0} --data ""{1}""", Port, dataFolder)
         For Each script As String In Directory.GetFiles(Path.Combine(Root, "002_garsaLor", "db"), "*.sql")
             args &= String.Format(" {0}=""{1}""", Path.GetFileNameWithoutExtension(script), script)
         Next
-        Dim info As New ProcessStartInfo("dotnet", args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Dim listening As New Threading.ManualResetEventSlim
-        server = New Process With {.StartInfo = info}
-        AddHandler server.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing AndAlso e.Data.StartsWith("listening") Then listening.Set()
-        server.Start()
-        server.BeginOutputReadLine()
-        If Not listening.Wait(TimeSpan.FromMinutes(2)) Then
-            If Not server.HasExited Then server.Kill()
-            Throw New InvalidOperationException("The SQL Server stand-in did not start listening.")
-        End If
+        server = StartStandIn("SqlServer", args, TimeSpan.FromMinutes(2))
 
         Dim configFile = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
         Dim config = XDocument.Load(configFile)
@@ -55,6 +45,22 @@ Public Class DatabaseFixture
         If loaded IsNot Nothing Then loaded.SetValue(system, Nothing)
         ConfigurationManager.RefreshSection("appSettings")
     End Sub
+
+    ''' <summary>Starts stubs/NAME (a net10.0 program run with dotnet) and waits for its "listening" line.</summary>
+    Public Shared Function StartStandIn(name As String, args As String, wait As TimeSpan) As Process
+        Dim dll = Path.Combine(Root, "stubs", name, "bin", "Debug", "net10.0", name & ".dll")
+        Dim info As New ProcessStartInfo("dotnet", String.Format("""{0}"" {1}", dll, args)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim listening As New Threading.ManualResetEventSlim
+        Dim started As New Process With {.StartInfo = info}
+        AddHandler started.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing AndAlso e.Data.StartsWith("listening") Then listening.Set()
+        started.Start()
+        started.BeginOutputReadLine()
+        If Not listening.Wait(wait) Then
+            If Not started.HasExited Then started.Kill()
+            Throw New InvalidOperationException("The " & name & " stand-in did not start listening.")
+        End If
+        Return started
+    End Function
 
     Public Shared Function ConnectionString(catalog As String) As String
         Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=sa;Password=sa", Port, catalog)

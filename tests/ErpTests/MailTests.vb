@@ -15,17 +15,7 @@ Public Class SmtpFixture
 
     Public Sub New()
         Dim port = DatabaseFixture.FreePort()
-        Dim info As New ProcessStartInfo("dotnet", String.Format("""{0}"" --port {1} --folder ""{2}""",
-            Path.Combine(DatabaseFixture.Root, "stubs", "Smtp", "bin", "Debug", "net10.0", "Smtp.dll"), port, folder)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Dim listening As New Threading.ManualResetEventSlim
-        server = New Process With {.StartInfo = info}
-        AddHandler server.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing AndAlso e.Data.StartsWith("listening") Then listening.Set()
-        server.Start()
-        server.BeginOutputReadLine()
-        If Not listening.Wait(TimeSpan.FromMinutes(1)) Then
-            If Not server.HasExited Then server.Kill()
-            Throw New InvalidOperationException("The SMTP stand-in did not start listening.")
-        End If
+        server = DatabaseFixture.StartStandIn("Smtp", String.Format("--port {0} --folder ""{1}""", port, folder), TimeSpan.FromMinutes(1))
         Setting("CredentialHOST", "127.0.0.1")
         Setting("CredentialPORT", port.ToString())
         Setting("CredentialEMAILID", "erp@localhost")
