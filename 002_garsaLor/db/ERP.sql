@@ -1192,7 +1192,10 @@ CREATE TABLE ProductAr (
     OldArNumber nvarchar(50) NULL,
     ReSamplingQty numeric(18,4) NULL,
     Hold bit NULL DEFAULT 0,
-    BalanceQty numeric(18,4) NULL,
+    -- computed (no code writes it): the lot's free quantity, approved less allocated. Read as the stock
+    -- on offer by dsMiscIssue, dsStockAdjustment, dsSAMTransfer, dsISTM, dsDeliveryChallan, dsBMRReview.ExplodeBom,
+    -- dsBMRApprove.BMRAllocation, dsSpInvoice and the planning procedures' opening stock below
+    BalanceQty AS (ISNULL(ApprovedQty,0) - ISNULL(AllocatedQty,0)),
     SerialNumber int NULL,
     NewPotency numeric(18,4) NULL,
     CenvatRate numeric(18,4) NULL,

@@ -23,6 +23,8 @@ Public Class ColInfo
     Public Type As TType
     Public NotNull As Boolean
     Public Identity As Boolean
+    ''' <summary>A computed column (SQLite's generated column): read, never written.</summary>
+    Public Computed As Boolean
     ''' <summary>T-SQL text of the column's default, if any.</summary>
     Public DefaultSql As String
 End Class
@@ -507,13 +509,14 @@ Partial Public Class Session
         If realName Is Nothing OrElse realName.StartsWith("__") Then Return Nothing
         ti = New TableInfo With {.Name = realName, .IsTemp = isTemp}
         Using cmd = conn.CreateCommand()
-            cmd.CommandText = $"SELECT name, type, ""notnull"" FROM pragma_table_info($n, {If(isTemp, "'temp'", "'main'")}) ORDER BY cid"
+            cmd.CommandText = $"SELECT name, type, ""notnull"", hidden FROM pragma_table_xinfo($n, {If(isTemp, "'temp'", "'main'")}) ORDER BY cid"
             cmd.Parameters.AddWithValue("$n", realName)
             Using r = cmd.ExecuteReader()
                 While r.Read()
                     Dim ident As Boolean
                     Dim c As New ColInfo With {.Name = r.GetString(0), .Type = TType.FromDecl(r.GetString(1), ident), .NotNull = r.GetInt64(2) = 1}
                     c.Identity = ident
+                    c.Computed = r.GetInt64(3) >= 2
                     If ident Then ti.IdentityCol = c
                     ti.Cols.Add(c)
                 End While
@@ -917,10 +920,11 @@ Partial Public Class Session
                 Dim nm = c.MultiPartIdentifier.Identifiers.Last().Value
                 Dim ci = ti.FindCol(nm)
                 If ci Is Nothing Then Throw New SqlServerException(207, $"Invalid column name '{nm}'.")
+                If ci.Computed Then Throw ComputedColumnError(ci)
                 cols.Add(ci)
             Next
         Else
-            cols = ti.Cols.Where(Function(c) Not c.Identity).ToList()
+            cols = ti.Cols.Where(Function(c) Not c.Identity AndAlso Not c.Computed).ToList()
         End If
         Dim missing = ti.Cols.Where(Function(c) Not cols.Contains(c) AndAlso (c.Identity OrElse c.DefaultSql IsNot Nothing)).ToList()
         Dim total = 0
@@ -984,6 +988,10 @@ Partial Public Class Session
         AddCount(total)
     End Sub
 
+    Private Shared Function ComputedColumnError(c As ColInfo) As SqlServerException
+        Return New SqlServerException(271, $"The column ""{c.Name}"" cannot be modified because it is either a computed column or is the result of a UNION operator.")
+    End Function
+
     Private Function InsertRow(ti As TableInfo, cols As List(Of ColInfo), vals As List(Of String), missing As List(Of ColInfo)) As Integer
         Dim names = cols.Select(Function(c) QN(c.Name)).ToList()
         Dim vs = New List(Of String)(vals)
@@ -1043,6 +1051,7 @@ Partial Public Class Session
             Dim colName = a.Column.MultiPartIdentifier.Identifiers.Last().Value
             Dim ci = ti.FindCol(colName)
             If ci Is Nothing Then Throw New SqlServerException(207, $"Invalid column name '{colName}'.")
+            If ci.Computed Then Throw ComputedColumnError(ci)
             Dim e As Expr
             If TypeOf a.NewValue Is DefaultLiteral Then
                 e = New Expr(DefaultSqlFor(ci, ti), ci.Type)
@@ -1136,8 +1145,15 @@ Partial Public Class Session
         CreateTableFrom(name, name.StartsWith("#"), ct.Definition)
     End Sub
 
-    Private Function ColumnDecl(cd As ColumnDefinition, ByRef pkInline As Boolean, defaults As Dictionary(Of String, String)) As String
-        If cd.ComputedColumnExpression IsNot Nothing Then Throw NotSupported("computed columns")
+    ''' <summary>self: the table's other columns, for a computed column's expression.</summary>
+    Private Function ColumnDecl(cd As ColumnDefinition, ByRef pkInline As Boolean, defaults As Dictionary(Of String, String), Optional self As Scope = Nothing) As String
+        If cd.ComputedColumnExpression IsNot Nothing Then
+            If self Is Nothing Then Throw NotSupported("computed columns")
+            ' SQLite keeps it as a generated column of the expression's type; its expression names
+            ' the row's columns unqualified
+            Dim ce = TExpr(cd.ComputedColumnExpression, self)
+            Return QN(cd.ColumnIdentifier.Value) & " " & ce.Type.ToDecl() & " GENERATED ALWAYS AS (" & ce.Sql.Replace(self.Sources(0).SqlRef & ".", "") & ")"
+        End If
         Dim t = TypeFromRef(cd.DataType, 1)
         Dim ident = cd.IdentityOptions IsNot Nothing
         Dim sb As New StringBuilder(QN(cd.ColumnIdentifier.Value) & " " & t.ToDecl(ident))
@@ -1175,8 +1191,11 @@ Partial Public Class Session
         NoteTemp(name)
         Dim parts As New List(Of String)
         Dim defaults As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim self As New Scope(Nothing)
+        self.Sources.Add(New Source With {.Alias = name, .TableName = name, .SqlRef = QN(name),
+                         .Cols = def.ColumnDefinitions.Where(Function(c) c.ComputedColumnExpression Is Nothing).Select(Function(c) New SrcCol(c.ColumnIdentifier.Value, TypeFromRef(c.DataType, 1))).ToList()})
         For Each cd In def.ColumnDefinitions
-            parts.Add(ColumnDecl(cd, False, defaults))
+            parts.Add(ColumnDecl(cd, False, defaults, self))
         Next
         For Each tc In def.TableConstraints
             If TypeOf tc Is UniqueConstraintDefinition Then

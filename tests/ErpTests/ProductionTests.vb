@@ -41,8 +41,8 @@ Friend Module ProductionRows
 
     Public Function NewLot(location As Guid, product As Guid, store As Guid, arNumber As String, quantity As Decimal, Optional rate As Decimal = 2D) As Guid
         Dim id = NewId()
-        Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, StoreID, ArNumber, ArDate, ApprovedQty, LandedRate, BalanceQty, AllocatedQty, Status, BatchNo) " &
-                   "VALUES (@p0, @p1, @p2, @p3, @p4, '2024-01-02', @p5, @p6, @p5, 0, 'Approved', 'B1')", id, location, product, store, arNumber, quantity, rate)
+        Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, StoreID, ArNumber, ArDate, ApprovedQty, LandedRate, AllocatedQty, Status, BatchNo) " &
+                   "VALUES (@p0, @p1, @p2, @p3, @p4, '2024-01-02', @p5, @p6, 0, 'Approved', 'B1')", id, location, product, store, arNumber, quantity, rate)
         Return id
     End Function
 

@@ -76,8 +76,8 @@ Public MustInherit Class SalesRows
             Lob = NewLob(Company, "N", lobCode, companyCode)
             Product = NewProduct(Company, Lob)
             Db.Execute("INSERT INTO ProductBatch (ProductBatchID, ProductID, BatchID, MfgDate, ExpDate, Rate) VALUES (@p0, @p1, 'B1', '20240101', '20261231', 2)", Guid.NewGuid(), Product)
-            Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, ArNumber, ArDate, ApprovedQty, LandedRate, ExpiryDate, BatchNo, Hold, BalanceQty) " &
-                       "VALUES (@p0, @p1, @p2, 'B1', '20240101', 100, 2, '20261231', 'B1', 0, 100)", ProductAr, Location, Product)
+            Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, ArNumber, ArDate, ApprovedQty, LandedRate, ExpiryDate, BatchNo, Hold) " &
+                       "VALUES (@p0, @p1, @p2, 'B1', '20240101', 100, 2, '20261231', 'B1', 0)", ProductAr, Location, Product)
             Hierarchy = NewHierarchy(NewAttribute(lobCode, companyCode), Location)
             Employee = NewEmployee(Company.ToString(), Hierarchy, lobCode, Location)
             Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentNumber, DocumentDate, ImportStatus) VALUES (@p0, @p1, @p2, 'SMOE', 7, '20240610', 'Pending')", Order, Company, Location)
@@ -124,8 +124,8 @@ Public MustInherit Class SalesRows
             Db.Execute("INSERT INTO ExpProductPrice (LOC_ID, Acc_ID, PROD_ID, Inst_Price, From_Date, To_Date, IsActive, CurrencyID, MRP) VALUES (@p0, @p1, @p2, 5, '20240101', '20241231', 'Y', @p3, 9)",
                        Location.ToString(), Customer.ToString(), SndProduct, Currency)
             Dim store = Db.Query("SELECT ParamValue FROM comParameter WHERE ParamName = 'gStrExportStoreId'").Rows(0)(0)
-            Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, StoreID, ArNumber, ApprovedQty, LandedRate, ExpiryDate, MfgDate, Status, BatchNo, Hold, BalanceQty) " &
-                       "VALUES (@p0, @p1, @p2, @p3, 'X1', 100, 2, '20261231', '20240101', 'Approved', 'X1', 0, 100)", ProductAr, Location, Product, store)
+            Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, StoreID, ArNumber, ApprovedQty, LandedRate, ExpiryDate, MfgDate, Status, BatchNo, Hold) " &
+                       "VALUES (@p0, @p1, @p2, @p3, 'X1', 100, 2, '20261231', '20240101', 'Approved', 'X1', 0)", ProductAr, Location, Product, store)
             For Each element In {"01", "28", "30"}
                 Db.Execute("INSERT INTO SndElement (ELE_ID, LOC_ID, ELE_NAME, EFFECT, ELE_POSITION) VALUES (@p0, @p1, @p0, 'A', 1)", element, SndLocation)
             Next
@@ -1088,7 +1088,7 @@ Public Class SalesExportInvoiceTests
     <Fact>
     Public Sub InvoiceWithoutStockSavesNothing()
         Dim sale As New ExportSale
-        Db.Execute("UPDATE ProductAr SET BalanceQty = 0 WHERE ProductArID = @p0", sale.ProductAr)
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 0 WHERE ProductArID = @p0", sale.ProductAr)
         Dim failure = Assert.Throws(Of ApplicationException)(Function() sale.Invoice(4))
         Assert.Contains("Stock Not Available in ProductAr", failure.Message)
         Assert.Empty(Db.Query("SELECT * FROM ExpInvoice WHERE OrderID = @p0", sale.Order).Rows)
@@ -1171,8 +1171,8 @@ End Class
 
 ' Blocked (schema, not the stand-in): dsSpBatch.CmdSave_Click with comParameter
 ' 'AutoProductArInsertforSampleBatch' = 'True' inserts into ProductAr without a column list and gives
-' 24 values, while ProductAr has 29 columns (BalanceQty, SerialNumber, NewPotency, CenvatRate and
-' HoldQty follow the 24 the insert fills, and other jobs write them). SQL Server refuses such an insert
+' 24 values, while ProductAr takes 28 so (the computed BalanceQty left out; SerialNumber, NewPotency,
+' CenvatRate and HoldQty follow the 24 the insert fills, and other jobs write them). SQL Server refuses such an insert
 ' as the stand-in does. The test that waits for the table to be settled:
 '
 '    <Fact>

@@ -184,7 +184,7 @@ Public Class StoresStockAdjustmentTests
     <Fact>
     Public Sub ListsStoresLotsAndReasons()
         Dim company = NewId(), location = LocationOf(company), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
-        Db.Execute("UPDATE ProductAr SET BalanceQty = 5 WHERE ProductArID = @p0", lot)
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 5 WHERE ProductArID = @p0", lot)
         AddStock(lot, product, store, 5D)
         Assert.Equal(store.ToString(), adjustment.FillStore(location.ToString(), company.ToString()).Tables("Store").Rows(0)("StoreID").ToString().ToLower())
         Dim lists = adjustment.FillProNReaNAR()
@@ -255,7 +255,7 @@ Public Class StoresSamTransferTests
     <Fact>
     Public Sub ListsStoresProductsAndLots()
         Dim company = NewId(), location = LocationOf(company), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
-        Db.Execute("UPDATE ProductAr SET BalanceQty = 5 WHERE ProductArID = @p0", lot)
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 5 WHERE ProductArID = @p0", lot)
         AddStock(lot, product, store, 5D)
         Assert.Single(transfer.FillCombo(location.ToString(), company.ToString()).Tables(0).Rows)
         Assert.Single(transfer.FillProductARToCombo(store.ToString()).Tables(0).Rows)
@@ -290,7 +290,7 @@ Public Class StoresMiscIssueTests
     Private Shared Function IssuableLot(location As Guid, store As Guid, product As Guid) As Guid
         Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, IsArRequired) VALUES (@p0, @p1, 1)", Guid.NewGuid(), product)
         Dim lot = NewLot(product, store, location, 5D)
-        Db.Execute("UPDATE ProductAr SET ApprovedQty = 20, AllocatedQty = 5, BalanceQty = 15 WHERE ProductArID = @p0", lot)
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 20, AllocatedQty = 5 WHERE ProductArID = @p0", lot)
         Return lot
     End Function
 
@@ -358,7 +358,7 @@ Public Class StoresIstmTests
     <Fact>
     Public Sub ListsStoresProductsAndLots()
         Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
-        Db.Execute("UPDATE ProductAr SET ApprovedQty = 10, BalanceQty = 10 WHERE ProductArID = @p0", lot)
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 10 WHERE ProductArID = @p0", lot)
         Assert.Single(istm.FillStore(location.ToString()).Tables("Store").Rows)
         Dim lists = istm.FillProNAr(location.ToString())
         Assert.Single(lists.Tables("Product").Select("ProductID = '" & product.ToString() & "'"))
@@ -986,7 +986,7 @@ Public Class StoresDeliveryChallanTests
     Public Sub ListsTypesPartiesLotsAndStores()
         Dim company = NewId(), location = LocationOf(company), definition = NewDefinition(), store = NewStore(location, New Guid("C013FA8E-3FA9-11D6-B3AE-0050BA899FDD"))
         Dim product = NewProduct(), lot = NewLot(product, store, location), receipt = NewStore(location, ReceiptType), plant = NewId()
-        Db.Execute("UPDATE ProductAr SET BalanceQty = 5 WHERE ProductArID = @p0", lot)
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 5 WHERE ProductArID = @p0", lot)
         Db.Execute("INSERT INTO ProductPlant (PlantProductID, PlantID, SemiProductID) VALUES (@p0, @p1, @p2)", NewId(), plant, product)
         Assert.Single(challan.FillDCTrans(#3/9/2024#, company.ToString()).Tables("DCType").Select("DeliveryChallanDefinationID = '" & definition.ToString() & "'"))
         Dim parties = challan.FillSuppliers(location.ToString(), #3/9/2024#, company.ToString())
@@ -1162,6 +1162,31 @@ Public Class StoresGrnApprovalTests
         Dim moves = Db.Query("SELECT d.DocumentType, s.StoreID, s.InQuantity, s.OutQuantity FROM Stock s JOIN Document d ON d.DocumentID = s.DocumentID " &
                              "WHERE s.ProductID = @p0 AND d.DocumentType IN ('SPL', 'REJ') ORDER BY d.DocumentType, s.InQuantity", product)
         Assert.Equal({"REJ:store:0:10", "REJ:reject:10:0", "SPL:store:0:6"}, moves.AsEnumerable().Select(Function(r) String.Format("{0}:{1}:{2:0}:{3:0}", r("DocumentType"), If(CType(r("StoreID"), Guid) = reject, "reject", "store"), r("InQuantity"), r("OutQuantity"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ApprovedLotIsOfferedAndAllocatedOnlyWhileFree()
+        Dim company = NewId(), location = LocationOf(company), store = NewStore(location, PlantStore), product = NewProduct()
+        Dim item = SampledItem(company, location, store, product)
+        Dim grid = Table("Grid", "IsSelect", "ApprovedQty", "ReceivedQty", "SecReceivedQty", "SamplingQty", "NewPotency", "OldPotency", "CenvatRate", "DocumentID", "GRNTypeID",
+                         "ItemID", "PoID", "ARID", "stockID", "ReasonID", "PharmaGroupID", "StoreID", "BatchNo", "RejectStoreID", "RejectionQty", "GRNDefinationID", "GRNNo", "ItemName")
+        grid.Rows.Add("Y", "100", "100", "0", "6", "0", "0", "0", item("DocumentID"), "", product.ToString(), "", item("ARID"), item("StockID"), "", "", store.ToString(), "LOT-B", "", "0", item("GRNDefinationID"), item("GRNNo"), "Item")
+        Assert.True(approval.InsertData(DataSetOf(grid), #4/3/2024#, "qa", "L", company.ToString(), NewId().ToString(), NewId().ToString(), location.ToString(), NewId().ToString(), Nothing, "", "qa", 2024))
+        Dim lot = item("ARID").ToString(), issue As New dsMiscIssue
+        Assert.Equal(lot, issue.FillProductAR(store.ToString(), location.ToString()).Tables("ARNO").Rows.Cast(Of DataRow).Single()("ProductArID").ToString(), True)
+        Assert.Equal(100D, CDec(issue.Get_Avl_Quantity(lot, product.ToString()).Tables("AvlQty").Rows(0)("BalanceQty")))
+        Dim plant = NewPlant(location), semi = NewProduct(), stage As Guid, bom = NewBom(plant, semi, stage)
+        AddInput(stage, product, 60D)
+        Dim first = NewOrder(company, location, plant, semi, bom, "BMR"), second = NewOrder(company, location, plant, semi, bom, "BMR")
+        Db.Execute("UPDATE ProductionOrder SET ShelfLifeInMonths = 24 WHERE ProductionOrderID = @p0", first)
+        Dim review = New dsBMRReview().ExplodeBom("", location.ToString(), #4/20/2024#, "'" & first.ToString() & "'")
+        Into(review, Table("Doc", "LoginDate", "UserName")).Rows.Add(#4/20/2024#, "boss")
+        Into(review, Table("BMR", "ProductionOrderID", "BatchNo", "ContBatchNo")).Rows.Add(first.ToString(), "BN" & Tag(), "")
+        Dim errors As String = ""
+        Assert.Equal("BMR Approve Sucessfully", New dsBMRApprove().BMRAllocation(review, "", location.ToString(), #4/20/2024#, "'" & first.ToString() & "'", "", errors))
+        Dim rest = New dsBMRReview().ExplodeBom("", location.ToString(), #4/20/2024#, "'" & second.ToString() & "'").Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lot, rest("ProductArID").ToString(), True)
+        Assert.Equal(40D, CDec(rest("AllocatedQty")))
     End Sub
 End Class
 
