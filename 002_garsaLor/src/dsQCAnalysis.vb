@@ -467,7 +467,7 @@ Public Class dsQCAnalysis
             End If
             ' Values are cast to decimal(18,2), so a stored 12.345 comes back as 12.35.
             strSQL = " Select distinct PRoductar.ProductArID,QcProtocoldtls.TestID, QcFormulaDtls.InputID, Cast(ProductARQCInputValue.Value as Decimal(18,2)) as Value  from Productar inner join QcProtocolMstr"
-            strSQL = strSQL & " on QcProtocolMstr.ProductID=Productar.ProductID and QcProtocolMstr.SpecificationID=ProductAr.StandardID"
+            strSQL = strSQL & " on QcProtocolMstr.ProductID=Productar.ProductID and isnull(QcProtocolMstr.SpecificationID,'00000000-0000-0000-0000-000000000000')=isnull(ProductAr.StandardID,'00000000-0000-0000-0000-000000000000')"
             strSQL = strSQL & " inner join QcProtocoldtls on QcProtocolMstr.ProtocolID=QcProtocoldtls.ProtocolID"
             strSQL = strSQL & " inner join QcFormulaDtls on QcFormulaDtls.FormulaID=QcProtocoldtls.FormulaID "
             strSQL = strSQL & " left outer join ProductARQCInputValue on ProductARQCInputValue.ProductArID=Productar.ProductArID"

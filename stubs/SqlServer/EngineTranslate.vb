@@ -382,11 +382,11 @@ Partial Public Class Session
 
     ' ------------------------------------------------------------------ queries
 
-    Private Function TQuery(q As QueryExpression, parent As Scope, Optional positional As Boolean = False) As QueryOut
-        If TypeOf q Is QuerySpecification Then Return TSpec(DirectCast(q, QuerySpecification), parent, positional)
+    Private Function TQuery(q As QueryExpression, parent As Scope, Optional positional As Boolean = False, Optional branch As Boolean = False) As QueryOut
+        If TypeOf q Is QuerySpecification Then Return TSpec(DirectCast(q, QuerySpecification), parent, positional, branch)
         If TypeOf q Is QueryParenthesisExpression Then
             Dim qp = DirectCast(q, QueryParenthesisExpression)
-            Dim inner = TQuery(qp.QueryExpression, parent, positional)
+            Dim inner = TQuery(qp.QueryExpression, parent, positional, branch)
             If qp.OffsetClause IsNot Nothing Then Throw NotSupported("OFFSET ... FETCH")
             If qp.OrderByClause IsNot Nothing Then
                 Return WrapOrder(inner, qp.OrderByClause, parent)
@@ -395,15 +395,17 @@ Partial Public Class Session
         End If
         If TypeOf q Is BinaryQueryExpression Then
             Dim bq = DirectCast(q, BinaryQueryExpression)
-            Dim a = TQuery(bq.FirstQueryExpression, parent, positional)
-            Dim b = TQuery(bq.SecondQueryExpression, parent, positional)
+            ' a bare NULL in a branch takes the other branches' type
+            Dim a = TQuery(bq.FirstQueryExpression, parent, positional, True)
+            Dim b = TQuery(bq.SecondQueryExpression, parent, positional, True)
             If a.Cols.Count <> b.Cols.Count Then Throw New SqlServerException(205, "All queries combined using a UNION, INTERSECT or EXCEPT operator must have an equal number of expressions in their target lists.")
             If bq.BinaryQueryExpressionType <> BinaryQueryExpressionType.Union Then Throw NotSupported(bq.BinaryQueryExpressionType.ToString().ToUpperInvariant())
             Dim op = If(bq.All, " UNION ALL ", " UNION ")
             Dim r As New QueryOut
             r.Sql = Member(a) & op & Member(b)
             For i = 0 To a.Cols.Count - 1
-                r.Cols.Add(New SrcCol(a.Cols(i).Name, HigherType(a.Cols(i).Type, b.Cols(i).Type)))
+                Dim t = HigherType(a.Cols(i).Type, b.Cols(i).Type)
+                r.Cols.Add(New SrcCol(a.Cols(i).Name, If(t.IsNull AndAlso Not branch, TType.Int, t)))
             Next
             If bq.OrderByClause IsNot Nothing Then
                 Dim items As New List(Of String)
@@ -453,7 +455,7 @@ Partial Public Class Session
         Return New QueryOut With {.Sql = "SELECT * FROM (" & inner.Sql & ") AS ""__w""" & If(items.Count > 0, " ORDER BY " & String.Join(", ", items), ""), .Cols = inner.Cols, .HasOrderOrLimit = True}
     End Function
 
-    Private Function TSpec(qs As QuerySpecification, parent As Scope, positional As Boolean) As QueryOut
+    Private Function TSpec(qs As QuerySpecification, parent As Scope, positional As Boolean, branch As Boolean) As QueryOut
         Dim scope As New Scope(parent)
         Dim r As New QueryOut
         Dim sb As New StringBuilder("SELECT ")
@@ -486,7 +488,7 @@ Partial Public Class Session
                 Dim name As String = If(se.ColumnName IsNot Nothing, se.ColumnName.Value, e.ColName)
                 Dim als = If(positional OrElse String.IsNullOrEmpty(name), "__c" & r.Cols.Count, name)
                 items.Add(e.Sql & " AS " & QN(als))
-                r.Cols.Add(New SrcCol(If(name, ""), If(e.Type.IsNull, TType.Int, e.Type)))
+                r.Cols.Add(New SrcCol(If(name, ""), If(e.Type.IsNull AndAlso Not branch, TType.Int, e.Type)))
             ElseIf TypeOf el Is SelectSetVariable Then
                 Dim sv = DirectCast(el, SelectSetVariable)
                 Dim v = FindVar(sv.Variable.Name)

@@ -715,6 +715,28 @@ Public Class QualityAnalysisTests
         Assert.Equal("Complies", row("COARemarks"))
     End Sub
 
+    ''' <summary>Saves a formula input of 1.25 for a new AR under the standard given, whose product's protocol is for that standard; gives the input's value as the view returns it.</summary>
+    Private Function SavedInput(standard As Object) As Decimal
+        Dim product = NewProduct(productType), ar = Guid.NewGuid(), test = NewQcTest(NewCode(), "Assay"), input = NewQcTest(NewCode(), "Weight"), formula = Guid.NewGuid(), protocol = Guid.NewGuid()
+        Db.Execute("INSERT INTO ProductAr (ProductArID, ProductID, LocationID, StandardID, Status) VALUES (@p0, @p1, @p2, @p3, 'Sampling')", ar, product, location, standard)
+        Db.Execute("INSERT INTO QcFormulamstr (FormulaID, Code, Name, Formula) VALUES (@p0, 'F', 'Potency', '[W]*2')", formula)
+        Db.Execute("INSERT INTO QCFormuladtls (QCFormulaDtlsID, FormulaID, InputID) VALUES (NEWID(), @p0, @p1)", formula, input)
+        Db.Execute("INSERT INTO QcProtocolMstr (ProtocolID, ProductID, SpecificationID, isActive) VALUES (@p0, @p1, @p2, 1)", protocol, product, standard)
+        Db.Execute("INSERT INTO QcProtocolDtls (ProtocolDtlsID, ProtocolID, TestID, FormulaID, Sno) VALUES (NEWID(), @p0, @p1, @p2, 1)", protocol, test, formula)
+        analysis.cmdSaveClick(Results(ar, "", protocol, test, "", {test.ToString(), input.ToString(), 1.25D}), True)
+        Return CDec(analysis.cmdViewdtls_Click(ar.ToString()).Tables("Inputs").AsEnumerable().Single(Function(r) input.Equals(r("InputID")))("Value"))
+    End Function
+
+    <Fact>
+    Public Sub ViewsTheSavedInputsOfAnArUnderASpecification()
+        Assert.Equal(1.25D, SavedInput(Guid.NewGuid()))
+    End Sub
+
+    <Fact>
+    Public Sub ViewsTheSavedInputsOfAnArWithoutAStandard()
+        Assert.Equal(1.25D, SavedInput(DBNull.Value))
+    End Sub
+
     <Fact>
     Public Sub DraftKeepsTheAnalysisOpenAndFinalSaveReplacesItsResults()
         Dim ar = NewStageAr(#6/5/2024#), test = Guid.NewGuid(), input = Guid.NewGuid(), parameter = Guid.NewGuid(), protocol = Guid.NewGuid()
