@@ -304,7 +304,7 @@ CREATE TABLE faBankBranchMstr (
     BankAccountType nvarchar(50) NULL,
     IfscCode nvarchar(20) NULL,
     LastChequeNumber bigint NULL DEFAULT 0,
-    Padding int NULL
+    Padding int NULL DEFAULT 0
 )
 GO
 
@@ -1208,7 +1208,7 @@ CREATE TABLE RateFile (
     DocumentID uniqueidentifier NULL,
     DocDate datetime NULL,
     SystemDate datetime NULL,
-    SrNo int NULL,
+    SrNo int NULL DEFAULT 0,
     IsPosted bit NULL DEFAULT 0
 )
 GO
@@ -1774,14 +1774,14 @@ GO
 
 CREATE TABLE SndHoProductAttribute (
     PROD_ID nvarchar(50) NULL,
-    PROD_ANAL_ID nvarchar(50) NULL,
+    PROD_ANAL_ID bigint NULL,
     PROD_ATTB_ID nvarchar(50) NULL
 )
 GO
 
 CREATE TABLE SndHoProductCombination (
     PROD_ID nvarchar(50) NULL,
-    COMP_PROD_ID nvarchar(50) NULL,
+    COMP_PROD_ID bigint NULL,
     QTY numeric(18,4) NULL,
     FREE_QTY numeric(18,4) NULL
 )
@@ -2773,8 +2773,8 @@ CREATE TABLE Stock (
     Batch varchar(50) NULL,
     StoreID uniqueidentifier NULL,
     AccountID uniqueidentifier NULL,
-    InQuantity numeric(18,4) NULL,
-    OutQuantity numeric(18,4) NULL,
+    InQuantity numeric(18,4) NULL DEFAULT 0,
+    OutQuantity numeric(18,4) NULL DEFAULT 0,
     Source varchar(50) NULL,
     Cost numeric(18,4) NULL,
     ReasonID uniqueidentifier NULL,
@@ -3283,6 +3283,8 @@ INSERT INTO comParameter (ParamName, ParamValue) VALUES ('CredentialHOST', 'loca
 INSERT INTO comParameter (ParamName, ParamValue) VALUES ('EnableSsl', 'False')
 -- read by dsFaPurchaseBooking.CmdSave_Click (CBool of the value: a missing row fails every booking)
 INSERT INTO comParameter (ParamName, ParamValue) VALUES ('AutoCalculateDueDateInPurchaseBooking', 'False')
+-- read by dsPurchaseOrder.InsertAmendedData (a Boolean: False leaves an amended order New, True approves it; a missing row fails every amendment)
+INSERT INTO comParameter (ParamName, ParamValue) VALUES ('AutoApproveAmendedPO', 'False')
 -- read by dsGRNSampling.Get_ARNumber (dsORR.InsertData and other new lots): 'Y' numbers lots by calendar year
 -- without the location prefix, any other value by location prefix and financial year; without the row no number is made
 INSERT INTO comParameter (ParamName, ParamValue) VALUES ('IsARNoSpecific', 'N')
@@ -3464,6 +3466,15 @@ GO
 
 -- read by dsBOM.FillCombo, dsFormulation.FillCombo (BOM and formulation types)
 INSERT INTO CodeType (CodeTypeID, Name) VALUES ('9D5FF1C5-2F27-11D6-B39C-0050BA899FDD', 'BOM Type')
+GO
+
+-- read by dsBOMStages.FillCombo (CodeType.Name = 'IngredientState': the ingredient states of a stage's products)
+INSERT INTO CodeType (CodeTypeID, Name) VALUES ('A8CACBE9-B44E-44A4-BBF6-1AAF301BEBA2', 'IngredientState')
+GO
+
+-- read by dsPlanningDRP.frmPlanningDRP_Load, dsSnopBulkPlan.frmSnopBulkPlan_Load, dsSnopPackPlan.frmSnopPackPlan_Load and
+-- dsRawMaterialPlan.FillCombo (a subquery on CodeType.Name = 'SNOP Status': the plan statuses)
+INSERT INTO CodeType (CodeTypeID, Name) VALUES ('1172B39A-C3C7-4128-AE59-A45C08EF136A', 'SNOP Status')
 GO
 
 -- read by dsOLRM.FillCombo (DSolrm.vb: material return reasons)

@@ -36,14 +36,14 @@ GO
 
 CREATE TABLE SndHoProductAttribute (
     PROD_ID nvarchar(50) NULL,
-    PROD_ANAL_ID nvarchar(50) NULL,
+    PROD_ANAL_ID bigint NULL,
     PROD_ATTB_ID nvarchar(50) NULL
 )
 GO
 
 CREATE TABLE SndHoProductCombination (
     PROD_ID nvarchar(50) NULL,
-    COMP_PROD_ID nvarchar(50) NULL,
+    COMP_PROD_ID bigint NULL,
     QTY numeric(18,4) NULL,
     FREE_QTY numeric(18,4) NULL
 )

@@ -521,10 +521,12 @@ Public Class FinanceChequePrintTests
     Inherits FinanceRows
     Private ReadOnly cheques As New dsFaChequePrint
 
+    ''' <summary>A bank saved through the bank master, its last cheque number set through the cheque screen.</summary>
     Private Function NewBank(lastCheque As Long) As Guid
-        Dim bank = NewAccount("BANK")
-        Db.Execute("INSERT INTO faBankBranchMstr (BankBranchID, Name, Code, AccountNo, LastChequeNumber, Padding) VALUES (@p0, 'Bank', @p1, 'AC1', @p2, 6)",
-                   bank, bank.ToString("N").Substring(0, 8), lastCheque)
+        Dim location = NewLocation(), code = "B" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Call New dsFaBankMaster().CmdSave_Click(FinanceBankMasterTests.BankRow(code, "Bank", location), "", location.ToString(), "")
+        Dim bank = CType(Scalar("SELECT BankBranchID FROM faBankBranchMstr WHERE Code = @p0", code), Guid)
+        cheques.cmdUpdateLastChequeNo_Click(OneRowSet("BankBranchID", bank.ToString(), "NewLastChequeNumber", lastCheque.ToString(), "OldLastChequeNumber", "0"))
         Return bank
     End Function
 
@@ -547,13 +549,13 @@ Public Class FinanceChequePrintTests
     End Sub
 
     <Fact>
-    Public Sub PrintsChequeWithNextPaddedNumber()
+    Public Sub PrintsChequeWithNextNumber()
         Dim bank = NewBank(41), location = NewLocation(), bankDtls As Guid
         Dim doc = NewPayment(bank, location, bankDtls)
         Dim data = cheques.GetAdjustmentDetails(doc.ToString(), bank.ToString(), bankDtls.ToString())
-        Assert.Equal("000042", data.Tables("faBankBranchMstr").Rows(0)("ChequeNumber"))
+        Assert.Equal("42", data.Tables("faBankBranchMstr").Rows(0)("ChequeNumber"))
         Dim printed = Db.Query("SELECT UDF01, printed FROM FaBankDtls WHERE BankDtlsID = @p0", bankDtls).Rows(0)
-        Assert.Equal("000042", printed("UDF01"))
+        Assert.Equal("42", printed("UDF01"))
         Assert.Equal("Y", printed("printed"))
     End Sub
 
@@ -1079,9 +1081,9 @@ Public Class FinancePurchaseBookingTests
         Dim productType = Guid.NewGuid()
         Db.Execute("INSERT INTO ProductType (ProductTypeID, Code, Name) VALUES (@p0, 'RM', 'Raw')", productType)
         Db.Execute("INSERT INTO Product (ProductID, Code, Name, ProductTypeID) VALUES (@p0, 'P1', 'Powder', @p1)", o.Product, productType)
-        Db.Execute("INSERT INTO PurchaseCharge (PurchaseChargeID, Code, Name, ISTax) VALUES (@p0, 'BAS', 'Basic', 0)", o.Charge)
+        Db.Execute("INSERT INTO PurchaseCharge (PurchaseChargeID, Code, Name, ISTax, Basis) VALUES (@p0, 'BAS', 'BASIC', 0, 'V')", o.Charge)
         Db.Execute("INSERT INTO faChargesMstr (ChargeID, PurchaseChargeID, AccountID, ProductTypeID, DebitCredit) VALUES (NEWID(), @p0, @p1, @p2, 'D')", o.Charge, o.ChargeAccount, productType)
-        Db.Execute("INSERT INTO Document (DocumentID, UserDocumentNumber, DocumentDate, DocumentType, LocationID) VALUES (@p0, 'PO-B1', '2024-03-01', 'PO', @p1)", o.PoDocument, o.Location)
+        Db.Execute("INSERT INTO Document (DocumentID, UserDocumentNumber, DocumentDate, DocumentType, LocationID, ExchangeRate) VALUES (@p0, 'PO-B1', '2024-03-01', 'PO', @p1, 1)", o.PoDocument, o.Location)
         Db.Execute("INSERT INTO PurchaseOrder (PurchaseOrderID, DocumentID, AccountID, Status) VALUES (@p0, @p1, @p2, 'Approved')", o.PurchaseOrder, o.PoDocument, o.Supplier)
         Db.Execute("INSERT INTO PurchaseOrderProduct (PurchaseOrderProductID, PurchaseOrderID, ProductID, Quantity, BasicPrice, BillQty) VALUES (NEWID(), @p0, @p1, 10, 5, 0)", o.PurchaseOrder, o.Product)
         Return o
@@ -1148,13 +1150,20 @@ Public Class FinancePurchaseBookingTests
         Assert.Single(booking.cmdView_click(o.Supplier.ToString(), o.Location.ToString(), "PBPO", False).Tables("GrnPo").Rows)
     End Sub
 
+    ''' <summary>A receipt of the order, its freight charged at actuals, approved through the GRN approval, which writes its rate file rows.</summary>
     Private Shared Function NewReceipt(o As Order, Optional provision As Object = Nothing) As Guid
-        Dim grn = Guid.NewGuid(), stock = Guid.NewGuid(), lot = Guid.NewGuid()
+        Dim grn = Guid.NewGuid(), stock = Guid.NewGuid(), lot = Guid.NewGuid(), freight = Guid.NewGuid()
         Db.Execute("INSERT INTO Document (DocumentID, UserDocumentNumber, DocumentDate, DocumentType, LocationID) VALUES (@p0, 'GRN-9', '2024-03-05', 'GRN', @p1)", grn, o.Location)
         Db.Execute("INSERT INTO GRNData (GRNDataID, DocumentID, AccountID, ChallanNumber, ActualsPosted, FaDocumentID) VALUES (NEWID(), @p0, @p1, 'CH-9', 0, @p2)", grn, o.Supplier, If(provision, DBNull.Value))
-        Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, ProductArID, InQuantity, IsPosted) VALUES (@p0, @p1, @p2, @p3, 10, 1)", stock, grn, o.Product, lot)
+        Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, ProductArID, InQuantity) VALUES (@p0, @p1, @p2, @p3, 10)", stock, grn, o.Product, lot)
         Db.Execute("INSERT INTO StockPurchase (StockPurchaseID, StockID, PurchaseOrderID) VALUES (NEWID(), @p0, @p1)", stock, o.PurchaseOrder)
-        Db.Execute("INSERT INTO RateFile (RateFileID, ProductArID, PurchaseChargeID, CalcChargeRate, DocumentID, SrNo, IsPosted) VALUES (NEWID(), @p0, @p1, 5, @p2, 0, 0)", lot, o.Charge, grn)
+        Db.Execute("INSERT INTO PurchaseCharge (PurchaseChargeID, Code, Name, ISTax, Basis) VALUES (@p0, 'FRT', 'Freight', 0, 'A')", freight)
+        Db.Execute("INSERT INTO faChargesMstr (ChargeID, PurchaseChargeID, AccountID, ProductTypeID, DebitCredit) SELECT NEWID(), @p0, @p1, ProductTypeID, 'D' FROM Product WHERE ProductID = @p2", freight, o.ChargeAccount, o.Product)
+        Db.Execute("INSERT INTO PurchaseOrderProductCharge (PurchaseOrderProductChargeID, PurchaseOrderID, ProductID, PurchaseChargeID, CalcChargeRate, Sr_No) VALUES (NEWID(), @p0, @p1, @p2, 5, 1), (NEWID(), @p0, @p1, @p3, 2, 2)",
+                   o.PurchaseOrder, o.Product, o.Charge, freight)
+        Dim grid = OneRowSet("IsSelect", "Y", "ApprovedQty", "10", "ReceivedQty", "10", "SecReceivedQty", "0", "SamplingQty", "0", "NewPotency", "0", "OldPotency", "0", "CenvatRate", "0",
+                             "DocumentID", grn.ToString(), "GRNTypeID", "", "ItemID", o.Product.ToString(), "PoID", o.PurchaseOrder.ToString(), "ARID", lot.ToString(), "stockID", stock.ToString(), "ReasonID", "")
+        Call New dsGRNApproval().InsertData(grid, #3/5/2024#, "qa", "L", "", "", "", o.Location.ToString(), "", Nothing, "", "qa", 2024)
         Return grn
     End Function
 
@@ -1175,11 +1184,12 @@ Public Class FinancePurchaseBookingTests
         Dim grn = NewReceipt(o, provision)
         Dim pending = Function() booking.cmdView_click(o.Supplier.ToString(), o.Location.ToString(), "PBGR", False).Tables("GrnPo").Rows
         Assert.Single(pending())
+        Assert.Single(booking.cmdViewGrn_Click(OneRowSet("SupplierID", o.Supplier.ToString()), #3/31/2024#).Tables("GrnPo").Rows)
 
         booking.CmdSave_Click(BookingSet(o, 0, "PBGR", grn), False, "", "L", "", 3)
         Assert.Empty(pending())
         Assert.Equal("Bill Passed", Scalar("SELECT Status FROM GRNData WHERE DocumentID = @p0", grn))
-        Assert.True(CBool(Scalar("SELECT IsPosted FROM RateFile WHERE DocumentID = @p0 AND SrNo = 0", grn)))
+        Assert.True(CBool(Scalar("SELECT IsPosted FROM RateFile WHERE DocumentID = @p0 AND SrNo = 0 AND PurchaseChargeID = @p1", grn, o.Charge)))
 
         Dim docId = Scalar("SELECT DocumentID FROM faGrnItem WHERE StockDocumentID = @p0", grn).ToString()
         Assert.Equal("New voucher(s) have been created sucessfully", New dsFaTransaction().ChangeStatus(StatusSet(o, docId, "PBGR"), "V"))

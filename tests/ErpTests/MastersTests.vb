@@ -1020,8 +1020,9 @@ Public Class MastersProductSndTests
 
     Private Shared ReadOnly Numbers As New Random()
 
+    ''' <summary>A product of the SND catalog, its id zero-padded to 18 digits as SaveProductSND numbers them.</summary>
     Private Shared Function NewExportProduct(name As String, Optional combi As String = "N") As String
-        Dim id = CStr(Numbers.Next(100000000, 999999999))
+        Dim id = Numbers.Next(100000000, 999999999).ToString("D18")
         Db.Execute("INSERT INTO SndHoProduct (PROD_ID, PROD_CODE, PROD_NAME, COMPOSITE, BATCH_ITEM, ISCOMBI_PACK, ISACTIVE) VALUES (@p0, 'E', @p1, 'N', 'N', @p2, 'Y')", id, name, combi)
         Return id
     End Function

@@ -730,7 +730,6 @@ Public Class PurchaseOrderTests
 
     <Fact>
     Public Sub AmendsApprovedOrderAsNewRevision()
-        Db.Execute("IF NOT EXISTS (SELECT * FROM comParameter WHERE ParamName = 'AutoApproveAmendedPO') INSERT INTO comParameter (ParamName, ParamValue) VALUES ('AutoApproveAmendedPO', 'False')")
         Dim product = NewOrderProduct()
         Dim orderId = Insert(product)
         Dim document = Scalar("SELECT DocumentID FROM PurchaseOrder WHERE PurchaseOrderID = @p0", orderId).ToString()
@@ -916,9 +915,10 @@ Public Class PurchasePOProductDetailsTests
     Public Sub ListsBrandsOfTheBrandAttribute()
         Db.Execute("IF NOT EXISTS (SELECT * FROM comParameter WHERE ParamName = 'sndBrandID') INSERT INTO comParameter (ParamName, ParamValue) VALUES ('sndBrandID', 'BRAND')")
         Dim attribute = Scalar("SELECT ParamValue FROM comParameter WHERE ParamName = 'sndBrandID'").ToString()
-        Dim brand = NewId()
+        ' Analysis ids are numbers, as the product attributes that join them hold them.
+        Dim brand = CStr(Math.Abs(Guid.NewGuid().GetHashCode()))
         Db.Execute("INSERT INTO SndHoProductAnalysis (PROD_ANAL_ID, PROD_ATTB_ID, PROD_ANAL_NAME) VALUES (@p0, @p1, 'Acme brand')", brand, attribute)
-        Db.Execute("INSERT INTO SndHoProductAnalysis (PROD_ANAL_ID, PROD_ATTB_ID, PROD_ANAL_NAME) VALUES (@p0, 'OTHER', 'Not a brand')", NewId())
+        Db.Execute("INSERT INTO SndHoProductAnalysis (PROD_ANAL_ID, PROD_ATTB_ID, PROD_ANAL_NAME) VALUES (@p0, 'OTHER', 'Not a brand')", brand & "1")
         Dim brands = details.fillBrand().Tables(0)
         Assert.Single(brands.Select("Prod_Anal_ID = '" & brand & "'"))
         Assert.Empty(brands.Select("Name = 'Not a brand'"))
@@ -1222,7 +1222,8 @@ Public Class PurchaseRateInstiTests
     Private ReadOnly rates As New dsRateInsti
     Private ReadOnly company As String = NewId(), location As String = NewLocation(company), customer As String = NewId()
     Private ReadOnly sndCompany As String = NewId().Substring(0, 4), sndLocation As String = NewId().Substring(0, 4), sndAccount As String = NewId()
-    Private ReadOnly currency As String = NewId(), product As String = NewId()
+    ' SND product ids are numbers, as the product combinations that join them hold them.
+    Private ReadOnly currency As String = NewId(), product As String = CStr(Math.Abs(Guid.NewGuid().GetHashCode()))
 
     ''' <summary>A customer of the location with its SND account, an active SND product and a rupee rate for 2024.</summary>
     Public Sub New()
@@ -1420,8 +1421,6 @@ Public Class PurchaseRawMaterialPlanTests
 
     <Fact>
     Public Sub ListsLocationsMonthsAndStatuses()
-        Dim statusType = NewId()
-        Db.Execute("IF NOT EXISTS (SELECT * FROM CodeType WHERE Name = 'SNOP Status') INSERT INTO CodeType (CodeTypeID, Code, Name) VALUES (@p0, 'SS', 'SNOP Status')", statusType)
         Db.Execute("INSERT INTO Code (CodeID, Code, Name, CodeTypeID) SELECT @p0, 'A', 'Approved', CodeTypeID FROM CodeType WHERE Name = 'SNOP Status'", NewId())
         Dim lists = plans.FillCombo(company, yearPk)
         Assert.Equal(location, lists.Tables("Location").Rows.Cast(Of DataRow).Single()("LocationID"))

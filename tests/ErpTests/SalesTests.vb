@@ -948,7 +948,8 @@ Public Class SalesExportOrderTests
     Private ReadOnly export As New dsExportOrder
     Private ReadOnly company As Guid = Guid.NewGuid(), year As Guid = Guid.NewGuid(), customer As Guid = Guid.NewGuid(), currency As Guid = Guid.NewGuid()
     Private ReadOnly location As Guid, lob As Guid, product As Guid
-    Private ReadOnly sndLob As String = Code(), account As String = Code(), sndProduct As String = Code(), country As String = Code()
+    ' SND product ids are numbers, as the product combinations that join them hold them.
+    Private ReadOnly sndLob As String = Code(), account As String = Code(), sndProduct As String = CStr(Math.Abs(Guid.NewGuid().GetHashCode())), country As String = Code()
 
     Public Sub New()
         location = NewLocation(company)

@@ -402,6 +402,7 @@ Public Class StoresIstmTests
     Public Sub TransfersLotToAnotherStoreAndOpensTransfer()
         Dim company = NewId(), location = LocationOf(company), source = NewStore(location), target = NewStore(location), product = NewProduct()
         Dim lot = NewLot(product, source, location, 3D)
+        AddStock(lot, product, source, 10D)
         Dim document = DocumentTable(company, location, source, "IST", #10/7/2024#)
         document.Columns.Add("ToStoreID")
         document.Rows(0)("ToStoreID") = target.ToString()
@@ -418,6 +419,8 @@ Public Class StoresIstmTests
         Assert.Equal(6D, CDec(moves.Select("ProductArID = '" & copied("ProductArID").ToString() & "'").Single()("InQuantity")))
         Assert.Equal(6D, CDec(moves.Select("ProductArID = '" & lot.ToString() & "'").Single()("OutQuantity")))
         Assert.Single(opened.Tables("Product").Select("DocumentID = '" & header("DocumentID").ToString() & "'"))
+        Dim balance = Function(store As Guid) New dsPhysical().cmdView_Click(store.ToString(), "", location.ToString()).Tables("Stock").AsEnumerable().Sum(Function(r) CDec(r("BalQty")))
+        Assert.Equal({4D, 6D}, {balance(source), balance(target)})
     End Sub
 End Class
 
