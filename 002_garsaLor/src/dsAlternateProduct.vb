@@ -208,8 +208,8 @@ Public Class dsAlternateProduct
         Try
             '--- Delete the Existing Alt Products ---
             Dim StrSQL As String
-            StrSQL = " Delete From BOMStageAlternateProduct Where ProductID = @ProductID And BOMStageProductID IN ( "
-            StrSQL = StrSQL & " Select BOMStageProductID From BOMStageProduct Where BOMStageID IN ( "
+            StrSQL = " Delete From BOMStageAlternateProduct Where BOMStageProductID IN ( "
+            StrSQL = StrSQL & " Select BOMStageProductID From BOMStageProduct Where ProductID = @ProductID And BOMStageID IN ( "
             StrSQL = StrSQL & " Select BOMStageID From BOMStage Where BomStageID = @BomStageID))"
             ' The delete runs first inside the transaction, so a failed insert later also undoes
             ' it.

@@ -138,7 +138,7 @@ Public Class MastersAlternateProductTests
     End Sub
 
     <Fact>
-    Public Sub SavesAndOpensAlternatesOfAStageInput()
+    Public Sub ReplacesAndOpensAlternatesOfAStageInput()
         Dim stage = Guid.NewGuid(), input = MastersRows.NewProduct(company), alternate = MastersRows.NewProduct(company)
         Db.Execute("INSERT INTO BOMStage (BOMStageID) VALUES (@p0)", stage)
         Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType) VALUES (@p0, @p1, @p2, 'INPUT')", Guid.NewGuid(), stage, input)
@@ -147,6 +147,9 @@ Public Class MastersAlternateProductTests
         For Each column In {"ProductID", "StandardID", "Quantity", "Priority"}
             table.Columns.Add(column)
         Next
+        table.Rows.Add(MastersRows.NewProduct(company).ToString(), "", "1", "2")
+        alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString())
+        table.Rows.Clear()
         table.Rows.Add(alternate.ToString(), "", "2.5", "1")
         Assert.Equal("Updated Successfully", alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString()))
         Dim row = alternates.OpenAlt(stage.ToString(), input.ToString(), "").Tables("AltProduct").Rows.Cast(Of DataRow).Single()
