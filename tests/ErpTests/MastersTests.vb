@@ -911,6 +911,18 @@ Public Class MastersProductTests
     End Sub
 
     <Fact>
+    Public Sub SkipsTheBlankRowThatEndsEachGrid()
+        Dim code = MastersRows.Code()
+        Dim ds = NewScreen(code, "Cetirizine " & code, MastersRows.NewProductType().ToString(), NewStandard(), New Details)
+        For Each grid In ds.Tables.Cast(Of DataTable).Skip(1)
+            grid.Rows.Add(grid.Columns.Cast(Of DataColumn).Select(Function(c) CObj("")).ToArray())
+        Next
+        Dim id = Db.Query("SELECT ProductID FROM Product WHERE Code = @p0", New dsProduct().InsertProduct(ds, "L", "", "C", "2024", "tester", #4/1/2024#)).Rows(0)(0)
+        Assert.Equal(6, CInt(Db.Query("SELECT (SELECT COUNT(*) FROM ProductPack WHERE SemiProductID = @p0) + (SELECT COUNT(*) FROM ProductQCParameter WHERE ProductID = @p0) + (SELECT COUNT(*) FROM ProductStandard WHERE ProductID = @p0)" &
+            " + (SELECT COUNT(*) FROM ProductVendor WHERE ProductID = @p0) + (SELECT COUNT(*) FROM ProductPlant WHERE SemiProductID = @p0) + (SELECT COUNT(*) FROM ProductLocCN WHERE ProductID = @p0)", id).Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub NumbersANewPromotionalProductAndGivesItABatch()
         Dim first = New dsProduct().getProductCode("")
         Dim saved = New dsProduct().InsertProduct(NewScreen("NEW", "Sample pack " & MastersRows.Code(), Promotional, NewStandard()), "L", "", "C", "2024", "tester", #4/1/2024#)
