@@ -13,10 +13,10 @@ Public Function InsertData(ByVal dsInsert As DataSet) As String
   Dim ex As Exception = Nothing
   Dim strNewID, strQuery, strRetunMessage As String
   Try
-   strNewID = objDSMISC.GetNewID(cnSQL, trnSQL)
    With dsInsert
     If .Tables(0).Rows.Count > 0 Then
      For i As Integer = 0 To dsInsert.Tables(0).Rows.Count - 1
+      strNewID = objDSMISC.GetNewID(cnSQL, trnSQL)
       strQuery = "INSERT INTO ROLLMSTR([ROLL_ID],[ROLL_NO],[WEIGHT]) VALUES ("
       strQuery &= "'" & strNewID & "'"
       strQuery &= ",'" & ReplaceQuote(dsInsert.Tables(0).Rows(i)("ROLL_NO"), False) & "'"

@@ -156,6 +156,7 @@ Public Class ProductionRollTests
         Dim roll As New dsRoll, no = Tag()
         Dim data As New DataSet
         Into(data, Table("Roll", "ROLL_ID", "ROLL_NO", "WEIGHT")).Rows.Add(Nothing, no, "12.5")
+        data.Tables(0).Rows.Add(Nothing, no & "B", "15")
         Assert.Equal("Roll No. : " & no & " Inserted Successfully", roll.InsertData(data))
         Dim found = roll.OpenRollDetails(no).Tables("RollMstr").Rows.Cast(Of DataRow).Single()
         Assert.Equal(12.5D, CDec(found("WEIGHT")))
@@ -163,6 +164,7 @@ Public Class ProductionRollTests
         data.Tables(0).Rows(0)("WEIGHT") = "20"
         roll.UpdateData(data)
         Assert.Equal(20D, CDec(roll.OpenRollDetails(no).Tables(0).Rows(0)("WEIGHT")))
+        Assert.Equal(15D, CDec(roll.OpenRollDetails(no & "B").Tables(0).Rows(0)("WEIGHT")))
     End Sub
 End Class
 
