@@ -645,8 +645,8 @@ Public Class dsBOM
                             strsql = ""
                             strsql = "INSERT INTO [BomStage]([BomStageID], [BomID], [StageID], [StageOrder],"
                             strsql &= " [ProductID], [StageInQty], [StageOutQty], [StageYeild], [CycleTime],"
-                            strsql &= " [Remark]) VALUES ("
-                            strsql = strsql & " @BomStageID, @BomID, @StageID, @StageOrder, Null, @StageInQty, @StageOutQty, @StageYeild, @CycleTime, @Remark"
+                            strsql &= " [Remark], [StandardPotency], [FillVolume]) VALUES ("
+                            strsql = strsql & " @BomStageID, @BomID, @StageID, @StageOrder, Null, @StageInQty, @StageOutQty, @StageYeild, @CycleTime, @Remark, @StandardPotency, @FillVolume"
                             With dsStageDetails.Tables("Stages").DefaultView(0)
                                 ObjCmd.Parameters.Clear()
                                 ObjCmd.Parameters.AddWithValue("@BomStageID", strDtlID)
@@ -666,6 +666,8 @@ Public Class dsBOM
                                 ObjCmd.Parameters.AddWithValue("@StageYeild", IIf(Not Trim(.Item("Yeild")) = "", Trim(AsText(.Item("Yeild"))), DBNull.Value))
                                 ObjCmd.Parameters.AddWithValue("@CycleTime", IIf(Not Trim(.Item("CycleTime")) = "", Trim(AsText(.Item("CycleTime"))), DBNull.Value))
                                 ObjCmd.Parameters.AddWithValue("@Remark", AsText(.Item("Remarks")))
+                                ObjCmd.Parameters.AddWithValue("@StandardPotency", IIf(Not Trim(.Item("StandardPotency")) = "", Trim(AsText(.Item("StandardPotency"))), DBNull.Value))
+                                ObjCmd.Parameters.AddWithValue("@FillVolume", IIf(Not Trim(.Item("FillVolume")) = "", Trim(AsText(.Item("FillVolume"))), DBNull.Value))
                             End With
                             strsql = strsql & ")"
                             'now insert data in details table

@@ -603,7 +603,7 @@ Public Class ProductionBomTests
     Private Function Stages(quantity As String) As DataSet
         Dim data As New DataSet
         Into(data, Table("Stages", "DetailStageID", "DetailStageOrder", "InQty", "OutQty", "Yeild", "CycleTime", "Remarks", "StandardPotency", "FillVolume")) _
-            .Rows.Add(stage.ToString(), "1", "10", "9", "90", "2", "", "", "")
+            .Rows.Add(stage.ToString(), "1", "10", "9", "90", "2", "", "95", "5")
         Into(data, Table("StagesProd", "StageID", "MovementType", "ProductID", "PharmaGroupID", "ExplosionOrder", "Quantity", "FormulaID", "IsMain", "IngredientState", "IsReqQCCal", "AdjustedFrom", "Stages", "isbufferCalc", "LabelClaim", "Overages")) _
             .Rows.Add(stage.ToString(), "Input", item.ToString(), "", "1", quantity, "", "True", "Solid", "False", "False", "", "False", "", "")
         Into(data, Table("Altproduct", "BOMStageProductID", "ProductID", "StandardID", "Quantity", "Priority"))
@@ -638,7 +638,9 @@ Public Class ProductionBomTests
         lines.Tables("StagesProd").Rows(0)("BOMID") = bom
         lines.Tables("Altproduct").Columns.Add("BOMStageID")
         Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
-        Assert.Equal(7D, CDec(boms.OpenBOM("BomID = '" & bom & "'").Tables("StageProduct").Rows.Cast(Of DataRow).Single()("Quantity")))
+        Dim saved = boms.OpenBOM("BomID = '" & bom & "'")
+        Assert.Equal(7D, CDec(saved.Tables("StageProduct").Rows.Cast(Of DataRow).Single()("Quantity")))
+        Assert.Equal({95D, 5D}, {CDec(saved.Tables("Stages").Rows(0)("StandardPotency")), CDec(saved.Tables("Stages").Rows(0)("FillVolume"))})
     End Sub
 
     <Fact>
