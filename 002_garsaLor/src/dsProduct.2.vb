@@ -183,13 +183,13 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(dr("PackSize") <> "Null", dr("PackSize"), 0)
                         strQry = strQry & ")"
 
-                        With cmdExecuteQuery
-                            .Connection = objConn
-                            .CommandType = CommandType.Text
-                            .CommandText = strQry
-                            .Transaction = objTrans
-                            .ExecuteNonQuery()
-                        End With
+                    With cmdExecuteQuery
+                        .Connection = objConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strQry
+                        .Transaction = objTrans
+                        .ExecuteNonQuery()
+                    End With
                     End If
                 Next
             End If
@@ -205,13 +205,13 @@ Partial Public Class dsProduct
                         strQry = strQry & ",'" & dr("BaseValue") & "'"
                         strQry = strQry & ",'" & dtdate.ToString("MM/dd/yyyy") & "'"
                         strQry = strQry & ")"
-                        With cmdExecuteQuery
-                            .Connection = objConn
-                            .CommandType = CommandType.Text
-                            .CommandText = strQry
-                            .Transaction = objTrans
-                            .ExecuteNonQuery()
-                        End With
+                    With cmdExecuteQuery
+                        .Connection = objConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strQry
+                        .Transaction = objTrans
+                        .ExecuteNonQuery()
+                    End With
                     End If
                 Next
             End If
@@ -227,13 +227,13 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(Trim(dr("StandardID")) <> "", dr("StandardID"), "Null")
                         strQry = strQry & "," & IIf(Trim(dr("Name")) <> "", dr("Name"), "NULL")
                         strQry = strQry & ")"
-                        With cmdExecuteQuery
-                            .Connection = objConn
-                            .CommandType = CommandType.Text
-                            .CommandText = strQry
-                            .Transaction = objTrans
-                            .ExecuteNonQuery()
-                        End With
+                    With cmdExecuteQuery
+                        .Connection = objConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strQry
+                        .Transaction = objTrans
+                        .ExecuteNonQuery()
+                    End With
                     End If
                 Next
             End If
@@ -252,13 +252,13 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(Trim(dr("VendorItemName")) <> "", dr("VendorItemName"), "NULL")
                         strQry = strQry & ",'" & dtdate.ToString("MM/dd/yyyy") & "'"
                         strQry = strQry & ")"
-                        With cmdExecuteQuery
-                            .Connection = objConn
-                            .CommandType = CommandType.Text
-                            .CommandText = strQry
-                            .Transaction = objTrans
-                            .ExecuteNonQuery()
-                        End With
+                    With cmdExecuteQuery
+                        .Connection = objConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strQry
+                        .Transaction = objTrans
+                        .ExecuteNonQuery()
+                    End With
                     End If
                 Next
             End If
@@ -276,13 +276,13 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(dr("BatchUnit") <> "", dr("BatchUnit"), 0)
                         strQry = strQry & "," & IIf(dr("Yield") <> "", dr("Yield"), 0)
                         strQry = strQry & ")"
-                        With cmdExecuteQuery
-                            .Connection = objConn
-                            .CommandType = CommandType.Text
-                            .CommandText = strQry
-                            .Transaction = objTrans
-                            .ExecuteNonQuery()
-                        End With
+                    With cmdExecuteQuery
+                        .Connection = objConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strQry
+                        .Transaction = objTrans
+                        .ExecuteNonQuery()
+                    End With
                     End If
                 Next
             End If
@@ -299,13 +299,13 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(Trim(dr("LocationID")) <> "", dr("LocationID"), "Null")
                         strQry = strQry & "," & IIf(Len(dr("CoverNorm")) <> 0, dr("CoverNorm"), 0)
                         strQry = strQry & ")"
-                        With cmdExecuteQuery
-                            .Connection = objConn
-                            .CommandType = CommandType.Text
-                            .CommandText = strQry
-                            .Transaction = objTrans
-                            .ExecuteNonQuery()
-                        End With
+                    With cmdExecuteQuery
+                        .Connection = objConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strQry
+                        .Transaction = objTrans
+                        .ExecuteNonQuery()
+                    End With
                     End If
                 Next
 
