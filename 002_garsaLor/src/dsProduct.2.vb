@@ -182,7 +182,6 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(dr("Productid") <> "", dr("Productid"), "Null")
                         strQry = strQry & "," & IIf(dr("PackSize") <> "Null", dr("PackSize"), 0)
                         strQry = strQry & ")"
-                    End If
 
                     With cmdExecuteQuery
                         .Connection = objConn
@@ -191,6 +190,7 @@ Partial Public Class dsProduct
                         .Transaction = objTrans
                         .ExecuteNonQuery()
                     End With
+                    End If
                 Next
             End If
             strProdQCId = Nothing
@@ -205,7 +205,6 @@ Partial Public Class dsProduct
                         strQry = strQry & ",'" & dr("BaseValue") & "'"
                         strQry = strQry & ",'" & dtdate.ToString("MM/dd/yyyy") & "'"
                         strQry = strQry & ")"
-                    End If
                     With cmdExecuteQuery
                         .Connection = objConn
                         .CommandType = CommandType.Text
@@ -213,6 +212,7 @@ Partial Public Class dsProduct
                         .Transaction = objTrans
                         .ExecuteNonQuery()
                     End With
+                    End If
                 Next
             End If
 
@@ -227,7 +227,6 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(Trim(dr("StandardID")) <> "", dr("StandardID"), "Null")
                         strQry = strQry & "," & IIf(Trim(dr("Name")) <> "", dr("Name"), "NULL")
                         strQry = strQry & ")"
-                    End If
                     With cmdExecuteQuery
                         .Connection = objConn
                         .CommandType = CommandType.Text
@@ -235,6 +234,7 @@ Partial Public Class dsProduct
                         .Transaction = objTrans
                         .ExecuteNonQuery()
                     End With
+                    End If
                 Next
             End If
 
@@ -252,7 +252,6 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(Trim(dr("VendorItemName")) <> "", dr("VendorItemName"), "NULL")
                         strQry = strQry & ",'" & dtdate.ToString("MM/dd/yyyy") & "'"
                         strQry = strQry & ")"
-                    End If
                     With cmdExecuteQuery
                         .Connection = objConn
                         .CommandType = CommandType.Text
@@ -260,6 +259,7 @@ Partial Public Class dsProduct
                         .Transaction = objTrans
                         .ExecuteNonQuery()
                     End With
+                    End If
                 Next
             End If
             strPlantProductId = Nothing
@@ -276,7 +276,6 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(dr("BatchUnit") <> "", dr("BatchUnit"), 0)
                         strQry = strQry & "," & IIf(dr("Yield") <> "", dr("Yield"), 0)
                         strQry = strQry & ")"
-                    End If
                     With cmdExecuteQuery
                         .Connection = objConn
                         .CommandType = CommandType.Text
@@ -284,6 +283,7 @@ Partial Public Class dsProduct
                         .Transaction = objTrans
                         .ExecuteNonQuery()
                     End With
+                    End If
                 Next
             End If
 
@@ -299,7 +299,6 @@ Partial Public Class dsProduct
                         strQry = strQry & "," & IIf(Trim(dr("LocationID")) <> "", dr("LocationID"), "Null")
                         strQry = strQry & "," & IIf(Len(dr("CoverNorm")) <> 0, dr("CoverNorm"), 0)
                         strQry = strQry & ")"
-                    End If
                     With cmdExecuteQuery
                         .Connection = objConn
                         .CommandType = CommandType.Text
@@ -307,6 +306,7 @@ Partial Public Class dsProduct
                         .Transaction = objTrans
                         .ExecuteNonQuery()
                     End With
+                    End If
                 Next
 
             End If

@@ -138,7 +138,7 @@ Public Class MastersAlternateProductTests
     End Sub
 
     <Fact>
-    Public Sub SavesAndOpensAlternatesOfAStageInput()
+    Public Sub ReplacesAndOpensAlternatesOfAStageInput()
         Dim stage = Guid.NewGuid(), input = MastersRows.NewProduct(company), alternate = MastersRows.NewProduct(company)
         Db.Execute("INSERT INTO BOMStage (BOMStageID) VALUES (@p0)", stage)
         Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType) VALUES (@p0, @p1, @p2, 'INPUT')", Guid.NewGuid(), stage, input)
@@ -147,6 +147,9 @@ Public Class MastersAlternateProductTests
         For Each column In {"ProductID", "StandardID", "Quantity", "Priority"}
             table.Columns.Add(column)
         Next
+        table.Rows.Add(MastersRows.NewProduct(company).ToString(), "", "1", "2")
+        alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString())
+        table.Rows.Clear()
         table.Rows.Add(alternate.ToString(), "", "2.5", "1")
         Assert.Equal("Updated Successfully", alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString()))
         Dim row = alternates.OpenAlt(stage.ToString(), input.ToString(), "").Tables("AltProduct").Rows.Cast(Of DataRow).Single()
@@ -905,6 +908,18 @@ Public Class MastersProductTests
         ds.Tables("ProductStandard").Rows(0)("StandardID") = "'not a guid'"
         Assert.Throws(Of ApplicationException)(Function() New dsProduct().InsertProduct(ds, "L", "", "C", "2024", "tester", #4/1/2024#))
         Assert.Empty(Db.Query("SELECT * FROM Product WHERE Code = @p0", code).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub SkipsTheBlankRowThatEndsEachGrid()
+        Dim code = MastersRows.Code()
+        Dim ds = NewScreen(code, "Cetirizine " & code, MastersRows.NewProductType().ToString(), NewStandard(), New Details)
+        For Each grid In ds.Tables.Cast(Of DataTable).Skip(1)
+            grid.Rows.Add(grid.Columns.Cast(Of DataColumn).Select(Function(c) CObj("")).ToArray())
+        Next
+        Dim id = Db.Query("SELECT ProductID FROM Product WHERE Code = @p0", New dsProduct().InsertProduct(ds, "L", "", "C", "2024", "tester", #4/1/2024#)).Rows(0)(0)
+        Assert.Equal(6, CInt(Db.Query("SELECT (SELECT COUNT(*) FROM ProductPack WHERE SemiProductID = @p0) + (SELECT COUNT(*) FROM ProductQCParameter WHERE ProductID = @p0) + (SELECT COUNT(*) FROM ProductStandard WHERE ProductID = @p0)" &
+            " + (SELECT COUNT(*) FROM ProductVendor WHERE ProductID = @p0) + (SELECT COUNT(*) FROM ProductPlant WHERE SemiProductID = @p0) + (SELECT COUNT(*) FROM ProductLocCN WHERE ProductID = @p0)", id).Rows(0)(0)))
     End Sub
 
     <Fact>

@@ -156,6 +156,7 @@ Public Class ProductionRollTests
         Dim roll As New dsRoll, no = Tag()
         Dim data As New DataSet
         Into(data, Table("Roll", "ROLL_ID", "ROLL_NO", "WEIGHT")).Rows.Add(Nothing, no, "12.5")
+        data.Tables(0).Rows.Add(Nothing, no & "B", "15")
         Assert.Equal("Roll No. : " & no & " Inserted Successfully", roll.InsertData(data))
         Dim found = roll.OpenRollDetails(no).Tables("RollMstr").Rows.Cast(Of DataRow).Single()
         Assert.Equal(12.5D, CDec(found("WEIGHT")))
@@ -163,6 +164,7 @@ Public Class ProductionRollTests
         data.Tables(0).Rows(0)("WEIGHT") = "20"
         roll.UpdateData(data)
         Assert.Equal(20D, CDec(roll.OpenRollDetails(no).Tables(0).Rows(0)("WEIGHT")))
+        Assert.Equal(15D, CDec(roll.OpenRollDetails(no & "B").Tables(0).Rows(0)("WEIGHT")))
     End Sub
 End Class
 
@@ -601,7 +603,7 @@ Public Class ProductionBomTests
     Private Function Stages(quantity As String) As DataSet
         Dim data As New DataSet
         Into(data, Table("Stages", "DetailStageID", "DetailStageOrder", "InQty", "OutQty", "Yeild", "CycleTime", "Remarks", "StandardPotency", "FillVolume")) _
-            .Rows.Add(stage.ToString(), "1", "10", "9", "90", "2", "", "", "")
+            .Rows.Add(stage.ToString(), "1", "10", "9", "90", "2", "", "95", "5")
         Into(data, Table("StagesProd", "StageID", "MovementType", "ProductID", "PharmaGroupID", "ExplosionOrder", "Quantity", "FormulaID", "IsMain", "IngredientState", "IsReqQCCal", "AdjustedFrom", "Stages", "isbufferCalc", "LabelClaim", "Overages")) _
             .Rows.Add(stage.ToString(), "Input", item.ToString(), "", "1", quantity, "", "True", "Solid", "False", "False", "", "False", "", "")
         Into(data, Table("Altproduct", "BOMStageProductID", "ProductID", "StandardID", "Quantity", "Priority"))
@@ -636,7 +638,9 @@ Public Class ProductionBomTests
         lines.Tables("StagesProd").Rows(0)("BOMID") = bom
         lines.Tables("Altproduct").Columns.Add("BOMStageID")
         Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
-        Assert.Equal(7D, CDec(boms.OpenBOM("BomID = '" & bom & "'").Tables("StageProduct").Rows.Cast(Of DataRow).Single()("Quantity")))
+        Dim saved = boms.OpenBOM("BomID = '" & bom & "'")
+        Assert.Equal(7D, CDec(saved.Tables("StageProduct").Rows.Cast(Of DataRow).Single()("Quantity")))
+        Assert.Equal({95D, 5D}, {CDec(saved.Tables("Stages").Rows(0)("StandardPotency")), CDec(saved.Tables("Stages").Rows(0)("FillVolume"))})
     End Sub
 
     <Fact>
