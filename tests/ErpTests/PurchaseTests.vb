@@ -379,12 +379,12 @@ Public Class PurchaseQuotationTests
             header(column) = saved(column)
         Next
         header("PaymentTerms") = "60 days"
-        data.Tables("Details").Rows(0)("FormID") = NewId()
         data.Tables(1).Rows(0)("QuotationProductID") = Scalar("SELECT QuotationProductID FROM QuotationProduct WHERE QuotationId = @p0", saved("QuotationID")).ToString()
         Assert.Equal("Document Number 1 Updated Successfully", quotation.UpdateData(data, saved("DocumentID"), "1", "L1", location, company, "", "buyer", "2024", "N", saved("QuotationID"), "", ""))
         Assert.Equal("60 days", Scalar("SELECT PaymentTerms FROM Quotation WHERE QuotationID = @p0", saved("QuotationID")))
-        Dim line = Db.Query("SELECT Qauntity, LandedCost, QuotationProductID FROM QuotationProduct WHERE QuotationId = @p0", saved("QuotationID")).Rows.Cast(Of DataRow).Single()
+        Dim line = Db.Query("SELECT Qauntity, LandedCost, QuotationProductID, FormID FROM QuotationProduct WHERE QuotationId = @p0", saved("QuotationID")).Rows.Cast(Of DataRow).Single()
         Assert.Equal({50D, 12D}, {CDec(line(0)), CDec(line(1))})
+        Assert.True(IsDBNull(line(3)))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM QuotationProductCharge WHERE QuotationProductID = @p0", line(2))))
         Assert.Equal("New", Scalar("SELECT Status FROM PurchaseInquiryProduct WHERE PurchaseInquiryID = @p0", inquiryId))
     End Sub
