@@ -323,8 +323,6 @@ Partial Public Class dsBMRReview
 					objCommand.Parameters.AddWithValue("@ProductionOrderid", .Item("ProductionOrderid").ToString)
 					objCommand.Parameters.AddWithValue("@ProductID", .Item("ProductID").ToString)
 					objCommand.Parameters.AddWithValue("@ProductBatchSize", .Item("ProductBatchSize").ToString)
-					' CDate parses by the current culture, unlike the fixed day/month/year parsing
-					' in cmdExport.
 					objCommand.Parameters.AddWithValue("@ProductExpiryDate", CDate(.Item("ProductExpiryDate")).ToString("MM/dd/yyyy"))
 					objCommand.Parameters.AddWithValue("@Bomid", .Item("Bomid").ToString)
 					objCommand.Parameters.AddWithValue("@Bomstageid", .Item("Bomstageid").ToString)
@@ -349,7 +347,7 @@ Partial Public Class dsBMRReview
 					objCommand.Parameters.AddWithValue("@ismain", .Item("ismain").ToString)
 					objCommand.Parameters.AddWithValue("@IngredientState", .Item("IngredientState").ToString)
 					objCommand.Parameters.AddWithValue("@Docno", .Item("DocumentNumber").ToString)
-					objCommand.Parameters.AddWithValue("@docdate", CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy"))
+					objCommand.Parameters.AddWithValue("@docdate", (ConvertToDate(.Item("DocumentDate"))).ToString("MM/dd/yyyy"))
 					objCommand.Parameters.AddWithValue("@Prodcode", .Item("Productcode").ToString)
 					objCommand.Parameters.AddWithValue("@Prodoldcode", .Item("Productoldcode").ToString)
 					objCommand.Parameters.AddWithValue("@ProdName", .Item("ProductName").ToString)

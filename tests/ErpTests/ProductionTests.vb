@@ -536,7 +536,7 @@ Public Class ProductionBmrReviewTests
             row("UserName") = user
         Next
         Assert.Equal("rptmnufAllocation", New dsBMRReview().cmdExport_click(result, user))
-        Assert.Equal(2, Count("SELECT COUNT(*) FROM rptmnufAllocation WHERE UserName = @p0", user))
+        Assert.Equal(2, Count("SELECT COUNT(*) FROM rptmnufAllocation WHERE UserName = @p0 AND docdate = @p1", user, #1/10/2024#))
         Assert.Equal(2, New dsBMRReview().GetBMRAlloc(result).Tables("BMRAlloc").Rows.Count)
     End Sub
 
