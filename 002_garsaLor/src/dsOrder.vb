@@ -169,10 +169,90 @@ Public Class dsOrder
   ex = Nothing
  End Function
  Public Function UpdateData(ByVal StrCom_Id As String, ByVal strLoc_Id As String, ByVal strLob_Id As String, ByVal dsUpdate As DataSet) As String
-  Try
-  Catch ex As Exception
+  Dim objDBAccess As New DataBaseAccessSystem
+  Dim SqlCmd As New SqlCommand
+  Dim cnSQL As SqlConnection
+  cnSQL = objDBAccess.dbConnection
+  Dim trnSQL As SqlTransaction = cnSQL.BeginTransaction(IsolationLevel.ReadCommitted)
 
+  Dim ex As Exception = Nothing
+  Dim strDocId, strQuery, strRetunMessage As String
+  Dim intDocNumber As Integer
+  Try
+   With dsUpdate
+    If .Tables(0).Rows.Count > 0 Then
+     With .Tables(0).Rows(0)
+      strDocId = "" & .Item("DocumentID")
+      SqlCmd.Connection = cnSQL
+      SqlCmd.CommandType = CommandType.Text
+      SqlCmd.Transaction = trnSQL
+
+      strQuery = " UPDATE Document SET YearID = @YearID, DocumentDate = @DocumentDate, Remarks = @Remarks,"
+      strQuery &= " Preparedby = @Preparedby, PreparedDate = @PreparedDate"
+      strQuery &= " WHERE DocumentID = @DocumentID"
+      SqlCmd.Parameters.Clear()
+      SqlCmd.Parameters.AddWithValue("@DocumentID", strDocId)
+      SqlCmd.Parameters.AddWithValue("@YearID", "" & .Item("YearID"))
+      SqlCmd.Parameters.AddWithValue("@DocumentDate", CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy"))
+      SqlCmd.Parameters.AddWithValue("@Remarks", "" & .Item("Remarks"))
+      SqlCmd.Parameters.AddWithValue("@Preparedby", Trim(.Item("User")))
+      SqlCmd.Parameters.AddWithValue("@PreparedDate", CDate(.Item("LoginDate")).ToString("MM/dd/yyyy"))
+      SqlCmd.CommandText = strQuery
+      SqlCmd.ExecuteNonQuery()
+
+      SqlCmd.CommandText = "SELECT DocumentNumber FROM Document WHERE DocumentID = @DocumentID"
+      intDocNumber = SqlCmd.ExecuteScalar()
+
+      strQuery = "UPDATE PVCOrder SET AccountId = @AccountId, RefNo = @RefNo, RefDate = @RefDate, Status = @Status"
+      strQuery &= " WHERE DocumentId = @DocumentID"
+      SqlCmd.Parameters.Clear()
+      SqlCmd.Parameters.AddWithValue("@DocumentID", strDocId)
+      SqlCmd.Parameters.AddWithValue("@AccountId", "" & .Item("AccountID"))
+      SqlCmd.Parameters.AddWithValue("@RefNo", "" & .Item("RefNo"))
+      SqlCmd.Parameters.AddWithValue("@RefDate", CDate(.Item("RefDate")).ToString("MM/dd/yyyy"))
+      SqlCmd.Parameters.AddWithValue("@Status", "" & .Item("Status"))
+      SqlCmd.CommandText = strQuery
+      SqlCmd.ExecuteNonQuery()
+
+      SqlCmd.CommandText = "DELETE FROM PVCOrderDetails WHERE DocumentId = @DocumentID"
+      SqlCmd.ExecuteNonQuery()
+     End With
+
+     For i As Integer = 0 To dsUpdate.Tables(0).Rows.Count - 1
+      With dsUpdate.Tables(0).Rows(i)
+       strQuery = " INSERT INTO PVCOrderDetails (DocumentId,CompanyId,LocationId,LobId,ProdutId,Quantity) VALUES ("
+       strQuery &= "@DocumentID,@CompanyId,@LocationId,@LobId,@ProductId,@Quantity)"
+       SqlCmd.Parameters.Clear()
+       SqlCmd.Parameters.AddWithValue("@DocumentID", strDocId)
+       SqlCmd.Parameters.AddWithValue("@CompanyId", If(StrCom_Id, ""))
+       SqlCmd.Parameters.AddWithValue("@LocationId", If(strLoc_Id, ""))
+       SqlCmd.Parameters.AddWithValue("@LobId", If(strLob_Id, ""))
+       SqlCmd.Parameters.AddWithValue("@ProductId", "" & .Item("ProductId"))
+       SqlCmd.Parameters.AddWithValue("@Quantity", "" & .Item("Quantity"))
+       SqlCmd.CommandText = strQuery
+       SqlCmd.ExecuteNonQuery()
+      End With
+     Next
+    End If
+   End With
+   trnSQL.Commit()
+
+   strRetunMessage = "Order No. : " & intDocNumber & " Updated Successfully"
+  Catch exError As Exception
+   strRetunMessage = "ERROR : " & exError.Message
+   trnSQL.Rollback()
+   ex = exError
   End Try
+  If cnSQL.State = ConnectionState.Open Then
+   cnSQL.Close()
+  End If
+  cnSQL = Nothing
+  objDBAccess = Nothing
+  If Not ex Is Nothing Then
+   Throw New ApplicationException(ex.Message & ControlChars.NewLine & TypeName(Me) & ":" & ex.TargetSite.Name)
+  End If
+  ex = Nothing
+  Return strRetunMessage
  End Function
  Public Function OpenOrders(ByVal StrCom_Id As String, ByVal strLoc_Id As String, ByVal strLob_Id As String, ByVal StrFilter As String) As DataSet
   Dim objDBAccess As New DataBaseAccessSystem

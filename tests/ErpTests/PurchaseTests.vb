@@ -1319,6 +1319,23 @@ Public Class PurchaseOrderEntryTests
         Dim details = orders.OpenOrderDetails(company, location, lob, order("DocumentID").ToString()).Tables("OrderDetails")
         Assert.Equal({5D, 7D}, details.AsEnumerable().Select(Function(r) CDec(r("Quantity"))).OrderBy(Function(q) q))
     End Sub
+
+    <Fact>
+    Public Sub EditsOrderKeepingItsNumber()
+        Dim data As New DataSet
+        Dim lines = DatedTable("Order", {"DocumentDate", "LoginDate", "RefDate"}, "YearID", "DocumentDate", "LoginDate", "Remarks", "User", "AccountID", "RefNo", "RefDate", "Status", "ProductId", "Quantity", "DocumentID")
+        lines.Rows.Add(NewId(), #9/1/2024#, #9/1/2024#, "Urgent", "clerk", NewId(), "PO-78", #8/30/2024#, "New", NewProduct(), "5")
+        data.Tables.Add(lines)
+        orders.InsertData(company, location, lob, data, NewId(), "1")
+        Dim document = orders.OpenOrders(company, location, lob, "Document.CompanyID = '" & company & "'").Tables("Order").Rows(0)("DocumentID").ToString()
+        With lines.Rows(0)
+            .Item("DocumentID") = document : .Item("Remarks") = "Late" : .Item("RefNo") = "PO-79" : .Item("Quantity") = "9"
+        End With
+        Assert.Equal("Order No. : 1 Updated Successfully", orders.UpdateData(company, location, lob, data))
+        Dim order = orders.OpenOrderDetails(company, location, lob, document).Tables("OrderDetails").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"Late", "9"}, {order("Remarks").ToString(), CDec(order("Quantity")).ToString("0")})
+        Assert.Equal("PO-79", Scalar("SELECT RefNo FROM PVCOrder WHERE DocumentId = @p0", document))
+    End Sub
 End Class
 
 <Collection("Database")>
