@@ -1140,7 +1140,7 @@ Public Class dsPurchaseQuotation
                                 strComments = strComments & ",  Null"
                             End If
                             strComments = strComments & ",  " & Val(DrRowItem.Item("BasicPrice"))
-                            strComments = strComments & ",  " & IIf(Trim(DsUpdate.Tables("Details").DefaultView(0).Item("FormID")) <> "", "@FormID", "Null")
+                            strComments = strComments & ",  " & IIf(Trim(DsUpdate.Tables("Details").DefaultView(0).Item("FormID") & "") <> "", "@FormID", "Null")
                             strComments = strComments & ",  @CurrencyID, 1 "
                             strComments = strComments & ",  1"
                             strComments = strComments & ",  " & Val(DrRowItem.Item("LandedCost")) / Val(DsUpdate.Tables("Details").DefaultView(0).Item("Quantity")) & ""

@@ -380,6 +380,12 @@ Public Class PurchaseQuotationTests
         Next
         header("PaymentTerms") = "60 days"
         data.Tables(1).Rows(0)("QuotationProductID") = Scalar("SELECT QuotationProductID FROM QuotationProduct WHERE QuotationId = @p0", saved("QuotationID")).ToString()
+        ' The screen edits the lines that GetData opens: a line without a tax form comes back with a DBNull FormID.
+        Dim opened = quotation.GetData(quotation.OpenQuotation(company, location, "", NewId(), "", saved("QuotationID"))).Tables("Details")
+        opened.DataSet.Tables.Remove(opened)
+        opened.Rows(0)("Quantity") = "50"
+        data.Tables.Remove("Details")
+        data.Tables.Add(opened)
         Assert.Equal("Document Number 1 Updated Successfully", quotation.UpdateData(data, saved("DocumentID"), "1", "L1", location, company, "", "buyer", "2024", "N", saved("QuotationID"), "", ""))
         Assert.Equal("60 days", Scalar("SELECT PaymentTerms FROM Quotation WHERE QuotationID = @p0", saved("QuotationID")))
         Dim line = Db.Query("SELECT Qauntity, LandedCost, QuotationProductID, FormID FROM QuotationProduct WHERE QuotationId = @p0", saved("QuotationID")).Rows.Cast(Of DataRow).Single()
