@@ -258,7 +258,7 @@ Public Class dsOLRM
             strSQlstring += "  Store ON Store.StoreID = ProductionDocument.ToStoreID LEFT OUTER JOIN "
             strSQlstring += "  Plant ON Plant.PlantID = ProductionDocument.PlantID LEft Outer Join"
             strSQlstring += "  Document as Doc on Doc.DocumentID=ProductionDocument.RefID"
-            strSQlstring += "  WHERE Document.DocumentType = 'OLR' "
+            strSQlstring += "  WHERE Document.DocumentType = 'OLR' And Document.CompanyID = @CompanyID "
             If Trim(strFilter) <> "" Then
                 strSQlstring = strSQlstring + " And " + strFilter
             End If
@@ -268,6 +268,8 @@ Public Class dsOLRM
                 .CommandType = CommandType.Text
                 .CommandText = strSQlstring
                 .Connection = sqlconn
+                .Parameters.Clear()
+                .Parameters.AddWithValue("@CompanyID", strCompanyID & "")
             End With
             If IsNothing(Com.Connection) = False Then
                 da.SelectCommand = Com
@@ -281,7 +283,7 @@ Public Class dsOLRM
                             "left Outer JOIN Code a on a.CodeID = stock.ReasonID  " & _
                             "left Outer JOIN Code b on b.CodeID = ProductAr.StandardID  " & _
                             "left Outer JOIN Code c on c.CodeID = Product.unitID  " & _
-                            "Where document.documenttype = 'OLR'"
+                            "Where document.documenttype = 'OLR' And document.CompanyID = @CompanyID"
             With Com
                 .CommandType = CommandType.Text
                 .CommandText = strSQlstring
@@ -405,6 +407,8 @@ Public Class dsOLRM
                     Exit While
                 End While
             Else
+                rsPharma.Close()
+                InsertData = "Insufficient Data for Insertion"
                 tran.Rollback()
                 Exit Try
             End If
