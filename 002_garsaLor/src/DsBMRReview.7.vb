@@ -195,6 +195,7 @@ Partial Public Class dsBMRReview
                                         BMRDataRow = Nothing
 
                                         DsDetails.Tables("BMRAllocation").Rows.Add(BMRAllocationRow)
+                                        intAllocRow = DsDetails.Tables("BMRAllocation").Rows.Count - 1
 
                                         If DsDetails.Tables("ProductAr").Rows.Count > 0 Then
                                             If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
@@ -219,7 +220,7 @@ Partial Public Class dsBMRReview
                                             ' shortage.
                                             DsDetails.Tables("Shortage").DefaultView.RowFilter = "ItemID='" & DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("ProductID") & "'"
                                             If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
-                                                DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty")) + Val(DblAltAlloc)
+                                                DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty")) + Val(dblTotAllocQty)
                                                 ' The shortage is set to zero because the full
                                                 ' remainder was covered from this lot.
                                                 DsDetails.Tables("Shortage").DefaultView(0).Item("Shortage") = 0
@@ -227,8 +228,8 @@ Partial Public Class dsBMRReview
                                                 DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty") = RoundOff(DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty"), iRoundOffVal)
                                             End If
                                         End If
-                                        ' This leaves only the lot loop. The alternate loop
-                                        ' carries on with dBalQty at zero.
+                                        ' This leaves the lot loop. The alternate loop then
+                                        ' stops because dBalQty is zero.
                                         Exit For 'Product Ar item is Allocated So Exit form Loop
                                     ElseIf (DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("AllocQty")) < dblTotAllocQty Then
                                         Call BMRTable()
@@ -263,7 +264,7 @@ Partial Public Class dsBMRReview
                                         ' UpperRoundOff and iRoundOffVal.
                                         DblAltAlloc = UpperRoundOff(DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("AllocQty"), iRoundOffVal)
 
-                                        BMRAllocationLogRow("TotAllocatedQty") = DblAltAlloc
+                                        BMRAllocationLogRow("TotAllocatedQty") = DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("AllocQty") + DblAltAlloc
 
                                         BMRAllocationLogRow("AllocatedQty") = DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("AllocQty")
 
@@ -287,6 +288,7 @@ Partial Public Class dsBMRReview
                                         BMRDataRow = Nothing
 
                                         DsDetails.Tables("BMRAllocation").Rows.Add(BMRAllocationLogRow)
+                                        intAllocRow = DsDetails.Tables("BMRAllocation").Rows.Count - 1
 
                                         If dblFormulaValues <> 1 Then
                                             ' The factor converts lot quantity back into
@@ -314,14 +316,12 @@ Partial Public Class dsBMRReview
                                                 ' and AllocQty 12, the free 8 is taken and AllocQty
                                                 ' becomes 20.
                                                 retValue = DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("AllocQty") + DblAltAlloc
-                                                DblAltAlloc = retValue
-                                                DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("AllocQty") = DblAltAlloc
+                                                DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("AllocQty") = retValue
                                             End If
                                         End If
                                         If DsDetails.Tables("Shortage").Rows.Count > 0 Then
-                                            ' At this point DblAltAlloc holds the lot's new
-                                            ' AllocQty total set just above, not only the quantity
-                                            ' taken in this pass.
+                                            ' At this point DblAltAlloc holds only the quantity
+                                            ' taken from the lot in this pass.
                                             DsDetails.Tables("Shortage").DefaultView.RowFilter = "ItemID='" & DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("ProductID") & "'"
                                             If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
                                                 If dblFormulaValues <> 1 Then
@@ -358,10 +358,10 @@ Partial Public Class dsBMRReview
 
                                 BMRAllocationLogRow("ItemOldCode") = DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("ItemOldCode")
 
-                                BMRAllocationLogRow("ItemID") = DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("ItemID")
+                                BMRAllocationLogRow("ItemID") = DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("AltProductID")
                                 BMRAllocationLogRow("ItemName") = DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("ItemName")
                                 BMRAllocationLogRow("ItemType") = DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("ItemType")
-                                BMRAllocationLogRow("ArNumber") = DsDetails.Tables("BomStageProduct").Rows(AlternateLoop).Item("ArNumber")
+                                BMRAllocationLogRow("ArNumber") = DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("ARNumber")
                                 BMRAllocationLogRow("ProductArID") = DsDetails.Tables("ProductAr").DefaultView(ProductArLoop).Item("ProductArID")
                                 BMRAllocationLogRow("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("dd/MM/yyyy") & " and the expiry date of the item is " & dExpirydate.ToString("dd/MM/yyyy")
 
@@ -371,6 +371,7 @@ Partial Public Class dsBMRReview
                         Next
 
                     End If
+                    If dBalQty <= 0 Then Exit For
                 Next
             End If
             ' Removed so the next call fills a fresh table instead of appending to this call's
