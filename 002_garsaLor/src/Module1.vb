@@ -99,7 +99,7 @@ Module Module1
     End Sub
     ''' <summary>
     ''' Sends one HTML mail using SMTP settings read from comparameter over the already open
-    ''' ObjConn. ErrMsg is set only when an address is recorded as unusable.
+    ''' ObjConn. ErrMsg is set when an address is recorded as unusable or the send fails.
     ''' </summary>
     Public Function EmailToEmployee(ByVal strEmailBody As String, ByVal StrEmail As String, ByVal StrSubject As String, ByVal ObjConn As SqlClient.SqlConnection, ByRef ErrMsg As String)
 
@@ -197,8 +197,7 @@ Module Module1
 
                 Catch sx As Exception
                     ' This matches the exact English message text, so it applies only when the
-                    ' framework reports that wording. Other send failures are not rethrown and
-                    ' leave ErrMsg unchanged.
+                    ' framework reports that wording. Other send failures are reported in ErrMsg.
                     If sx.Message = "The specified string is not in the form required for an e-mail address." Then
                         If EmpIdOfEmptymailId.Rows.Count > 0 Then
 
@@ -218,7 +217,7 @@ Module Module1
                         End If
 
                     Else
-                        sx.ToString()
+                        ErrMsg = sx.Message
                     End If
                 End Try
 
