@@ -170,7 +170,7 @@ Module ModuleManuf
             strSql = strSql & " SELECT NEWID(),tbl.* from"
             strSql = strSql & " (select stock.DocumentID,StockPurchase.StockPurchaseID ,"
             ' Dividing by InQuantity scales each value to one unit of the processed receipt.
-            strSql = strSql & " GrnAnalysis.AccountID, Sum((isnull(ProductAr.LandedRate,0) * isnull(ProcessDC.OutQuantity,0))/ " & InQuantity & ") as Value "
+            strSql = strSql & " GrnAnalysis.AccountID, Sum((isnull(ProductAr.LandedRate,0) * isnull(ProcessDC.OutQuantity,0))/ " & InQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture) & ") as Value "
             strSql = strSql & " from ProductAr"
             strSql = strSql & " inner join ProcessDC ON ProductAr.ProductArID = ProcessDC.ProductArID "
             strSql = strSql & " inner join stock ON stock.ProductArID=ProductAr.ProductArID "
@@ -188,7 +188,7 @@ Module ModuleManuf
 
             ' Same formula as the insert, without the split by account. isnull returns 0 when
             ' nothing was issued on the document.
-            strSql = " Select isnull( Sum((isnull(ProductAr.LandedRate,0) * isnull(ProcessDC.OutQuantity,0))/ " & InQuantity & "),0) as Value"
+            strSql = " Select isnull( Sum((isnull(ProductAr.LandedRate,0) * isnull(ProcessDC.OutQuantity,0))/ " & InQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture) & "),0) as Value"
             strSql = strSql & " from ProductAr inner join ProcessDC ON ProductAr.ProductArID = ProcessDC.ProductArID"
             strSql = strSql & " WHERE (ProcessDC.DocumentID =@GRNDocID)"
             With sqlcmd
