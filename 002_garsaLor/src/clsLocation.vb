@@ -102,7 +102,7 @@ Public Class clsLocation
                 .CommandType = CommandType.Text
                 .CommandText = strSQL
                 .Transaction = tr
-                ' Every value is sent as text. A column the DataTable lacks adds no parameter, and
+                ' Every value is sent with its own type. A column the DataTable lacks adds no parameter, and
                 ' SQL Server then fails on the undeclared variable, which rolls back. Parameters a
                 ' statement doesn't use, such as @LocationID on insert, are sent but ignored.
                 For Each strCol As String In New String() {"Code", "Name", "LocType", "AccountCode", "AccountID", _
@@ -110,10 +110,9 @@ Public Class clsLocation
                     "Phone", "PIN", "Faxno", "CentralEx", "ExecReg", "MSTNo", "CSTNO", "DrugLicNo1", _
                     "DrugLicNo2", "IsActive", "Show", "LocationID"}
                     If dtrData.Table.Columns.Contains(strCol) Then
-                        ' DBNull.ToString gives an empty string, so a null field is sent as ''
-                        ' rather than NULL. Dates are formatted in the current culture, and SQL
-                        ' Server must parse that text.
-                        .Parameters.AddWithValue("@" & strCol, dtrData(strCol).ToString())
+                        ' A null field is sent as NULL, and dates and GUIDs keep their types, so
+                        ' SQL Server parses no culture-formatted text.
+                        .Parameters.AddWithValue("@" & strCol, dtrData(strCol))
                     End If
                 Next
                 cmd.ExecuteNonQuery()
@@ -135,7 +134,11 @@ Public Class clsLocation
         Catch ex1 As Exception
             ex = ex1
             If Not tr Is Nothing Then
-                tr.Rollback()
+                Try
+                    tr.Rollback()
+                Catch
+                    ' The original error is kept and rethrown below.
+                End Try
             End If
         End Try
 
