@@ -204,9 +204,9 @@ Public Class dsAdvancePaymentRequest
                 .Connection = dconObj
                 .Transaction = objTrans
                 .Parameters.Add("@LocationID", SqlDbType.VarChar).Value = If(strLocationID, String.Empty)
-                ' The date is sent as MM/dd/yyyy text. SQL Server converts it when it is compared
-                ' with the period dates.
-                .Parameters.Add("@LoginDate", SqlDbType.VarChar).Value = dtLogindate.ToString("MM/dd/yyyy")
+                ' The date is sent as a date value without its time part, and compared with the
+                ' period dates.
+                .Parameters.Add("@LoginDate", SqlDbType.DateTime).Value = dtLogindate.Date
             End With
             If Not IsNothing(dcmCommand.Connection) Then
                 dadAccessData.SelectCommand = dcmCommand
@@ -233,7 +233,10 @@ Public Class dsAdvancePaymentRequest
             dadAccessData = Nothing
 
             objException = ex
-            objTrans.Rollback()
+            Try
+                objTrans.Rollback()
+            Catch
+            End Try
         End Try
         'Close the Connected Object
         If dconObj.State = ConnectionState.Open Then
