@@ -180,9 +180,9 @@ Public Class dsApprovals
                 strQuery = " Select NoOfApprovals"
                 strQuery = strQuery & " from Approvals inner join Document on Approvals.DocumentID=Document.DocumentID  "
                 strQuery = strQuery & " inner join ApprovalMatrix on ApprovalMatrix.LocationID=Document.LocationID and ApprovalMatrix.DocumentType=Document.DocumentType  "
-                ' This matrix join uses Document.Preparedby, while cmdView_Click joins on
-                ' Document.CreatedBy; the two select the same matrix only when both columns agree.
-                strQuery = strQuery & " and ApprovalMatrix.cruserid=Document.Preparedby "
+                ' This matrix join uses Document.CreatedBy, as cmdView_Click does, so both
+                ' select the same matrix.
+                strQuery = strQuery & " and ApprovalMatrix.cruserid=Document.CreatedBy "
                 strQuery = strQuery & " Where Document.DocumentID=@DocumentID"
 
                 With sqlcmdCommand
