@@ -227,7 +227,7 @@ Public Class dsBMRIssue
                                 dr("DocumentNumber") = drStockrow("DocumentNumber")
                                 dr("DocumentID") = GetDocumentID(drStockrow("ProductionOrderID").ToString(), ObjConn)
                                 dr("PlantID") = drStockrow("PlantID")
-                                dr("ProductID") = drStockrow("PlantID")
+                                dr("ProductID") = drStockrow("ProductID")
                                 dr("ProductCode") = drStockrow("ProductCode")
                                 dr("ProductName") = drStockrow("ProductName")
                                 dr("StageID") = drStockrow("BOMStageID")
@@ -323,7 +323,7 @@ Public Class dsBMRIssue
         Dim strName As String
         Try
             Dim strSelect As String
-            strSelect = " Select isNULL(StandardID,'') As Name from Productar where ProductarID=@ProductArID"
+            strSelect = " Select isNULL(Cast(StandardID as Varchar(50)),'') As Name from Productar where ProductarID=@ProductArID"
             With ObjCmd
                 .CommandType = CommandType.Text
                 .CommandText = strSelect
@@ -438,9 +438,8 @@ Public Class dsBMRIssue
             strSelect = strSelect & " ProductAr.ReserveQty,ProductAr.BalanceQty,ProductAr.Status,ProductAr.BatchNo,"
             strSelect = strSelect & " ProductAr.MfgDate,Cast(ProductAr.ManufacturerID as Varchar(50)) as ManufacturerID,"
             strSelect = strSelect & " Cast(ProductAr.GRNDocumentID as Varchar(50)) as GRNDocumentID,Cast(ProductAr.SupplierID as Varchar(50)) as SupplierID,"
-            ' AvlQty is a plain column computed once by this query. Later changes to AllocatedQty
-            ' in the DataTable do not update it. Example: ApprovedQty 100 and AllocatedQty 62.5
-            ' give AvlQty 37.5.
+            ' AvlQty is computed once by this query and lowered in memory by GeneralIssue as lots
+            ' are allocated. Example: ApprovedQty 100 and AllocatedQty 62.5 give AvlQty 37.5.
             strSelect = strSelect & " ProductAr.OldArNumber,ISNULL(ProductAr.ApprovedQty, 0) - ISNULL(ProductAr.AllocatedQty, 0) AS AvlQty From ProductAr"
             strSelect = strSelect & " INNER JOIN STORE ON STORE.STOREID=ProductAr.STOREID"
             strSelect = strSelect & " WHERE (ProductAr.LocationID = @LocationID) "
@@ -639,11 +638,12 @@ Public Class dsBMRIssue
                                 ' the loop.
                                 DsDetails.Tables("ProductAr").DefaultView.Item(k)("AllocatedQty") = tempAdqty
                             End If
+                            DsDetails.Tables("ProductAr").DefaultView.Item(k)("AvlQty") = DsDetails.Tables("ProductAr").DefaultView.Item(k)("AvlQty") - DBalQty
                             ' The requirement is fully covered, so no later lot is considered for
                             ' this BOMPM row.
                             DBalQty = 0
                             Exit For
-                        ElseIf DsDetails.Tables("ProductAr").DefaultView.Item(k)("AvlQty") < DBalQty Then
+                        ElseIf DsDetails.Tables("ProductAr").DefaultView.Item(k)("AvlQty") > 0 AndAlso DsDetails.Tables("ProductAr").DefaultView.Item(k)("AvlQty") < DBalQty Then
                             Dim dr As DataRow
                             dr = DsDetails.Tables("BMRAllocation").NewRow
                             dr("PlantID") = DsDetails.Tables("BOMPM").Rows(i)("PlantID")
@@ -710,8 +710,9 @@ Public Class dsBMRIssue
                             ' Example: 150 needed and a lot with AvlQty 100 gives a row of 100 and
                             ' leaves DBalQty at 50 for the next lot.
                             DBalQty = DBalQty - DsDetails.Tables("ProductAr").DefaultView.Item(k)("AvlQty")
+                            DsDetails.Tables("ProductAr").DefaultView.Item(k)("AvlQty") = 0
                         End If
-                        If (k = DsDetails.Tables("ProductAr").DefaultView.Count And DBalQty > 0) Then
+                        If (k = DsDetails.Tables("ProductAr").DefaultView.Count - 1 And DBalQty > 0) Then
                             Dim dr As DataRow
                             dr = DsDetails.Tables("BMRAllocation").NewRow
                             dr("PlantID") = ""
@@ -918,7 +919,7 @@ Public Class dsBMRIssue
             drCommon.Close()
             ObjCmd = Nothing
         Catch ex As Exception
-            drCommon.Close()
+            If Not drCommon Is Nothing Then drCommon.Close()
             ObjCmd = Nothing
             Exp = ex
         End Try
@@ -1214,7 +1215,7 @@ Public Class dsBMRIssue
                             .Parameters.AddWithValue("@ProductPackID", TrimmedOrNull(DsData.Tables("Product").Rows(i).Item("ProductPackID")))
                             .Parameters.AddWithValue("@BomStageID", DsData.Tables("Product").Rows(i).Item("StageID").ToString())
                             .Parameters.AddWithValue("@ProductID", DsData.Tables("Product").Rows(i).Item("ItemID").ToString())
-                            .Parameters.AddWithValue("@StandardID", TrimmedOrNull(DsData.Tables("Product").Rows(i).Item("PharmaGrpNo")))
+                            .Parameters.AddWithValue("@StandardID", TrimmedOrNull(DsData.Tables("Product").Rows(i).Item("PharmaGrp")))
                             .Parameters.AddWithValue("@ProductArID", DsData.Tables("Product").Rows(i).Item("ProductArID").ToString())
                             .Parameters.AddWithValue("@StoreID", DsData.Tables("Product").Rows(i).Item("StoreID").ToString())
                             ' AllocatedQuantity and IssuedQty are equal, so GetAllocData's
@@ -1400,8 +1401,9 @@ Public Class dsBMRIssue
             End If
 
         Catch Exp As Exception
-            ' Undoes the document, stock, WIP, allocation and status changes made in this call.
-            ObjTrans.Rollback()
+            ' While the transaction is still pending, undoes the document, stock, WIP, allocation
+            ' and status changes made in this call.
+            If Not ObjTrans Is Nothing Then ObjTrans.Rollback()
             UpdateData = ""
             ObjCmd = Nothing
             ObjTrans = Nothing
@@ -1554,7 +1556,7 @@ Public Class dsBMRIssue
                     ObjCmd.Parameters.AddWithValue("@PharmaGrpNo", .Item("PharmaGrpNo").ToString())
                     ' An empty PharmaGrp or ProductPackID is stored as NULL rather than an empty
                     ' string.
-                    If .Item("PharmaGrp") = "" Then
+                    If .Item("PharmaGrp").ToString() = "" Then
                         ObjCmd.Parameters.AddWithValue("@PharmaGrp", DBNull.Value)
                     Else
                         ObjCmd.Parameters.AddWithValue("@PharmaGrp", .Item("PharmaGrp").ToString())
@@ -1630,16 +1632,20 @@ Public Class dsBMRIssue
         Dim objDBConnection As New DataBaseAccessSystem
         Dim ObjConn As SqlClient.SqlConnection = objDBConnection.dbConnection()
         Try
-            ' TRUNCATE clears the rows of every user, not only the caller's. SQL Server also
-            ' requires ALTER permission on the table for it.
-            Dim strInsert As String = " truncate table rptMunfPickList"
+            ' Only the rows of the users named in dstdata are removed, so pick lists prepared by
+            ' other users are kept.
+            Dim strInsert As String = " Delete rptMunfPickList where UserName = @UserName"
 
-            With ObjCmd
-                .CommandType = CommandType.Text
-                .CommandText = strInsert
-                .Connection = ObjConn
-                .ExecuteNonQuery()
-            End With
+            For Each drUser As DataRow In dstdata.Tables(0).Rows
+                With ObjCmd
+                    .CommandType = CommandType.Text
+                    .CommandText = strInsert
+                    .Connection = ObjConn
+                    .Parameters.Clear()
+                    .Parameters.AddWithValue("@UserName", drUser.Item("UserName").ToString())
+                    .ExecuteNonQuery()
+                End With
+            Next
 
             ' The first table must have every column read below, or Item throws before anything
             ' further is inserted.
