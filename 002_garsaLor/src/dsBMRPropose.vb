@@ -448,7 +448,7 @@ Public Class dsBMRPropose
             StrMessage = "Document No.  " & Docno & " Inserted Successfully"
 
             TranTyp = "Insert"
-            If SampleInvoiceEmailStr Then
+            If Not String.IsNullOrEmpty(SampleInvoiceEmailStr) AndAlso CBool(SampleInvoiceEmailStr) Then
                 Email(strStageID, StrEmailID, TranTyp, Errmsg)
             End If
         Catch ExpErr As Exception
@@ -631,7 +631,7 @@ Public Class dsBMRPropose
                     StrBody = StrBody & "<th style='border-bottom:1px solid #000000;padding-left:10px;'  align = 'left'>Work Order  </th> "
                     StrBody = StrBody & "<th style='border-bottom:1px solid #000000;padding-left:10px;'  align = 'left'>Batch No  </th>"
                     StrBody = StrBody & "<th style='border-bottom:1px solid #000000;padding-left:10px;'  align = 'left'>Batch Size  </th>"
-                    StrBody = StrBody & "<thColspan='2' style='border-bottom:1px solid #000000;padding-left:10px;'  align = 'left'>Mfg Date, ExpiryDate  </th></tr>"
+                    StrBody = StrBody & "<th colspan='2' style='border-bottom:1px solid #000000;padding-left:10px;'  align = 'left'>Mfg Date, ExpiryDate  </th></tr>"
                     For j = 0 To Ds.Tables("ProdDetails").Rows.Count - 1
                         StrBody = StrBody & "<tr><td style='border-right:1px solid #000000;padding-left:10px;'>" & Ds.Tables("ProdDetails").Rows(j)("SFGCODE").ToString & "</td>"
                         StrBody = StrBody & "<td style='border-right:1px solid #000000;padding-left:10px;'>" & Ds.Tables("ProdDetails").Rows(j)("SFGNAME").ToString & "</td>"
@@ -840,6 +840,7 @@ Public Class dsBMRPropose
                 SampleInvoiceEmailStr = .ExecuteScalar()
             End With
             Tran.Commit()
+            Tran = Nothing
             StrMessage = "Document No.  " & DsDetails.Tables("Document").Rows(0).Item("DocumentNumber") & " " & "Updated Successfully"
             Dim TranTyp As String = "Update"
             If SampleInvoiceEmailStr Then
@@ -849,7 +850,7 @@ Public Class dsBMRPropose
             Tran = Nothing : Cmd = Nothing
         Catch ExpErr As Exception
             StrMessage = "ERROR : " & ExpErr.Message
-            Tran.Rollback()
+            If Not IsNothing(Tran) Then Tran.Rollback()
             Ds = Nothing : Dr = Nothing : Da = Nothing : DbMisc = Nothing
             Tran = Nothing : Cmd = Nothing
             Ex = ExpErr
@@ -882,7 +883,8 @@ Public Class dsBMRPropose
             End While
             Dr.Close() : Cmd = Nothing
         Catch ExpErr As Exception
-            Dr.Close() : Cmd = Nothing
+            If Not Dr Is Nothing Then Dr.Close()
+            Cmd = Nothing
             Ex = ExpErr
         End Try
         If Cn.State = ConnectionState.Open Then Cn.Close()
@@ -915,7 +917,8 @@ Public Class dsBMRPropose
             End While
             Dr.Close() : Cmd = Nothing
         Catch ExpErr As Exception
-            Dr.Close() : Cmd = Nothing
+            If Not Dr Is Nothing Then Dr.Close()
+            Cmd = Nothing
             Ex = ExpErr
         End Try
         If Cn.State = ConnectionState.Open Then Cn.Close()
@@ -949,7 +952,8 @@ Public Class dsBMRPropose
             End If
             Dr.Close() : Cmd = Nothing
         Catch ExpErr As Exception
-            Dr.Close() : Cmd = Nothing
+            If Not Dr Is Nothing Then Dr.Close()
+            Cmd = Nothing
             Ex = ExpErr
         End Try
         If Cn.State = ConnectionState.Open Then Cn.Close()
