@@ -107,6 +107,9 @@ Partial Public Class dsBMRReview
                         GetRoundOffvalue(ObjConn, sqlTran)
 
                         Dim Rflag As Boolean = False
+                        ' Rows this line adds already show its balance as ReqQty less AllocatedQty.
+                        Dim intAllocRows As Integer = 0
+                        If Not IsNothing(DsDetails.Tables("BMRAllocation")) Then intAllocRows = DsDetails.Tables("BMRAllocation").Rows.Count
 
                         OnlyIssueTo(StrLocID, ObjConn, iCount, sqlTran)
 
@@ -159,7 +162,9 @@ Partial Public Class dsBMRReview
                                             If Not IsDBNull(DsDetails.Tables("BOM").Rows(iCount).Item("StandardID")) Then
                                                 ' A row is added only when no existing row matches
                                                 ' the order, product, item and, if present,
-                                                ' StandardID; an existing row keeps its ReqQty. With
+                                                ' StandardID; otherwise, when this line added no row
+                                                ' of its own, the balance is added to the first
+                                                ' matching row's ReqQty. With
                                                 ' no StandardID, a row for the same item under any
                                                 ' StandardID blocks the new one.
                                                 DsDetails.Tables("BMRAllocation").DefaultView.RowFilter = "ProductionOrderID=" & "'" & DsDetails.Tables("BOM").Rows(iCount).Item("ProductionOrderID") & "' And" & " ProductID=" & "'" & DsDetails.Tables("BOM").Rows(iCount).Item("ProductID") & "' And" & " ItemID=" & "'" & DsDetails.Tables("BOM").Rows(iCount).Item("ItemID") & "' And " & " StandardID=" & "'" & DsDetails.Tables("BOM").Rows(iCount).Item("StandardID") & "'"
@@ -216,13 +221,16 @@ Partial Public Class dsBMRReview
                                                     DrowBMRAlloc("ARNumber") = "" ''InputText
                                                 End With
                                                 DsDetails.Tables("BMRAllocation").Rows.Add(DrowBMRAlloc)
+                                            ElseIf DsDetails.Tables("BMRAllocation").Rows.Count = intAllocRows Then
+                                                DsDetails.Tables("BMRAllocation").DefaultView.Item(0).Item("ReqQty") = Val(DsDetails.Tables("BMRAllocation").DefaultView.Item(0).Item("ReqQty").ToString) + dBalQty
                                             End If
                                         Else
-                                            ' Unlike the path above, StageName and ProductOldCode
-                                            ' are not set here and keep their column defaults.
+                                            ' As in the path above, StageName and ProductOldCode
+                                            ' are taken from the BOM row.
                                             DrowBMRAlloc = DsDetails.Tables("BMRAllocation").NewRow
                                             With DsDetails.Tables("BOM").Rows(iCount)
                                                 DrowBMRAlloc("PlantID") = .Item("PlantID")
+                                                DrowBMRAlloc("StageName") = .Item("StageName")
                                                 DrowBMRAlloc("ProductionOrderID") = .Item("ProductionOrderID")
                                                 DrowBMRAlloc("ProductID") = .Item("ProductID")
                                                 DrowBMRAlloc("ProductBatchSize") = .Item("ProductBatchSize")
@@ -250,6 +258,7 @@ Partial Public Class dsBMRReview
                                                 DrowBMRAlloc("DocumentDate") = CDate(.Item("DocumentDate")).ToString("dd/MM/yyyy")
                                                 DrowBMRAlloc("ProductName") = .Item("ProductName")
                                                 DrowBMRAlloc("ProductCode") = .Item("ProductCode")
+                                                DrowBMRAlloc("ProductOldCode") = .Item("ProductOldCode")
                                                 DrowBMRAlloc("ItemCode") = .Item("ItemCode")
                                                 DrowBMRAlloc("ItemOldCode") = .Item("ItemOldCode")
                                                 DrowBMRAlloc("ItemName") = .Item("ItemName")
