@@ -34,7 +34,7 @@ Partial Public Class dsBMRReview
             strAQ = "SELECT Cast(ProductAr.ProductArID as Varchar(50)) as ProductArID,Cast(ProductAr.ProductID as Varchar(50)) as ProductID,"
             strAQ += "Cast(ProductAr.StandardID as Varchar(50)) as StandardID,Cast(ProductAr.StoreID as Varchar(50)) as StoreID,"
             strAQ += "ProductAr.ApprovedDate, ProductAr.ExpiryDate, ProductAr.Status,ProductArReserve.ReservQty - ProductAr.AllocatedQty AS AvlQty,"
-            strAQ += "Cast(ProductArReserveDetails.ProductID as Varchar(50)) AS ReservedForProducts,ProductAr.AllocatedQty as TotAllocatedQty, ProductArReserve.ReservQty"
+            strAQ += "Cast(ProductArReserveDetails.ProductID as Varchar(50)) AS ReservedForProducts,ProductAr.AllocatedQty as TotAllocatedQty, ProductAr.AllocatedQty, ProductArReserve.ReservQty, ProductAr.ARNumber"
             strAQ += " FROM ProductAr INNER JOIN ProductArReserve ON ProductAr.ProductArID = ProductArReserve.ProductArID INNER JOIN"
             strAQ += " ProductArReserveDetails ON ProductArReserve.ProductArReserveID = ProductArReserveDetails.ProductArReserveID"
             strAQ += " WHERE (ProductAr.ProductID = @ItemID)  "
@@ -146,25 +146,28 @@ Partial Public Class dsBMRReview
 
                             DsDetails.Tables("BMRAllocation").Rows.Add(row)
 
-                            If DsDetails.Tables("ProductAr").Rows.Count > 0 Then
+                            ' The lot's row in ProductAr is found by its ID; its AllocQty holds
+                            ' what this run has taken from it.
+                            DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID='" & DsDetails.Tables("ProductArRev").Rows(i).Item("ProductArID") & "'"
+                            If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
                                 Dim dTotQty1 As Double
-                                dTotQty1 = DsDetails.Tables("ProductArRev").Rows(i).Item("AllocatedQty") + dBalQty
+                                dTotQty1 = DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") + dBalQty
 
                                 If Val(iRoundOffVal > 0) Then
                                     dTotQty = Math.Round(dTotQty1, iRoundOffVal)
                                 Else
                                     dTotQty = dTotQty1
                                 End If
-                                DsDetails.Tables("ProductAr").DefaultView.Item(i).Item("AllocatedQty") = dTotQty
+                                DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") = dTotQty
                             End If
 
                             ' The need is fully met here.
                             dBalQty = 0
 
-                            ' Every row in BMRAllocation is added, not just the row added above,
-                            ' and the sums go into the first row visible in the Shortage view.
+                            ' Only the row added above is added, and the sums go into the first
+                            ' row visible in the Shortage view.
                             ' Nothing is added when that view is empty.
-                            For k As Integer = 0 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                            For k As Integer = DsDetails.Tables("BMRAllocation").Rows.Count - 1 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
 
                                 If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
                                     DsDetails.Tables("Shortage").DefaultView(0)("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0)("AllocatedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(k)("AllocatedQty"))
@@ -203,7 +206,7 @@ Partial Public Class dsBMRReview
                                 Else
                                     row("TotAllocatedQty") = dTotQty
                                 End If
-                                row("AllocatedQty") = dBalQty
+                                row("AllocatedQty") = DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
                                 row("NewPharmaGrpID") = "NULL"
                                 row("ItemRoundOffValue") = iRoundOffVal
                                 row("IsMain") = "NULL"
@@ -225,21 +228,22 @@ Partial Public Class dsBMRReview
 
                             DsDetails.Tables("BMRAllocation").Rows.Add(row)
 
-                            If DsDetails.Tables("ProductAr").Rows.Count > 0 Then
+                            DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID='" & DsDetails.Tables("ProductArRev").Rows(i).Item("ProductArID") & "'"
+                            If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
                                 Dim dTotQty1 As Double
-                                dTotQty1 = DsDetails.Tables("ProductArRev").Rows(i).Item("AllocatedQty") + DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
+                                dTotQty1 = DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") + DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
 
                                 If Val(iRoundOffVal > 0) Then
                                     dTotQty = Math.Round(dTotQty1, iRoundOffVal)
                                 Else
                                     dTotQty = dTotQty1
                                 End If
-                                DsDetails.Tables("ProductAr").Rows(i).Item("AllocatedQty") = dTotQty
+                                DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") = dTotQty
                             End If
                             ' For example, a balance of 25 less 10 available leaves 15 for the
                             ' next lot or the alternate groups.
-                            dBalQty = dBalQty - DsDetails.Tables("ProductAr").Rows(i).Item("AvlQty")
-                            For k As Integer = 0 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                            dBalQty = dBalQty - DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
+                            For k As Integer = DsDetails.Tables("BMRAllocation").Rows.Count - 1 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
 
                                 If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
                                     DsDetails.Tables("Shortage").DefaultView(0)("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0)("AllocatedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(k)("AllocatedQty"))
@@ -248,11 +252,6 @@ Partial Public Class dsBMRReview
                             Next k
                         End If
 
-                        'checking of alternate group
-                        If i = DsDetails.Tables("ProductArRev").Rows.Count - 1 And dBalQty > 0 Then
-                            AllocateAlternateGroupsOnlyIssue(CStr(DsDetails.Tables("BOM").Rows(row1).Item("BomStageProductID")), StrLocID, ObjConn, row1, SqlTran)
-                            Exit For
-                        End If
                     Else
                         'add logmessage for itemid
                         Dim drLog As DataRow
@@ -273,10 +272,16 @@ Partial Public Class dsBMRReview
                         drLog("ArNumber") = DsDetails.Tables("ProductArRev").Rows(i).Item("ArNumber")
 
                         drLog("ProductArID") = DsDetails.Tables("ProductArRev").Rows(i).Item("ProductArID")
-                        drLog("LogData") = "Below Expiry : Expiry date of the product is " & DsDetails.Tables("BOM").Rows(row1).Item("ProductExpiryDate") & " and the expiry date of the item is " & CDate(dTempDate).ToString("dd/MM/yyyy") & ""
+                        drLog("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(row1).Item("ProductExpiryDate")).ToString("dd/MM/yyyy") & " and the expiry date of the item is " & CDate(dTempDate).ToString("dd/MM/yyyy") & ""
 
                         DsDetails.Tables("BMRAllocationLog").Rows.Add(drLog)
 
+                    End If
+
+                    'checking of alternate group
+                    If i = DsDetails.Tables("ProductArRev").Rows.Count - 1 And dBalQty > 0 Then
+                        AllocateAlternateGroupsOnlyIssue(CStr(DsDetails.Tables("BOM").Rows(row1).Item("BomStageProductID")), StrLocID, ObjConn, row1, SqlTran)
+                        Exit For
                     End If
 
                 Next i
