@@ -158,7 +158,7 @@ Partial Public Class dsBMRReview
                                             ' example, 12 allocated at 98 against a standard of
                                             ' 100 adds 11.76. StandardPotency and ReqQty must be
                                             ' non-zero for these divisions.
-                                            dblnewbatchSize = dblnewbatchSize + ((dblTotAllocQty * dblNewPotency) / DsDetails.Tables("BOM").Rows(i).Item("StandardPotency"))
+                                            dblnewbatchSize = dblnewbatchSize + ((dblAllocateQty * dblNewPotency) / DsDetails.Tables("BOM").Rows(i).Item("StandardPotency"))
                                             dblBufferSize = dblnewbatchSize - DsDetails.Tables("BOM").Rows(i).Item("ReqQty")
                                             ' Buffer and factor compare the running batch size
                                             ' with this line's ReqQty. They accumulate across lots
@@ -176,9 +176,6 @@ Partial Public Class dsBMRReview
                                             dblTotAllocQty = UpperRoundOff(dblTotAllocQty, iRoundOffVal)
                                         Else
                                             dblTotAllocQty = UpperRoundOff(dblTotAllocQty, iRoundOffVal)
-                                        End If
-                                        If dblPotency <> 1 Then
-                                            DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty")) + dblTotAllocQty
                                         End If
                                         DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty")) + dblTotAllocQty
                                         ' Item(0) of the Shortage view is the row updated
@@ -252,7 +249,7 @@ Partial Public Class dsBMRReview
 
                                         If DsDetails.Tables("BOM").Rows(i).Item("IngredientState") = "Active" And DsDetails.Tables("BOM").Rows(i).Item("IsVariant") = True Then
                                             dblNewPotency = NewPOtency(DsDetails.Tables("ProductAr").DefaultView.Item(j).Item("ProductARID").ToString, ObjConn, sqlTran)
-                                            dblnewbatchSize = dblnewbatchSize + ((dblTotAllocQty * dblNewPotency) / DsDetails.Tables("BOM").Rows(i).Item("StandardPotency"))
+                                            dblnewbatchSize = dblnewbatchSize + ((Val(objNewRow.Item("AllocatedQty")) * dblNewPotency) / DsDetails.Tables("BOM").Rows(i).Item("StandardPotency"))
                                             dblBufferSize = dblnewbatchSize - DsDetails.Tables("BOM").Rows(i).Item("ReqQty")
                                             dblNewBatchFactor = dblnewbatchSize / DsDetails.Tables("BOM").Rows(i).Item("ReqQty")
                                         End If
@@ -285,10 +282,10 @@ Partial Public Class dsBMRReview
                                         Else
                                             If dblPotency <> 1 Then
                                                 DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty")) + RoundOff(Val(objNewRow.Item("AllocatedQty")) / dblPotency, iRoundOffVal)
-                                                DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage")) - UpperRoundOff(Val(objNewRow.Item("AllocatedQty")) / dblPotency, iRoundOffVal)
+                                                DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage")) - RoundOff(Val(objNewRow.Item("AllocatedQty")) / dblPotency, iRoundOffVal)
                                             Else
                                                 DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty")) + RoundOff(objNewRow.Item("AllocatedQty"), iRoundOffVal)
-                                                DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage")) - UpperRoundOff(objNewRow.Item("AllocatedQty"), iRoundOffVal)
+                                                DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("Shortage")) - RoundOff(objNewRow.Item("AllocatedQty"), iRoundOffVal)
                                             End If
                                         End If
                                         DsDetails.Tables("Shortage").DefaultView.Item(0).Item("ApprovedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("ApprovedQty")) + Val(objNewRow.Item("ApprovedQty"))
@@ -323,7 +320,7 @@ Partial Public Class dsBMRReview
 
                                 ' The log records both dates so the rejection can be checked
                                 ' against the product's expiry.
-                                objNewRow1.Item("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("MM/dd/yyyy") & " and the expiry date of the item is " & dtArExpAfter.ToString("dd/MM/yyyy") & ""
+                                objNewRow1.Item("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("dd/MM/yyyy") & " and the expiry date of the item is " & dtArExpAfter.ToString("dd/MM/yyyy") & ""
                                 DsDetails.Tables("BMRAllocationLog").Rows.Add(objNewRow1)
                             End If
                         Next
