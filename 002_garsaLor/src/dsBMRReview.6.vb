@@ -69,10 +69,10 @@ Partial Public Class dsBMRReview
             For j As Integer = 1 To iRoundOff
                 i = i * 10
             Next
-            dblVal = Math.Ceiling(dblVal * i) / i
+            dblVal = CDbl(Math.Ceiling(CDec(dblVal) * i) / i)
             i = 1
         Else
-            dblVal = Math.Ceiling(dblVal * 1000) / 1000
+            dblVal = CDbl(Math.Ceiling(CDec(dblVal) * 1000) / 1000)
         End If
         Return dblVal
     End Function
