@@ -93,8 +93,8 @@ Partial Public Class dsBMRReview
             FormulaTemp = Replace(FormulaTemp, "[Batch Size]", dBatchSize)
 
             strQuery = "Select Cast(FormulaParameter.FormulaParameterID as Varchar(50)) as FormulaParameterID,Cast(FormulaParameter.FormulaID as Varchar(50)) as FormulaID,"
-            strQuery = strQuery & "Cast(FormulaParameter.ParameterID as Varchar(50)) as ParamterID,Parameter.Name as ParameterName,"
-            strQuery = strQuery & "FormulaParamter.GetOrder From FormulaParameter INNER JOIN Parameter ON FormulaParamter.ParameterID=Parameter.ParameterID"
+            strQuery = strQuery & "Cast(FormulaParameter.ParameterID as Varchar(50)) as ParameterID,Parameter.Name as ParameterName,"
+            strQuery = strQuery & "FormulaParameter.GetOrder From FormulaParameter INNER JOIN Parameter ON FormulaParameter.ParameterID=Parameter.ParameterID"
             ' Parameters come back in GetOrder order, so they are replaced in the formula in that
             ' sequence.
             strQuery = strQuery & " Where (FormulaParameter.FormulaID = @FormulaID) ORDER BY FormulaParameter.GetOrder"
@@ -113,8 +113,8 @@ Partial Public Class dsBMRReview
             End If
             ''''''''Get QC parameter values from the ProductArQCParameterValue Table in DataSet
             strQuery = "Select Cast(ProductArQCParameterValue.ProductArQCParameterValueID as Varchar(50)) as ProductArQCParameterValueID,"
-            strQuery = strQuery & "Cast(ProductArQCParameterValue.ProductArID as varchar(50)) as ProductArID,Cast(ProductArQCParameterValue.ParameterID as Varchar(50)) as ParameterID,"
-            strQuery = strQuery & "ProductArQCParameterValue.QCParameterValue FROM ProductArQCParameterValue Where WHERE (ProductArID = @ProductArID)"
+            strQuery = strQuery & "Cast(ProductArQCParameterValue.ProductArID as varchar(50)) as ProductArID,Cast(ProductArQCParameterValue.ProductQCParameterID as Varchar(50)) as ParameterID,"
+            strQuery = strQuery & "ProductArQCParameterValue.QCParameterValue FROM ProductArQCParameterValue WHERE (ProductArID = @ProductArID)"
 
             With SqlCmd
                 .CommandType = CommandType.Text
@@ -136,7 +136,7 @@ Partial Public Class dsBMRReview
                         ' ParameterID is put inside quotes for the filter, so each parameter is
                         ' matched as a string against the converted QC ParameterID.
                         DsTemp.Tables("QCParameter").DefaultView.RowFilter = "ParameterID='" & DsTemp.Tables("FormulaParameter").Rows(j)("ParameterID") & "'"
-                        If DsTemp.Tables("QCParameter").DefaultView.Count > 0 Then
+                        If DsTemp.Tables("QCParameter").DefaultView.Count = 0 Then
                             'Maintain the AllocationLog (Write the reason).
                             drAlLog = DsDetails.Tables("BMRAllocationLog").NewRow()
 
@@ -160,8 +160,8 @@ Partial Public Class dsBMRReview
                             Exit For
                         End If
 
-                        parameter = DsDetails.Tables("FormulaPatramter").Rows(j)("ParameterName")
-                        Value_R = DsDetails.Tables("QCParameter").DefaultView(j)("QCparameterValue")
+                        parameter = DsTemp.Tables("FormulaParameter").Rows(j)("ParameterName")
+                        Value_R = DsTemp.Tables("QCParameter").DefaultView(0)("QCparameterValue")
 
                         FormulaTemp = Replace(FormulaTemp, parameter, Value_R)
                     End If
@@ -408,7 +408,7 @@ Partial Public Class dsBMRReview
             ObjDataRow.Close()
             ObjCmd = Nothing
         Catch ex As Exception
-            ObjDataRow.Close()
+            If ObjDataRow IsNot Nothing Then ObjDataRow.Close()
             ObjCmd = Nothing
             ObjException = ex
         End Try
