@@ -273,8 +273,11 @@ Partial Public Class dsBMRReview
 			dtsql = Nothing
 
 		Catch ex As Exception
-			objTransaction.Rollback()
 			Objex = ex
+			Try
+				objTransaction.Rollback()
+			Catch
+			End Try
 		End Try
 		If ObjConnection.State = ConnectionState.Open Then ObjConnection.Close()
 		ObjConnection = Nothing
