@@ -187,10 +187,10 @@ Partial Public Class dsBMRReview
             End If
             CopyProductArToTemp(Tag, StrLocID, ObjConn, sqltran)
             ExplodeBom = DsDetails
-            DsDetails = Nothing
+            DsDetails = New DataSet
             cmdbom = Nothing
         Catch ex As Exception
-            DsDetails = Nothing
+            DsDetails = New DataSet
             cmdbom = Nothing
             err = ex
         End Try
@@ -328,10 +328,10 @@ Partial Public Class dsBMRReview
             End If
             CopyProductArToTemp(Tag, StrLocID, ObjConn, sqltran)
             ExplodeBom_New = DsDetails
-            DsDetails = Nothing
+            DsDetails = New DataSet
             cmdbom = Nothing
         Catch ex As Exception
-            DsDetails = Nothing
+            DsDetails = New DataSet
             cmdbom = Nothing
             err = ex
         End Try
