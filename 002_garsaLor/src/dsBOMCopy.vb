@@ -178,7 +178,7 @@ Public Class dsBOMCopy
                     TxtSql &= ",@StartDate"
                     ' .Date drops the time of day, so a value at 2:30 PM is stored as midnight of
                     ' the same day.
-                    sqlCmd.Parameters.AddWithValue("@StartDate", IIf(Not IsDBNull(DsRes.Tables("BOM").Rows(0)("StartDate")), CDate(DsRes.Tables("BOM").Rows(0)("StartDate")).Date, DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@StartDate", If(Not IsDBNull(DsRes.Tables("BOM").Rows(0)("StartDate")), CObj(CDate(DsRes.Tables("BOM").Rows(0)("StartDate")).Date), DBNull.Value))
                     TxtSql &= ",@EndDate"
                     If Not IsDBNull(DsRes.Tables("BOM").Rows(0)("EndDate")) Then
                         sqlCmd.Parameters.AddWithValue("@EndDate", CDate(DsRes.Tables("BOM").Rows(0)("EndDate")).Date)
@@ -190,7 +190,7 @@ Public Class dsBOMCopy
                     ' gives 0.
                     sqlCmd.Parameters.AddWithValue("@StandardYeild", Val(DsInsert.Tables("Hdr").Rows(0)("StandardYeild")))
                     TxtSql &= ",@RnDNumber"
-                    sqlCmd.Parameters.AddWithValue("@RnDNumber", IIf(IsDBNull(Trim(DsInsert.Tables("Hdr").Rows(0)("RnDNumber"))), "NULL", Trim(DsInsert.Tables("Hdr").Rows(0)("RnDNumber"))))
+                    sqlCmd.Parameters.AddWithValue("@RnDNumber", If(IsDBNull(DsInsert.Tables("Hdr").Rows(0)("RnDNumber")), DBNull.Value, CObj(Trim(DsInsert.Tables("Hdr").Rows(0)("RnDNumber")))))
                     TxtSql &= ",@RndDate"
                     ' RndDate is read from Hdr, not the source BOM. NULL stays NULL and any other
                     ' value keeps only its date part.
@@ -469,8 +469,11 @@ Public Class dsBOMCopy
             ' throwing.
             InsertData = "ERROR : " & ex.Message
             ' The rollback runs inside the Catch, before the connection is closed below.
-            SqlTran.Rollback()
             ExObj = ex
+            Try
+                SqlTran.Rollback()
+            Catch
+            End Try
         End Try
         If ConnObj.State = ConnectionState.Open Then
             ConnObj.Close()
