@@ -190,7 +190,7 @@ Partial Public Class dsBPRApprove
 
             objDs = ExplodeBom(Tag, StrLocID, dtLogindate, StrFilter, ObjConn, tran)
             tran.Commit()
-            Return objDs
+            ExplodeBom = objDs
         Catch ex As Exception
             tran.Rollback()
             objError = ex
@@ -234,7 +234,9 @@ Partial Public Class dsBPRApprove
             strSql = " Select document.UserDocumentNumber as docno, ProductionOrderProduct.ProductionOrderID, ProductionOrderProduct.ProductID, ProductionOrderAllocation.ProductID as ItemID, ProductionOrderAllocation.StandardID, SUM(ProductionOrderAllocation.IssuedQty) as IssueQty from ProductionOrderAllocation inner join ProductionOrderProduct"
             strSql += " on ProductionOrderProduct.DocumentID=ProductionOrderAllocation.DocumentID"
             strSql += " inner join document on document.DocumentID=ProductionOrderProduct.DocumentID"
-            strSql += " where ProductionOrderPRoduct.ProductionOrderproductID IN(" & AddFilterParameters(objCommand, StrFilter) & ")"
+            If StrFilter <> "" Then
+                strSql += " where ProductionOrderPRoduct.ProductionOrderproductID IN(" & AddFilterParameters(objCommand, StrFilter) & ")"
+            End If
             strSql += " group by document.UserDocumentNumber, ProductionOrderProduct.ProductionOrderID, ProductionOrderProduct.ProductID, ProductionOrderAllocation.ProductID, ProductionOrderAllocation.StandardID"
             With objCommand
                 .CommandType = CommandType.Text
@@ -268,7 +270,7 @@ Partial Public Class dsBPRApprove
             ' BMRAllocation name, so callers find it under the same table name.
             objDS2.Tables.Add(objDs.Tables("BMRAllocation").DefaultView.ToTable().Copy())
             tran.Commit()
-            Return objDS2
+            ExplodeBomPM = objDS2
 
         Catch ex As Exception
             tran.Rollback()
