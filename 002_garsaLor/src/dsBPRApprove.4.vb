@@ -31,7 +31,7 @@ Partial Public Class dsBPRApprove
             ' AvlQty is the reserved quantity not yet allocated, e.g. reserved 100 with 60
             ' allocated gives 40.
             StrSelect += "ProductAr.ApprovedDate, ProductAr.ExpiryDate, ProductAr.Status,ProductArReserve.ReservQty - ProductAr.AllocatedQty AS AvlQty,"
-            StrSelect += "Cast(ProductArReserveDetails.ProductID as Varchar(50)) AS ReservedForProducts,ProductAr.AllocatedQty as TotAllocatedQty, ProductArReserve.ReservQty"
+            StrSelect += "Cast(ProductArReserveDetails.ProductID as Varchar(50)) AS ReservedForProducts,ProductAr.AllocatedQty as TotAllocatedQty, ProductArReserve.ReservQty, ProductAr.ArNumber"
             StrSelect += " FROM ProductAr INNER JOIN ProductArReserve ON ProductAr.ProductArID = ProductArReserve.ProductArID INNER JOIN"
             StrSelect += " ProductArReserveDetails ON ProductArReserve.ProductArReserveID = ProductArReserveDetails.ProductArReserveID"
             StrSelect += " WHERE (ProductAr.ProductID = @ItemID)  "
@@ -59,7 +59,9 @@ Partial Public Class dsBPRApprove
             End With
             If IsNothing(ObjConn) = False Then
                 sqlDAr.SelectCommand = sqlCmd
-
+                ' Fill adds rows to an existing table, so it is cleared first and holds only
+                ' this BOM row's lots.
+                If Me.DsDetails.Tables.Contains("ProductArRev") Then Me.DsDetails.Tables("ProductArRev").Clear()
                 sqlDAr.Fill(Me.DsDetails, "ProductArRev")
 
 
@@ -125,7 +127,7 @@ Partial Public Class dsBPRApprove
                                 newRow.Item("ApprovedQty") = dBalQty
                                 ' TotAllocatedQty is the lot's earlier allocation plus this one,
                                 ' e.g. 12.3456 + 2 rounded to 2 places gives 14.35.
-                                TotQty = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AllocatedQty") + dBalQty
+                                TotQty = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("TotAllocatedQty") + dBalQty
                                 ' iRoundOffVal is a count of decimal places; zero or less stores
                                 ' the sum unrounded.
                                 If Val(iRoundOffVal) > 0 Then
@@ -157,22 +159,22 @@ Partial Public Class dsBPRApprove
                             Me.DsDetails.Tables("BMRAllocation").Rows.Add(newRow)
                             If Me.DsDetails.Tables("ProductAr").Rows.Count > 0 Then
 
-                                Dim dAlloQty As Double = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AllocatedQty") + dBalQty
+                                Dim dAlloQty As Double = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("TotAllocatedQty") + dBalQty
                                 If Val(iRoundOffVal > 0) <> 0 Then
                                     TotQty = Math.Round(dAlloQty, iRoundOffVal)
                                 Else
                                     TotQty = dAlloQty
                                 End If
-                                ' Index i of ProductArRev is used on ProductAr, so both tables
-                                ' must list the same lots in the same order.
-                                Me.DsDetails.Tables("ProductAr").DefaultView(i).Item("AllocatedQty") = TotQty
+                                ' The lot is found in ProductAr by its ProductArID.
+                                Me.DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & Me.DsDetails.Tables("ProductArRev").Rows(i).Item("ProductArID") & "'"
+                                If Me.DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then Me.DsDetails.Tables("ProductAr").DefaultView(0).Item("AllocatedQty") = TotQty
                             End If
 
                             ' Balance is met, so the fallback check below cannot fire for this
                             ' row.
                             dBalQty = 0
                             ' Added new code for enter sortage qty @ sortage datatable in 2005th version
-                            For j As Integer = 0 To Me.DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                            For j As Integer = Me.DsDetails.Tables("BMRAllocation").Rows.Count - 1 To Me.DsDetails.Tables("BMRAllocation").Rows.Count - 1
                                 ' Only the first row of the Shortage view is updated; nothing is
                                 ' added when the view has no rows.
                                 If Me.DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
@@ -210,7 +212,7 @@ Partial Public Class dsBPRApprove
 
                                 ' The approved quantity is capped at what the lot has available.
                                 newRow.Item("ApprovedQty") = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
-                                TotQty = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AllocatedQty") + Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
+                                TotQty = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("TotAllocatedQty") + Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
 
                                 If Val(iRoundOffVal) > 0 Then
                                     newRow.Item("TotAllocatedQty") = Math.Round(TotQty, iRoundOffVal)
@@ -218,7 +220,7 @@ Partial Public Class dsBPRApprove
                                     newRow.Item("TotAllocatedQty") = TotQty
                                 End If
 
-                                newRow.Item("AllocatedQty") = dBalQty
+                                newRow.Item("AllocatedQty") = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
                                 newRow.Item("NewPharmaGrpID") = "NULL"
                                 newRow.Item("ItemRoundOffValue") = iRoundOffVal
                                 newRow.Item("IsMain") = "NULL"
@@ -239,20 +241,21 @@ Partial Public Class dsBPRApprove
                             Me.DsDetails.Tables("BMRAllocation").Rows.Add(newRow)
                             If Me.DsDetails.Tables("ProductAr").Rows.Count > 0 Then
 
-                                Dim dAlloQty As Double = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AllocatedQty") + Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
+                                Dim dAlloQty As Double = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("TotAllocatedQty") + Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
                                 If Val(iRoundOffVal > 0) <> 0 Then
                                     TotQty = Math.Round(dAlloQty, iRoundOffVal)
                                 Else
                                     TotQty = dAlloQty
                                 End If
-                                Me.DsDetails.Tables("ProductAr").Rows(i).Item("AllocatedQty") = TotQty
+                                Me.DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & Me.DsDetails.Tables("ProductArRev").Rows(i).Item("ProductArID") & "'"
+                                If Me.DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then Me.DsDetails.Tables("ProductAr").DefaultView(0).Item("AllocatedQty") = TotQty
                             End If
 
                             ' Balance drops by the lot's available quantity, e.g. balance 40 with
                             ' 15 available leaves 25 for the next lot.
-                            dBalQty = dBalQty - Me.DsDetails.Tables("ProductAr").Rows(i).Item("AvlQty")
+                            dBalQty = dBalQty - Me.DsDetails.Tables("ProductArRev").Rows(i).Item("AvlQty")
                             ' Added new code for enter sortage qty @ sortage datatable in 2005th version
-                            For j As Integer = 0 To Me.DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                            For j As Integer = Me.DsDetails.Tables("BMRAllocation").Rows.Count - 1 To Me.DsDetails.Tables("BMRAllocation").Rows.Count - 1
                                 If Me.DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
                                     Me.DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty") = Val(Me.DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty")) + Val(Me.DsDetails.Tables("BMRAllocation").Rows(j).Item("AllocatedQty"))
                                     Me.DsDetails.Tables("Shortage").DefaultView(0).Item("ApprovedQty") = Val(Me.DsDetails.Tables("Shortage").DefaultView(0).Item("ApprovedQty")) + Val(Me.DsDetails.Tables("BMRAllocation").Rows(j).Item("ApprovedQty"))
@@ -285,6 +288,9 @@ Partial Public Class dsBPRApprove
                         newBmrAllocationLogRow.Item("ProductArID") = Me.DsDetails.Tables("ProductArRev").Rows(i).Item("ProductArID")
                         newBmrAllocationLogRow.Item("LogData") = "Below Expiry : Expiry date of the product is " & DsDetails.Tables("BOM").Rows(row1).Item("ProductExpiryDate") & " and the expiry date of the item is " & ExpDate.ToString("dd/MM/yyyy") & ""
                         Me.DsDetails.Tables("BMRAllocationLog").Rows.Add(newBmrAllocationLogRow)
+                        If i = Me.DsDetails.Tables("ProductArRev").Rows.Count - 1 And dBalQty > 0 Then
+                            AllocateAlternateGroupsOnlyIssue(DsDetails.Tables("BOM").Rows(row1).Item("BomStageProductID"), StrLocID, ObjConn, row1, SqlTran)
+                        End If
 
                     End If
                 Next
