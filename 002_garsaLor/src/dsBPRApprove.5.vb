@@ -49,8 +49,9 @@ Partial Public Class dsBPRApprove
             ' already being in DsDetails.
             If Not IsNothing(ObjConn) Then
                 da.SelectCommand = Cmd
-                ' Fill adds rows to BomStage if DsDetails already holds that table, rather than
-                ' replacing it.
+                ' Fill adds rows to BomStage if DsDetails already holds that table, so it is
+                ' cleared first and holds only this stage product's substitutes.
+                If DsDetails.Tables.Contains("BomStage") Then DsDetails.Tables("BomStage").Clear()
                 da.Fill(DsDetails, "BomStage")
             End If
 
@@ -59,7 +60,7 @@ Partial Public Class dsBPRApprove
                 For i1 = 0 To DsDetails.Tables("BomStage").Rows.Count - 1 '6-aug-2013
                     strqa = ""
 
-                    strqa = "SELECT ProductAr.ProductArID, ProductAr.ProductID, ProductAr.StandardID, ProductAr.StoreID, ProductAr.ApprovedDate, ProductAr.ExpiryDate, ProductAr.Status, "
+                    strqa = "SELECT Cast(ProductAr.ProductArID as Varchar(50)) as ProductArID, ProductAr.ProductID, ProductAr.StandardID, ProductAr.StoreID, ProductAr.ApprovedDate, ProductAr.ExpiryDate, ProductAr.Status, ProductAr.AllocatedQty, ProductAr.ARNumber, "
                     ' Available quantity is the reserved quantity minus what is already allocated,
                     ' e.g. reserved 50 and allocated 20 gives 30.
                     strqa = strqa & " ProductArReserve.ReservQty - ProductAr.AllocatedQty AS AvlQty, ProductArReserveDetails.ProductID AS ReservedForProducts"
@@ -97,8 +98,9 @@ Partial Public Class dsBPRApprove
                     End With
                     If Not IsNothing(ObjConn) Then
                         da.SelectCommand = Cmd
-                        ' Fill adds rows to the existing ProductArRev1 table. Each substitute's
-                        ' lots join those already loaded for earlier substitutes in this call.
+                        ' Fill adds rows to the existing ProductArRev1 table, so it is cleared
+                        ' first and holds only this substitute's lots.
+                        If DsDetails.Tables.Contains("ProductArRev1") Then DsDetails.Tables("ProductArRev1").Clear()
                         da.Fill(DsDetails, "ProductArRev1")
                     End If
                     If DsDetails.Tables("ProductArRev1").Rows.Count > 0 Then
@@ -131,7 +133,7 @@ Partial Public Class dsBPRApprove
                                 End If
                                 ' This lot covers the whole remaining balance, so the row records
                                 ' dBalQty as both approved and allocated quantity.
-                                If DsDetails.Tables("ProductAr").Rows(i1).Item("AvlQty") >= dBalQty Then
+                                If DsDetails.Tables("ProductArRev1").Rows(i2).Item("AvlQty") >= dBalQty Then
                                     BMRTable()
                                     Dim row As DataRow
                                     row = DsDetails.Tables("BMRAllocation").NewRow
@@ -143,7 +145,7 @@ Partial Public Class dsBPRApprove
                                         row("ProductExpiryDate") = .Item("ProductExpiryDate")
                                         row("BOMID") = .Item("BOMID")
                                         row("BOMStageID") = .Item("BOMStageID")
-                                        row("StoreID") = DsDetails.Tables("ProductArRev1").DefaultView(i1)("StoreID")
+                                        row("StoreID") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("StoreID")
                                         row("StageOrder") = .Item("StageOrder")
                                         row("MovementType") = .Item("MovementType")
                                         row("ItemID") = .Item("ItemID")
@@ -152,13 +154,13 @@ Partial Public Class dsBPRApprove
                                         End If
                                         'Added on 25/Jul/2014
                                         row("ExplosionOrder") = .Item("ExplosionOrder")
-                                        row("ProductArID") = DsDetails.Tables("ProductArRev1").DefaultView(i1)("ProductArID")
+                                        row("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("ProductArID")
                                         row("ApprovedQty") = dBalQty
                                         ' The total for the lot is its earlier allocation plus
                                         ' this one. With iRoundOffVal 1, 12.5 + 7.26 = 19.76 is
                                         ' stored as 19.8. With zero or less, the sum is stored
                                         ' unrounded.
-                                        sBal = DsDetails.Tables("ProductArRev1").DefaultView(i1)("AllocatedQty") + dBalQty     '11-Apr-2011
+                                        sBal = DsDetails.Tables("ProductArRev1").Rows(i2).Item("AllocatedQty") + dBalQty     '11-Apr-2011
                                         If Val(iRoundOffVal) > 0 Then
                                             row("TotAllocatedQty") = Math.Round(sBal, iRoundOffVal)
                                         Else
@@ -188,26 +190,26 @@ Partial Public Class dsBPRApprove
                                         row("ItemName") = .Item("ItemName")
                                         row("UnitName") = .Item("UnitName")
                                         row("PharmaGroup") = .Item("PharmaGrp")
-                                        row("ARNumber") = DsDetails.Tables("ProductArRev1").DefaultView(i1)("ARNumber") '05-Mar-2002
+                                        row("ARNumber") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("ARNumber") '05-Mar-2002
                                     End With
                                     DsDetails.Tables("BMRAllocation").Rows.Add(row)
                                     If DsDetails.Tables("ProductAr").Rows.Count > 0 Then
                                         ' The filter stays on the ProductAr DefaultView after this
                                         ' method returns and affects later reads through that
                                         ' view.
-                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").DefaultView(i1)("ProductArID") & "'"
+                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").Rows(i2).Item("ProductArID") & "'"
                                         If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
-                                            dAllocQty = DsDetails.Tables("ProductArRev1").DefaultView(i1)("AllocatedQty") + dBalQty
+                                            dAllocQty = DsDetails.Tables("ProductArRev1").Rows(i2).Item("AllocatedQty") + dBalQty
                                             If Not Val(iRoundOffVal > 0) = 0 Then sBal = Math.Round(dAllocQty, iRoundOffVal) Else sBal = dAllocQty
-                                            DsDetails.Tables("ProductAr").DefaultView(i1)("AllocatedQty") = sBal
+                                            DsDetails.Tables("ProductAr").DefaultView(0)("AllocatedQty") = sBal
                                         End If
                                     End If
                                     ' A zero balance marks the requirement as fully covered.
                                     dBalQty = 0
                                     'Added on 10-Jul-2014
-                                    For selectIndex = (0) To (DsDetails.Tables("BMRAllocation").Rows.Count - 1)
-                                        ' This adds the quantities of every row now in
-                                        ' BMRAllocation, not only the row just added. They go into
+                                    For selectIndex = (DsDetails.Tables("BMRAllocation").Rows.Count - 1) To (DsDetails.Tables("BMRAllocation").Rows.Count - 1)
+                                        ' This adds the quantities of the row just added to
+                                        ' BMRAllocation. They go into
                                         ' the first row visible in the Shortage view. Nothing
                                         ' changes when that view is empty.
                                         If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
@@ -215,10 +217,10 @@ Partial Public Class dsBPRApprove
                                             DsDetails.Tables("Shortage").DefaultView(0)("ApprovedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0)("ApprovedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(selectIndex).Item("ApprovedQty"))
                                         End If
                                     Next
-                                    ' This leaves only the lot loop. The outer loop still goes on
-                                    ' to the remaining substitutes, now with a zero balance.
+                                    ' This leaves the lot loop. The outer loop then stops as well,
+                                    ' since the balance is now zero.
                                     Exit For
-                                ElseIf DsDetails.Tables("ProductAr").Rows(i1).Item("AvlQty") < dBalQty Then
+                                ElseIf DsDetails.Tables("ProductArRev1").Rows(i2).Item("AvlQty") < dBalQty Then
                                     BMRTable()
                                     Dim row As DataRow
                                     row = DsDetails.Tables("BMRAllocation").NewRow
@@ -231,7 +233,7 @@ Partial Public Class dsBPRApprove
                                         row("ProductExpiryDate") = .Item("ProductExpiryDate")
                                         row("BOMID") = .Item("BOMID")
                                         row("BOMStageID") = .Item("BOMStageID")
-                                        row("StoreID") = DsDetails.Tables("ProductArRev1").Rows(i1).Item("StoreID") '28/02/2001
+                                        row("StoreID") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("StoreID") '28/02/2001
                                         row("StageOrder") = .Item("StageOrder")
                                         row("MovementType") = .Item("MovementType")
                                         row("ItemID") = .Item("ItemID")
@@ -240,18 +242,18 @@ Partial Public Class dsBPRApprove
                                         End If
                                         'Added on 25/Jul/2014
                                         row("ExplosionOrder") = .Item("ExplosionOrder")
-                                        row("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(i1).Item("ProductArID")
+                                        row("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("ProductArID")
                                         ' A lot smaller than the balance is approved for all of
                                         ' its available quantity.
-                                        row("ApprovedQty") = DsDetails.Tables("ProductArRev1").Rows(i1).Item("AvlQty")
+                                        row("ApprovedQty") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("AvlQty")
 
-                                        sBal = DsDetails.Tables("ProductArRev1").Rows(i1).Item("AllocatedQty") + DsDetails.Tables("ProductArRev1").Rows(i1).Item("AvlQty")
+                                        sBal = DsDetails.Tables("ProductArRev1").Rows(i2).Item("AllocatedQty") + DsDetails.Tables("ProductArRev1").Rows(i2).Item("AvlQty")
                                         If Val(iRoundOffVal) > 0 Then
                                             row("TotAllocatedQty") = Math.Round(sBal, iRoundOffVal)
                                         Else
                                             row("TotAllocatedQty") = sBal
                                         End If
-                                        row("AllocatedQty") = dBalQty
+                                        row("AllocatedQty") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("AvlQty")
                                         row("NewPharmaGrpID") = "NULL"
                                         row("ItemRoundOffValue") = iRoundOffVal 'Changed here for displaying the value while approving details 31-Jan-2006
                                         '25-Jul-2014
@@ -271,25 +273,25 @@ Partial Public Class dsBPRApprove
                                         row("UnitName") = .Item("UnitName")
                                         row("PharmaGroup") = .Item("PharmaGrp") '04/03/2001
 
-                                        row("ARNumber") = DsDetails.Tables("ProductArRev1").Rows(i1).Item("ARNumber") '05-Mar-2002
+                                        row("ARNumber") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("ARNumber") '05-Mar-2002
 
                                     End With
                                     DsDetails.Tables("BMRAllocation").Rows.Add(row)
                                     If DsDetails.Tables("ProductAr").Rows.Count > 0 Then
-                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").Rows(i1).Item("ProductArID") & "'"
+                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").Rows(i2).Item("ProductArID") & "'"
                                         If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
-                                            dAllocQty = DsDetails.Tables("ProductArRev1").Rows(i1).Item("AllocatedQty") + DsDetails.Tables("ProductArRev1").Rows(i1).Item("AvlQty")
+                                            dAllocQty = DsDetails.Tables("ProductArRev1").Rows(i2).Item("AllocatedQty") + DsDetails.Tables("ProductArRev1").Rows(i2).Item("AvlQty")
                                             If Not Val(iRoundOffVal > 0) = 0 Then sBal = Math.Round(dAllocQty, iRoundOffVal) Else sBal = dAllocQty
-                                            DsDetails.Tables("ProductAr").Rows(i1).Item("AllocatedQty") = sBal
+                                            DsDetails.Tables("ProductAr").DefaultView(0)("AllocatedQty") = sBal
 
                                         End If
                                     End If
 
                                     ' After the whole lot is used, the balance is reduced by the
                                     ' lot's available quantity and the next lot is tried.
-                                    dBalQty = dBalQty - DsDetails.Tables("ProductAr").Rows(i1).Item("AvlQty")
+                                    dBalQty = dBalQty - DsDetails.Tables("ProductArRev1").Rows(i2).Item("AvlQty")
                                     'Set Further Lot Me for Balance amt
-                                    For selectIndex = (0) To (DsDetails.Tables("BMRAllocation").Rows.Count - 1)
+                                    For selectIndex = (DsDetails.Tables("BMRAllocation").Rows.Count - 1) To (DsDetails.Tables("BMRAllocation").Rows.Count - 1)
                                         If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
                                             'Val() 30-Jul-2010 
                                             DsDetails.Tables("Shortage").DefaultView(0)("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0)("AllocatedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(selectIndex).Item("AllocatedQty"))
@@ -307,12 +309,13 @@ Partial Public Class dsBPRApprove
                                 row = DsDetails.Tables("BMRAllocationLog").NewRow
                                 row.Item("ProductID") = DsDetails.Tables("BOM").Rows(i).Item("ProductID")
                                 row.Item("ItemID") = DsDetails.Tables("BOM").Rows(i).Item("ItemID")
-                                row.Item("ProductArID") = DsDetails.Tables("ProductAr").Rows(i2).Item("ProductArID")
-                                row.Item("LogData") = "Below Expiry : " + "Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("MM/dd/yyyy") & " and the expiry date of the item is " + BufferDate.ToString("dd/MM/yyyy") + ""
+                                row.Item("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(i2).Item("ProductArID")
+                                row.Item("LogData") = "Below Expiry : " + "Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("dd/MM/yyyy") & " and the expiry date of the item is " + BufferDate.ToString("dd/MM/yyyy") + ""
                                 DsDetails.Tables("BMRAllocationLog").Rows.Add(row)
                             End If
                         Next
                     End If
+                    If dBalQty = 0 Then Exit For
                 Next
             End If
         Catch ex As Exception
