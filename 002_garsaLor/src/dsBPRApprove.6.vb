@@ -276,7 +276,7 @@ Partial Public Class dsBPRApprove
                                 drr4.Item("ItemID") = DsDetails.Tables("BOM").Rows(i).Item("ItemID")
                                 drr4.Item("ArNumber") = DsDetails.Tables("ProductAr").DefaultView(j).Item("ArNumber")
                                 drr4.Item("ProductArID") = DsDetails.Tables("ProductAr").DefaultView(j).Item("ProductArID")
-                                drr4.Item("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("MM/dd/yyyy") + " and the expiry date of the item is " & dtExpiryDate.ToString("dd/MM/yyyy") & ""
+                                drr4.Item("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("dd/MM/yyyy") + " and the expiry date of the item is " & dtExpiryDate.ToString("dd/MM/yyyy") & ""
                                 DsDetails.Tables("BMRAllocationLog").Rows.Add(drr4)
                             End If
                         Next
@@ -285,7 +285,6 @@ Partial Public Class dsBPRApprove
                         ' groups are tried for this BOM stage product.
                         If Trim(Tag) <> "" Then
                             ' If Alternate group exists-
-                            AllocateAlternateGroups(DsDetails.Tables("BOM").Rows(i).Item("BOMStageProductID"), Tag, ObjConn, StrLocID, i, sqlTran)
                             AllocateAlternateGroups(DsDetails.Tables("BOM").Rows(i).Item("BOMStageProductID"), Tag, ObjConn, StrLocID, i, sqlTran)
                         Else
                             AllocateAlternateGroups(DsDetails.Tables("BOM").Rows(i).Item("BOMStageProductID"), Tag, ObjConn, StrLocID, i, sqlTran)
