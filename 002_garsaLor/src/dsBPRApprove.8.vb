@@ -103,7 +103,7 @@ Partial Public Class dsBPRApprove
                     End If
                     ' An earlier alternate may already have covered the balance, and then later
                     ' alternates are not tried.
-                    If (dBalQty = 0) Then Exit Sub
+                    If (dBalQty = 0) Then Exit For
                     If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
                         For k = 0 To (DsDetails.Tables("ProductAr").DefaultView.Count) - 1
                             QCCal = 1
@@ -212,18 +212,18 @@ Partial Public Class dsBPRApprove
                                     ' The balance is set to zero rather than reduced, because this
                                     ' lot covers all of it.
                                     dBalQty = 0
-                                    For ir = 0 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                                    For ir = DsDetails.Tables("BMRAllocation").Rows.Count - 1 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
                                         ' Totals go to the first row of the Shortage view, and
                                         ' nothing is recorded when that view is empty.
                                         If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
-                                            DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty")) + Val(Total_alt_Qty)
+                                            DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(ir).Item("AllocatedQty"))
                                             DsDetails.Tables("Shortage").DefaultView.Item(0).Item("ApprovedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("ApprovedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(ir).Item("ApprovedQty"))
                                         End If
                                     Next
                                     ' The requirement is met, so the lot loop ends here. The check
-                                    ' before the lots of the next alternate then leaves the sub.
+                                    ' before the lots of the next alternate then ends the alternate loop.
                                     Exit For
-                                ElseIf (DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("AllocatedQty")) < bomqty Then
+                                ElseIf (DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("AllocatedQty")) < bomqty AndAlso (DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("AllocatedQty")) > 0 Then
                                     Dim drAllocation1 As System.Data.DataRow
                                     BMRTable()
                                     drAllocation1 = DsDetails.Tables("BMRAllocation").NewRow
@@ -243,7 +243,7 @@ Partial Public Class dsBPRApprove
                                         If IsDBNull(DsDetails.Tables("BomStageProduct").Rows(j).Item("AltProductStdID")) = False Then drAllocation1("StandardID") = DsDetails.Tables("BomStageProduct").Rows(j).Item("AltProductStdID")
                                         drAllocation1("ExplosionOrder") = .Item("ExplosionOrder")
                                         drAllocation1("ProductArID") = DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("ProductArID")
-                                        drAllocation1("ApprovedQty") = DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("BalanceQty")
+                                        drAllocation1("ApprovedQty") = (DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("AllocatedQty"))
                                         ' The total is the lot's remaining quantity, rounded.
                                         Total_alt_Qty = RoundOff(DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("BalanceQty") - DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("AllocatedQty"), iRoundOffVal)
                                         drAllocation1("TotAllocatedQty") = Total_alt_Qty
@@ -299,7 +299,7 @@ Partial Public Class dsBPRApprove
                                             DsDetails.Tables("ProductAr").DefaultView(k).Item("AllocatedQty") = Total_alt_Qty
                                         End If
                                     End If
-                                    For ir = 0 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                                    For ir = DsDetails.Tables("BMRAllocation").Rows.Count - 1 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
                                         If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
                                             DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("AllocatedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(ir).Item("AllocatedQty"))
                                             DsDetails.Tables("Shortage").DefaultView.Item(0).Item("ApprovedQty") = Val(DsDetails.Tables("Shortage").DefaultView.Item(0).Item("ApprovedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(ir).Item("ApprovedQty"))
@@ -317,10 +317,10 @@ Partial Public Class dsBPRApprove
                                 drAllocationLog("ProductOldCode") = DsDetails.Tables("BOM").Rows(i).Item("ProductOldCode")
                                 drAllocationLog("ItemCode") = DsDetails.Tables("BomStageProduct").Rows(j).Item("ItemCode")
                                 drAllocationLog("ItemOldCode") = DsDetails.Tables("BomStageProduct").Rows(j).Item("ItemOldCode")
-                                drAllocationLog("ItemID") = DsDetails.Tables("BomStageProduct").Rows(j).Item("ItemID")
+                                drAllocationLog("ItemID") = DsDetails.Tables("BomStageProduct").Rows(j).Item("AltProductID")
                                 drAllocationLog("ItemName") = DsDetails.Tables("BomStageProduct").Rows(j).Item("ItemName")
                                 drAllocationLog("ItemType") = DsDetails.Tables("BomStageProduct").Rows(j).Item("ItemType")
-                                drAllocationLog("ArNumber") = DsDetails.Tables("BomStageProduct").Rows(j).Item("ArNumber")
+                                drAllocationLog("ArNumber") = DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("ArNumber")
                                 drAllocationLog("ProductArID") = DsDetails.Tables("ProductAr").DefaultView.Item(k).Item("ProductArID")
                                 drAllocationLog("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("dd/MM/yyyy") & " and the expiry date of the item is " & ExpDate.ToString("dd/MM/yyyy") & ""
                                 DsDetails.Tables("BMRAllocationLog").Rows.Add(drAllocationLog)
