@@ -64,6 +64,7 @@ Public Class dsBPRIssue
             StrSql = StrSql + " PROD.CODE, PROD.Name,PROD.oldCode, Code.Name As Unit,POP.PlanQuantity,HDR.BatchNo,POP.Status,cast(0 as bit) as IsSelect"
             StrSql = StrSql + " From PRODUCTIONORDER HDR,ProductionOrderProduct POP, DOCUMENT DOC, PRODUCT PROD, ProductPlant Plant, Code"
             StrSql = StrSql + " WHERE HDR.ProductionOrderID=POP.ProductionOrderID AND POP.DOCUMENTID = DOC.DOCUMENTID AND POP.PRODUCTID= PROD.PRODUCTID AND"
+            StrSql = StrSql + " HDR.PlantID = Plant.PlantID AND HDR.SemiProductID = Plant.SemiProductID AND"
             StrSql = StrSql + " (POP.Status = 'Approved' Or POP.Status = 'Issue') And Prod.unitID = Code.codeID And"
             StrSql = StrSql + " DOC.COMPANYID  = @CompanyID AND"
             StrSql = StrSql + " DOC.DocumentType='BPR' And "
@@ -213,6 +214,7 @@ Public Class dsBPRIssue
                     For i = DsDetails.Tables("BOMPM").Rows.Count - 1 To 0 Step -1
                         DsDetails.Tables("BOMPM").Rows(i).Delete()
                     Next
+                    DsDetails.Tables("BOMPM").AcceptChanges()
                 End If
             End If
             StrSql = "SELECT CAST(ProductionOrder.ProductionOrderID AS Varchar(50)) AS ProductionOrderID,ProductionOrder.BatchQTy,  "
@@ -297,7 +299,7 @@ Public Class dsBPRIssue
                     ' ItemRoundOffValue gives the decimal places, and Math.Round rounds halves
                     ' to even. For example, 0.125 at 2 places gives 0.12. Math.Round accepts
                     ' only 0 to 15 places.
-                    Rowval("Quantity") = Math.Round(Val(Rowval("Quantity")), Rowval("ItemRoundOffValue"))
+                    Rowval("Quantity") = Math.Round(Val(Rowval("Quantity")), If(IsDBNull(Rowval("ItemRoundOffValue")), CInt(RoundOffValue), CInt(Rowval("ItemRoundOffValue"))))
                 Next
             End If
             ' Lots are loaded and allocated on this same connection while it is still open. It
@@ -351,7 +353,7 @@ Public Class dsBPRIssue
             StrSql = StrSql + " ProductAr.ReserveQty,ProductAr.BalanceQty,ProductAr.Status,ProductAr.BatchNo,"
             StrSql = StrSql + " ProductAr.MfgDate,Cast(ProductAr.ManufacturerID as Varchar(50)) as ManufacturerID,"
             StrSql = StrSql + " Cast(ProductAr.GRNDocumentID as Varchar(50)) as GRNDocumentID,Cast(ProductAr.SupplierID as Varchar(50)) as SupplierID,"
-            ' AvlQty is filled once from this query. It is what GeneralIssue compares against
+            ' AvlQty is filled from this query and lowered in memory as lots are allocated. It is what GeneralIssue compares against
             ' the remaining balance.
             StrSql = StrSql + " ProductAr.OldArNumber,ISNULL(ProductAr.ApprovedQty, 0) - ISNULL(ProductAr.AllocatedQty, 0) AS AvlQty From ProductAr"
             StrSql = StrSql + " INNER JOIN STORE ON STORE.STOREID=ProductAr.STOREID "
@@ -536,11 +538,12 @@ Public Class dsBPRIssue
                                 ' only. Nothing is written to the database until UpdateData
                                 ' runs.
                                 DsDetails.Tables("ProductAr").DefaultView(kk)("AllocatedQty") = allocatedQty
+                                DsDetails.Tables("ProductAr").DefaultView(kk)("AvlQty") = DsDetails.Tables("ProductAr").DefaultView(kk)("AvlQty") - DBalQty
 
                             End If
                             DBalQty = 0
                             Exit For
-                        ElseIf DsDetails.Tables("ProductAr").DefaultView(kk)("AvlQty") < DBalQty Then
+                        ElseIf DsDetails.Tables("ProductAr").DefaultView(kk)("AvlQty") > 0 AndAlso DsDetails.Tables("ProductAr").DefaultView(kk)("AvlQty") < DBalQty Then
                             Rowval = DsDetails.Tables("BMRAllocation").NewRow()
                             Rowval("PlantID") = DsDetails.Tables("BOMPM").Rows(i)("PlantID")
                             Rowval("ProductionOrderID") = DsDetails.Tables("BOMPM").Rows(i)("ProductionOrderID")
@@ -606,9 +609,10 @@ Public Class dsBPRIssue
                             ' This is the balance still to find after draining this lot. With
                             ' 10 needed and 4 available, 6 go on to the next lot.
                             DBalQty = DBalQty - DsDetails.Tables("ProductAr").DefaultView(kk)("AvlQty")
+                            DsDetails.Tables("ProductAr").DefaultView(kk)("AvlQty") = 0
 
                         End If
-                        If kk = DsDetails.Tables("ProductAr").DefaultView.Count And DBalQty > 0 Then
+                        If kk = DsDetails.Tables("ProductAr").DefaultView.Count - 1 And DBalQty > 0 Then
                             Rowval = DsDetails.Tables("BMRAllocation").NewRow()
                             Rowval("PlantID") = ""
                             Rowval("ProductionOrderID") = DsDetails.Tables("BOMPM").Rows(i)("ProductionOrderID")
@@ -818,7 +822,7 @@ Public Class dsBPRIssue
             dr.Close()
             Cmd = Nothing
         Catch e As Exception
-            dr.Close()
+            If Not dr Is Nothing Then dr.Close()
             Cmd = Nothing
             ex = e
         End Try
@@ -1121,7 +1125,7 @@ Public Class dsBPRIssue
                 Call EmailBodyIssue(DsData, StrEmailID, Errmsg)
             End If
         Catch e As Exception
-            Trans.Rollback()
+            If Not Trans Is Nothing Then Trans.Rollback()
             ReturnValue = ""
             cmd = Nothing
             Trans = Nothing
@@ -1221,6 +1225,9 @@ Public Class dsBPRIssue
 
         Catch ex As Exception
         End Try
+        If Conn.State = ConnectionState.Open Then
+            Conn.Close()
+        End If
     End Sub
 
     ''' <summary>
@@ -1349,16 +1356,20 @@ Public Class dsBPRIssue
         ObjConn = DbAccess.dbConnection
 
         Try
-            ' TRUNCATE empties the table for every user. This differs from the per-user delete
-            ' in CmdMatTkt_Click.
-            strSql = " truncate table rptMunfPickList"
+            ' Only the rows of the users named in dstdata are removed, so pick lists prepared by
+            ' other users are kept.
+            strSql = " Delete rptMunfPickList where UserName = @UserName"
 
-            With ObjCmd
-                .CommandType = CommandType.Text
-                .CommandText = strSql
-                .Connection = ObjConn
-                .ExecuteNonQuery()
-            End With
+            For i = 0 To dstdata.Tables(0).Rows.Count - 1
+                With ObjCmd
+                    .CommandType = CommandType.Text
+                    .CommandText = strSql
+                    .Connection = ObjConn
+                    .Parameters.Clear()
+                    .Parameters.AddWithValue("@UserName", dstdata.Tables(0).Rows(i)("UserName").ToString)
+                    .ExecuteNonQuery()
+                End With
+            Next
 
             Dim rowValue As DataRow
             ' The source table is taken by position, not by name.
