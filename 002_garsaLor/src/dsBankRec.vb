@@ -282,6 +282,13 @@ Public Class dsBankRec
 
     End Sub
 
+    Private Function ToDateParam(ByVal objValue As Object) As Object
+        If objValue Is Nothing OrElse IsDBNull(objValue) OrElse objValue.ToString = "" Then
+            Return DBNull.Value
+        End If
+        Return CDate(objValue)
+    End Function
+
     Public Function CmdSave_Click(ByVal dstFlx As DataSet, ByVal blnDraft As Boolean, ByVal strBankRecoID As String) As String
 
         Dim strSQL As String = ""
@@ -322,7 +329,7 @@ Public Class dsBankRec
                 ' The next RecoNo counts separately for each location and bank branch. For
                 ' example, existing numbers 1, 2 and 5 give 6, and no earlier reconciliation gives
                 ' 1.
-                strSQL = "select isnull(Max(RecoNo),0)+1 from fabankreco"
+                strSQL = "select isnull(Max(RecoNo),0)+1 from fabankreco with (updlock, holdlock)"
                 strSQL = strSQL & " where locationid=@LocationID "
                 strSQL = strSQL & " and bankBranchID =@BankBranchID"
                 sqlcmdBankReco.Parameters.Clear()
@@ -382,8 +389,8 @@ Public Class dsBankRec
             sqlcmdBankReco.Parameters.AddWithValue("@BankRecoID", strBankRecoID)
             sqlcmdBankReco.Parameters.AddWithValue("@LocationID", drRow("LocationID").ToString)
             sqlcmdBankReco.Parameters.AddWithValue("@BankBranchID", drRow("BankBranchID").ToString)
-            sqlcmdBankReco.Parameters.AddWithValue("@StatementDate", drRow("StatementDate").ToString)
-            sqlcmdBankReco.Parameters.AddWithValue("@LastReconciledDate", drRow("LastReconciledDate").ToString)
+            sqlcmdBankReco.Parameters.AddWithValue("@StatementDate", ToDateParam(drRow("StatementDate")))
+            sqlcmdBankReco.Parameters.AddWithValue("@LastReconciledDate", ToDateParam(drRow("LastReconciledDate")))
             sqlcmdBankReco.Parameters.AddWithValue("@OpeningBalance", drRow("OpeningBalance").ToString)
             sqlcmdBankReco.Parameters.AddWithValue("@BankBalance", drRow("BankBalance").ToString)
             ' The Draft flag comes from the caller's argument, not from the dataset row. Saving
@@ -406,7 +413,7 @@ Public Class dsBankRec
                 sqlcmdBankReco.Parameters.Clear()
                 sqlcmdBankReco.Parameters.AddWithValue("@BankRecoID", strBankRecoID)
                 sqlcmdBankReco.Parameters.AddWithValue("@GeneralLedgerID", drRowBankRecoDtls("GeneralLedgerID").ToString)
-                sqlcmdBankReco.Parameters.AddWithValue("@ClearingDate", drRowBankRecoDtls("ClearingDate").ToString)
+                sqlcmdBankReco.Parameters.AddWithValue("@ClearingDate", ToDateParam(drRowBankRecoDtls("ClearingDate")))
                 sqlcmdBankReco.CommandText = strSQL
                 sqlcmdBankReco.ExecuteNonQuery()
                 drRowBankRecoDtls = Nothing
