@@ -103,6 +103,8 @@ Public Class dsChangePharma
             strSql = strSql & " ProductAr ProductAr_1 ON ChangePharmaGroup.ProductArID = ProductAr_1.ProductArID"
             strSql = strSql & " WHERE (Document.CompanyID = @CompanyID) "
             mobjSqlCommand.Parameters.AddWithValue("@CompanyID", If(strCompanyID, ""))
+            strSql = strSql & " And Document.LocationID = @LocationID "
+            mobjSqlCommand.Parameters.AddWithValue("@LocationID", If(LocationID, ""))
             If DocType = "CPG" Then
                 strSql = strSql & " And Document.DocumentType = 'CPG'"
             Else
@@ -419,7 +421,7 @@ Public Class dsChangePharma
                         dr = DsDetails.Tables("Document").Rows(0)
                         If objCommon.getParameterValue("ArNoByChangePharma") = "Y" And dr("DocumentType") = "CPG" Then
                             strArNo = objCommon.Get_Doc_ID(dbCon, trnCheck, dr("CompanyID"), dr("LocationID"), "ACH", dr("YearID"), dr("DocumentDate"), "", "", "")
-                            strArNo = "TAR" + (10000 + strArNo).ToString.Substring(1, 4)
+                            strArNo = "TAR" & CInt(strArNo).ToString("0000")
                         Else
                             mobjSqlCommand.CommandType = CommandType.Text
                             mobjSqlCommand.CommandText = "select ParamValue from Comparameter where ParamName ='GenerateArNoSupplierGrn'"
