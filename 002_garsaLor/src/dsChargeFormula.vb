@@ -64,6 +64,8 @@ Public Class dsChargeFormula
                         mstrSQLCommand = mstrSQLCommand + ", 1"
                     ElseIf VB.Trim(flxChargeFormula.Tables(0).Rows(i).Item("Effect")) = "(LESS)" Then
                         mstrSQLCommand = mstrSQLCommand + ", 0"
+                    Else
+                        mstrSQLCommand = mstrSQLCommand + ", Null"
                     End If
                     mstrSQLCommand = mstrSQLCommand + " )"
                     With cmdSQLCommand
@@ -168,6 +170,8 @@ Public Class dsChargeFormula
                         mstrSQLCommand = mstrSQLCommand + ", 1"
                     ElseIf VB.Trim(flxChargeFormula.Tables(0).Rows(i).Item("Effect")) = "(LESS)" Then
                         mstrSQLCommand = mstrSQLCommand + ", 0"
+                    Else
+                        mstrSQLCommand = mstrSQLCommand + ", Null"
                     End If
                     mstrSQLCommand = mstrSQLCommand + " )"
                     With cmdSQLCommand
