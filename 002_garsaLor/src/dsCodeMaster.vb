@@ -127,7 +127,8 @@ Public Class dsCodeMaster
             ' Name
             strSqlxx = strSqlxx + ",  " & IIf(DsDetails.Tables(0).Rows(0).Item("Name") <> "", "'" & Trim(Replace(DsDetails.Tables(0).Rows(0).Item("Name"), "'", "''")) & "'", "Null")
             ' StartDate
-            strSqlxx = strSqlxx + ",  " & If(Not IsDBNull(DsDetails.Tables(0).Rows(0).Item("StartDate")), "'" & CDate(DsDetails.Tables(0).Rows(0).Item("StartDate")).ToString("MM/dd/yyyy") & "'", "Null")
+            strSqlxx = strSqlxx + ",  " & If(Not IsDBNull(DsDetails.Tables(0).Rows(0).Item("StartDate")), "@StartDate", "Null")
+            cmd_insert.Parameters.AddWithValue("@StartDate", If(IsDBNull(DsDetails.Tables(0).Rows(0).Item("StartDate")), CObj(DBNull.Value), CObj(CDate(DsDetails.Tables(0).Rows(0).Item("StartDate")))))
             ' EndDate
             strSqlxx = strSqlxx + ",  Null "
             ' CodeTypeID
