@@ -27,12 +27,12 @@ Partial Public Class dsCustomer
         Dim gStrMainAccountID As String
         Dim dsmisc As dsMiscelleanous
         cnAdmin = dbAccess.dbConnection
-        sqlTrans = cnAdmin.BeginTransaction
         dsmisc = New dsMiscelleanous
         objDataSet = New DataSet()
         Dim sqlCmd As New SqlCommand()
         Dim sqlDataApt As New SqlDataAdapter()
         Try
+            sqlTrans = cnAdmin.BeginTransaction
             'Fill Audit Log Table
             Dim dr As DataRow = dsLocDtls.Tables("Loc").Rows(0)
             dtStartDate = dr("LOGIN_DATE")
@@ -49,15 +49,19 @@ Partial Public Class dsCustomer
             strDtMsg = "INSERT INTO FACHARTOFACCOUNTS (AccountID,AccountCode,AccountName,ParentCode,"
             strDtMsg = strDtMsg & " Level,Type,SubType,AccountType,isCtrlAccount,isSystem) VALUES( "
             strDtMsg = strDtMsg & "'" & strCusAccId & "',"
-            strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(0).Item("ACC_CODE") & "',"
-            strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(0).Item("ACC_NAME") & "',"
+            strDtMsg = strDtMsg & "@AccCode,"
+            strDtMsg = strDtMsg & "@AccName,"
             strDtMsg = strDtMsg & " NULL,NULL,'C',NULL,'CUST','0','0')"
             With sqlCmd
                 .CommandType = CommandType.Text
                 .CommandText = strDtMsg
                 .Connection = cnAdmin
                 .Transaction = sqlTrans
+                .Parameters.Clear()
+                .Parameters.AddWithValue("@AccCode", dsLocDtls.Tables("Loc").Rows(0).Item("ACC_CODE"))
+                .Parameters.AddWithValue("@AccName", dsLocDtls.Tables("Loc").Rows(0).Item("ACC_NAME"))
                 .ExecuteNonQuery()
+                .Parameters.Clear()
             End With
 
             For i = 0 To dsLocDtls.Tables("Loc").Rows.Count - 1
@@ -103,18 +107,18 @@ Partial Public Class dsCustomer
                         strDtMsg = strDtMsg & " (CustomerID,CustomerCode,CustomerName,CustomerShortName,Address1,Address2,Address3,City,State,Country,Phone,Fax, "
                         strDtMsg = strDtMsg & " Email,Approved,LocImp,CustomerType,AccountCode,PIN,LST,CST,DLNO1,DLNO2,DLNO3,PANo,CentralExNo,CEDiv,Range,AccountID,IEC_NO,HS_NO,AD_CODE,TAN_NO,TIN_NO"
                         strDtMsg = strDtMsg & " ) VALUES( "
-                        strDtMsg = strDtMsg & " '" & strCusAccId & "','" & dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE") & "',"
-                        strDtMsg = strDtMsg & " '" & dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME") & "',"
-                        strDtMsg = strDtMsg & " '" & dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE") & "',"
-                        strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & .item("BADD1") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & .item("BADD2") & "'", "Null") & ",'-',"
-                        strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & .item("BCITY") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & .item("BSTATE_ID") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & .item("BCOUNTRY_ID") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & .item("BTEL_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & .item("BFAX_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & .item("BEMAIL") & "'", "Null") & ",'-','-','-','-',"
-                        strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & .item("BPIN") & "'", "Null") & ","
+                        strDtMsg = strDtMsg & " '" & strCusAccId & "','" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"), False) & "',"
+                        strDtMsg = strDtMsg & " '" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME"), False) & "',"
+                        strDtMsg = strDtMsg & " '" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"), False) & "',"
+                        strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & ReplaceQuote(.item("BADD1"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & ReplaceQuote(.item("BADD2"), False) & "'", "Null") & ",'-',"
+                        strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & ReplaceQuote(.item("BCITY"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & ReplaceQuote(.item("BSTATE_ID"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("BCOUNTRY_ID"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & ReplaceQuote(.item("BTEL_NO"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & ReplaceQuote(.item("BFAX_NO"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & ReplaceQuote(.item("BEMAIL"), False) & "'", "Null") & ",'-','-','-','-',"
+                        strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & ReplaceQuote(.item("BPIN"), False) & "'", "Null") & ","
 
                         strDtMsg = strDtMsg & IIf(.item("LST") <> "", "'" & .item("LST") & "'", "Null") & ","
                         strDtMsg = strDtMsg & IIf(.item("CST") <> "", "'" & .item("CST") & "'", "Null") & ","
@@ -147,15 +151,15 @@ Partial Public Class dsCustomer
                     strDtMsg = strDtMsg & "'" & strCusAccId & "',"
                     strDtMsg = strDtMsg & "'" & strLocationID & "',"
                     strDtMsg = strDtMsg & "'" & strSndAccId & "',"
-                    strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & .item("BADD1") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & .item("BADD2") & "'", "Null") & ",'-',"
-                    strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & .item("BCITY") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & .item("BSTATE_ID") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & .item("BCOUNTRY_ID") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & .item("BTEL_NO") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & .item("BFAX_NO") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & .item("BEMAIL") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & .item("BPIN") & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & ReplaceQuote(.item("BADD1"), False) & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & ReplaceQuote(.item("BADD2"), False) & "'", "Null") & ",'-',"
+                    strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & ReplaceQuote(.item("BCITY"), False) & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & ReplaceQuote(.item("BSTATE_ID"), False) & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("BCOUNTRY_ID"), False) & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & ReplaceQuote(.item("BTEL_NO"), False) & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & ReplaceQuote(.item("BFAX_NO"), False) & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & ReplaceQuote(.item("BEMAIL"), False) & "'", "Null") & ","
+                    strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & ReplaceQuote(.item("BPIN"), False) & "'", "Null") & ","
                     strDtMsg = strDtMsg & IIf(.item("LST") <> "", "'" & .item("LST") & "'", "Null") & ","
                     strDtMsg = strDtMsg & IIf(.item("CST") <> "", "'" & .item("CST") & "'", "Null") & ","
                     strDtMsg = strDtMsg & IIf(.item("DLN") <> "", "'" & .item("DLN") & "'", "Null") & ","
@@ -187,8 +191,8 @@ Partial Public Class dsCustomer
                         strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
                         strDtMsg = strDtMsg & "'" & objDataSet.Tables(0).Rows(j).Item("COM_ID") & "',"
                         strDtMsg = strDtMsg & "'" & strSndAccId & "',"
-                        strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE") & "',"
-                        strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME") & "',"
+                        strDtMsg = strDtMsg & "'" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"), False) & "',"
+                        strDtMsg = strDtMsg & "'" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME"), False) & "',"
                         strDtMsg = strDtMsg & "'D'," & DateInDBFormat(dtStartDate, True) & ","
                         strDtMsg = strDtMsg & "0,"
                         strDtMsg = strDtMsg & "0,"
@@ -254,20 +258,20 @@ Partial Public Class dsCustomer
                         strDtMsg = Space(5)
                         strDtMsg = "INSERT INTO SndAccountsAddress (LOC_ID,COM_ID, ACC_ID, ACC_ADDR_ID, PERSON, ADD1, ADD2, CITY, STATE_ID,COUNTRY_ID,PIN, TEL_NO, FAX_NO, EMAIL_ID, URL) VALUES("
                         strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
-                        strDtMsg = strDtMsg & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", "'" & objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
+                        strDtMsg = strDtMsg & "'" & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
                         strDtMsg = strDtMsg & "'" & strSndAccId & "',"
                         strDtMsg = strDtMsg & "'D',"
-                        strDtMsg = strDtMsg & IIf(.item("DPERSON") <> "", "'" & .item("DPERSON") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DADD1") <> "", "'" & .item("DADD1") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DADD2") <> "", "'" & .item("DADD2") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DCITY") <> "", "'" & .item("DCITY") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DSTATE_ID") <> "", "'" & .item("DSTATE_ID") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DCOUNTRY_ID") <> "", "'" & .item("DCOUNTRY_ID") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DPIN") <> "", "'" & .item("DPIN") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DTEL_NO") <> "", "'" & .item("DTEL_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DFAX_NO") <> "", "'" & .item("DFAX_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DEMAIL") <> "", "'" & .item("DEMAIL") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DURL") <> "", "'" & .item("DURL") & "'", "Null") & ")"
+                        strDtMsg = strDtMsg & IIf(.item("DPERSON") <> "", "'" & ReplaceQuote(.item("DPERSON"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DADD1") <> "", "'" & ReplaceQuote(.item("DADD1"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DADD2") <> "", "'" & ReplaceQuote(.item("DADD2"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DCITY") <> "", "'" & ReplaceQuote(.item("DCITY"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DSTATE_ID") <> "", "'" & ReplaceQuote(.item("DSTATE_ID"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("DCOUNTRY_ID"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DPIN") <> "", "'" & ReplaceQuote(.item("DPIN"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DTEL_NO") <> "", "'" & ReplaceQuote(.item("DTEL_NO"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DFAX_NO") <> "", "'" & ReplaceQuote(.item("DFAX_NO"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DEMAIL") <> "", "'" & ReplaceQuote(.item("DEMAIL"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("DURL") <> "", "'" & ReplaceQuote(.item("DURL"), False) & "'", "Null") & ")"
                         With sqlCmd
                             .CommandType = CommandType.Text
                             .CommandText = strDtMsg
@@ -288,20 +292,20 @@ Partial Public Class dsCustomer
                         strDtMsg = Space(5)
                         strDtMsg = "INSERT INTO SndAccountsAddress (LOC_ID,COM_ID, ACC_ID, ACC_ADDR_ID, PERSON, ADD1, ADD2, CITY, STATE_ID,COUNTRY_ID,PIN, TEL_NO, FAX_NO, EMAIL_ID, URL) VALUES("
                         strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
-                        strDtMsg = strDtMsg & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", "'" & objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
+                        strDtMsg = strDtMsg & "'" & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
                         strDtMsg = strDtMsg & "'" & strSndAccId & "',"
                         strDtMsg = strDtMsg & "'B',"
-                        strDtMsg = strDtMsg & IIf(.item("BPERSON") <> "", "'" & .item("BPERSON") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & .item("BADD1") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & .item("BADD2") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & .item("BCITY") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & .item("BSTATE_ID") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & .item("BCOUNTRY_ID") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & .item("BPIN") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & .item("BTEL_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & .item("BFAX_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & .item("BEMAIL") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BURL") <> "", "'" & .item("BURL") & "'", "Null") & ")"
+                        strDtMsg = strDtMsg & IIf(.item("BPERSON") <> "", "'" & ReplaceQuote(.item("BPERSON"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & ReplaceQuote(.item("BADD1"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & ReplaceQuote(.item("BADD2"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & ReplaceQuote(.item("BCITY"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & ReplaceQuote(.item("BSTATE_ID"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("BCOUNTRY_ID"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & ReplaceQuote(.item("BPIN"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & ReplaceQuote(.item("BTEL_NO"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & ReplaceQuote(.item("BFAX_NO"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & ReplaceQuote(.item("BEMAIL"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & IIf(.item("BURL") <> "", "'" & ReplaceQuote(.item("BURL"), False) & "'", "Null") & ")"
 
                         With sqlCmd
                             .CommandType = CommandType.Text
@@ -315,7 +319,7 @@ Partial Public Class dsCustomer
                     'Entering limits for customer
                     With dsTeamDtls.Tables("Team" & dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID"))
                         For k = 0 To .rows.count - 1
-                            If Not IsDBNull(.Rows(k).Item("Lob_Id")) OrElse .Rows(k).Item("Lob_Id") <> "" Then
+                            If Not IsDBNull(.Rows(k).Item("Lob_Id")) AndAlso .Rows(k).Item("Lob_Id") <> "" Then
                                 strDtMsg = "INSERT INTO SndAccountLimit (LOC_ID,COM_ID,ACC_ID, LOB_ID, CUST_TYPE_ID, CUST_CREDIT_LIMIT, CUST_MIN_DESP_LIMIT, CUST_MAX_INV_LIMIT, CUST_CREDIT_DAYS, CUST_MKTH_ANAL_ID, OCTROI,OVERDUE_INTEREST ,CQ_DD ,OP_BAL,OL_BAL,ISACTIVE,TRANSPORTER_ID,BANK_ACC_ID) VALUES("
                                 strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
                                 strDtMsg = strDtMsg & "'" & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
@@ -355,13 +359,15 @@ Partial Public Class dsCustomer
 
         Catch ex As Exception
             strErrMsg = "ERROR : " & ex.Message
-            sqlTrans.Rollback()
+            If Not sqlTrans Is Nothing Then
+                sqlTrans.Rollback()
+            End If
             objException = ex
+        Finally
+            If cnAdmin.State = ConnectionState.Open Then
+                cnAdmin.Close()
+            End If
         End Try
-
-        If cnAdmin.State = ConnectionState.Open Then
-            cnAdmin.Close()
-        End If
 
         cnAdmin = Nothing
         dbAccess = Nothing
