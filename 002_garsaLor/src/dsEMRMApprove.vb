@@ -354,13 +354,13 @@ Public Class dsEMRMApprove
                                     ' Val reads only the leading number, so "12.5" gives 12.5,
                                     ' "12kg" gives 12 and a blank or text value gives 0. A 0 row
                                     ' is still inserted.
-                                    StrSql = StrSql & ", " & Val(Trim(DsDetails.Tables("Product").Rows(i).Item("Qty"))) & ""
+                                    StrSql = StrSql & ", " & Val(Trim(DsDetails.Tables("Product").Rows(i).Item("Qty"))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ""
 
                                 Else
                                     ' All other types are recorded as source 'C', with the
                                     ' quantity in InQuantity and 0 in OutQuantity.
                                     StrSql = StrSql & ", 'C' "
-                                    StrSql = StrSql & ", " & Val(Trim(DsDetails.Tables("Product").Rows(i).Item("Qty"))) & ""
+                                    StrSql = StrSql & ", " & Val(Trim(DsDetails.Tables("Product").Rows(i).Item("Qty"))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ""
                                     StrSql = StrSql & ", 0"
                                 End If
                                 StrSql = StrSql & ", 'UPDATED', @RefDocID"
