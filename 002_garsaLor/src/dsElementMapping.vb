@@ -118,9 +118,9 @@ Public Class dsElementMapping
             strSql = strSql & " faChartOfAccounts.AccountID = faSndElementMappingStock.DebitAccountID INNER JOIN "
             strSql = strSql & " faChartOfAccounts faChartOfAccounts_1 ON faSndElementMappingStock.CreditAccountID = faChartOfAccounts_1.AccountID INNER JOIN "
             strSql = strSql & " SndHoLocation SndHoLocation_1 ON faSndElementMappingStock.AccLocID = SndHoLocation_1.LOC_ID "
-            ' Every result is limited to AccLocID values containing the character 1, on top of any
-            ' filters added below.
-            strSql = strSql & " where faSndElementMappingStock.AccLocID like '%1%'  "
+            ' The base where clause matches every row, so only the filters added below narrow
+            ' the result.
+            strSql = strSql & " where 1 = 1  "
 
             ' Filter values go in as parameters; the SQL text only grows by fixed clauses.
             ' Example: a doc type plus a debit account add two AND clauses and two parameters.
