@@ -27,13 +27,13 @@ Public Class dsExportInvoice
         Try
             strSelectSql = ""
 
-            ' DISTINCT is needed because the join to document is not tied to the order. Without
-            ' it, each customer would repeat once per confirmed document at the location.
+            ' DISTINCT is needed because a customer can have several pending orders at the
+            ' location. Without it, each customer would repeat once per such order.
             strSelectSql = "select distinct comCustomerMstr.CustomerID ,comCustomerMstr.CustomerCode,comCustomerMstr.CustomerName + ' / ' + isnull(comCustomerMstr.City,'-') as CustomerName "
             strSelectSql = strSelectSql & " from comCustomerMstr  inner join ExpSalesOrder on"
             strSelectSql = strSelectSql & " comCustomerMstr.CustomerID =ExpSalesOrder.AccountID inner join comcustomerloc"
             strSelectSql = strSelectSql & " on comCustomerMstr .CustomerID =comcustomerloc.CustomerID inner join document"
-            strSelectSql = strSelectSql & " on comcustomerloc.LocationID =document.LocationID   "
+            strSelectSql = strSelectSql & " on comcustomerloc.LocationID =document.LocationID and ExpSalesOrder.DocumentID =document.DocumentID  "
             strSelectSql = strSelectSql & " where  ExpSalesOrder.status='P' and document.status='Confirm' "
             strSelectSql = strSelectSql & " and document.CompanyID =@CompanyID and document.LocationID =@LocationID"
             ' Nothing becomes an empty string, so the parameter is always sent rather than dropped
@@ -126,7 +126,7 @@ Public Class dsExportInvoice
             strSelectSql = strSelectSql & " group by document.documentid, document.UserDocumentNumber ,document.DocumentDate,"
             strSelectSql = strSelectSql & " ExpSalesOrderDtls.ProductID, product.Name, product.Code,  Rate, value "
             strSelectSql = strSelectSql & " ,MRP "
-            strSelectSql = strSelectSql & " Having sum((Qty+Free_Qty))-sum(isnull(Inv_Qty,0)+isnull(Free_Inv_Qty,0))>0"
+            strSelectSql = strSelectSql & " Having sum((Qty+isnull(Free_Qty,0)))-sum(isnull(Inv_Qty,0)+isnull(Free_Inv_Qty,0))>0"
             ObjSqlCommand.Parameters.AddWithValue("@CompanyID", If(StrCom_Id, ""))
             ObjSqlCommand.Parameters.AddWithValue("@LocationID", If(StrLoc_Id, ""))
             ObjSqlCommand.Parameters.AddWithValue("@DocumentID", If(strDocumentID, ""))
@@ -442,7 +442,7 @@ Public Class dsExportInvoice
                             ' zero. For example, if 12 units are needed and the rows hold 8 and
                             ' 10, the first row gives 8 and the second gives 4. If the balances
                             ' together hold less than needed, the loop ends with dblOrdInvQty
-                            ' still above zero and no error is raised.
+                            ' still above zero and the save fails and rolls back.
                             For intar = 0 To dsProductAr.Tables("ProductAr").Rows.Count - 1
                                 If dblOrdInvQty > 0 Then
                                     ' InvValue is the amount taken from this stock row: the whole
@@ -473,10 +473,10 @@ Public Class dsExportInvoice
                                     strSql = strSql & "@Batch,"
                                     strSql = strSql & "@StoreID,"
                                     strSql = strSql & "@AccountID,"
-                                    ' OutQuantity is written from the line's whole InvQty, not
-                                    ' from InvValue. Cost is the slice taken from this stock row
-                                    ' times the rate: taking 4 units at rate 5 gives a cost of 20.
-                                    strSql = strSql & " 0, " & Val(.Item("InvQty")) & ",'I',"
+                                    ' OutQuantity is InvValue, the slice taken from this stock
+                                    ' row. Cost is that slice times the rate: taking 4 units at
+                                    ' rate 5 gives a cost of 20.
+                                    strSql = strSql & " 0, " & Val(InvValue) & ",'I',"
                                     strSql = strSql & " " & (Val(InvValue) * Val(.Item("Rate"))) & ","
                                     strSql = strSql & " NULL,'Approved','1',0,NULL)"
                                     ObjSqlCommand.Parameters.Clear()
@@ -494,30 +494,35 @@ Public Class dsExportInvoice
                                         .ExecuteNonQuery()
                                     End With
 
-                                    ' This update runs once for every batch-stock row consumed,
-                                    ' and each run adds the line's full paid and free quantities
-                                    ' to the order line again. Only ExpSalesOrderDtls rows
+                                    ' This update runs only for the first batch-stock row
+                                    ' consumed, so the line's full paid and free quantities are
+                                    ' added to the order line once. Only ExpSalesOrderDtls rows
                                     ' matching both the order and the product are changed.
-                                    strSql = "Update ExpSalesOrderDtls Set Inv_Qty=(isnull(Inv_Qty,0) + " & Val(.Item("InvQty") - Val(.Item("Alct_Free_Qty"))) & ")"
-                                    strSql = strSql & " , Free_Inv_Qty=isnull(Free_Inv_Qty,0) + " & Val(.Item("Alct_Free_Qty")) & ""
-                                    strSql = strSql & " where DocumentID=@OrderID and ProductID=@ProductID "
-                                    ObjSqlCommand.Parameters.Clear()
-                                    ObjSqlCommand.Parameters.AddWithValue("@OrderID", dsOrderHeader.Tables("Header").Rows(0).Item("OrderID").ToString)
-                                    ObjSqlCommand.Parameters.AddWithValue("@ProductID", .Item("ProductID").ToString)
-                                    With ObjSqlCommand
-                                        .CommandText = strSql
-                                        .Connection = ObjSqlConnection
-                                        .Transaction = ObjSQLTran
-                                        .ExecuteNonQuery()
-                                    End With
+                                    If intar = 0 Then
+                                        strSql = "Update ExpSalesOrderDtls Set Inv_Qty=(isnull(Inv_Qty,0) + " & Val(.Item("InvQty") - Val(.Item("Alct_Free_Qty"))) & ")"
+                                        strSql = strSql & " , Free_Inv_Qty=isnull(Free_Inv_Qty,0) + " & Val(.Item("Alct_Free_Qty")) & ""
+                                        strSql = strSql & " where DocumentID=@OrderID and ProductID=@ProductID "
+                                        ObjSqlCommand.Parameters.Clear()
+                                        ObjSqlCommand.Parameters.AddWithValue("@OrderID", dsOrderHeader.Tables("Header").Rows(0).Item("OrderID").ToString)
+                                        ObjSqlCommand.Parameters.AddWithValue("@ProductID", .Item("ProductID").ToString)
+                                        With ObjSqlCommand
+                                            .CommandText = strSql
+                                            .Connection = ObjSqlConnection
+                                            .Transaction = ObjSQLTran
+                                            .ExecuteNonQuery()
+                                        End With
+                                    End If
                                 End If
                             Next
+                            If dblOrdInvQty > 0 Then
+                                Throw New ApplicationException("Stock Not Available in ProductAr : " & .Item("ProductName"))
+                            End If
                         Else
                             ' A line with no approved positive stock for its batch aborts the
                             ' whole invoice through the rollback in the catch block.
                             Throw New ApplicationException("Stock Not Available in ProductAr : " & .Item("ProductName"))
                         End If
-                        strSql = "Select sum(Qty+Free_Qty) -sum(Inv_qty+Free_Inv_Qty) as Qty from ExpSalesOrderDtls "
+                        strSql = "Select sum(Qty+isnull(Free_Qty,0)) -sum(isnull(Inv_qty,0)+isnull(Free_Inv_Qty,0)) as Qty from ExpSalesOrderDtls "
                         strSql = strSql & " Where DocumentID=@OrderID group by DocumentID"
                         ObjSqlCommand.Parameters.Clear()
                         ObjSqlCommand.Parameters.AddWithValue("@OrderID", dsOrderHeader.Tables("Header").Rows(0).Item("OrderID").ToString)
