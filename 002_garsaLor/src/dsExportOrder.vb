@@ -130,16 +130,16 @@ Public Class dsExportOrder
         Dim strSql As String
         Try
             strSql = "select exchangerate from CurrencyDtls "
-            ' BETWEEN includes both FromDate and TODATE. The literal is month-first, so SQL Server
-            ' must read it under an mdy date format. The '/' in the format string is also replaced
-            ' by the current culture's date separator.
-            strSql += " where ('" & strlogindate.ToString("MM/dd/yyyy") & "' between FromDate and TODATE)  "
+            ' BETWEEN includes both FromDate and TODATE. The date is passed as a parameter without
+            ' its time part.
+            strSql += " where (@LoginDate between FromDate and TODATE)  "
             strSql += "  and CurrencyId=@CurrencyId"
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = conPubs
                 .Parameters.AddWithValue("@CurrencyId", strCurrencyId & "")
+                .Parameters.AddWithValue("@LoginDate", strlogindate.Date)
             End With
             ' When no rate row covers the date, ExecuteScalar returns Nothing. Nothing compares as
             ' not greater than zero, so the result is 0. A stored rate of zero or below also gives
@@ -189,13 +189,13 @@ Public Class dsExportOrder
             strSql += " inner join product on SndHoProduct.PROD_ID = product.SND_PROD_ID   "
             strSql += " inner join ExpProductMapping on product.ProductID=ExpProductMapping.ProductID"
             strSql += " And ExpProductMapping.Country_ID=@CountryId and Active='Y'"
-            ' The same month-first literal rule applies here as for the rate lookups.
-            strSql += " And ValidUpto>= '" & Format(gdtLoginDate, "MM/dd/yyyy") & "'"
+            strSql += " And ValidUpto>= @LoginDate"
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = conPubs
                 .Parameters.AddWithValue("@CountryId", strCountryID & "")
+                .Parameters.AddWithValue("@LoginDate", gdtLoginDate.Date)
             End With
             daDataLoad.SelectCommand = cmdDataLoad
             daDataLoad.Fill(dsDataLoad, "ProductList")
@@ -241,7 +241,7 @@ Public Class dsExportOrder
             strSql += "  inner join comCustomerMstr on comCustomerMstr.CUSTOMERID = comCustomerloc.customerid "
             strSql += "  where sndhoproduct.isactive='Y'  and expproductprice.isactive='Y' "
             ' Both from_date and to_date are inclusive.
-            strSql += "  and ('" & strlogindate.ToString("MM/dd/yyyy") & "' between expproductprice.from_date and expproductprice.to_date)"
+            strSql += "  and (@LoginDate between expproductprice.from_date and expproductprice.to_date)"
             strSql += "  and expproductprice.loc_id=@LocId and  product.productid=@ProdId "
             strSql += "  and comCustomerloc.customerid=@CustomerId"
             With cmdDataLoad
@@ -251,6 +251,7 @@ Public Class dsExportOrder
                 .Parameters.AddWithValue("@LocId", strloc & "")
                 .Parameters.AddWithValue("@ProdId", strprod & "")
                 .Parameters.AddWithValue("@CustomerId", strcustomer & "")
+                .Parameters.AddWithValue("@LoginDate", strlogindate.Date)
             End With
             ' The same Nothing-as-zero rule as in FillCurrencyRate applies here.
             If cmdDataLoad.ExecuteScalar > 0 Then
@@ -405,12 +406,10 @@ Public Class dsExportOrder
             strSql += " values( @DocId,"
             strSql += " @CompanyID, @LocationID,"
             strSql += " @LobId, @YearID,'EXSO',"
-            strSql += " NULL,'" & dtDocumentDate.ToString("MM/dd/yyyy") & "',"
+            strSql += " NULL,@DocDate,"
             strSql += " '" & intDOC_No & "','" & intDOC_No & "',NULL,NULL,@OrdCurrency, "
-            ' The rate is concatenated as text using the current culture's number format, so a
-            ' culture with a comma decimal separator produces a literal that SQL Server cannot
-            ' convert.
-            strSql += " '" & dblorderExchangeRate & "','',NULL,NULL,'Confirm',@LoggedUser, "
+            ' The rate is passed as a numeric parameter.
+            strSql += " @ExchRate,'',NULL,NULL,'Confirm',@LoggedUser, "
             strSql += " @LoggedUser,@LoggedUser,NULL,NULL,NULL,NULL,getdate(),NULL,@LoggedUser "
             strSql += " )"
             With cmdDataLoad
@@ -428,6 +427,8 @@ Public Class dsExportOrder
                 .Parameters.AddWithValue("@YearID", strYearID & "")
                 .Parameters.AddWithValue("@OrdCurrency", strordCurrency & "")
                 .Parameters.AddWithValue("@LoggedUser", strloggedUser & "")
+                .Parameters.AddWithValue("@DocDate", dtDocumentDate.Date)
+                .Parameters.AddWithValue("@ExchRate", dblorderExchangeRate)
                 ' Each insert runs only when the previous one affected rows. The commit follows
                 ' whenever no exception occurred.
                 If .ExecuteNonQuery() <> 0 Then
@@ -437,9 +438,9 @@ Public Class dsExportOrder
                     strSql += " @DocId,@BillAccId,"
                     ' The order starts with status 'P'; CheckOrderStatus and RtrnOrderStatus treat
                     ' P as pending, E as executed and D as deleted.
-                    strSql += " @ShipAccId,NULL,NULL, @OrdCurrency,'P','" & dblorderExchangeRate & "'"
-                    strSql += " ,@PoNo,'" & dtpPODate.ToString("MM/dd/yyyy") & "' "
-                    strSql += " ,@PorforINV,'" & dtpPorforDate.ToString("MM/dd/yyyy") & "'"
+                    strSql += " @ShipAccId,NULL,NULL, @OrdCurrency,'P',@ExchRate"
+                    strSql += " ,@PoNo,@PoDate "
+                    strSql += " ,@PorforINV,@PorforDate"
                     strSql += " ) "
                     With cmdDataLoad
                         .CommandType = CommandType.Text
@@ -453,6 +454,9 @@ Public Class dsExportOrder
                         .Parameters.AddWithValue("@OrdCurrency", strordCurrency & "")
                         .Parameters.AddWithValue("@PoNo", strPoNo & "")
                         .Parameters.AddWithValue("@PorforINV", strPorforINV & "")
+                        .Parameters.AddWithValue("@ExchRate", dblorderExchangeRate)
+                        .Parameters.AddWithValue("@PoDate", dtpPODate.Date)
+                        .Parameters.AddWithValue("@PorforDate", dtpPorforDate.Date)
                         If .ExecuteNonQuery() <> 0 Then
                             Dim i As Integer
                             Dim dttbl As DataTable
