@@ -99,7 +99,7 @@ Public Class dsFaApprovalLimit
         Dim sqlCmd As SqlCommand
         Dim sqlDA As SqlDataAdapter
         Dim strSQL As String = ""
-        Dim whereSQL As String
+        Dim whereSQL As String = " (1 = 1) And "
         Dim CheckDS As New DataSet
         ExpErr = Nothing
         DBAccess = New DataBaseAccessSystem
@@ -143,8 +143,8 @@ Public Class dsFaApprovalLimit
             End If
 
             ' Each filter ends with " And ", which is five characters, and the last one is cut off
-            ' here. For example, " (A) And " becomes " (A)". At least one filter must be non-empty
-            ' for whereSQL to have a value at this point.
+            ' here. For example, " (A) And " becomes " (A)". whereSQL starts with an always-true
+            ' condition, so it has a value here even when every filter is empty.
             strSQL = strSQL & whereSQL.Substring(0, whereSQL.Length - 5)
 
             With sqlCmd
