@@ -566,7 +566,7 @@ Public Class dsFaBankMaster
                 ' ExecuteScalar reads the first row only, so with several location rows only the
                 ' first linked account is updated. Nothing means the bank has no location row, and
                 ' the branch tables are left alone.
-                If Not .ExecuteScalar Is Nothing Then
+                If Not .ExecuteScalar Is Nothing AndAlso Not IsDBNull(.ExecuteScalar) Then
                     AccId = sqlCmd.ExecuteScalar
                     ' Only the name and address fields, plus the account type in SndCashBank, are
                     ' carried over. Other copied values keep what the add wrote.
@@ -612,7 +612,7 @@ Public Class dsFaBankMaster
         Try
 
             DsTemp = New DataSet
-            strQuery = "select MAX(BANKCODE) as BANKCODE from SNDCASHBANK where LOC_ID='" & Trim(StrLocId) & "'"
+            strQuery = "select MAX(CAST(BANKCODE AS INT)) as BANKCODE from SNDCASHBANK where LOC_ID='" & Trim(StrLocId) & "'"
 
             With SqlCmd
                 .CommandType = CommandType.Text
