@@ -12,7 +12,7 @@ Public Class dsFaCFormTracking
         cmdToExecute = New SqlCommand
         objConnection = objDataBaseAccess.dbConnection
 
-        Dim PeekException As ApplicationException = Nothing
+        Dim PeekException As Exception = Nothing
         Try
             strSQLstring = "SELECT cast(CodeID as varchar(50)) as CodeId,Name FROM Code"
             strSQLstring = strSQLstring & " WHERE CodeTypeID=@CodeTypeID "
@@ -61,7 +61,7 @@ Public Class dsFaCFormTracking
         Dim adpCommand As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter
         Dim dstData As DataSet = New DataSet
         Dim strSQLString As String
-        Dim PeekException As ApplicationException = Nothing
+        Dim PeekException As Exception = Nothing
 
         Try
             cmdCommand.Connection = cnConnection
@@ -106,7 +106,7 @@ Public Class dsFaCFormTracking
         Dim dtrDocumentID As DataRow
         Dim trnTrans As SqlTransaction
         trnTrans = cnConnection.BeginTransaction
-        Dim PeekException As ApplicationException = Nothing
+        Dim PeekException As Exception = Nothing
         'SQL String to insert value
         Try
             For intCart = 0 To DstData.Rows.Count - 1
