@@ -4,7 +4,7 @@ Public Class dsFaCharges
 
     Public Function CmdSave_Click(ByVal dstFlx As DataSet) As String
         Dim strInsertOrUpdateSQLString As String = ""
-        Dim PeekException As ApplicationException = Nothing
+        Dim PeekException As Exception = Nothing
         Dim cnPCtrls As New DataBaseAccessSystem
         Dim cnConnection As SqlClient.SqlConnection = cnPCtrls.dbConnection
         Dim transaction As SqlTransaction = cnConnection.BeginTransaction
@@ -73,7 +73,7 @@ Public Class dsFaCharges
         Dim strSQL As String = ""
         Dim dstData As New DataSet
         Dim dtrAdd As DataRow
-        Dim PeekException As ApplicationException = Nothing
+        Dim PeekException As Exception = Nothing
         Dim cnPcntrl As New DataBaseAccessSystem
         Dim cnConnection As SqlConnection = cnPcntrl.dbConnection
         Dim cmdCommand As New SqlCommand
@@ -157,7 +157,7 @@ Public Class dsFaCharges
         Dim strSQL As String = ""
         Dim dstData As New DataSet
 
-        Dim PeekException As ApplicationException = Nothing
+        Dim PeekException As Exception = Nothing
         Dim cnPcntrl As New DataBaseAccessSystem
         Dim cnConnection As SqlConnection = cnPcntrl.dbConnection
         Dim cmdCommand As New SqlCommand
