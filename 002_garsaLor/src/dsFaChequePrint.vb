@@ -22,8 +22,9 @@ Public Class dsFaChequePrint
                 dadAdmin.SelectCommand = cmdAdmin
                 dadAdmin.Fill(dstBankDetails, "Bank")
             End If
-            ' The success path returns from inside the Try, so the cleanup below runs only after a
-            ' caught exception.
+            ' The success path closes the connection and returns from inside the Try, so the
+            ' cleanup below runs only after a caught exception.
+            If conAdmin.State = ConnectionState.Open Then conAdmin.Close()
             Return dstBankDetails
         Catch excError
         End Try
@@ -219,6 +220,7 @@ Public Class dsFaChequePrint
 
         dstBankCheque = Nothing
         sqlTrans = Nothing
+        If conAdmin.State = ConnectionState.Open Then conAdmin.Close()
 
         If Not excError Is Nothing Then
             Throw New ApplicationException(excError.Message & vbCrLf & TypeName(Me) & ":" & excError.TargetSite.Name)
@@ -252,6 +254,8 @@ Public Class dsFaChequePrint
             End If
             Return dstBnkLastChaqNo
         Catch excError
+        Finally
+            If conAdmin.State = ConnectionState.Open Then conAdmin.Close()
         End Try
         dstBnkLastChaqNo = Nothing
 
@@ -298,6 +302,7 @@ Public Class dsFaChequePrint
             End With
         Catch excError
         End Try
+        If conAdmin.State = ConnectionState.Open Then conAdmin.Close()
         dstSearch = Nothing
 
         If Not excError Is Nothing Then
@@ -344,6 +349,7 @@ Public Class dsFaChequePrint
 
         Catch excError
         End Try
+        If conAdmin.State = ConnectionState.Open Then conAdmin.Close()
         dstSearch = Nothing
 
         If Not excError Is Nothing Then
