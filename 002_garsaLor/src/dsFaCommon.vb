@@ -210,7 +210,7 @@ Module dsFaCommon
 
             strSQL = " insert into faTDsDtls "
             strSQL = strSQL & " (GeneralLedgerID, TdsID, TaxableAmt, BasicRate, BasicAmt, SurchargeRate, SurchargeAmt, CESSRATE, CESSAMT, SeqNo)"
-            strSQL = strSQL & " Select REVGL.GeneralLedgerID, TdsID, 0-TaxableAmt, BasicRate, 0-BasicAmt, SurchargeRate, SurchargeAmt, CESSRATE, CESSAMT, faTdsDtls.SeqNo"
+            strSQL = strSQL & " Select REVGL.GeneralLedgerID, TdsID, 0-TaxableAmt, BasicRate, 0-BasicAmt, SurchargeRate, 0-SurchargeAmt, CESSRATE, 0-CESSAMT, faTdsDtls.SeqNo"
             strSQL = strSQL & " from faDocuments Doc"
             strSQL = strSQL & " inner join faGeneralLedger GL on Doc.DocumentID = GL.DocumentID"
             strSQL = strSQL & " inner join faTDsDtls faTdsDtls on faTdsDtls.generalLedgerID = GL.generalLedgerID "
@@ -535,6 +535,7 @@ Module dsFaCommon
                             End With
                         Next
                     ElseIf strAccountType = "BANK" Then
+                        strBankDtls1 = "" : strBankDtls2 = "" : strBankDtls3 = "" : strBankDtls4 = "" : strBankDtls5 = ""
                         dstFlx.Tables("BankDtls").DefaultView.RowFilter = "AccountID = '" & .Item("AccountID") & "'"
                         If dstFlx.Tables("BankDtls").DefaultView.Count > 0 Then
                             For j = 0 To dstFlx.Tables("BankDtls").DefaultView.Count - 1
