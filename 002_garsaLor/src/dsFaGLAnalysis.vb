@@ -88,6 +88,7 @@ Public Class dsFaGLAnalysis
 
 
         Try
+            Dtlscmd.Connection = DtlsCon
             If strDocumentID <> "" Then
 
                 strSQL = " SELECT  "
