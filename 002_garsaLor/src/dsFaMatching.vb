@@ -91,6 +91,7 @@ Public Class dsFaMatching
                             If SuppNotPosted Then Exit For
                         End While
                     Next
+                    If Dt.Rows(z)("AdjustedDr") > 0 Then Exit While
                 End While
             Next
 
