@@ -164,15 +164,21 @@ Public Class dsFaPurchaseBooking
             sqlcmd.CommandText = strSql
             sqlcmd.Parameters.Clear()
             sqlcmd.Parameters.AddWithValue("@DocumentID", strDocid)
-            dd = CDate(sqlcmd.ExecuteScalar)
+            Dim objDueDate As Object = sqlcmd.ExecuteScalar
+            If objDueDate Is Nothing OrElse IsDBNull(objDueDate) Then
+                sqlcmd.Parameters.Clear()
+                Exit Try
+            End If
+            dd = CDate(objDueDate)
 
             strSql = " UPDATE faDocuments"
-            strSql += " SET DueDate = '" & dd.ToString("MM/dd/yyyy") & "'"
+            strSql += " SET DueDate = @DueDate"
             strSql += " WHERE (DocumentID = @DocumentID)"
 
             ' Parameters are not cleared between the two statements, so the UPDATE reuses the
             ' @DocumentID added for the SELECT.
             sqlcmd.CommandText = strSql
+            sqlcmd.Parameters.AddWithValue("@DueDate", dd.Date)
             dd = CDate(sqlcmd.ExecuteScalar)
             sqlcmd.Parameters.Clear()
 
@@ -1704,10 +1710,11 @@ Exitme:
 
                 For intRowcount = 0 To dstSuppliers.Tables(0).Rows.Count - 1
                     ' Builds @Supplier0, @Supplier1 and so on, one parameter per row. With no
-                    ' rows, strSupplier stays Nothing and the Substring call below throws.
+                    ' rows, strSupplier stays Nothing and is set to NULL below, so nothing matches.
                     strSupplier = strSupplier & "@Supplier" & CStr(intRowcount) & ","
                     .Parameters.AddWithValue("@Supplier" & CStr(intRowcount), dstSuppliers.Tables(0).Rows(intRowcount).Item("SupplierID").ToString)
                 Next
+                If strSupplier Is Nothing Then strSupplier = "NULL,"
                 strSupplier = strSupplier.Substring(0, strSupplier.Length - 1)
                 Dim strSQL As String
                 ' DISTINCT is needed because the Stock join yields one row per stock line.
