@@ -496,7 +496,7 @@ Public Class dsFaTransaction
 
             ' Only "Y" adds a filter. Any other value returns recurring and non-recurring
             ' documents alike.
-            If dr.Item("isRecurring") = "Y" Then
+            If dr.Item("isRecurring").ToString = "Y" Then
                 strSql = strSql & " and faDocuments.isRecurring  = 'Y' "
             End If
 
@@ -828,6 +828,7 @@ Public Class dsFaTransaction
                                 strSql = strSql & " where faGrnItem.documentid = @DocumentID"
                                 SetDocumentIDCommand(sqlCmd, strSql, strDocID)
                                 sqlDataAd.SelectCommand = sqlCmd
+                                dstFillCmd.Clear()
                                 sqlDataAd.Fill(dstFillCmd, "faDocumentID")
                                 sqlCmd.Parameters.Clear()
                                 If Not IsDBNull(dstFillCmd.Tables("faDocumentID").Rows(0).Item("FadocumentID")) Then
