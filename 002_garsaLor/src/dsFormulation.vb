@@ -111,11 +111,11 @@ Public Class dsFormulation
 
             End If
             IsUnique = True
-            SqlDr.Close()
+            If Not SqlDr Is Nothing Then SqlDr.Close()
             SqlCmd = Nothing
 
         Catch e As Exception
-            SqlDr.Close()
+            If Not SqlDr Is Nothing Then SqlDr.Close()
             SqlCmd = Nothing
             ExObj = e
         End Try
@@ -156,7 +156,7 @@ Public Class dsFormulation
 
             With ObjCmd
 
-                strSql = " select (isnull(Max(Code),10000000)+1) as Code from Formulation"
+                strSql = " select (isnull(Max(Code),10000000)+1) as Code from Formulation WITH (UPDLOCK, HOLDLOCK)"
 
                 .CommandText = strSql
                 .Transaction = ObjTrans
@@ -186,7 +186,7 @@ Public Class dsFormulation
                 ObjCmd.Parameters.AddWithValue("@PlantID", IIf(Trim(.Item("PlantID")) <> "", .Item("PlantID"), DBNull.Value))
                 ObjCmd.Parameters.AddWithValue("@ProductID", IIf(Trim(.Item("ProductID")) <> "", .Item("ProductID"), DBNull.Value))
                 ObjCmd.Parameters.AddWithValue("@Code", IIf(Trim(strCode) <> "", Trim(strCode), "Null"))
-                ObjCmd.Parameters.AddWithValue("@Name", IIf(Trim(.Item("Name")) <> "", Trim(.Item("Name")), "Null"))
+                ObjCmd.Parameters.AddWithValue("@Name", IIf(Trim(.Item("Name")) <> "", Trim(.Item("Name")), DBNull.Value))
                 ObjCmd.Parameters.AddWithValue("@RefNumber", "" & .Item("RefNumber"))
                 ObjCmd.Parameters.AddWithValue("@RefDate", CDate(.Item("RefDate")).Date)
                 ObjCmd.Parameters.AddWithValue("@Remarks", "" & .Item("Remarks"))
@@ -323,7 +323,7 @@ Public Class dsFormulation
                 ObjCmd.Parameters.AddWithValue("@PlantID", IIf(Trim(.Item("PlantID")) <> "", .Item("PlantID"), DBNull.Value))
                 ObjCmd.Parameters.AddWithValue("@ProductID", IIf(Trim(.Item("ProductID")) <> "", .Item("ProductID"), DBNull.Value))
                 ObjCmd.Parameters.AddWithValue("@Code", IIf(Trim(strCode) <> "", Trim(strCode), "Null"))
-                ObjCmd.Parameters.AddWithValue("@Name", IIf(Trim(.Item("Name")) <> "", Trim(.Item("Name")), "Null"))
+                ObjCmd.Parameters.AddWithValue("@Name", IIf(Trim(.Item("Name")) <> "", Trim(.Item("Name")), DBNull.Value))
                 ObjCmd.Parameters.AddWithValue("@RefNumber", "" & .Item("RefNumber"))
                 ObjCmd.Parameters.AddWithValue("@RefDate", CDate(.Item("RefDate")).Date)
                 ObjCmd.Parameters.AddWithValue("@Remarks", "" & .Item("Remarks"))
@@ -450,6 +450,10 @@ Public Class dsFormulation
             ExObj = e
 
         End Try
+
+        If ObjConn.State = ConnectionState.Open Then
+            ObjConn.Close()
+        End If
 
         If Not ExObj Is Nothing Then
             Throw New System.ApplicationException(ExObj.Message & vbCrLf & TypeName(Me) & ":" & ExObj.TargetSite.Name)
