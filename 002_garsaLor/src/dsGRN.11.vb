@@ -318,7 +318,11 @@ Partial Public Class dsGRN
                             mstrQuery = mstrQuery & "'" & drStock("StdID") & "',"
                         End If
 
-                        mstrQuery = mstrQuery & " " & drStock("BatchNo") & ", "
+                        If drStock("BatchNo") = "" Then
+                            mstrQuery = mstrQuery & " Null, "
+                        Else
+                            mstrQuery = mstrQuery & " " & drStock("BatchNo") & ", "
+                        End If
                         mstrQuery = mstrQuery & "" & CDbl(IIf(drStock("ReceivedQty") = "", 0, drStock("ReceivedQty"))) & ","
                         mstrQuery = mstrQuery & " 'P'  ,"
 
@@ -329,7 +333,7 @@ Partial Public Class dsGRN
                             mstrQuery = mstrQuery & " 0,"
                         Else
 
-                            If strGRNTypeID <> "{constPGRN}" Then
+                            If strGRNTypeID <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then
                                 mstrQuery = mstrQuery & "" & GetLandedCost(cmdHub, drStock("PoID"), drStock("ItemID"), strLocationID, drStock("ReceivedQty"), Val(drStock("ConvFactor")), drStock("StdID"), Val(drStock("ExgRate")), dblLandedRate, strProcSourceID, dtDocumentDate) & ","
                             Else
                                 If strGRNTypeID = "22516CFC-E42B-4C26-9AFD-D5D40F63B752" Or strGRNTypeID = "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then
@@ -386,7 +390,7 @@ Partial Public Class dsGRN
                         If drStockPur1("StdID") = "" Then
                             mstrQuery = mstrQuery & " Null ,"
                         Else
-                            mstrQuery = mstrQuery & " " & drStockPur1("StdID") & ","
+                            mstrQuery = mstrQuery & " '" & drStockPur1("StdID") & "',"
                         End If
 
                         mstrQuery = mstrQuery & " 'Quarantine' ,"
@@ -398,13 +402,21 @@ Partial Public Class dsGRN
                         End If
 
                         If drStockPur1("MfgDate") <> Nothing Then
-                            mstrQuery = mstrQuery & "'" & CDate(drStockPur1("MfgDate")).ToString("MM/dd/yyyy") & "',"
+                            If CDate(drStockPur1("MfgDate")) <> gConstMinimumDate Then
+                                mstrQuery = mstrQuery & "'" & CDate(drStockPur1("MfgDate")).ToString("MM/dd/yyyy") & "',"
+                            Else
+                                mstrQuery = mstrQuery & " Null,"
+                            End If
                         Else
                             mstrQuery = mstrQuery & " Null,"
                         End If
 
                         If drStockPur1("ExpBBU") <> Nothing Then
-                            mstrQuery = mstrQuery & "'" & CDate(drStockPur1("ExpBBU")).ToString("MM/dd/yyyy") & "',"
+                            If CDate(drStockPur1("ExpBBU")) <> gConstMinimumDate Then
+                                mstrQuery = mstrQuery & "'" & CDate(drStockPur1("ExpBBU")).ToString("MM/dd/yyyy") & "',"
+                            Else
+                                mstrQuery = mstrQuery & " Null,"
+                            End If
                         Else
                             mstrQuery = mstrQuery & " Null,"
                         End If
@@ -449,7 +461,7 @@ Partial Public Class dsGRN
                         End If
 
                         If Not (Trim(drStockPur1("ReturnTypeID")) = "") Then
-                            mstrQuery = mstrQuery & " " & drStockPur1("ReturnTypeID") & " "
+                            mstrQuery = mstrQuery & " '" & drStockPur1("ReturnTypeID") & "' "
                         Else
                             mstrQuery = mstrQuery & "Null"
                         End If
