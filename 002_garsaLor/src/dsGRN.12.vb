@@ -62,7 +62,7 @@ Partial Public Class dsGRN
             objException = ex
         End Try
 
-        strID = CStr(ds.Tables(0).DefaultView(0)("ID"))
+        If objException Is Nothing Then strID = CStr(ds.Tables(0).DefaultView(0)("ID"))
         If ObjConn.State = ConnectionState.Open Then ObjConn.Close()
         ObjConn = Nothing
         objDB = Nothing
