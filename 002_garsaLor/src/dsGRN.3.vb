@@ -76,7 +76,7 @@ Partial Public Class dsGRN
 
         ' Fill leaves the connection in the state it found it, so a connection that dbConnection
         ' handed back already open is still open here.
-        If sqlConnection1.State = ConnectionState.Open Then
+        If sqlConnection1 IsNot Nothing AndAlso sqlConnection1.State = ConnectionState.Open Then
             sqlConnection1.Close()
         End If
 
