@@ -188,7 +188,7 @@ Partial Public Class dsGRN
                 ' The counter row is keyed by company, location, type prefix (not type ID),
                 ' location prefix and year. Two product types with the same prefix therefore share
                 ' one serial sequence.
-                strSqlString = " SELECT * FROM LotNumbers "
+                strSqlString = " SELECT * FROM LotNumbers WITH (UPDLOCK, HOLDLOCK) "
                 strSqlString = strSqlString & " WHERE CompanyID = @CompanyID"
 
                 strSqlString = strSqlString & " AND LocationID = @LocationID"
