@@ -72,7 +72,7 @@ Partial Public Class dsGRN
                 strInsertDocument = strInsertDocument & " '" & Trim(sGRNNumber) & "' ,"
                 strInsertDocument = strInsertDocument & " '" & strCurrencyID & "', "
                 strInsertDocument = strInsertDocument & " '" & dblExchangeRate & "', "
-                strInsertDocument = strInsertDocument & " '" & .Item("Remarks") & "',"
+                strInsertDocument = strInsertDocument & " @Remarks,"
                 strInsertDocument = strInsertDocument & " '" & Trim(.Item("User")) & "',"
                 strInsertDocument = strInsertDocument & " '" & CDate(.Item("LoginDate")).ToString("MM/dd/yyyy") & "',"
                 strInsertDocument = strInsertDocument & " '" & Trim(.Item("UserID")) & "'"
@@ -84,7 +84,9 @@ Partial Public Class dsGRN
                     .CommandType = CommandType.Text
                     .CommandText = strInsertDocument
                     .Transaction = SqlTrans
+                    .Parameters.AddWithValue("@Remarks", DsInsert.Tables("Document").Rows(0).Item("Remarks").ToString)
                     .ExecuteNonQuery()
+                    .Parameters.Clear()
 
                 End With
 
@@ -185,7 +187,7 @@ Partial Public Class dsGRN
                 .Transaction = SqlTrans
                 ProductTypeName = .ExecuteScalar.ToString
             End With
-            sSQLString = "select  isnull(Batch,'') as Batch from Stock where ProductID='" & StrProductID & "' "
+            sSQLString = "select  isnull(Batch,'') as Batch from Stock where ProductID='" & StrProductID & "' and DocumentID='" & strGrnID & "' "
             With sqlcmd
                 .Connection = ObjConn
                 .CommandType = CommandType.Text
