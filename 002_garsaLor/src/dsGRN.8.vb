@@ -125,7 +125,7 @@ Partial Public Class dsGRN
             Dim faDocID As String = ""
 
 
-            sql = " SELECT SUM(Cost) as cost "
+            sql = " SELECT isnull(SUM(Cost),0) as cost "
             sql = sql & " FROM Stock"
             sql = sql & " WHERE (DocumentID LIKE @DocumentID)"
 
