@@ -500,9 +500,9 @@ Partial Public Class dsGRN
             strSql = strSql & " ProductStandardRate.ProductID = PurchaseOrderProductCharge.ProductID And "
             strSql = strSql & " ProductStandardRate.PurchaseChargeID = "
             strSql = strSql & " PurchaseOrderProductCharge.PurchaseChargeID"
-            ' The document date is written as MM/dd/yyyy. BETWEEN includes both FromDate and
+            ' The document date is written as yyyyMMdd. BETWEEN includes both FromDate and
             ' ToDate.
-            strSql = strSql & " WHERE '" & dtDocDate.ToString("MM/dd/yyyy") & "' "
+            strSql = strSql & " WHERE '" & dtDocDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' "
             strSql = strSql & " between ProductStandardRate.FromDate AND ProductStandardRate.ToDate "
             strSql = strSql & " AND (ProductStandardRate.ProductID LIKE @LcProductID) AND "
             strSql = strSql & "    (PurchaseOrderProductCharge.PurchaseOrderID = @LcPurchaseOrderID)"
