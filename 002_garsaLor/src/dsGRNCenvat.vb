@@ -555,7 +555,7 @@ Public Class dsGRNCenvat
 
 
         Catch exp As Exception
-            MsgBox(exp.Message)
+            Throw New ApplicationException(exp.Message & vbCrLf & TypeName(Me) & ":" & exp.TargetSite.Name)
         End Try
     End Sub
     ''' <summary>
