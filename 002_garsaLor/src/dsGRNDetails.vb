@@ -1120,7 +1120,7 @@ Public Class dsGRNDetails
             ' The reader is closed before the connection below is closed.
             drToDisplay.Close()
         Catch ex As Exception
-            drToDisplay.Close()
+            If drToDisplay IsNot Nothing Then drToDisplay.Close()
             Exp = ex
         End Try
         If oSqlConnection.State = ConnectionState.Open Then
