@@ -129,8 +129,9 @@ Public Class dsISTM
             StrSQL = StrSQL & " Document ON ProductionDocument.DocumentID = Document.DocumentID INNER JOIN Store ON ProductionDocument.FromStoreID = Store.StoreID "
             StrSQL = StrSQL & " Inner Join Store Store_1 ON ProductionDocument.ToStoreID = Store_1.StoreID"
 
+            StrSQL = StrSQL & " Where  [Document].[DocumentType] ='IST'"
             If Not Trim(StrFilter) = "" Then
-                StrSQL = StrSQL & " Where  [Document].[DocumentType] ='IST' And " & StrFilter
+                StrSQL = StrSQL & " And " & StrFilter
             End If
 
             If Not Trim(StrSQL) = "" Then
@@ -227,7 +228,7 @@ Public Class dsISTM
                 NewString = Trim(CStr(m_dstGet.Tables(0).DefaultView.Item(I - 1)(0)))
                 If Not Len(Trim(NewString)) = (CodeLength) Then
                     MsgBox("Code Length is not matching", MsgBoxStyle.Critical, "Message")
-                    Exit Try
+                    Throw New Exception("Code Length is not matching")
                 End If
                 Dim LenStr, LenPref As Integer
                 Dim strnew As String
@@ -235,7 +236,7 @@ Public Class dsISTM
                 LenStr = CodeLength - LenPref
                 If Not UCase(Left(Trim(NewString), LenPref)) = UCase(Prefix) Then
                     MsgBox("Code Prefix is not matching", MsgBoxStyle.Critical, "Message")
-                    Exit Try
+                    Throw New Exception("Code Prefix is not matching")
                 End If
 
                 strnew = Right(Trim(NewString), LenStr)
@@ -457,7 +458,7 @@ Public Class dsISTM
                     .Parameters.AddWithValue("@StateID", dtsSndTransfer.Tables("SNDLocation").Rows(0).Item("LOC_STATE"))
                 End With
                 If cmdsndTransfer_new.ExecuteScalar = 0 Then
-                    objSqlTrans.Commit()
+                    objSqlTrans.Rollback()
                     CmdsndTransfer_Click_Qty = "Please define Batch Rate in SND"
                     Exit Try
                 End If
@@ -715,7 +716,7 @@ Public Class dsISTM
                 strSNDPosting = CmdsndTransfer_Click_Qty(DsDetails, myConnection, Sqltran)
                 If Not strSNDPosting = "Saved" Then
                     InsertData = strSNDPosting
-                    Sqltran.Commit()
+                    Sqltran.Rollback()
                     Sqltran = Nothing
                     Exit Try
                 End If
