@@ -444,7 +444,7 @@ Public Class dsIndentInquiry
                             lstrSqlStmt = lstrSqlStmt & ",  " & IIf(Trim(lstrDocID) <> "", Trim(Replace(lstrDocID, "'", "''")), "Null")
                             lstrSqlStmt = lstrSqlStmt & ",  " & IIf(Trim(lstrDocID) <> "", Trim(Replace(lstrDocID, "'", "''")), "Null")
                             lstrSqlStmt = lstrSqlStmt & ",  Null, Null "
-                            lstrSqlStmt = lstrSqlStmt & ",  '" & IIf(Trim(strCompanyCurrencyID) <> "", Trim(Replace(strCompanyCurrencyID, "'", "''")), "Null") & "'"
+                            lstrSqlStmt = lstrSqlStmt & ",  " & IIf(Trim(strCompanyCurrencyID) <> "", "'" & Trim(Replace(strCompanyCurrencyID, "'", "''")) & "'", "Null")
                             lstrSqlStmt = lstrSqlStmt & ",  @ExchangeRate"
                             If Not IsDBNull(dstinsert.Tables("VendorDetails").DefaultView(0).Item("Remarks")) Then
                                 lstrSqlStmt = lstrSqlStmt & ", '" & objDismes.ReplaceQuotation(dstinsert.Tables("VendorDetails").DefaultView(0).Item("Remarks")) & "'"
@@ -606,6 +606,7 @@ Public Class dsIndentInquiry
                                 .Parameters.AddWithValue("@ProductID", ds.Tables(0).DefaultView(intCount).Item("ProductID"))
                                 .ExecuteNonQuery()
                             End With
+                            dsinsert.Tables("IndentProduct").DefaultView.RowFilter = ""
                             If dsinsert.Tables("IndentProduct").DefaultView.Count > 0 Then
                                 dsinsert.Tables("IndentProduct").DefaultView.RowFilter = "ProductID='" & ds.Tables(0).DefaultView(intCount).Item("ProductID") & "'"
                                 If dsinsert.Tables("IndentProduct").DefaultView.Count > 0 Then
