@@ -104,6 +104,7 @@ Public Class dsLoanDeduction
         ' BeginTransaction throws on a closed connection, so dbConnection has to return it
         ' already open.
         dTran = myConnection.BeginTransaction()
+        Dim dcAdded As New System.Collections.Generic.List(Of DataColumn)
 
         Dim dsTemp As New DataSet
         Dim MyError As Exception = Nothing
@@ -194,8 +195,9 @@ Public Class dsLoanDeduction
                 dcMAinAccountID.DefaultValue = .ExecuteScalar.ToString
             End With
             ' These columns are added to the caller's own table, so posting the same DataSet
-            ' twice fails on a duplicate column name.
+            ' again after a successful post fails on a duplicate column name.
             dsExcel.Tables(0).Columns.Add(dcMAinAccountID)
+            dcAdded.Add(dcMAinAccountID)
 
             dcStaffLoanRecoveryID = New DataColumn
             dcStaffLoanRecoveryID.ColumnName = "StaffloanRecoveryID"
@@ -208,10 +210,12 @@ Public Class dsLoanDeduction
                 dcStaffLoanRecoveryID.DefaultValue = .ExecuteScalar.ToString
             End With
             dsExcel.Tables(0).Columns.Add(dcStaffLoanRecoveryID)
+            dcAdded.Add(dcStaffLoanRecoveryID)
 
             Dim dcAccID As New DataColumn
             dcAccID.ColumnName = "Acc_ID"
             dsExcel.Tables(0).Columns.Add(dcAccID)
+            dcAdded.Add(dcAccID)
             For intCount As Integer = 0 To dsExcel.Tables(0).Rows.Count - 1
                 StrSQL = "Select AccountID from fachartofaccounts where AccountCode=@AccountCode"
                 With cmdtemp
@@ -324,6 +328,9 @@ Public Class dsLoanDeduction
             cmdtemp = Nothing
             dTran = Nothing
         Catch ex As Exception
+            For Each dcTemp As DataColumn In dcAdded
+                dsExcel.Tables(0).Columns.Remove(dcTemp)
+            Next
             dTran.Rollback()
             cmdPost_Click = ex.Message
             cmdtemp = Nothing
@@ -376,6 +383,8 @@ Public Class dsLoanDeduction
 
             MsgBox(ex.Message)
             Return ex.Message
+        Finally
+            myConnection.Close()
         End Try
     End Function
     ''' <summary>
