@@ -433,6 +433,10 @@ Public Class dsLoanDeductionNew
                     Result = "Document intserted "
                 End With
             End If
+            If isError = False AndAlso RefNo Is Nothing Then
+                isError = True
+                Result = "No document was posted"
+            End If
             If isError = True Then
                 sqlTrans.Rollback()
             Else
