@@ -297,7 +297,7 @@ Public Class dsLoginData
             With cmdToExecute
                 .CommandType = CommandType.Text
                 Dim StrSQuery As String
-                StrSQuery = " SELECT distinct comUserMstr.UserID, comUserMstr.FullName, comUserMstr.Pwd , comUserGroupLocation.YN"
+                StrSQuery = " SELECT distinct comUserMstr.UserID, comUserMstr.FullName, comUserGroupLocation.YN"
                 StrSQuery = StrSQuery & " FROM comUserMstr INNER JOIN"
                 StrSQuery = StrSQuery & " comUserGroupLocation ON comUserMstr.UserID = comUserGroupLocation.UserID"
                 StrSQuery = StrSQuery & " WHERE (comUserGroupLocation.YN = 'Y') AND (comUserGroupLocation.LocationID =@LocationID)"
@@ -503,7 +503,7 @@ Public Class dsLoginData
                 ' Only the first matching row is used.
                 Exit While
             End While
-        Catch exp As SqlClient.SqlException
+        Catch exp As Exception
             err = exp
         End Try
 
@@ -804,10 +804,9 @@ Public Class dsLoginData
             With myCommand
                 .CommandType = CommandType.Text
                 .CommandText = strsql
-                ' The date is sent as month-first text, not as a date value. SQL Server converts
-                ' it using the session's date format, and "/" follows the current culture's
-                ' separator.
-                .Parameters.AddWithValue("@DocumentDate", dtDocumentDate.ToString("MM/dd/yyyy"))
+                ' The date is sent as a date value at midnight, so no text conversion by the
+                ' session's date format or the current culture is involved.
+                .Parameters.AddWithValue("@DocumentDate", dtDocumentDate.Date)
                 .Parameters.AddWithValue("@CompanyID", If(strCompanyID, ""))
                 .Parameters.AddWithValue("@CurrencyID", If(strBaseCurrencyID, ""))
                 .Connection = cnSQL
