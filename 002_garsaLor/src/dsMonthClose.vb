@@ -140,8 +140,16 @@ Public Class dsMonthClose
 
                 intYearid = objCmd.ExecuteScalar
 
+                ' The year end goes ahead only when the next year's year row and period 1 exist.
+                StrSql = " select case when exists (select 1 from comYearMstr where LocationID = @LocationID" & _
+                                " AND comYearMstr.ModuleID = @ModuleID and yearid = @NextYearID)" & _
+                                " and exists (select 1 from commonthmstr where periodid = '1' and LocationID = @LocationID" & _
+                                " AND comMonthMstr.ModuleID = @ModuleID and yearid = @NextYearID) then 1 else 0 end"
+                objCmd.CommandText = StrSql
+                objCmd.Parameters.AddWithValue("@NextYearID", intYearid)
+                Dim intNextYearFound As Integer = objCmd.ExecuteScalar
 
-                If intYearid <= 12 Then
+                If intNextYearFound = 1 Then
 
                     ' Not limited by @YearPK, so every unlocked year row for this location and
                     ' module is locked.
