@@ -472,9 +472,9 @@ Public Class dsOAR
                 End If
                 StrPDM = StrPDM & "," & "" & "@StoreID"
                 StrPDM = StrPDM & ",  " & "@AccountID"
-                StrPDM = StrPDM & "," & CDbl(DsDetails.Tables("Product").Rows(0).Item("Quantity")) & ",0,"
+                StrPDM = StrPDM & "," & CDbl(DsDetails.Tables("Product").Rows(0).Item("Quantity")).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",0,"
                 StrPDM = StrPDM & " 'O'  ,"
-                StrPDM = StrPDM & "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0).Item("LandedRate")), (Val(DsDetails.Tables("Product").Rows(0).Item("Quantity")))) & ","
+                StrPDM = StrPDM & "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0).Item("LandedRate")), (Val(DsDetails.Tables("Product").Rows(0).Item("Quantity")))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 StrPDM = StrPDM & "  " & "@ReasonID"
                 StrPDM = StrPDM & ", 'Updated',"
                 StrPDM = StrPDM & "1 )"
@@ -505,9 +505,9 @@ Public Class dsOAR
                 End If
                 StrPDM = StrPDM & "," & "" & "@StoreID"
                 StrPDM = StrPDM & ",  " & "@AccountID"
-                StrPDM = StrPDM & ",0," & CDbl(DsDetails.Tables("Product").Rows(0).Item("Quantity")) & ","
+                StrPDM = StrPDM & ",0," & CDbl(DsDetails.Tables("Product").Rows(0).Item("Quantity")).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 StrPDM = StrPDM & " 'O'  ,"
-                StrPDM = StrPDM & "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0).Item("LandedRate")), (Val(DsDetails.Tables("Product").Rows(0).Item("Quantity")))) & ","
+                StrPDM = StrPDM & "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0).Item("LandedRate")), (Val(DsDetails.Tables("Product").Rows(0).Item("Quantity")))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 StrPDM = StrPDM & " " & "@ReasonID"
                 StrPDM = StrPDM & ", 'Updated',"
                 StrPDM = StrPDM & "1 )"
