@@ -477,6 +477,17 @@ Public Class dsORR
                 Counters_UpdateID += " AND LocationID = @LocationID"
                 Counters_UpdateID += " AND DocumentType = @DocumentType"
                 Counters_UpdateID += " AND YearID = @YearID "
+                Counters_UpdateID += " AND ProductTypeID = @ProductTypeID"
+                If ProductTypePrefix = "" Then
+                    Counters_UpdateID += " AND ItemTypePrefix is null"
+                Else
+                    Counters_UpdateID += " AND ItemTypePrefix = @ItemTypePrefix"
+                End If
+                If strLocationPrefix = "" Then
+                    Counters_UpdateID += " AND LocationPrefix is null"
+                Else
+                    Counters_UpdateID += " AND LocationPrefix = @LocationPrefix"
+                End If
                 If Not Trim(strBookID) = "" Then
                     Counters_UpdateID = Counters_UpdateID & " and BookID = @BookID"
                 End If
@@ -492,6 +503,9 @@ Public Class dsORR
                     .Parameters.AddWithValue("@DocumentType", If(strDocumentType, ""))
                     .Parameters.AddWithValue("@YearID", If(strYearID, ""))
                     .Parameters.AddWithValue("@BookID", If(strBookID, ""))
+                    .Parameters.AddWithValue("@ProductTypeID", If(strProductTypeID, ""))
+                    .Parameters.AddWithValue("@ItemTypePrefix", If(ProductTypePrefix, ""))
+                    .Parameters.AddWithValue("@LocationPrefix", If(strLocationPrefix, ""))
                     .ExecuteNonQuery()
                 End With
             End If
@@ -558,7 +572,7 @@ Public Class dsORR
             SdrExist.Close()
             objCmd = Nothing
         Catch ex As Exception
-            SdrExist.Close()
+            If Not SdrExist Is Nothing Then SdrExist.Close()
             objCmd = Nothing
             ObjException = ex
         End Try
@@ -784,7 +798,7 @@ Public Class dsORR
                 strData += ",  0"
                 strData += ", @Quantity"
                 strData += ",  'O', "
-                strData += "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0)("LandedRate")), Val(DsDetails.Tables("Product").Rows(0)("Quantity"))) & ","
+                strData += "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0)("LandedRate")), Val(DsDetails.Tables("Product").Rows(0)("Quantity"))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 strData += "  @ReasonID"
                 strData += ", 'Updated',"
                 strData += "1 )"
@@ -820,7 +834,7 @@ Public Class dsORR
                 strData += ", @Quantity"
                 strData += ",  0"
                 strData += ",  'O', "
-                strData += "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0)("LandedRate")), Val(DsDetails.Tables("Product").Rows(0)("Quantity"))) & ","
+                strData += "" & GetStkCost(Val(DsDetails.Tables("Product").Rows(0)("LandedRate")), Val(DsDetails.Tables("Product").Rows(0)("Quantity"))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 strData += "  @ReasonID"
                 strData += ", 'Updated',"
                 strData += "1 )"
