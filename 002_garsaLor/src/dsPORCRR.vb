@@ -657,6 +657,7 @@ Public Class dsPORCRR
         Dim strPurchaseOrderProductChargeID As String
         Dim strQPCID As String
         Dim DocNewNumberPO As String
+        Dim strNewNumbersPO As String
         Dim strPOQtyStatus As String
 
         Try
@@ -702,6 +703,7 @@ Public Class dsPORCRR
                                             'change for product type unique document number
                                             DocNewNumberPO = Left(gStrLocCode, 1) & Left(strProdType, 1) & _
                                             CStr(Month(dsinsert.Tables("Document").Rows(0).Item("LoginDate"))) & CStr(Year(dsinsert.Tables("Document").Rows(0).Item("LoginDate"))) & strDocumentNumberPO
+                                            strNewNumbersPO = strNewNumbersPO & DocNewNumberPO & vbCrLf
 
                                             insertStatus = SaveDocument(strDocumentPO, "PO", strDocumentNumberPO _
                                               , DocNewNumberPO, dsinsert, sqltrans, sqlConnection, gstrUserID)
@@ -877,7 +879,7 @@ Public Class dsPORCRR
             sqltrans.Commit()
 
             If objMisc.getParameterValue("IsPOProdTypeUnique") = "Y" Then
-                strInsertPO = " PO Updated Successfully." & vbCrLf & vbCrLf & DocNewNumberPO
+                strInsertPO = " PO Updated Successfully." & vbCrLf & vbCrLf & strNewNumbersPO
             Else
                 strInsertPO = " PO Updated Successfully." & vbCrLf & vbCrLf & strPOStatus
 
