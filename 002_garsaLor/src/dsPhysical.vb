@@ -204,7 +204,7 @@ Public Class dsPhysical
                 DbConStr = DbConStr & " '" & StrDocumentID & "', @CompanyID, @LocationID, @LOBID, @YearID, @DocumentType,"
                 DbConStr = DbConStr & " NULL, "
                 ' DocumentNumber and UserDocumentNumber both receive ddocType, which is 1.
-                DbConStr = DbConStr & " '" & CDate(DsDetails.Tables("Document").Rows(0)("DocumentDate")).ToString("MM/dd/yyyy") & "'," & ddocType & ","
+                DbConStr = DbConStr & " @DocumentDate," & ddocType & ","
                 DbConStr = DbConStr & " '" & ddocType & "', "
                 DbConStr = DbConStr & " NULL, "
                 DbConStr = DbConStr & " NULL, "
@@ -229,6 +229,7 @@ Public Class dsPhysical
                     .Parameters.AddWithValue("@LOBID", DsDetails.Tables("Document").Rows(0)("LOBID").ToString)
                     .Parameters.AddWithValue("@YearID", DsDetails.Tables("Document").Rows(0)("YearID").ToString)
                     .Parameters.AddWithValue("@DocumentType", DsDetails.Tables("Document").Rows(0)("DocumentType").ToString)
+                    .Parameters.AddWithValue("@DocumentDate", CDate(DsDetails.Tables("Document").Rows(0)("DocumentDate")).Date)
                     .Parameters.AddWithValue("@CurrencyID", DsDetails.Tables("Document").Rows(0)("CurrencyID").ToString)
                     ' Both parameters are always added, and they go unused when NULL was
                     ' written in their place.
@@ -272,7 +273,7 @@ Public Class dsPhysical
                     DbConStr = DbConStr & ",  @RefNo"
                     ' A RefDate equal to gConstMinimumDate is stored as NULL.
                     If .Item("RefDate") <> gConstMinimumDate Then
-                        DbConStr = DbConStr & ",  '" & CDate(.Item("RefDate")).ToString("MM/dd/yyyy") & "'"
+                        DbConStr = DbConStr & ",  @RefDate"
                     Else
                         DbConStr = DbConStr & ",  NULL "
                     End If
@@ -284,6 +285,7 @@ Public Class dsPhysical
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@FromStoreID", .Item("FromStoreID").ToString)
                     cmd.Parameters.AddWithValue("@RefNo", .Item("RefNo").ToString)
+                    cmd.Parameters.AddWithValue("@RefDate", CDate(.Item("RefDate")).Date)
                 End With
                 With cmd
                     .Connection = cn
