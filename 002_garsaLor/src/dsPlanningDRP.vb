@@ -313,9 +313,9 @@ Public Class dsPlanningDRP
                     SqlCom.Parameters.Add("@LOBID", SqlDbType.VarChar).Value = .Item("LOBID").ToString
                     SqlCom.Parameters.Add("@YearID", SqlDbType.VarChar).Value = .Item("YearID").ToString
                     SqlCom.Parameters.Add("@DocumentType", SqlDbType.VarChar).Value = .Item("DocumentType")
-                    ' The date is sent as month-first text, so the database session must read
-                    ' MM/dd/yyyy as month/day/year.
-                    SqlCom.Parameters.Add("@DocumentDate", SqlDbType.VarChar).Value = CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy")
+                    ' The date is sent as a typed date value, so neither the client culture nor
+                    ' the session's date format changes how it is read.
+                    SqlCom.Parameters.Add("@DocumentDate", SqlDbType.DateTime).Value = CDate(.Item("DocumentDate")).Date
                     SqlCom.Parameters.Add("@DocumentNumber", SqlDbType.VarChar).Value = DocNum
                     SqlCom.Parameters.Add("@Remarks", SqlDbType.VarChar).Value = .Item("Remarks")
                     SqlCom.Parameters.Add("@DocumentID", SqlDbType.VarChar).Value = strDocID
@@ -333,7 +333,7 @@ Public Class dsPlanningDRP
                     strSQLString = strSQLString & " ImportStatus = 'Pending', SysDate = getdate(), Status = @Status where DocumentID = @DocumentID"
                     SqlCom.Parameters.Clear()
                     SqlCom.CommandText = strSQLString
-                    SqlCom.Parameters.Add("@DocumentDate", SqlDbType.VarChar).Value = CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy")
+                    SqlCom.Parameters.Add("@DocumentDate", SqlDbType.DateTime).Value = CDate(.Item("DocumentDate")).Date
                     SqlCom.Parameters.Add("@DocumentNumber", SqlDbType.VarChar).Value = .Item("DocumentNumber")
                     SqlCom.Parameters.Add("@Remarks", SqlDbType.VarChar).Value = .Item("Remarks")
                     SqlCom.Parameters.Add("@DocumentID", SqlDbType.VarChar).Value = strDocID
