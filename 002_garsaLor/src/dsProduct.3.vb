@@ -35,14 +35,14 @@ Partial Public Class dsProduct
                     strSql = strSql & ", [ProductTypeID] =  " & IIf(Trim(drMendataryRow.Item("ProductTypeID")) <> "", "'" & Replace(drMendataryRow.Item("ProductTypeID"), "'", "''") & "'", "Null") & ""
                     strSql = strSql & ", [UnitID] =  " & IIf(drMendataryRow.Item("UnitID") <> "", "'" & Replace(drMendataryRow.Item("UnitID"), "'", "''") & "'", "Null") & ""
                     strSql = strSql & ", [SecUnitID] =  " & IIf(drMendataryRow.Item("SecUnitID") <> "", "'" & Replace(drMendataryRow.Item("SecUnitID"), "'", "''") & "'", "Null") & ""
-                    strSql = strSql & ", [Formula] =  " & drMendataryRow.Item("Formula") & ""
+                    strSql = strSql & ", [Formula] =  " & IIf(Trim(drMendataryRow.Item("Formula")) <> "", "'" & Replace(drMendataryRow.Item("Formula"), "'", "''") & "'", "Null") & ""
                     strSql = strSql & ", [Price] = " & (drMendataryRow.Item("Price")) & ""
                     strSql = strSql & ", [Specification] = " & IIf(Trim(drMendataryRow.Item("Specification")) <> "", "'" & Replace(drMendataryRow.Item("Specification"), "'", "''") & "'", "Null") & ""
                     strSql = strSql & ", [ShelfLifeInMonths] = " & Val(drMendataryRow.Item("ShelfLifeInMonths")) & ""
-                    strSql = strSql & " , [PYCNumber] = " & IIf(Trim(drMendataryRow.Item("PYCNumber")) <> "", "'" & Trim(drMendataryRow.Item("PYCNumber")) & "'", "Null") & ""
-                    strSql = strSql & " , [BatchPrefix] = '" & Trim(drMendataryRow.Item("BatchPrefix")) & "'"
-                    strSql = strSql & " , [CompanyID] = '" & Trim(drMendataryRow.Item("CompanyID")) & "'"
-                    strSql = strSql & " , [LobID] = " & IIf(Trim(drMendataryRow.Item("LobID")) <> "", "'" & Trim(drMendataryRow.Item("LobID")) & "'", "Null") & ""
+                    strSql = strSql & " , [PYCNumber] = " & IIf(Trim(drMendataryRow.Item("PYCNumber")) <> "", "'" & Trim(Replace(drMendataryRow.Item("PYCNumber"), "'", "''")) & "'", "Null") & ""
+                    strSql = strSql & " , [BatchPrefix] = '" & Trim(Replace(drMendataryRow.Item("BatchPrefix"), "'", "''")) & "'"
+                    strSql = strSql & " , [CompanyID] = '" & Trim(Replace(drMendataryRow.Item("CompanyID"), "'", "''")) & "'"
+                    strSql = strSql & " , [LobID] = " & IIf(Trim(drMendataryRow.Item("LobID")) <> "", "'" & Trim(Replace(drMendataryRow.Item("LobID"), "'", "''")) & "'", "Null") & ""
                     If drMendataryRow.Item("IsContractorProduct") = True Then
                         strSql = strSql & ",[IsContractorProduct] = '1'"
                     Else
@@ -53,7 +53,7 @@ Partial Public Class dsProduct
                         strSql = strSql & ", [Name] = " & IIf(Trim(drMendataryRow.Item("Name")) <> "", "'" & Trim(Replace(drMendataryRow.Item("Name"), "'", "''")) & "'", "Null") & ""
                     ElseIf drMendataryRow.Item("IsActive") = False Then
                         strSql = strSql & ",[Isactive] = '0'"
-                        strSql = strSql & ", [Name] = 'Deactivate-" & IIf(Trim(drMendataryRow.Item("Name")) <> "", "" & Trim(Replace(drMendataryRow.Item("Name"), "'", "''")) & "'", "Null") & ""
+                        strSql = strSql & ", [Name] = 'Deactivate-" & IIf(Trim(drMendataryRow.Item("Name")) <> "", "" & Trim(Replace(drMendataryRow.Item("Name"), "'", "''")) & "'", "'") & ""
                     End If
 
                     strSql = strSql & ", [POUOM] = " & IIf(Trim(drMendataryRow.Item("POUOMId")) <> "", "'" & Trim(Replace(drMendataryRow.Item("POUOMId"), "'", "''")) & "'", "Null") & ""
@@ -188,8 +188,8 @@ Partial Public Class dsProduct
                     strSql = strSql & " NewID()"
                     strSql = strSql & " ,'" & strProductid & "'"
                     strSql = strSql & " ,'" & drMendataryRow.Item("ParameterID") & "'"
-                    strSql = strSql & " ,'" & drMendataryRow.Item("BaseValue") & "'"
-                    strSql = strSql & " ,'" & dtdate.ToString("MM/dd/yyyy") & "')"
+                    strSql = strSql & " ,'" & Replace(drMendataryRow.Item("BaseValue"), "'", "''") & "'"
+                    strSql = strSql & " ,'" & dtdate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "')"
                     With cmdOrganisation
                         .Connection = conMendatary
                         .CommandType = CommandType.Text
@@ -261,7 +261,7 @@ Partial Public Class dsProduct
                                 strSql = strSql & "," & IIf(Trim(drMendataryRow.Item("VendorID")) <> "", "" & drMendataryRow.Item("VendorID") & "", "Null") & ""
                                 strSql = strSql & "," & IIf(Trim(drMendataryRow.Item("VendorItemCode")) <> "", "" & drMendataryRow.Item("VendorItemCode") & "", "NULL") & ""
                                 strSql = strSql & "," & IIf(Trim(drMendataryRow.Item("VendorItemName")) <> "", "" & drMendataryRow.Item("VendorItemName") & "", "NULL") & ""
-                                strSql = strSql & ",'" & dtdate.ToString("MM/dd/yyyy") & "'"
+                                strSql = strSql & ",'" & dtdate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
                                 strSql = strSql & ")"
                                 With cmdOrganisation
                                     .Connection = conMendatary
