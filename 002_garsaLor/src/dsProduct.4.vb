@@ -17,7 +17,7 @@ Partial Public Class dsProduct
         Try
             With cmdCom
                 .CommandType = CommandType.Text
-                .CommandText = "Select Code,cast(product.ProductID as varchar(50)) as ProductID,Name from product where " & strfilter
+                .CommandText = "Select Code,cast(product.ProductID as varchar(50)) as ProductID,Name from product" & If(Trim(strfilter) <> "", " where " & strfilter, "")
                 .Connection = dbConn
             End With
             If Not IsNothing(cmdCom.Connection) Then
@@ -369,7 +369,7 @@ Partial Public Class dsProduct
                 .CommandType = CommandType.Text
                 .CommandText = strsql
                 .Connection = dbConn
-                prodSndCode = .ExecuteScalar.ToString
+                prodSndCode = Convert.ToString(.ExecuteScalar)
             End With
 
             ' getting product type name from Product Type table
@@ -379,7 +379,7 @@ Partial Public Class dsProduct
                 .CommandType = CommandType.Text
                 .CommandText = strsql
                 .Connection = dbConn
-                prodTypeName = .ExecuteScalar.ToString
+                prodTypeName = Convert.ToString(.ExecuteScalar)
             End With
 
 
@@ -404,6 +404,9 @@ Partial Public Class dsProduct
             ds = Nothing
             dbEx = dbExp
         End Try
+        If Not dbConn Is Nothing AndAlso dbConn.State = ConnectionState.Open Then
+            dbConn.Close()
+        End If
         dbAccesscom = Nothing
         If Not dbEx Is Nothing Then
             Throw New ApplicationException(dbEx.Message & vbCrLf & TypeName(Me) & ":" & dbEx.TargetSite.Name)
