@@ -132,7 +132,7 @@ Partial Public Class dsProduct
             ' is ignored.
             For i = 0 To DsInsertSND.Tables("CombiProducts").Rows.Count - 1
 
-                If Trim(DsInsertSND.Tables("CombiProducts").Rows(i).Item("COMBI_PROD_ID")) <> "" Then
+                If DsInsertSND.Tables("CombiProducts").Rows(i).RowState <> DataRowState.Deleted AndAlso Trim(DsInsertSND.Tables("CombiProducts").Rows(i).Item("COMBI_PROD_ID")) <> "" Then
                     strSQL = "INSERT INTO SndHoProductCombination (PROD_ID,COMP_PROD_ID,QTY,FREE_QTY) Values ( "
                     strSQL = strSQL & "'" & QuoteSqlText(Trim(lngProductId)) & "',"
                     ' The component id goes through Val, so a non-numeric id is written as 0.
@@ -159,7 +159,10 @@ Partial Public Class dsProduct
             DBException = ex
             ' After the rollback, the error is rethrown below, once the connection is closed. Only
             ' its message, the class name and the name of the failing method are carried.
-            DBTran.Rollback()
+            Try
+                DBTran.Rollback()
+            Catch
+            End Try
         End Try
         ' This runs after either a commit or a rollback, so the connection is closed on both
         ' paths.
@@ -212,7 +215,7 @@ Partial Public Class dsProduct
             MExcept = ex
         End Try
 
-        If MconnAccounts.State = ConnectionState.Open Then MconnAccounts.Close()
+        If MconnAccounts IsNot Nothing AndAlso MconnAccounts.State = ConnectionState.Open Then MconnAccounts.Close()
         MconnAccounts = Nothing
         Param = Nothing
         objAccessSystem = Nothing
