@@ -121,7 +121,7 @@ Public Class dsProductClass
             StrTempSql = StrTempSql & "  '" + NewID + "'"
             StrTempSql = StrTempSql & ",  " & IIf(Trim(StrTxtCode) <> "", "'" & Trim(Replace(CStr(StrTxtCode), CStr("'"), CStr("''"))) & "'", "Null")
             StrTempSql = StrTempSql & ",  " & IIf(Trim(StrName) <> "", "'" & Trim(Replace(CStr(StrName), CStr("'"), CStr("''"))) & "'", "Null")
-            StrTempSql = StrTempSql & ",  '" + CDate(StrStartDate).ToString("MM/dd/yyyy") + "'"
+            StrTempSql = StrTempSql & ",  '" + CDate(StrStartDate).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "'"
             StrTempSql = StrTempSql & ",  " + "Null, '" + Replace(CStr(StrProductGroupId), CStr("'"), CStr("''")) + "'"
             StrTempSql = StrTempSql & ", '" + Replace(CStr(StrLobId), CStr("'"), CStr("''")) + "'"
             StrTempSql = StrTempSql & ")"
@@ -177,6 +177,9 @@ Public Class dsProductClass
             StrTempSqlU = StrTempSqlU & "  [Code] = " & IIf(Trim(StrTxtCode) <> "", "'" & Trim(Replace(CStr(StrTxtCode), CStr("'"), CStr("''"))) & "'", "Null")
             StrTempSqlU = StrTempSqlU & ", [Name] = " & IIf(Trim(StrName) <> "", "'" & Trim(Replace(CStr(StrName), CStr("'"), CStr("''"))) & "'", "Null")
             StrTempSqlU &= ", [ProductGroupID] = '" & Trim(Replace(CStr(StrProductGroupId), CStr("'"), CStr("''"))) & "'"
+            StrTempSqlU &= ", [StartDate] = @StartDate, [LobID] = @LobID "
+            ObjCommand.Parameters.AddWithValue("@StartDate", StrStartDate.Date)
+            ObjCommand.Parameters.AddWithValue("@LobID", IIf(Trim(StrLobId) <> "", Trim(StrLobId), DBNull.Value))
             StrTempSqlU &= "WHERE [ProductClassID] = '" & Trim(Replace(CStr(StrTxtCodeId), CStr("'"), CStr("''"))) & "'"
 
             With ObjCommand
