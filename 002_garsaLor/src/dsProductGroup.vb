@@ -152,7 +152,8 @@ Public Class dsProductGroup
 
 
             'Book Start Date
-            stmt = stmt & ",  '" & StrStartDate.ToString("MM/dd/yyyy") & "'"
+            stmt = stmt & ",  @StartDate"
+            cmd.Parameters.AddWithValue("@StartDate", StrStartDate.Date)
 
 
             'Book End Date
@@ -218,6 +219,8 @@ Public Class dsProductGroup
             cmd.Parameters.AddWithValue("@Code", IIf(Trim(StrTxtCode) <> "", Trim(StrTxtCode), DBNull.Value))
             stmt = stmt & ", [Name] = @Name"
             cmd.Parameters.AddWithValue("@Name", IIf(Trim(StrName) <> "", Trim(StrName), DBNull.Value))
+            stmt = stmt & ", [StartDate] = @StartDate"
+            cmd.Parameters.AddWithValue("@StartDate", StrStartDate.Date)
             stmt = stmt & " "
             stmt = stmt & "WHERE [ProductGroupID] = @ProductGroupID"
             cmd.Parameters.AddWithValue("@ProductGroupID", Trim(StrTxtCodeId))
