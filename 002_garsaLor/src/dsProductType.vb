@@ -112,7 +112,7 @@ Public Class dsProductType
             sqlStr = sqlStr & ",  @Code"
             sqlStr = sqlStr & ",  @Name"
 
-            sqlStr = sqlStr & ",  '" & StrStartDate.ToString("MM/dd/yyyy") & "'"
+            sqlStr = sqlStr & ",  @StartDate"
             sqlStr = sqlStr & ",  Null, 0"
             sqlStr = sqlStr & ", @Def"
             sqlStr = sqlStr & ", @Prefix"
@@ -126,6 +126,7 @@ Public Class dsProductType
                 .Parameters.AddWithValue("@Name", IIf(Trim(StrName) <> "", Trim(StrName), DBNull.Value))
                 .Parameters.AddWithValue("@Def", If(strdef, ""))
                 .Parameters.AddWithValue("@Prefix", Trim(strPrefix))
+                .Parameters.AddWithValue("@StartDate", StrStartDate.Date)
                 .Connection = Conn
                 .Transaction = Trans
                 .ExecuteNonQuery()
@@ -163,6 +164,8 @@ Public Class dsProductType
             Dim sqlStr As String = "UPDATE [ProductType] SET "
             sqlStr = sqlStr & "  [Code] = @Code"
             sqlStr = sqlStr & ", [Name] = @Name"
+            sqlStr = sqlStr & ", [ProductTypeDefination] = @Def"
+            sqlStr = sqlStr & ", [StartDate] = @StartDate"
             sqlStr = sqlStr & " "
             sqlStr = sqlStr & "WHERE [ProductTypeID] = @ProductTypeID"
 
@@ -171,6 +174,8 @@ Public Class dsProductType
                 .CommandText = sqlStr
                 .Parameters.AddWithValue("@Code", IIf(Trim(StrTxtCode) <> "", Trim(StrTxtCode), DBNull.Value))
                 .Parameters.AddWithValue("@Name", IIf(Trim(StrName) <> "", Trim(StrName), DBNull.Value))
+                .Parameters.AddWithValue("@Def", If(StrDef, ""))
+                .Parameters.AddWithValue("@StartDate", StrStartDate.Date)
                 .Parameters.AddWithValue("@ProductTypeID", Trim(StrTxtCodeId))
                 .Connection = Conn
                 .Transaction = Trans
