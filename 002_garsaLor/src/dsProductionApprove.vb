@@ -151,10 +151,12 @@ Public Class dsProductionApprove
             If DsInsert.Tables("Approve").Rows.Count > 0 Then
                 Dim sReturnID As String
                 Dim i As Integer
+                ' A caller's own table names the order ProdOrdId; the one OpenBatches and CloseBatches return names it ProductionOrderID.
+                Dim sOrderColumn As String = IIf(DsInsert.Tables("Approve").Columns.Contains("ProdOrdId"), "ProdOrdId", "ProductionOrderID")
 
                 For i = 0 To DsInsert.Tables("Approve").Rows.Count - 1
 
-                    sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item("ProdOrdId"))
+                    sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn))
                     If sReturnID = "" Then
                         SqlTrans.Rollback()
                         sReturnVal = "Approved Failed"
@@ -204,11 +206,13 @@ Last:
             If DsInsert.Tables("Approve").Rows.Count > 0 Then
                 Dim sReturnID As String
                 Dim i As Integer
+                ' A caller's own table names the order ProdOrdId; the one OpenBatches and CloseBatches return names it ProductionOrderID.
+                Dim sOrderColumn As String = IIf(DsInsert.Tables("Approve").Columns.Contains("ProdOrdId"), "ProdOrdId", "ProductionOrderID")
 
                 For i = 0 To DsInsert.Tables("Approve").Rows.Count - 1
 
-                    ' Only rows flagged "Y" are approved; other rows are left as they are.
-                    If DsInsert.Tables("Approve").Rows(i).Item("yn") = "Y" Then
+                    ' Only rows flagged "Y" or True are approved; other rows are left as they are.
+                    If Convert.ToString(DsInsert.Tables("Approve").Rows(i).Item("yn")) = "Y" OrElse Convert.ToString(DsInsert.Tables("Approve").Rows(i).Item("yn")) = Boolean.TrueString Then
                         sReturnID = ""
                         sReturnID &= " Update ProductionOrder Set"
                         ' PrdnApp moves the order from the OpenBatches list, which shows
@@ -223,7 +227,7 @@ Last:
                             .CommandType = CommandType.Text
                             .CommandText = sReturnID
                             .Parameters.Clear()
-                            .Parameters.AddWithValue("@ProdOrdId", DsInsert.Tables("Approve").Rows(i).Item("ProdOrdId"))
+                            .Parameters.AddWithValue("@ProdOrdId", DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn))
                             .Transaction = SqlTrans
                             .ExecuteNonQuery()
                         End With
@@ -233,7 +237,7 @@ Last:
                         ' OutQuantity rows, and GetCost sums OutQuantity times LandedRate over
                         ' StockWip in this same transaction, so closing rows that carry a
                         ' BomStageID enter the cost.
-                        sReturnID = UpdateWipItem(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item("ProdOrdId"))
+                        sReturnID = UpdateWipItem(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn))
                         If sReturnID = "" Then
                             SqlTrans.Rollback()
                             sReturnVal = "Approved Failed"
@@ -241,7 +245,7 @@ Last:
                         End If
 
                         sReturnID = ""
-                        sReturnID = GetCost(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item("ProdOrdId"), DsInsert.Tables("Approve").Rows(i).Item("BatchNo"), DsInsert.Tables("Approve").Rows(i).Item("BatchSize"))
+                        sReturnID = GetCost(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn), DsInsert.Tables("Approve").Rows(i).Item("BatchNo"), DsInsert.Tables("Approve").Rows(i).Item("BatchSize"))
                         If sReturnID = "" Then
                             SqlTrans.Rollback()
                             sReturnVal = "Approved Failed"
@@ -252,7 +256,7 @@ Last:
                         ' UpdateSNDStock reads ProductionOrder and ProductAr through this
                         ' transaction, so it sees the status and rate changes made above
                         ' before they are committed.
-                        sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item("ProdOrdId"))
+                        sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn))
                         If sReturnID = "" Then
                             SqlTrans.Rollback()
                             sReturnVal = "Approved Failed"
@@ -376,6 +380,7 @@ Last:
 
                             If Not IsNothing(ObjCmd.Connection) Then
                                 objAdapter.SelectCommand = ObjCmd
+                                If ds.Tables.Contains("Location") Then ds.Tables("Location").Clear()
                                 objAdapter.Fill(ds, "Location")
                             End If
 
@@ -499,6 +504,8 @@ Last:
             ObjCmd = Nothing
             UpdateSNDStock = ""
             exe = ex
+        Finally
+            objSndConn.Close()
         End Try
         If Not (exe Is Nothing) Then
             Throw (New ApplicationException(exe.Message & vbCrLf & TypeName(Me) & ":" & exe.TargetSite.Name))
@@ -575,7 +582,7 @@ Last:
             'Tag No in IBIS is having the Document_Number.
             '///////////////////// Start /////////////////////////////////////////////////////////////////////////////
             '////////////// Now Checking The Last DOCUMENT No from doctrackingposting table with match as on Company,Location,Line Of Business,Scope.
-            sSQL = " select * from SndIBISCounter where MODULE_ID = @ModID "
+            sSQL = " select * from SndIBISCounter WITH (UPDLOCK) where MODULE_ID = @ModID "
             sSQL = sSQL & " and COM_ID = @ComID"
 
 
@@ -898,6 +905,7 @@ Last:
                     ds.Tables("ProductAr").DefaultView.RowFilter = ""
                     ds.Tables("ProductAr").DefaultView.RowFilter = " ProductID = '" & ds.Tables("ProductAr").Rows(i).Item("ProductID") & "'"
                     If ds.Tables("ProductAr").DefaultView.Count > 0 Then
+                        PMCost = CType(IIf(IsDBNull(ds.Tables("ProductAr").DefaultView.Item(0).Item("LandedRate")) = True, 0, ds.Tables("ProductAr").DefaultView.Item(0).Item("LandedRate")), Double)
                         sSql = ""
                         sSql = "SELECT     SUM(StockWip.OutQuantity * ProductAr.LandedRate) AS PMCost, ProductAr.ArNumber, Product.Name AS PName, cast(BomStage.BomStageID as varchar(50)) as BomStageID, "
                         sSql = sSql & "  cast(Product.ProductID as varchar(50)) as ProductID, cast(Bom.BomID as varchar(50)) as BomID, ProductionOrderProduct.PlanQuantity, ProductionOrderProduct.ActualQuantity, ProductPack.Packsize"
