@@ -436,7 +436,7 @@ Public Class dsProductionDeclaration
                 .CommandText = StrSql
                 intCnt = .ExecuteScalar().ToString
             End With
-            If intCnt > 1 Then
+            If intCnt > 0 Then
                 IsQcReq = True
             Else
                 IsQcReq = False
@@ -521,12 +521,12 @@ Public Class dsProductionDeclaration
                 .Connection = objConn
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                arDate = .ExecuteScalar().ToString
+                arDate = CDate(.ExecuteScalar())
             End With
             If arDate = CDate("1900-01-01 00:00:00.000") Then
                 Throw New Exception("Please Create PTN")
             Else
-                arDate = arDate.ToString("MM/dd/yyyy")
+                arDate = arDate.Date
             End If
 
             If Not srt = 0 Then
@@ -534,8 +534,9 @@ Public Class dsProductionDeclaration
                 StrSql = "INSERT INTO ProductArWIP(ProductArWIPID, LocationID,ProductID, "
                 StrSql = StrSql & " StandardID, StoreID, ArNumber,ArDate,ApprovedDate,ApprovedQty, LandedRate,"
                 StrSql = StrSql & " ExpiryDate,SamplingQty,AllocatedQty,WIPQty,ReserveQty,Status,BatchNo,MfgDate,ManufacturerID,GRNDocumentID,SupplierID)"
-                StrSql = StrSql & " Select newid() as ProductArWIPID,LocationID,ProductID,'" & strLOBForFgs & " ',StoreID,@ArNumber as  ArNumber,'" & arDate & "',ApprovedDate,ApprovedQty,"
+                StrSql = StrSql & " Select newid() as ProductArWIPID,LocationID,ProductID,'" & strLOBForFgs & " ',StoreID,@ArNumber as  ArNumber,@ArDate,ApprovedDate,ApprovedQty,"
                 ObjCmd.Parameters.AddWithValue("@ArNumber", If(StrProdArNo, ""))
+                ObjCmd.Parameters.AddWithValue("@ArDate", arDate)
                 StrSql = StrSql & " LandedRate,ExpiryDate,'" & srt & "' as SamplingQty,AllocatedQty,WipQty,ReserveQty,'Sampling',BatchNo,MfgDate,ManufacturerID,"
                 StrSql = StrSql & " @ProdOrderID,SupplierID from productarwip "
                 StrSql = StrSql & " Where ProductID =@ProductID and BatchNo=@BatchNo "
@@ -604,7 +605,7 @@ Public Class dsProductionDeclaration
 
         Catch ex As Exception
             FinalDeclaration = ""
-            trans.Rollback()
+            If Not trans.Connection Is Nothing Then trans.Rollback()
             ObjCmd = Nothing
             ExpObj = ex
         End Try
@@ -643,7 +644,7 @@ Public Class dsProductionDeclaration
             If Not IsDBNull(DsInsert.Tables("Save").Rows(0).Item("actyeild")) Then
                 strActyeild = DsInsert.Tables("Save").Rows(0).Item("actyeild")
             End If
-            If Not IsDBNull(DsInsert.Tables("Save").Rows(0).Item("actyeild")) Then
+            If Not IsDBNull(DsInsert.Tables("Save").Rows(0).Item("stgid")) Then
                 strStgID = DsInsert.Tables("Save").Rows(0).Item("stgid")
             End If
             strFormtag = DsInsert.Tables("Save").Rows(0).Item("FormTag")
@@ -673,11 +674,11 @@ Public Class dsProductionDeclaration
                     If Not myDtDate = gConstMinimumDate Then
                         StrSql = StrSql & ", StartDate = '" & myDtDate.ToString("MM/dd/yyyy") & "'"
                     End If
-                    StrSql = StrSql & " Where ProductionOrderID = @ProductionOrderID"
-                    ObjCmd.Parameters.AddWithValue("@ProductionOrderID", DsInsert.Tables("Hdr").Rows(0).Item("ProductionOrderID").ToString)
-                    StrSql = StrSql & " And BatchNo = @BatchNo"
-                    ObjCmd.Parameters.AddWithValue("@BatchNo", DsInsert.Tables("Hdr").Rows(0).Item("BatchNo").ToString)
                 End If
+                StrSql = StrSql & " Where ProductionOrderID = @ProductionOrderID"
+                ObjCmd.Parameters.AddWithValue("@ProductionOrderID", DsInsert.Tables("Hdr").Rows(0).Item("ProductionOrderID").ToString)
+                StrSql = StrSql & " And BatchNo = @BatchNo"
+                ObjCmd.Parameters.AddWithValue("@BatchNo", DsInsert.Tables("Hdr").Rows(0).Item("BatchNo").ToString)
             End If
             With ObjCmd
                 .Connection = objConn
@@ -783,16 +784,20 @@ Public Class dsProductionDeclaration
                 Dim PrdDecl As String
                 PrdDecl = "PrdDecl"
 
-                If CBool(strFlg) = True Then
-                    Dim obj As New dsBMRPropose
-                    obj.Email(DsInsert.Tables("Hdr").Rows(0).Item("BatchID"), Stremail, PrdDecl, Errmsg)
+                Try
+                    If CBool(strFlg) = True Then
+                        Dim obj As New dsBMRPropose
+                        obj.Email(DsInsert.Tables("Hdr").Rows(0).Item("BatchID"), Stremail, PrdDecl, Errmsg)
 
-                End If
+                    End If
+                Catch exMail As Exception
+                    Errmsg = exMail.Message
+                End Try
             End If
 
         Catch ex As Exception
             DataUpdation = "ERROR : " & ex.Message
-            trans.Rollback()
+            If Not trans.Connection Is Nothing Then trans.Rollback()
             ObjCmd = Nothing
             ExpObj = ex
         End Try
@@ -1137,6 +1142,9 @@ Public Class dsProductionDeclaration
                 End With
                 If Not IsNothing(objCmdInner.Connection) Then
                     objDaInner.SelectCommand = objCmdInner
+                    If dsStockwip.Tables.Contains("StockWip") Then
+                        dsStockwip.Tables.Remove("StockWip")
+                    End If
                     objDaInner.Fill(dsStockwip, "StockWip")
                 End If
                 'get diff thingys into wipitemid
@@ -1161,6 +1169,13 @@ Public Class dsProductionDeclaration
                     strSql = strSql & " 0, "
                     strSql = strSql & " " & dsStockwip.Tables("StockWip").Rows(Counts).Item("InQty") & ", "
                     strSql = strSql & " 'Updated') "
+                    With objCmdInner
+                        .Connection = ObjConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strSql
+                        .Transaction = sqltrans
+                        .ExecuteNonQuery()
+                    End With
 
                 Next
 
@@ -1182,6 +1197,9 @@ Public Class dsProductionDeclaration
                 End With
                 If Not IsNothing(objCmdInner.Connection) Then
                     objDaInner.SelectCommand = objCmdInner
+                    If dsOutput.Tables.Contains("BomStageProduct") Then
+                        dsOutput.Tables.Remove("BomStageProduct")
+                    End If
                     objDaInner.Fill(dsOutput, "BomStageProduct")
                 End If
                 For Counts = 0 To dsOutput.Tables("BomStageProduct").Rows.Count - 1
@@ -1202,6 +1220,13 @@ Public Class dsProductionDeclaration
                     strSql = strSql & " " & dsOutput.Tables("BomStageProduct").Rows(Counts).Item("Quantity") * Val(DsInsert.Tables("Hdr").Rows(0).Item("NoOfBatches")) * (Val(DsInsert.Tables("Details").Rows(intCount).Item("ActYeild")) / 100) & ", "
                     strSql = strSql & " 0, "
                     strSql = strSql & " 'Updated') "
+                    With objCmdInner
+                        .Connection = ObjConn
+                        .CommandType = CommandType.Text
+                        .CommandText = strSql
+                        .Transaction = sqltrans
+                        .ExecuteNonQuery()
+                    End With
                 Next
 
                 If flag = True Then
@@ -1221,6 +1246,9 @@ Public Class dsProductionDeclaration
                     End With
                     If Not IsNothing(objCmdInner.Connection) Then
                         objDaInner.SelectCommand = objCmdInner
+                        If dsOutput.Tables.Contains("BomStageProduct") Then
+                            dsOutput.Tables.Remove("BomStageProduct")
+                        End If
                         objDaInner.Fill(dsOutput, "BomStageProduct")
                     End If
                     For Counts = 0 To dsOutput.Tables("BomStageProduct").Rows.Count - 1
@@ -1241,6 +1269,13 @@ Public Class dsProductionDeclaration
                         strSql = strSql & " 0, "
                         strSql = strSql & " " & dsOutput.Tables("BomStageProduct").Rows(Counts).Item("Quantity") * Val(DsInsert.Tables("Hdr").Rows(0).Item("NoOfBatches")) * (Val(actyeild) / 100) * Val(DsInsert.Tables("Details").Rows(intCount).Item("ActYeild")) / 100 & ", "
                         strSql = strSql & " 'Updated') "
+                        With objCmdInner
+                            .Connection = ObjConn
+                            .CommandType = CommandType.Text
+                            .CommandText = strSql
+                            .Transaction = sqltrans
+                            .ExecuteNonQuery()
+                        End With
                     Next
                 End If
             Next
