@@ -263,7 +263,7 @@ Public Class dsProductionRelease
             strapprovebatch = ""
             ' DataTable.Rows ignores the RowFilter left on DefaultView, so this loop visits
             ' every row.
-            For intcount = 0 To dstForm.Tables(0).Rows.Count - 1
+            For intcount = 0 To dstForm.Tables("Approve").Rows.Count - 1
                 Dim mrowFormStatus As DataRow
                 mrowFormStatus = dstForm.Tables("Approve").Rows(intcount)
 
@@ -289,8 +289,9 @@ Public Class dsProductionRelease
             ' The commit comes before the e-mail, so the mail step runs outside the
             ' transaction and sees committed data.
             tmptrans.Commit()
+            tmptrans = Nothing
 
-            If Not StrEmailID = "'" Then
+            If Not StrEmailID = "" Then
                 Dim strAction As String = "PrdApprove"
                 Dim dsBMRPro As dsBMRPropose
                 If strsampleinvoice = True Then
@@ -425,7 +426,7 @@ Public Class dsProductionRelease
             strFinYear = mintYear.ToString
 
 
-            mstrSQLQuery = " SELECT * FROM LotNumbers "
+            mstrSQLQuery = " SELECT * FROM LotNumbers WITH (UPDLOCK, HOLDLOCK) "
             mstrSQLQuery = mstrSQLQuery & " WHERE CompanyID = @CompanyID"
             mstrSQLQuery = mstrSQLQuery & " AND LocationID = @LocationID"
             mstrSQLQuery = mstrSQLQuery & " AND ProductTypeID = @ProductTypeID"
@@ -661,6 +662,7 @@ Public Class dsProductionRelease
             End With
 
             tmptrans.Commit()
+            tmptrans = Nothing
 
             ''Email Function
             If Not StrEmailID = "" Then
