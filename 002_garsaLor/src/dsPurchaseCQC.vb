@@ -115,6 +115,9 @@ Public Class dsPurchaseCQC
        Dim myConnection As SqlClient.SqlConnection = myDataAccess.dbConnection()
 
        Try
+           If madoQuotationCharges Is Nothing Then
+               madoQuotationCharges = New DataSet
+           End If
            sSQL = " SELECT Document.UserDocumentNumber  AS QuotationNo, CAst(Document.DocumentID as Varchar(50)) as DocumentID,cast(Quotation.QuotationID as varchar(50)) as QuotationID, Quotation.VendorID, Quotation.PaymentTerms, "
            sSQL = sSQL & " ComSuppMstr.SupplierCode AS VendorNo, ComSuppMstr.SupplierName AS VendorName, QuotationProduct.QuotationProductID, cast(QuotationProduct.ProductID as varchar(50)) as ProductID ,"
            sSQL = sSQL & " Product.Code AS ProductCode, Product.Name AS ProductName, cast(QuotationProduct.StandardID as varchar(50)) as StandardID, QuotationProduct.Qauntity as"
@@ -445,6 +448,10 @@ Public Class dsPurchaseCQC
            If Trim(strProductID) <> "" Then
                sSQL = sSQL & " And Product.ProductID=@ProductID"
                sqlCmd.Parameters.AddWithValue("@ProductID", strProductID)
+           End If
+           If strStandardID <> "" Then
+               sSQL = sSQL & " AND QuotationProduct.StandardID = @StandardID"
+               sqlCmd.Parameters.AddWithValue("@StandardID", strStandardID)
            End If
 
            With sqlCmd
