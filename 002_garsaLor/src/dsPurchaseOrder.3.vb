@@ -34,6 +34,9 @@ Partial Public Class dsPurchaseOrder
                     If dstDetailsCharges.Tables("Charges").DefaultView.Count > 0 Then
                     End If
                 End If
+                dstDetailsCharges.Tables("Details").DefaultView.RowFilter = ""
+                dstDetailsCharges.Tables("Delivery").DefaultView.RowFilter = ""
+                dstDetailsCharges.Tables("Charges").DefaultView.RowFilter = ""
             End If
 
             If dstPO.Tables("POProduct").DefaultView.Count > 0 Then
@@ -299,7 +302,7 @@ Partial Public Class dsPurchaseOrder
             strSQLQuery = strSQLQuery & " QuotationProductCharge.PurchaseChargeFormulaID = PurchaseChargeFormula.PurchaseChargeFormulaID "
             strSQLQuery = strSQLQuery & " where Quotation.QuotationID = @QuotationID "
             dbComm.Parameters.Clear()
-            dbComm.Parameters.AddWithValue("@QuotationID", If(StrQuotaionID, ""))
+            dbComm.Parameters.AddWithValue("@QuotationID", If(Trim(StrQuotaionID) <> "", CObj(StrQuotaionID), DBNull.Value))
             With dbComm
                 .CommandType = CommandType.Text
                 .CommandText = strSQLQuery
@@ -365,7 +368,7 @@ Partial Public Class dsPurchaseOrder
                 dbComm.Parameters.AddWithValue("@SupplierID", StrSupplierID)
             End If
             strSQLQuery = strSQLQuery & " And (Quotation.ValidUptoDate >= @LoginDate OR Quotation.ValidUptoDate IS NULL)"
-            dbComm.Parameters.AddWithValue("@LoginDate", gdtLogindate.ToString("MM/dd/yyyy"))
+            dbComm.Parameters.AddWithValue("@LoginDate", gdtLogindate.Date)
             strSQLQuery = strSQLQuery & " and Quotation.Status NOT IN('Null', 'Closed') "
 
             If Trim(StrProductTypeID) <> "" Then
