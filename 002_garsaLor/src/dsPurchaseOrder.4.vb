@@ -270,7 +270,10 @@ Partial Public Class dsPurchaseOrder
 
         Catch ex As Exception
             strMessage = "ERROR : " + ex.Message
-            trans.Rollback()
+            Try
+                If Not trans Is Nothing Then trans.Rollback()
+            Catch
+            End Try
             objex = ex
         End Try
         If objCon.State = ConnectionState.Open Then objCon.Close()
@@ -352,7 +355,7 @@ Partial Public Class dsPurchaseOrder
                     .AddWithValue("@CurrencyID", drRow.Item("CurrencyID").ToString)
                     .AddWithValue("@ExchangeRate", drRow.Item("ExchangeRate") & "")
                     .AddWithValue("@Remarks", drRow.Item("Remarks") & "")
-                    .AddWithValue("@LoginDate", drRow.Item("LoginDate") & "")
+                    .AddWithValue("@LoginDate", IIf(IsDBNull(drRow.Item("LoginDate")), "", drRow.Item("LoginDate")))
                 End With
 
                 drRow = Nothing
