@@ -82,7 +82,7 @@ Partial Public Class dsPurchaseOrder
                                 strSQL = strSQL & ", 0"
 
                                 Ddate = ObjRowView("DeliveryDate")
-                                strSQL = strSQL & ", '" & Ddate.ToString("MM/dd/yyyy") & "'"
+                                strSQL = strSQL & ", '" & Ddate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
 
                                 strSQL = strSQL & ", @DeliveryTo"
@@ -99,7 +99,7 @@ Partial Public Class dsPurchaseOrder
                                     sqlcmd.Parameters.AddWithValue("@TaxForm", AsSqlText(ObjRowView("TaxForm")))
                                 Else
                                     strSQL = strSQL & ", NULL"
-                                    strn = "NULL"
+                                    strn = Nothing
                                 End If
 
                                 strSQL = strSQL & ",@BrandID"
@@ -252,13 +252,15 @@ Partial Public Class dsPurchaseOrder
                                         Case "U", ""
                                             strSQL = strSQL & ",  " & Math.Round(Val(ObjRowView1("ChargeValue")) * (Val(ObjRow("Quantity")) - Val(ObjRow("FQty"))), 8)
                                             strSQL = strSQL & ",  " & Math.Round(Val(ObjRowView1("ChargeValue")) * ((Val(ObjRow("Quantity")) - Val(ObjRow("FQty"))) / Val(ObjRow("Quantity"))), 8)
+                                        Case Else
+                                            strSQL = strSQL & ", 0, 0"
                                     End Select
 
                                 Else
-                                    strSQL = strSQL & ", 0"
+                                    strSQL = strSQL & ", 0, 0"
                                 End If
                                 strSQL = strSQL & ", @TaxForm"
-                                sqlcmd.Parameters.AddWithValue("@TaxForm", AsSqlText(strn))
+                                sqlcmd.Parameters.AddWithValue("@TaxForm", AsSqlText(IIf(strn Is Nothing, DBNull.Value, strn)))
                                 strSQL = strSQL & ")"
 
                                 ObjRowView1 = Nothing
