@@ -110,7 +110,7 @@ Partial Public Class dsPurchaseOrder
                 sqlcmd.Parameters.AddWithValue("@LOBID", ParameterText(.Item("LOBID")))
                 sqlcmd.Parameters.AddWithValue("@YearID", ParameterText(.Item("YearID")))
                 sqlcmd.Parameters.AddWithValue("@DocumentType", ParameterText(strDocType))
-                sqlcmd.Parameters.AddWithValue("@DocumentDate", CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy"))
+                sqlcmd.Parameters.AddWithValue("@DocumentDate", CDate(.Item("DocumentDate")).Date)
                 sqlcmd.Parameters.AddWithValue("@DocumentNumber", ParameterText(strDocumentNumber))
                 sqlcmd.Parameters.AddWithValue("@UserDocumentNumber", ParameterText(strUserDocumentNumber))
                 sqlcmd.Parameters.AddWithValue("@CurrencyID", ParameterText(.Item("CurrencyID")))
@@ -194,14 +194,14 @@ Partial Public Class dsPurchaseOrder
                     strSQL &= ",  NULL"
                 Else
                     strSQL &= ",  @ValidFromDate"
-                    sqlcmd.Parameters.AddWithValue("@ValidFromDate", CDate(.Item("ValidFromDate")).ToString("MM/dd/yyyy"))
+                    sqlcmd.Parameters.AddWithValue("@ValidFromDate", CDate(.Item("ValidFromDate")).Date)
                 End If
 
                 If CDate(.Item("ValidUptodate")) = gConstMinimumDate Then
                     strSQL &= ",  NULL"
                 Else
                     strSQL &= ",  @ValidUptodate"
-                    sqlcmd.Parameters.AddWithValue("@ValidUptodate", CDate(.Item("ValidUptodate")).ToString("MM/dd/yyyy"))
+                    sqlcmd.Parameters.AddWithValue("@ValidUptodate", CDate(.Item("ValidUptodate")).Date)
                 End If
                 strSQL &= ",  @RefId "
                 sqlcmd.Parameters.AddWithValue("@RefId", ParameterText(strRefID))
@@ -212,7 +212,7 @@ Partial Public Class dsPurchaseOrder
                 If strAmndtNo = "0" Then
                     strSQL &= ", Null"
                 Else
-                    strSQL &= ", '" & dtLoginDate.ToString("MM/dd/yyyy") & "'"
+                    strSQL &= ", '" & dtLoginDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 End If
                 If .Item("ProductTypeID") = "" Then
                     strSQL &= ",  NULL "
@@ -278,10 +278,9 @@ Partial Public Class dsPurchaseOrder
         Dim objCom As New SqlCommand
         Dim objdsLogin As dsLoginData
         Dim lintRows As Integer = 0
-        Dim objTran As SqlTransaction
+        Dim objTran As SqlTransaction = Nothing
         'Open Connection and begin transaction
         objCon = objDSO.dbConnection()
-        objTran = objCon.BeginTransaction(IsolationLevel.ReadCommitted)
         objdsLogin = New dsLoginData
         Dim lstrSQL As String = ""
         Dim strDocumentID As String
@@ -290,6 +289,7 @@ Partial Public Class dsPurchaseOrder
         Dim strAmndtNo As String
         Dim objExcep As Exception = Nothing
         Try
+            objTran = objCon.BeginTransaction(IsolationLevel.ReadCommitted)
 
             strDocumentNumber = objdsMiscelleanous.Get_Doc_ID(objCon, objTran, gstrCompCode, gStrLocationID, "AMN", gstrFinanialYearid, _
                                                                         dtLoginDate, strBookID, "", "")
@@ -354,7 +354,10 @@ Partial Public Class dsPurchaseOrder
 
         Catch exExcep As Exception
             InsertAmendedData = "ERROR : " & exExcep.Message
-            objTran.Rollback()
+            Try
+                If objTran IsNot Nothing Then objTran.Rollback()
+            Catch
+            End Try
             objExcep = exExcep
 
         End Try
