@@ -130,7 +130,7 @@ Partial Public Class dsPurchaseOrder
                     DocNumber = drDocument.Item("UserDocumentNumber")
 
                     strSQLString = " UPDATE Document SET DocumentDate = @DocumentDate"
-                    sqlCommand.Parameters.AddWithValue("@DocumentDate", CDate(drDocument.Item("DocumentDate")).ToString("MM/dd/yyyy"))
+                    sqlCommand.Parameters.AddWithValue("@DocumentDate", CDate(drDocument.Item("DocumentDate")).Date)
 
                     strSQLString = strSQLString & ", Remarks = @Remarks"
                     ' Blank remarks are stored as NULL rather than as an empty string.
@@ -218,18 +218,18 @@ Partial Public Class dsPurchaseOrder
                     sqlCommand.Parameters.AddWithValue("@AcknowledgementRemarks", drPurchaseOrder.Item("AcknowledgementRemarks").ToString())
 
                     ' gConstMinimumDate marks an unset date and is written as NULL. Any other date
-                    ' is sent as MM/dd/yyyy text, which SQL Server must read as month/day/year.
+                    ' is sent as a date parameter, without its time of day.
                     If CDate(drPurchaseOrder.Item("ValidFromDate")) = gConstMinimumDate Then
                         strSQLString = strSQLString & ", ValidFromDate =  NULL"
                     Else
                         strSQLString = strSQLString & ", ValidFromDate =  @ValidFromDate"
-                        sqlCommand.Parameters.AddWithValue("@ValidFromDate", CDate(drPurchaseOrder.Item("ValidFromDate")).ToString("MM/dd/yyyy"))
+                        sqlCommand.Parameters.AddWithValue("@ValidFromDate", CDate(drPurchaseOrder.Item("ValidFromDate")).Date)
                     End If
                     If CDate(drPurchaseOrder.Item("ValidUptodate")) = gConstMinimumDate Then
                         strSQLString = strSQLString & ", ValidUptodate =  NULL"
                     Else
                         strSQLString = strSQLString & ", ValidUptodate =  @ValidUptodate"
-                        sqlCommand.Parameters.AddWithValue("@ValidUptodate", CDate(drPurchaseOrder.Item("ValidUptodate")).ToString("MM/dd/yyyy"))
+                        sqlCommand.Parameters.AddWithValue("@ValidUptodate", CDate(drPurchaseOrder.Item("ValidUptodate")).Date)
                     End If
 
                     strSQLString = strSQLString & ", isServicePO =  @IsServicePO"
@@ -303,7 +303,7 @@ Partial Public Class dsPurchaseOrder
 
 
             ' Runs before Commit, so a failure here also rolls back every change above.
-            Call UpdateDocumentTracking(strDocID, "Update", drDocument.Item("DocumentDate"), gstrUserName, sqlCommand)
+            If Not drDocument Is Nothing Then Call UpdateDocumentTracking(strDocID, "Update", drDocument.Item("DocumentDate"), gstrUserName, sqlCommand)
 
             SQLTransactionU.Commit()
 
