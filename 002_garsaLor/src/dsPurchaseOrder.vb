@@ -280,16 +280,16 @@ Partial Public Class dsPurchaseOrder
             ' currency.
             strTemp = strTemp + " FROM Currency Left JOIN"
             strTemp = strTemp + " CurrencyDtls ON Currency.CurrencyID = CurrencyDtls.CurrencyId"
-            ' The login date is written into the SQL text as month/day/year rather than passed as
-            ' a parameter. The rate row joins only when that date falls between FromDate and
-            ' ToDate.
-            strTemp = strTemp + " AND ('" & dtLoginDate.ToString("MM/dd/yyyy") & "' between FromDate and ToDate)"
+            ' The login date, without its time of day, is passed as a parameter. The rate row
+            ' joins only when that date falls between FromDate and ToDate.
+            strTemp = strTemp + " AND (@LoginDate between FromDate and ToDate)"
             strTemp = strTemp + " WHERE (Currency.CompanyID = @CompanyID) "
             With Command
                 .CommandType = System.Data.CommandType.Text
                 .CommandText = strTemp
                 .Connection = myConnection
                 .Parameters.AddWithValue("@CompanyID", If(strCompanyID, ""))
+                .Parameters.AddWithValue("@LoginDate", dtLoginDate.Date)
                 da.SelectCommand = Command
                 da.Fill(dsData, "Currency")
             End With
