@@ -210,7 +210,7 @@ Public Class dsQuotationCQC
                         '[DocumentType] - VarChar(4), Null
                         strSQL = strSQL & ",  'CQC', Null"
                         '[DocumentDate] - DateTime, Not Null
-                        strSQL = strSQL & ",  '" & dtLoginDate.ToString("MM/dd/yyyy") & "'"
+                        strSQL = strSQL & ",  '" & dtLoginDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
                         '[DocumentNumber] - VarChar(25), Not Null
                         strSQL = strSQL & ",  '" & CQCDocNo & "'"
                         '[UserDocumentNumber] - VarChar(25), Not Null
@@ -248,7 +248,7 @@ Public Class dsQuotationCQC
                         '[ProductID] - UniqueIdentifier, Not Null
                         strSQL = strSQL & ",  " & IIf(Not (Trim(dsRowNo.Tables(0).DefaultView.Item(RowCtr).Item("ProductID")) = ""), "'" & Replace(dsRowNo.Tables(0).DefaultView.Item(RowCtr).Item("ProductID"), "'", "''") & "'", "Null")
                         '[CQCDate] - DateTime, Not Null
-                        strSQL = strSQL & ", '" & dtLoginDate.ToString("MM/dd/yyyy") & "'"
+                        strSQL = strSQL & ", '" & dtLoginDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
                         '[LastPurchaseRate] - Decimal, Null
                         strSQL = strSQL & ", '" & IIf(Not (Trim(dsRowNo.Tables("RowData").DefaultView.Item(RowCtr).Item("LastRate")) = ""), Val(dsRowNo.Tables("RowData").DefaultView.Item(RowCtr).Item("LastRate")), "0") & "'"
                         '[Remark] - VarChar(255), Null
@@ -334,7 +334,7 @@ Public Class dsQuotationCQC
                                 ObjDA.SelectCommand = ObjCmd
                                 ObjDA.Fill(dt, "PurchaseInquiryProduct")
                                 ObjCmd.Parameters.Clear()
-                                If dt.Tables(0).Rows.Count > 1 Then
+                                If dt.Tables(0).Rows.Count > 0 Then
                                     For InqRowCtr = 0 To dt.Tables(0).Rows.Count - 1
                                         strSQL = " Update PurchaseInquiryProduct set Status = 'CQC' where "
                                         strSQL = strSQL & " PurchaseInquiryProduct.PurchaseInquiryProductID = '" & dt.Tables(0).Rows(InqRowCtr).Item("InquiryProductID") & "'"
@@ -431,7 +431,7 @@ Public Class dsQuotationCQC
             ObjDA.Fill(ObjDs, "UpdtQuotation")
         End If
 
-        If ObjDs.Tables(0).DefaultView.Count > 0 Then
+        If ObjDs.Tables(0).DefaultView.Count = 0 Then
             strSQL = "UPDATE Quotation SET Status='CQC' WHERE QuotationID='" & Replace(pstrQuotationID, "'", "''") & "'"
             With ObjCmd
                 .CommandType = CommandType.Text
