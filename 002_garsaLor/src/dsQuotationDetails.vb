@@ -225,7 +225,10 @@ Public Class dsQuotationDetails
             ' This message is only seen if the exception is not rethrown below; on failure callers
             ' get the ApplicationException instead.
             strResult = "ERROR : " & ex.Message
-            trns.Rollback()
+            Try
+                trns.Rollback()
+            Catch
+            End Try
             objDsMiscelleanous = Nothing
             cmd = Nothing
             trns = Nothing
