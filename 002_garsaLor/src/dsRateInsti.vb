@@ -57,7 +57,7 @@ Public Class dsRateInsti
                 StrSQL = StrSQL & "'" & dtFromDate.ToString("MM/dd/yyyy") & "',"
                 StrSQL = StrSQL & "'" & dtToDate.ToString("MM/dd/yyyy") & "',"
 
-                StrSQL = StrSQL & " 'Y','" & QuoteText(Trim(StrCurrencyID)) & "','" & Val(flxInstPrice.Tables("Product").Rows(iIndex)("MRP")) & "')"
+                StrSQL = StrSQL & " 'Y','" & QuoteText(Trim(StrCurrencyID)) & "','" & Val(flxInstPrice.Tables("Product").Rows(iIndex)("MRP")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "')"
                 '********************************************
 
                 'Setting the Command to execute different sqlQueries
@@ -684,6 +684,7 @@ Public Class dsRateInsti
             strSql = strSql & " SndHoProduct.PROD_SHORT_NAME"
             strSql = strSql & " FROM         SndHoProduct "
             strSql = strSql & " WHERE ISACTIVE = 'Y' and PROD_IDENTITY = 'F' "
+            If myconnectionOpen.State = ConnectionState.Open Then myconnectionOpen.Close()
             myconnectionOpen = ocon.dbConnection()
             'Sets the database connection
             With objCmd
