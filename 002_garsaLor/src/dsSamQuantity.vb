@@ -396,7 +396,7 @@ Public Class dsSamQuantity
                     DbCommand.Parameters.AddWithValue("@LOBID", "" & .Item("LOBID"))
                     DbCommand.Parameters.AddWithValue("@YearID", "" & .Item("YearID"))
                     DbCommand.Parameters.AddWithValue("@DocumentType", "" & .Item("DocumentType"))
-                    DbCommand.Parameters.AddWithValue("@DocumentDate", CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy"))
+                    DbCommand.Parameters.AddWithValue("@DocumentDate", CDate(.Item("DocumentDate")).Date)
                     DbCommand.Parameters.AddWithValue("@CurrencyID", "" & .Item("CurrencyID"))
                     DbCommand.Parameters.AddWithValue("@ExchangeRate", If(Trim(.Item("ExchangeRate")) <> "", CObj(Trim(.Item("ExchangeRate"))), DBNull.Value))
                     DbCommand.Parameters.AddWithValue("@Remarks", If(Trim(.Item("Remarks")) <> "", CObj(Trim(.Item("Remarks"))), DBNull.Value))
@@ -433,7 +433,7 @@ Public Class dsSamQuantity
                     DbCommand.Parameters.AddWithValue("@RefNo", "" & .Item("RefNo"))
                     If .Item("RefDate") <> gConstMinimumDate Then
                         strInsert = strInsert & ",  @RefDate"
-                        DbCommand.Parameters.AddWithValue("@RefDate", CDate(.Item("RefDate")).ToString("MM/dd/yyyy"))
+                        DbCommand.Parameters.AddWithValue("@RefDate", CDate(.Item("RefDate")).Date)
                     Else
                         strInsert = strInsert & ",  NULL "
                     End If
@@ -526,17 +526,17 @@ Public Class dsSamQuantity
                             strInsert = strInsert & ", @AccountID"
                             DbCommand.Parameters.AddWithValue("@AccountID", "" & DsDetails.Tables("Document").Rows(0)("LocationID"))
                             If Val(.Item("BalQty")) < Val(.Item("Qty")) Then
-                                strInsert = strInsert & ",  " & Val(.Item("Qty")) - Val(.Item("BalQty")) & ""
+                                strInsert = strInsert & ",  " & (Val(.Item("Qty")) - Val(.Item("BalQty"))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ""
                             Else
                                 strInsert = strInsert & ", 0 "
                             End If
                             If Val(.Item("BalQty")) > Val(.Item("Qty")) Then
-                                strInsert = strInsert & ",  " & Val(.Item("BalQty") - Val(.Item("Qty"))) & ""
+                                strInsert = strInsert & ",  " & Val(.Item("BalQty") - Val(.Item("Qty"))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ""
                             Else
                                 strInsert = strInsert & ", 0 "
                             End If
                             strInsert = strInsert & ", 'S' "
-                            strInsert = strInsert & ", " & GetStkCost(Val(.Item("LandedRate")), Math.Abs(Val(.Item("Qty")) - Val(.Item("BalQty")))) & ""
+                            strInsert = strInsert & ", " & GetStkCost(Val(.Item("LandedRate")), Math.Abs(Val(.Item("Qty")) - Val(.Item("BalQty")))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ""
                             strInsert = strInsert & ",  @ReasonID"
                             DbCommand.Parameters.AddWithValue("@ReasonID", If(Trim(.Item("ReasonID")) <> "", CObj("" & .Item("ReasonID")), DBNull.Value))
                             strInsert = strInsert & ", 'NEW' "
@@ -562,7 +562,13 @@ Public Class dsSamQuantity
             DbCommand = Nothing
         Catch ex As Exception
             strReturn = "ERROR : " & ex.Message
-            DbTran.Rollback()
+            If DbReader IsNot Nothing AndAlso Not DbReader.IsClosed Then
+                DbReader.Close()
+            End If
+            Try
+                DbTran.Rollback()
+            Catch
+            End Try
             DbReader = Nothing
             Dba = Nothing
             DbMis = Nothing
@@ -656,7 +662,9 @@ Public Class dsSamQuantity
             End With
             dbRead = DbCom.ExecuteReader()
             Do While dbRead.Read()
-                DatDocDat = dbRead("DocumentDate")
+                If Not IsDBNull(dbRead("DocumentDate")) Then
+                    DatDocDat = dbRead("DocumentDate")
+                End If
                 Exit Do
             Loop
             dbRead.Close()
