@@ -380,11 +380,11 @@ Public Class dsSamplingApproval
                     End If
                 End With
 
-                ' An empty but non-null store id is replaced with the first store of the same
-                ' fixed type the load lists for this location. It is written back into the same
-                ' row, so the REJ call below receives it.
-                If Not IsDBNull(drApprove("RejStoreID")) Then
-                    If drApprove("RejStoreID").ToString = "" Then  'Check whether any reason has been specified
+                ' On a row with a rejected quantity, an empty or null store id is replaced with
+                ' the first store of the same fixed type the load lists for this location. It is
+                ' written back into the same row, so the REJ call below receives it.
+                If drApprove("RejectedQty") > 0 Then
+                    If IsDBNull(drApprove("RejStoreID")) OrElse drApprove("RejStoreID").ToString = "" Then  'Check whether any reason has been specified
                         strSql = "Select top 1 Storeid from Store Where LocationID=@LocationID and type='C013FA8D-3FA9-11D6-B3AE-0050BA899FDD'"
                         With objCmd
                             .Connection = objConn
@@ -447,6 +447,10 @@ Public Class dsSamplingApproval
             objException = ex
             sqltrans.Rollback()
             sqltrans = Nothing
+        Finally
+            If objConn.State = ConnectionState.Open Then
+                objConn.Close()
+            End If
         End Try
         If Not objException Is Nothing Then
             Throw New ApplicationException(objException.Message & ControlChars.NewLine & TypeName(Me) & ":" & objException.TargetSite.Name)
@@ -687,10 +691,9 @@ Public Class dsSamplingApproval
                 ' use the supplier GRN method.
                 If DMisc.getParameterValue("ArNoByChangePharma") = "Y" And drDoc("DocType") = "CPG" Then
                     strARNo = DMisc.Get_Doc_ID(objConn, sqltrans, drDoc("CompanyID"), strLocationID, "ACH", drDoc("YearID"), drDoc("LoginDate"), "", "", "")
-                    ' Get_Doc_ID's number is padded to four digits by adding 10000 and dropping
-                    ' the first character: 7 gives 10007 and "TAR0007". From 10000 up the leading
-                    ' digit is lost, so 12345 gives 22345 and "TAR2345".
-                    strARNo = "TAR" & (10000 + strARNo).ToString.Substring(1, 4)
+                    ' Get_Doc_ID's number is padded to at least four digits: 7 gives "TAR0007"
+                    ' and 12345 gives "TAR12345".
+                    strARNo = "TAR" & CInt(strARNo).ToString("0000")
                 ElseIf drDoc("DocType") = "RTS" Then
                     strSql = "Select ArNumber from changepharmagroup inner join productar on changepharmagroup.productarID=Productar.ProductarID "
                     strSql = strSql & " where documentid = @DocumentID"
@@ -849,6 +852,10 @@ Public Class dsSamplingApproval
             objException = ex
             sqltrans.Rollback()
             sqltrans = Nothing
+        Finally
+            If objConn.State = ConnectionState.Open Then
+                objConn.Close()
+            End If
         End Try
         If Not objException Is Nothing Then
             Throw New ApplicationException(objException.Message & ControlChars.NewLine & TypeName(Me) & ":" & objException.TargetSite.Name)
