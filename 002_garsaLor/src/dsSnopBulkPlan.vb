@@ -319,9 +319,9 @@ Public Class dsSnopBulkPlan
                     objCommand.Parameters.Add("@LOBID", SqlDbType.VarChar).Value = .Item("LOBID").ToString
                     objCommand.Parameters.Add("@YearID", SqlDbType.VarChar).Value = .Item("YearID").ToString
                     objCommand.Parameters.Add("@DocumentType", SqlDbType.VarChar).Value = .Item("DocumentType")
-                    ' The date is sent as month-first text with a two-digit month and day. SQL
-                    ' Server parses it under its own date settings.
-                    objCommand.Parameters.Add("@DocumentDate", SqlDbType.VarChar).Value = CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy")
+                    ' The date is sent as a typed date value without its time part, so SQL
+                    ' Server's date settings do not affect it.
+                    objCommand.Parameters.Add("@DocumentDate", SqlDbType.DateTime).Value = CDate(.Item("DocumentDate")).Date
                     objCommand.Parameters.Add("@DocumentNumber", SqlDbType.VarChar).Value = dblDocID
                     objCommand.Parameters.Add("@Remarks", SqlDbType.VarChar).Value = .Item("Remarks")
                     objCommand.Parameters.Add("@DocumentID", SqlDbType.VarChar).Value = strDocID
@@ -342,7 +342,7 @@ Public Class dsSnopBulkPlan
                     strsql += " ImportStatus = 'Pending', SysDate = getdate(), Status = @Status where DocumentID = @DocumentID"
                     objCommand.Parameters.Clear()
                     objCommand.CommandText = strsql
-                    objCommand.Parameters.Add("@DocumentDate", SqlDbType.VarChar).Value = CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy")
+                    objCommand.Parameters.Add("@DocumentDate", SqlDbType.DateTime).Value = CDate(.Item("DocumentDate")).Date
                     objCommand.Parameters.Add("@DocumentNumber", SqlDbType.VarChar).Value = .Item("DocumentNumber")
                     objCommand.Parameters.Add("@Remarks", SqlDbType.VarChar).Value = .Item("Remarks")
                     objCommand.Parameters.Add("@DocumentID", SqlDbType.VarChar).Value = strDocID
