@@ -193,10 +193,10 @@ Public Class dsSpBatch
             ' The day is subtracted before the months are added. Because DATEADD(month) clamps to
             ' the month's end, the order changes results. For a product made on 1 March with a
             ' 1-month shelf life, this gives 28 March, whereas adding first would give 31 March.
-            ' The date is inserted as text in the client's current culture format, so the server
-            ' must read that format.
-            strSsql = "select DATEADD(month," & strShelf & ",DATEADD(day,-1,'" & strMfg & "'))"
+            ' The date is sent as a typed date parameter, so no culture format is involved.
+            strSsql = "select DATEADD(month," & strShelf & ",DATEADD(day,-1,@MfgDate))"
             CmBatch.CommandText = strSsql
+            CmBatch.Parameters.Add("@MfgDate", SqlDbType.DateTime).Value = strMfg
             ExpDate = CmBatch.ExecuteScalar
 
             getExpDate = ExpDate
@@ -323,9 +323,7 @@ Public Class dsSpBatch
                         CmBatch.Parameters.Clear()
                         CmBatch.CommandText = strSsql
                         CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError.ToString
-                        ' ArDate is sent as the row value's text form, formatted by the client
-                        ' culture.
-                        CmBatch.Parameters.Add("@ArDate", SqlDbType.VarChar).Value = .Item("ArDate").ToString
+                        CmBatch.Parameters.Add("@ArDate", SqlDbType.DateTime).Value = .Item("ArDate")
                         CmBatch.ExecuteNonQuery()
                     End If
                 Else
@@ -356,9 +354,9 @@ Public Class dsSpBatch
                         CmBatch.Parameters.Clear()
                         CmBatch.CommandText = strSsql
                         CmBatch.Parameters.Add("@SupplierID", SqlDbType.VarChar).Value = .Item("SupplierID")
-                        CmBatch.Parameters.Add("@MfgDate", SqlDbType.VarChar).Value = .Item("MfgDate")
-                        CmBatch.Parameters.Add("@ExpDate", SqlDbType.VarChar).Value = .Item("ExpDate")
-                        CmBatch.Parameters.Add("@Rate", SqlDbType.VarChar).Value = .Item("Rate")
+                        CmBatch.Parameters.Add("@MfgDate", SqlDbType.DateTime).Value = .Item("MfgDate")
+                        CmBatch.Parameters.Add("@ExpDate", SqlDbType.DateTime).Value = .Item("ExpDate")
+                        CmBatch.Parameters.Add("@Rate", SqlDbType.Decimal).Value = .Item("Rate")
                         CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError
                         CmBatch.ExecuteNonQuery()
 
@@ -370,9 +368,9 @@ Public Class dsSpBatch
                         ' across all stores and suppliers.
                         CmBatch.Parameters.Clear()
                         CmBatch.CommandText = strSsql
-                        CmBatch.Parameters.Add("@ExpDate", SqlDbType.VarChar).Value = .Item("ExpDate")
-                        CmBatch.Parameters.Add("@MfgDate", SqlDbType.VarChar).Value = .Item("MfgDate")
-                        CmBatch.Parameters.Add("@Rate", SqlDbType.VarChar).Value = .Item("Rate")
+                        CmBatch.Parameters.Add("@ExpDate", SqlDbType.DateTime).Value = .Item("ExpDate")
+                        CmBatch.Parameters.Add("@MfgDate", SqlDbType.DateTime).Value = .Item("MfgDate")
+                        CmBatch.Parameters.Add("@Rate", SqlDbType.Decimal).Value = .Item("Rate")
                         CmBatch.Parameters.Add("@ProductID", SqlDbType.VarChar).Value = .Item("ProductID")
                         CmBatch.Parameters.Add("@BatchID", SqlDbType.VarChar).Value = .Item("BatchID")
                         CmBatch.ExecuteNonQuery()
