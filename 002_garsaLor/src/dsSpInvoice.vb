@@ -21,7 +21,7 @@ Public Function getBatchAlloc(ByVal strCompCode As String, ByVal strDocumentID A
         Dim myAdapter As New SqlDataAdapter
         Try
 
-            strSelectCmd = " SELECT top 0 SmplOrderDtls.ProductID, comLocMstr.LocName AS LocationName,"
+            strSelectCmd = " SELECT SmplOrderDtls.ProductID, comLocMstr.LocName AS LocationName,"
             ' An employee is linked to a hierarchy only through a current assignment (Todate
             ' null). A hierarchy without one shows as VACANT.
             strSelectCmd = strSelectCmd & "  comLocMstr.LocationID, isnull(cmsEmployee.EmployeeName,'VACANT') as EmployeeName, "
@@ -38,7 +38,7 @@ Public Function getBatchAlloc(ByVal strCompCode As String, ByVal strDocumentID A
             strSelectCmd = strSelectCmd & " cmsEmployee RIGHT OUTER JOIN "
             strSelectCmd = strSelectCmd & " cmsEmployeeDetails ON cmsEmployee.EmployeeID = cmsEmployeeDetails.EmployeeID AND cmsEmployeeDetails.Todate IS NULL ON "
             strSelectCmd = strSelectCmd & " cmsMarketingHierarchy.MarketingHierarchyID = cmsEmployeeDetails.SalesHierarchyID left outer JOIN "
-            strSelectCmd = strSelectCmd & " (select top 0 BatchNo, BalanceQty,LandedRate, ProductID, ProductArID, LocationID from ProductAr "
+            strSelectCmd = strSelectCmd & " (select BatchNo, BalanceQty,LandedRate, ProductID, ProductArID, LocationID from ProductAr "
             strSelectCmd = strSelectCmd & " where productid = @ProductID"
             strSelectCmd = strSelectCmd & " and BalanceQty>0 )ProductAr "
             strSelectCmd = strSelectCmd & " on Document.locationid = productar.locationid "
@@ -323,9 +323,9 @@ Public Function cmdView_Click(ByVal strCompCode As String, ByVal strDocumentID A
                 strSelectCmd = strSelectCmd & " and cmsMarketingHierarchy.locationID = @LocationID"
             End If
             If strCompCode <> "" Then
-                strSelectCmd = strSelectCmd & " and SmplOrderDtls.PendingQTY > 0"
+                strSelectCmd = strSelectCmd & " and Document.CompanyID = @CompanyID"
             End If
-            strSelectCmd = strSelectCmd & " and Document.CompanyID = @CompanyID"
+            strSelectCmd = strSelectCmd & " and SmplOrderDtls.PendingQTY > 0"
 
             strSelectCmd = strSelectCmd & " GROUP BY SmplOrder.DocumentID, SmplOrder.ProductID, Product.Code, "
             ' AvailQty is not aggregated, so it has to appear in the GROUP BY.
@@ -931,6 +931,9 @@ ByVal dstData As DataSet, _
                             .ExecuteNonQuery()
                         End With
 
+                    Else
+                        objDbCommand.CommandText = " select StockID from Stock where DocumentID = @DocumentID and ProductID = @ProductID and ProductArID = @ProductArID and Batch = @BatchID"
+                        strNStockiID = objDbCommand.ExecuteScalar().ToString
                     End If
 
                     'Insert into SubInvoice
@@ -1335,6 +1338,7 @@ ByVal dstData As DataSet, _
                 ' EmployeeID2 holds the ID used for the address lookup; this is the ID listed when
                 ' the mail cannot be sent.
                 Dim EmployeeID2 As String = EmployeeId1
+                mailTo = ""
                 If EmployeeId1 IsNot Nothing Then
                     mailTo = GetMailId(EmployeeId1, ObjConn, EmployeeID2)
                 End If
@@ -1385,6 +1389,7 @@ ByVal dstData As DataSet, _
                     End With
                     Dim Company As String = SqlCmd.ExecuteScalar
 
+                    BodyText = ""
                     If CredentialsDs.Tables("ProdDetails").Rows.Count > 0 Then
                         BodyText = "<p>" & Heading & "<p>"
 
@@ -1427,19 +1432,23 @@ ByVal dstData As DataSet, _
                     Catch Ex As Exception
                         ' Only a send that fails with this exact address-format message is
                         ' recorded, and the match is on English text. Any other send failure is
-                        ' dropped, and the loop moves on to the next employee.
+                        ' kept, the loop moves on, and the error is raised once the loop ends.
                         If Ex.Message = "The specified string is not in the form required for an e-mail address." Then
 
                             If dtb.Rows.Count > 0 Then
                                 Dim k As Integer
+                                Dim blnListed As Boolean = False
                                 For k = 0 To dtb.Rows.Count - 1
-                                    If dtb.Rows(k).Item("EmpId") <> EmployeeID2 Then
-                                        Dim dt As DataRow
-                                        dt = dtb.NewRow()
-                                        dt.Item("EmpId") = EmployeeID2
-                                        dtb.Rows.Add(dt)
+                                    If dtb.Rows(k).Item("EmpId") = EmployeeID2 Then
+                                        blnListed = True
                                     End If
                                 Next
+                                If Not blnListed Then
+                                    Dim dt As DataRow
+                                    dt = dtb.NewRow()
+                                    dt.Item("EmpId") = EmployeeID2
+                                    dtb.Rows.Add(dt)
+                                End If
                             Else
                                 Dim dt As DataRow
                                 dt = dtb.NewRow()
@@ -1448,7 +1457,7 @@ ByVal dstData As DataSet, _
                             End If
 
                         Else
-                            Ex.ToString()
+                            ObjError = Ex
 
                         End If
                     End Try
@@ -1458,14 +1467,18 @@ ByVal dstData As DataSet, _
 
                     If dtb.Rows.Count > 0 Then
                         Dim j As Integer
+                        Dim blnListed As Boolean = False
                         For j = 0 To dtb.Rows.Count - 1
-                            If dtb.Rows(j).Item("EmpId") <> EmployeeID2 Then
-                                Dim dt As DataRow
-                                dt = dtb.NewRow()
-                                dt.Item("EmpId") = EmployeeID2
-                                dtb.Rows.Add(dt)
+                            If dtb.Rows(j).Item("EmpId") = EmployeeID2 Then
+                                blnListed = True
                             End If
                         Next
+                        If Not blnListed Then
+                            Dim dt As DataRow
+                            dt = dtb.NewRow()
+                            dt.Item("EmpId") = EmployeeID2
+                            dtb.Rows.Add(dt)
+                        End If
                     Else
                         Dim dt As DataRow
                         dt = dtb.NewRow()
@@ -1647,7 +1660,7 @@ ByVal dstData As DataSet, _
 
                 ' Only the first row is read; MAX returns at most one row.
                 While dr.Read()
-                    DocDat = IIf(IsDBNull(dr.Item("DocumentDate")), "", dr.Item("DocumentDate"))
+                    DocDat = IIf(IsDBNull(dr.Item("DocumentDate")), Nothing, dr.Item("DocumentDate"))
                     Exit While
                 End While
                 dr.Close()
@@ -1655,7 +1668,9 @@ ByVal dstData As DataSet, _
             End With
 
         Catch objException As Exception
-            dr.Close()
+            If dr IsNot Nothing Then
+                dr.Close()
+            End If
             SelectCommand = Nothing
             ObjError = objException
         Finally
