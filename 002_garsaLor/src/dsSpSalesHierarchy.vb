@@ -380,10 +380,9 @@ Public Class dsSpSalesHierarchy
                 StrMarketingHierarchyID = CStr(cmd.ExecuteScalar)
 
                 If DRowListView("ParentID") = "" Then
-                    ' An empty ParentID is sent through a VarChar parameter, so the column
-                    ' receives the text "Null", not a database NULL. Code reading ParentID sees
-                    ' that text for top-level entries.
-                    StrParentID = "Null"
+                    ' An empty ParentID is stored as a database NULL, so top-level entries have
+                    ' no parent value.
+                    StrParentID = Nothing
                 Else
                     StrParentID = DRowListView("ParentID")
                 End If
@@ -400,14 +399,14 @@ Public Class dsSpSalesHierarchy
                 cmd.Parameters.Add("@MarketingHierarchyID", SqlDbType.VarChar).Value = StrMarketingHierarchyID
                 cmd.Parameters.Add("@MarketingHierarchyCode", SqlDbType.VarChar).Value = DRowListView("MarketingHierarchyCode")
                 cmd.Parameters.Add("@MarketingHierarchyName", SqlDbType.VarChar).Value = DRowListView("MarketingHierarchyName")
-                cmd.Parameters.Add("@ParentID", SqlDbType.VarChar).Value = StrParentID
+                cmd.Parameters.Add("@ParentID", SqlDbType.VarChar).Value = IIf(StrParentID Is Nothing, DBNull.Value, StrParentID)
                 cmd.Parameters.Add("@MarketingAttributeID", SqlDbType.VarChar).Value = DRowListView("MarketingAttributeID")
                 cmd.Parameters.Add("@LocationID", SqlDbType.VarChar).Value = DRowListView("LocationID")
 
                 cmd.ExecuteNonQuery()
             Else
                 If DRowListView("ParentID") = "" Then
-                    StrParentID = "Null"
+                    StrParentID = Nothing
                 Else
                     StrParentID = DRowListView("ParentID")
                 End If
@@ -426,7 +425,7 @@ Public Class dsSpSalesHierarchy
                 cmd.Parameters.Add("@MarketingHierarchyName", SqlDbType.VarChar).Value = DRowListView("MarketingHierarchyName")
                 cmd.Parameters.Add("@LocationID", SqlDbType.VarChar).Value = DRowListView("LocationID")
                 cmd.Parameters.Add("@MarketingHierarchyID", SqlDbType.VarChar).Value = StrMarketingHierarchyID
-                cmd.Parameters.Add("@ParentID", SqlDbType.VarChar).Value = StrParentID
+                cmd.Parameters.Add("@ParentID", SqlDbType.VarChar).Value = IIf(StrParentID Is Nothing, DBNull.Value, StrParentID)
                 cmd.ExecuteNonQuery()
 
             End If
@@ -476,10 +475,11 @@ Public Class dsSpSalesHierarchy
                 .CommandText = strQuery
                 .Transaction = Trans
             End With
-            strQuery = " select count(*) from cmsmarketinghierarchy where hierarchypath "
-            ' Any active entry whose hierarchy path contains this ID followed by a comma counts as
-            ' a child. For example, ID 12 matches path "3,12,45,". The entry itself is excluded.
-            strQuery = strQuery & " like '%' + @MarketingHierarchyID + ',%' and marketinghierarchyid <> @MarketingHierarchyID"
+            strQuery = " select count(*) from cmsmarketinghierarchy where ',' + hierarchypath "
+            ' Any active entry whose hierarchy path contains this ID as a whole comma-separated
+            ' element counts as a child. For example, ID 12 matches path "3,12,45," but ID 2 does
+            ' not. The entry itself is excluded.
+            strQuery = strQuery & " like '%,' + @MarketingHierarchyID + ',%' and marketinghierarchyid <> @MarketingHierarchyID"
             strQuery = strQuery & " And Status='A'"
             cmd.Parameters.Clear()
             cmd.Parameters.Add("@MarketingHierarchyID", SqlDbType.VarChar).Value = strMarketingHierarchyID
