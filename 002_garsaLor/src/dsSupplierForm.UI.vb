@@ -634,7 +634,7 @@ Public Class dsSupplierForm
             SqlCmd.CommandText = strSQLQueryselect
             strDig = CStr(SqlCmd.ExecuteScalar)
             If Not CDbl(strDig) = 0 Then
-                strCode = strSupplierName.Substring(0, CInt(strDig)).ToUpper
+                strCode = strSupplierName.Substring(0, Math.Min(CInt(strDig), strSupplierName.Length)).ToUpper
             End If
 
             strSQLQueryselect = " select isnull(max(suppliercode),'0') from comsuppmstr where "
