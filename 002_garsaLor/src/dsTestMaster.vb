@@ -64,7 +64,11 @@ Public Class dsTestMaster
             tran.Commit()
 
         Catch ex As Exception
-            tran.Rollback()
+            ' The server may already have ended the transaction; the original error is kept.
+            Try
+                tran.Rollback()
+            Catch
+            End Try
             dbAcss = Nothing
             tran = Nothing
             da = Nothing
