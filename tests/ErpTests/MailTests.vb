@@ -95,6 +95,15 @@ Public Class MailProductionTests
         Dim errors As String = ""
         Call New dsBMRPropose().Email(OrderDocument(), "not an address", "Insert", errors)
         Assert.StartsWith("Email id not in proper format : Email not send to", errors)
+        Dim port = Db.Query("SELECT ParamValue FROM comParameter WHERE ParamName = 'CredentialPORT'").Rows(0)(0)
+        Db.Execute("UPDATE comParameter SET ParamValue = @p0 WHERE ParamName = 'CredentialPORT'", DatabaseFixture.FreePort().ToString())
+        Try
+            errors = ""
+            Call New dsBMRPropose().Email(OrderDocument(), recipient, "Insert", errors)
+            Assert.NotEqual("", errors)
+        Finally
+            Db.Execute("UPDATE comParameter SET ParamValue = @p0 WHERE ParamName = 'CredentialPORT'", port)
+        End Try
     End Sub
 
     <Fact>
