@@ -79,10 +79,11 @@ Partial Public Class dsBMRReview
                 .Parameters.AddWithValue("@BomStageProductID", If(StrStgProdID, String.Empty))
             End With
 
-            ' Fill adds to any BomStage rows already in DsDetails rather than replacing them.
+            ' Fill adds to any BomStage rows already in DsDetails, so they are cleared first.
             ' Without a connection, the table must already exist or the next line fails.
             If Not IsNothing(ObjConn) Then
                 sqlAdapter.SelectCommand = sqlComm
+                If DsDetails.Tables.Contains("BomStage") Then DsDetails.Tables("BomStage").Clear()
                 sqlAdapter.Fill(DsDetails, "BomStage")
             End If
 
@@ -93,8 +94,8 @@ Partial Public Class dsBMRReview
 
                     ' AvlQty is the quantity reserved on the lot minus what is already allocated
                     ' from it. For example, 50 reserved and 42.5 allocated gives 7.5.
-                    StrSelect = "SELECT ProductAr.ProductArID, ProductAr.ProductID, ProductAr.StandardID, ProductAr.StoreID, ProductAr.ApprovedDate, ProductAr.ExpiryDate, ProductAr.Status, "
-                    StrSelect = StrSelect & " ProductArReserve.ReservQty - ProductAr.AllocatedQty AS AvlQty, ProductArReserveDetails.ProductID AS ReservedForProducts"
+                    StrSelect = "SELECT Cast(ProductAr.ProductArID as Varchar(50)) as ProductArID, ProductAr.ProductID, ProductAr.StandardID, ProductAr.StoreID, ProductAr.ApprovedDate, ProductAr.ExpiryDate, ProductAr.Status, "
+                    StrSelect = StrSelect & " ProductArReserve.ReservQty - ProductAr.AllocatedQty AS AvlQty, ProductArReserveDetails.ProductID AS ReservedForProducts, ProductAr.AllocatedQty, ProductAr.ARNumber"
                     StrSelect = StrSelect & " FROM ProductAr INNER JOIN ProductArReserve ON ProductAr.ProductArID = ProductArReserve.ProductArID INNER JOIN"
                     StrSelect = StrSelect & " ProductArReserveDetails ON ProductArReserve.ProductArReserveID = ProductArReserveDetails.ProductArReserveID"
                     StrSelect = StrSelect & " WHERE (ProductAr.ProductID = @AltProductID)"
@@ -137,6 +138,9 @@ Partial Public Class dsBMRReview
 
                     If Not IsNothing(ObjConn) Then
                         sqlAdapter.SelectCommand = sqlComm
+                        ' Fill adds rows to an existing table, so it is cleared first and holds
+                        ' only this alternate's lots.
+                        If DsDetails.Tables.Contains("ProductArRev1") Then DsDetails.Tables("ProductArRev1").Clear()
                         sqlAdapter.Fill(DsDetails, "ProductArRev1")
                     End If
                     If DsDetails.Tables("ProductArRev1").Rows.Count > 0 Then
@@ -155,7 +159,7 @@ Partial Public Class dsBMRReview
                                 ' dBalQty is the class-level quantity still to allocate for this
                                 ' BOM row, set before the call. This branch runs when one lot
                                 ' covers all of it.
-                                If DsDetails.Tables("ProductArRev1").DefaultView.Item(iBomRow).Item("AvlQty") >= dBalQty Then
+                                If DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AvlQty") >= dBalQty Then
 
 
                                     BMRTable()
@@ -169,7 +173,7 @@ Partial Public Class dsBMRReview
                                         NewRow("ProductExpiryDate") = .Item("ProductExpiryDate")
                                         NewRow("BOMID") = .Item("BOMID")
                                         NewRow("BOMStageID") = .Item("BOMStageID")
-                                        NewRow("StoreID") = DsDetails.Tables("ProductArRev1").DefaultView.Item(iBomRow).Item("StoreID")
+                                        NewRow("StoreID") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("StoreID")
                                         NewRow("StageOrder") = .Item("StageOrder")
                                         NewRow("MovementType") = .Item("MovementType")
                                         NewRow("ItemID") = .Item("ItemID")
@@ -180,7 +184,7 @@ Partial Public Class dsBMRReview
 
 
                                         NewRow("ExplosionOrder") = .Item("ExplosionOrder")
-                                        NewRow("ProductArID") = DsDetails.Tables("ProductArRev1").DefaultView.Item(iBomRow).Item("ProductArID")
+                                        NewRow("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ProductArID")
 
                                         ' The whole outstanding balance comes from this lot, so
                                         ' approved and allocated quantities both equal dBalQty.
@@ -189,7 +193,7 @@ Partial Public Class dsBMRReview
                                         ' this one. For example, 12.5 + 3.333333 rounded to
                                         ' iRoundOffVal = 3 gives 15.833. Zero or less skips
                                         ' rounding.
-                                        dblTotAlloc = DsDetails.Tables("ProductArRev1").DefaultView(iBomRow).Item("AllocatedQty") + dBalQty
+                                        dblTotAlloc = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AllocatedQty") + dBalQty
                                         If Val(iRoundOffVal) > 0 Then
                                             NewRow("TotAllocatedQty") = Math.Round(dblTotAlloc, iRoundOffVal)
                                         Else
@@ -216,7 +220,7 @@ Partial Public Class dsBMRReview
                                         NewRow("ItemType") = .Item("ItemType")
                                         NewRow("UnitName") = .Item("UnitName")
                                         NewRow("PharmaGroup") = .Item("PharmaGrp")
-                                        NewRow("ARNumber") = DsDetails.Tables("ProductArRev1").DefaultView.Item(iBomRow).Item("ARNumber")
+                                        NewRow("ARNumber") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ARNumber")
                                     End With
 
                                     DsDetails.Tables("BMRAllocation").Rows.Add(NewRow)
@@ -224,9 +228,9 @@ Partial Public Class dsBMRReview
                                         ' This RowFilter stays on the shared DefaultView after the
                                         ' method returns. Later readers of ProductAr's DefaultView
                                         ' see only this lot.
-                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").DefaultView.Item(iBomRow).Item("ProductArID") & "'"
+                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ProductArID") & "'"
                                         If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
-                                            dblAllocatedQty = DsDetails.Tables("ProductArRev1").DefaultView.Item(iBomRow).Item("AllocatedQty") + dBalQty
+                                            dblAllocatedQty = DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") + dBalQty
 
                                             If Val(iRoundOffVal > 0) <> 0 Then
                                                 dblTotAlloc = Math.Round(dblAllocatedQty, iRoundOffVal)
@@ -234,16 +238,16 @@ Partial Public Class dsBMRReview
                                                 dblTotAlloc = dblAllocatedQty
                                             End If
 
-                                            DsDetails.Tables("ProductAr").DefaultView.Item(iBomRow).Item("AllocatedQty") = dblTotAlloc
+                                            DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") = dblTotAlloc
                                         End If
                                     End If
                                     ' The balance is fully covered, so nothing remains to allocate
                                     ' for this row.
                                     dBalQty = 0
-                                    ' Every row now in BMRAllocation is added to the Shortage row
-                                    ' with the same ItemID. Only the first matching Shortage row
-                                    ' is updated.
-                                    For iRow = 0 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                                    ' The row just added is added to the Shortage row with the
+                                    ' same ItemID. Only the first matching Shortage row is
+                                    ' updated.
+                                    For iRow = DsDetails.Tables("BMRAllocation").Rows.Count - 1 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
                                         If DsDetails.Tables("Shortage").Rows.Count > 0 Then
                                             DsDetails.Tables("Shortage").DefaultView.RowFilter = "ItemID='" & DsDetails.Tables("BMRAllocation").Rows(iRow).Item("ItemID") & "'"
                                             If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
@@ -255,12 +259,12 @@ Partial Public Class dsBMRReview
                                         End If
                                     Next
                                     ' Stops scanning lots once the balance is covered. The loop
-                                    ' over alternates still continues.
+                                    ' over alternates then stops as well.
                                     Exit For
                                 End If
                                 ' The lot cannot cover the balance, so its whole available
                                 ' quantity is taken and the rest is left for the next lot.
-                                If DsDetails.Tables("ProductAr").Rows(iBomRow).Item("AvlQty") < dBalQty Then
+                                If DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AvlQty") < dBalQty Then
 
                                     BMRTable()
                                     NewRow = DsDetails.Tables("BMRAllocation").NewRow
@@ -273,7 +277,7 @@ Partial Public Class dsBMRReview
                                         NewRow("ProductExpiryDate") = .Item("ProductExpiryDate")
                                         NewRow("BOMID") = .Item("BOMID")
                                         NewRow("BOMStageID") = .Item("BOMStageID")
-                                        NewRow("StoreID") = DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("StoreID")
+                                        NewRow("StoreID") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("StoreID")
                                         NewRow("StageOrder") = .Item("StageOrder")
                                         NewRow("MovementType") = .Item("MovementType")
                                         NewRow("ItemID") = .Item("ItemID")
@@ -284,12 +288,12 @@ Partial Public Class dsBMRReview
 
 
                                         NewRow("ExplosionOrder") = .Item("ExplosionOrder")
-                                        NewRow("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("ProductArID")
+                                        NewRow("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ProductArID")
 
                                         ' Approved quantity is capped at what the lot has
                                         ' available.
-                                        NewRow("ApprovedQty") = DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("AvlQty")
-                                        dblTotAlloc = DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("AllocatedQty") + DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("AvlQty")
+                                        NewRow("ApprovedQty") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AvlQty")
+                                        dblTotAlloc = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AllocatedQty") + DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AvlQty")
                                         If Val(iRoundOffVal) > 0 Then
                                             NewRow("TotAllocatedQty") = Math.Round(dblTotAlloc, iRoundOffVal)
                                         Else
@@ -297,7 +301,7 @@ Partial Public Class dsBMRReview
 
                                         End If
 
-                                        NewRow("AllocatedQty") = dBalQty
+                                        NewRow("AllocatedQty") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AvlQty")
                                         NewRow("NewPharmaGrpID") = "NULL"
                                         NewRow("ItemRoundOffValue") = iRoundOffVal
                                         NewRow("IsMain") = "NULL"
@@ -314,16 +318,16 @@ Partial Public Class dsBMRReview
                                         NewRow("ItemType") = .Item("ItemType")
                                         NewRow("UnitName") = .Item("UnitName")
                                         NewRow("PharmaGroup") = .Item("PharmaGrp")
-                                        NewRow("ARNumber") = DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("ARNumber")
+                                        NewRow("ARNumber") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ARNumber")
                                     End With
 
                                     DsDetails.Tables("BMRAllocation").Rows.Add(NewRow)
 
                                     If DsDetails.Tables("ProductAr").Rows.Count > 0 Then
-                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("ProductArID") & "'"
+                                        DsDetails.Tables("ProductAr").DefaultView.RowFilter = "ProductArID ='" & DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ProductArID") & "'"
 
                                         If DsDetails.Tables("ProductAr").DefaultView.Count > 0 Then
-                                            dblAllocatedQty = DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("AllocatedQty") + DsDetails.Tables("ProductArRev1").Rows(iBomRow).Item("AvlQty")
+                                            dblAllocatedQty = DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") + DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AvlQty")
 
                                             If Val(iRoundOffVal > 0) <> 0 Then
                                                 dblTotAlloc = Math.Round(dblAllocatedQty, iRoundOffVal)
@@ -332,14 +336,14 @@ Partial Public Class dsBMRReview
 
                                             End If
 
-                                            DsDetails.Tables("ProductAr").Rows(iBomRow).Item("AllocatedQty") = dblTotAlloc
+                                            DsDetails.Tables("ProductAr").DefaultView.Item(0).Item("AllocQty") = dblTotAlloc
                                         End If
                                     End If
 
                                     ' For example, a balance of 10 against a lot with 4 available
                                     ' leaves 6 for the next lot.
-                                    dBalQty = dBalQty - (DsDetails.Tables("ProductAr").Rows(iBomRow).Item("AvlQty"))
-                                    For iRow = 0 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
+                                    dBalQty = dBalQty - (DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("AvlQty"))
+                                    For iRow = DsDetails.Tables("BMRAllocation").Rows.Count - 1 To DsDetails.Tables("BMRAllocation").Rows.Count - 1
                                         If DsDetails.Tables("Shortage").DefaultView.Count > 0 Then
                                             DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0).Item("AllocatedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(iRow).Item("AllocatedQty"))
                                             DsDetails.Tables("Shortage").DefaultView(0).Item("ApprovedQty") = Val(DsDetails.Tables("Shortage").DefaultView(0).Item("ApprovedQty")) + Val(DsDetails.Tables("BMRAllocation").Rows(iRow).Item("ApprovedQty"))
@@ -354,7 +358,7 @@ Partial Public Class dsBMRReview
                                 Tmprow1("ProductID") = DsDetails.Tables("BOM").Rows(i).Item("ProductID")
                                 Tmprow1("ItemID") = DsDetails.Tables("BOM").Rows(i).Item("ItemID")
                                 Tmprow1("ProductArID") = DsDetails.Tables("ProductArRev1").Rows(iArRow).Item("ProductArID")
-                                Tmprow1("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("MM/dd/yyyy") & " and the expiry date of the item is " & DtTmpExpiryDate.ToString("dd/MM/yyyy") & ""
+                                Tmprow1("LogData") = "Below Expiry : Expiry date of the product is " & CDate(DsDetails.Tables("BOM").Rows(i).Item("ProductExpiryDate")).ToString("dd/MM/yyyy") & " and the expiry date of the item is " & DtTmpExpiryDate.ToString("dd/MM/yyyy") & ""
                                 DsDetails.Tables("BMRAllocationLog").Rows.Add(Tmprow1)
 
                             End If
@@ -362,6 +366,7 @@ Partial Public Class dsBMRReview
                         Next
 
                     End If
+                    If dBalQty = 0 Then Exit For
                 Next
             End If
         Catch Excep As Exception
