@@ -547,11 +547,34 @@ Public Class ProductionBmrReviewTests
         Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), alternate = NewProduct("Alt " & Tag())
         Dim line = AddInput(stage, item, 5D)
         Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, 1)", line, alternate)
-        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D), second = NewProduct("Alt " & Tag())
+        Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, 2)", line, second)
+        NewLot(location, second, NewStore(location, PlantStore), "AR" & Tag(), 50D)
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
         Dim allocated = result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
         Assert.Equal(lot.ToString(), allocated("ProductArID").ToString(), True)
         Assert.Equal(5D, CDec(allocated("AllocatedQty")))
+    End Sub
+
+    <Fact>
+    Public Sub AllocatesLotReservedForTheProductFirst()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), reserve = NewId()
+        AddInput(stage, item, 5D)
+        Dim lot = NewLot(location, item, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 3)", reserve, lot)
+        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, product)
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Assert.Equal({3D, 2D}, result.Tables("BMRAllocation").AsEnumerable().Select(Function(r) CDec(r("AllocatedQty"))).ToArray())
+        Assert.Equal(5D, CDec(result.Tables("Shortage").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+    End Sub
+
+    <Fact>
+    Public Sub SumsWhatTwoLinesOfOneItemStillNeed()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag())
+        AddInput(stage, item, 5D)
+        AddInput(stage, item, 7D, 2)
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Assert.Equal("12", result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("ReqQty"))
     End Sub
 
     <Fact>
@@ -568,7 +591,7 @@ Public Class ProductionBmrReviewTests
         Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", reserve, lot)
         Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
-        Dim logged = result.Tables("BMRAllocationLog").Select("LogData = 'Below Expiry : Expiry date of the product is 06/30/2025 and the expiry date of the item is 31/01/2025'")
+        Dim logged = result.Tables("BMRAllocationLog").Select("LogData = 'Below Expiry : Expiry date of the product is 30/06/2025 and the expiry date of the item is 31/01/2025'")
         Assert.Equal(lot.ToString(), logged.Single()("ProductArID").ToString(), True)
     End Sub
 
