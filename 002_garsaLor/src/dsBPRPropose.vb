@@ -510,7 +510,7 @@ Public Class dsBPRPropose
 				Dim iRow As Integer
 				For iRow = 0 To ds_View.Tables("BOMPM").Rows.Count() - 1
 					With ds_View.Tables("BOMPM").Rows(iRow)
-						.Item("Quantity") = Math.Round(Val(.Item("Quantity")), CInt(.Item("ItemRoundOffValue")))
+						If Not IsDBNull(.Item("ItemRoundOffValue")) Then .Item("Quantity") = Math.Round(Val(.Item("Quantity")), CInt(.Item("ItemRoundOffValue")))
 					End With
 				Next
 			End If
