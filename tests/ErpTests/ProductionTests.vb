@@ -1434,6 +1434,7 @@ Public Class ProductionBprIssueTests
         Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate, DocumentNumber, UserDocumentNumber) VALUES (@p0, @p1, @p2, 'BPR', '2024-01-15', 4, '4')", document, company, location)
         Db.Execute("INSERT INTO ProductionOrderProduct (ProductionOrderProductID, ProductionOrderID, ProductID, BomId, PlanQuantity, Status, DocumentID) VALUES (NEWID(), @p0, @p1, @p2, 45, 'Approved', @p3)", order, pack, packBom, document)
         Assert.Equal({"4"}, issue.GetData(company.ToString(), location.ToString(), "").Tables("Data").AsEnumerable().Select(Function(r) r("BPR_NO").ToString()).Distinct())
+        Assert.Single(issue.GetData(company.ToString(), location.ToString(), "").Tables("Data").Rows)
         Dim allocation = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'").Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
         Assert.Equal(lot.ToString(), allocation("ProductArID").ToString(), True)
         Assert.Equal(9D, CDec(allocation("AllocatedQty")))
@@ -1453,14 +1454,16 @@ Public Class ProductionBprIssueTests
         Assert.Equal(5D, CDec(issue.GetAllocData("'" & order.ToString() & "'").Tables("Allocation").Rows.Cast(Of DataRow).Single()("IssuedQty")))
     End Sub
 
-    ''' <summary>An approved packing of 45 (9 cartons) whose cartons lie in two lots: 4.1234 expiring first, then 50.</summary>
-    Private Function CartonNeeds(ByRef first As Guid, ByRef second As Guid) As Guid
+    ''' <summary>An approved packing of 45 (9 cartons a BOM line) whose cartons lie in two lots: 4.1234 expiring first, then 50 (or secondQty).</summary>
+    Private Function CartonNeeds(ByRef first As Guid, ByRef second As Guid, Optional secondQty As Decimal = 50D, Optional lines As Integer = 1) As Guid
         Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn"), carton = NewProduct("Carton " & Tag(), "PM"), store = NewStore(location), document = NewId()
         Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
-        AddInput(packStage, carton, 2D)
+        For n = 1 To lines
+            AddInput(packStage, carton, 2D)
+        Next
         Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
         first = NewLot(location, carton, store, "AR" & Tag(), 4.1234D)
-        second = NewLot(location, carton, store, "AR" & Tag(), 50D)
+        second = NewLot(location, carton, store, "AR" & Tag(), secondQty)
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2025-01-31' WHERE ProductArID = @p0", first)
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2026-01-31' WHERE ProductArID = @p0", second)
         Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate, DocumentNumber, UserDocumentNumber) VALUES (@p0, @p1, @p2, 'BPR', '2024-01-15', 4, '4')", document, company, location)
@@ -1486,6 +1489,21 @@ Public Class ProductionBprIssueTests
     Private Shared Function Allocated(data As DataSet) As String()
         Return data.Tables("BMRAllocation").Select("ItemRoundOffValue = '2'").Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0.####") & "/" & CDec(r("TotAllocatedQty")).ToString("0.####")).ToArray()
     End Function
+
+    ''' <summary>Two BOM lines of 9 cartons each against lots of 4.1234 and 10: each lot is given once, and 3.8766 stays unmet.</summary>
+    Private Function EachLotOnce(first As Guid, second As Guid) As String()
+        Return {first.ToString() & "=4.1234", second.ToString() & "=4.8766", second.ToString() & "=5.1234", "=3.8766"}
+    End Function
+
+    Private Shared Function Lots(data As DataSet) As String()
+        Return data.Tables("BMRAllocation").Rows.Cast(Of DataRow).Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0.####")).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub GivesEachLotOnceAndKeepsTheShortfall()
+        Dim first, second As Guid, order = CartonNeeds(first, second, 10D, 2)
+        Assert.Equal(EachLotOnce(first, second), Lots(issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'")))
+    End Sub
 
     <Fact>
     Public Sub RoundsLotTotalsToTheCompanyDefaultWhenTheItemHasNone()
@@ -1516,26 +1534,46 @@ Public Class ProductionBprIssueTests
                              End Sub)
         Assert.Equal({first.ToString() & "=4.1234/4.12", second.ToString() & "=4.8766/4.88"}, Allocated(screen))
     End Sub
+
+    <Fact>
+    Public Sub BmrIssueGivesEachLotOnceAndKeepsTheShortfall()
+        BprApprove()
+        Dim first, second As Guid, order = CartonNeeds(first, second, 10D, 2)
+        Dim needs = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'").Tables("BOMPM").Copy()
+        Dim bmr As New dsBMRIssue
+        Dim line = Db.Query("SELECT ProductionOrderProductID FROM ProductionOrderProduct WHERE ProductionOrderID = @p0", order).Rows(0)(0).ToString()
+        Dim screen = bmr.ExplodeBomPM(location.ToString(), company.ToString(), "'" & line & "'")
+        screen.Tables.Remove("BMRAllocation")
+        screen.Tables.Add(needs)
+        Using connection = New DataBaseAccessSystem().dbConnection()
+            bmr.CopyProductArToTemp(location.ToString(), connection)
+        End Using
+        Assert.Equal(EachLotOnce(first, second), Lots(screen))
+    End Sub
 End Class
 
 <Collection("Database")>
 Public Class ProductionIssuePrintTests
     <Fact>
     Public Sub PrintsBmrMaterialTicketAndPickList()
-        Dim user = Tag()
+        Dim user = Tag(), other = Tag()
         Assert.Equal("rptMunfMatTicket", New dsBMRIssue().CmdMatTkt_Click(TicketLines(user), "BMR Issue"))
         Assert.Equal(3D, CDec(Db.Query("SELECT Qty FROM rptMunfMatTicket WHERE Username = @p0", user).Rows(0)(0)))
+        Call New dsBMRIssue().CmdPickList_Click(TicketLines(other))
         Call New dsBMRIssue().CmdPickList_Click(TicketLines(user))
         Assert.Equal(3D, CDec(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", user).Rows(0)(0)))
+        Assert.Single(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", other).Rows)
     End Sub
 
     <Fact>
     Public Sub PrintsBprMaterialTicketAndPickList()
-        Dim user = Tag()
+        Dim user = Tag(), other = Tag()
         Call New dsBPRIssue().CmdMatTkt_Click(TicketLines(user))
         Assert.Equal(3D, CDec(Db.Query("SELECT Qty FROM rptMunfMatTicket WHERE Username = @p0", user).Rows(0)(0)))
+        Call New dsBPRIssue().CmdPickList_Click(TicketLines(other))
         Call New dsBPRIssue().CmdPickList_Click(TicketLines(user))
         Assert.Equal(3D, CDec(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", user).Rows(0)(0)))
+        Assert.Single(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", other).Rows)
     End Sub
 End Class
 
