@@ -1021,6 +1021,12 @@ Public Class ProductionApproveTests
         Dim data As New DataSet
         Into(data, Table("Approve", "ProdOrdId")).Rows.Add(order.ToString())
         Assert.Equal(" Approved Successfully", approve.UpdateData_New(data))
+        ' The lists themselves go back to the approval, a ticked YN marking the batch to approve.
+        Dim ended = NewOrder(company, location, plant, product, bom, "BMR", "PrdnEnd"), opened = approve.OpenBatches("BMR", location.ToString())
+        opened.Tables("Approve").Rows(0)("YN") = True
+        Assert.Equal(" Approved Successfully", approve.UpdateData(opened))
+        Assert.Equal("PrdnApp", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", ended).Rows(0)(0))
+        Assert.Equal(" Approved Successfully", approve.UpdateData_New(approve.CloseBatches("BMR", location.ToString())))
     End Sub
 
     <Fact>
