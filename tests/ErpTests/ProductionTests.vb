@@ -977,6 +977,7 @@ Public Class ProductionDeclarationTests
                           End Sub
         Assert.False(declaration.IsQcReq(order.ToString()))
         addTransfer()
+        Assert.True(declaration.IsQcReq(order.ToString()))
         addTransfer()
         Assert.True(declaration.IsQcReq(order.ToString()))
     End Sub
@@ -991,7 +992,10 @@ Public Class ProductionDeclarationTests
             .Rows.Add("declared", orderDocument, "Issue", order.ToString(), batch, "7", plant.ToString(), "1")
         Into(data, Table("Details", "StartDate", "ReasonID", "EquivQty", "EndDate", "BomStageID", "StageOrder", "ActYeild", "ProductID")) _
             .Rows.Add(#1/15/2024#, "", "95", #1/16/2024#, stage.ToString(), 1, "100", product.ToString())
-        Dim errors As String = ""
+        Dim errors As String = "", other = NewOrder(company, location, plant, product, bom, "BMR"), bare = data.Copy()
+        bare.Tables("Details").Clear()
+        Assert.Equal("Work Order No: 7 Updated Successfully", declaration.DataUpdation(bare, errors))
+        Assert.Equal("New", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", other).Rows(0)(0))
         Assert.Equal("Work Order No: 7 Updated Successfully", declaration.DataUpdation(data, errors))
         Assert.Equal("Prdn", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
         Dim declared = Db.Query("SELECT Status, EquivalentQuantity FROM ProductionOrderStage WHERE ProductionOrderID = @p0", order).Rows(0)
@@ -1002,6 +1006,19 @@ Public Class ProductionDeclarationTests
         Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID, ProductID, Status) VALUES (NEWID(), @p0, @p1, @p2, 'NEW')", transfer, order, product)
         Assert.Equal("Successfull", declaration.FinalDeclaration(#1/20/2024#, product.ToString(), batch, order.ToString(), "100", errors, ""))
         Assert.Equal("PrdnEnd", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DeclaresBpiStageConsumingItsIssues()
+        Dim order = IssuedOrder(), batch = Db.Query("SELECT BatchNo, DocumentID FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)
+        Dim data As New DataSet
+        Into(data, Table("Save", "Flag", "dtdate", "actyeild", "stgid", "FormTag", "StrEmailID")).Rows.Add(False, #1/15/2024#, "95", stage.ToString(), "BPI", "")
+        Into(data, Table("Hdr", "Remarks", "BatchID", "IssueStatus", "ProductionOrderID", "BatchNo", "WrkOrdNo", "PlantID", "NoOfBatches")) _
+            .Rows.Add("declared", batch("DocumentID").ToString(), "Issue", order.ToString(), batch("BatchNo"), "7", plant.ToString(), "1")
+        Into(data, Table("Details", "StartDate", "ReasonID", "EquivQty", "EndDate", "BomStageID", "StageOrder", "ActYeild", "ProductID")) _
+            .Rows.Add(#1/15/2024#, "", "95", #1/16/2024#, stage.ToString(), 1, "100", product.ToString())
+        Assert.Equal("Work Order No: 7 Updated Successfully", declaration.DataUpdation(data, ""))
+        Assert.Equal(0.0, declaration.GetWipCost(order.ToString()))
     End Sub
 End Class
 
