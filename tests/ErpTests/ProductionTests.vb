@@ -1693,5 +1693,6 @@ Public Class ProductionOlrmTests
         Assert.Equal("Doc No: 1 Inserted Successfully", olrm.InsertData(data, "tester"))
         Assert.Equal(3D, CDec(Db.Query("SELECT InQuantity FROM Stock WHERE ProductArID = @p0 AND Source = 'J'", lot).Rows(0)(0)))
         Assert.Single(olrm.OpenOLRM(company.ToString(), "Document.LocationID = '" & location.ToString() & "'").Tables("Hdr").Rows)
+        Assert.Empty(olrm.OpenOLRM(NewId().ToString(), "Document.LocationID = '" & location.ToString() & "'").Tables("Hdr").Rows)
     End Sub
 End Class
