@@ -71,7 +71,11 @@ Partial Public Class dsGRN
                     Else
                         strQry = strQry & "'" & .Item("StdID") & "',"
                     End If
-                    strQry = strQry & "" & .Item("BatchNo") & ", "
+                    If .Item("BatchNo") = "" Then
+                        strQry = strQry & " Null, "
+                    Else
+                        strQry = strQry & "" & .Item("BatchNo") & ", "
+                    End If
                     strQry = strQry & "" & .Item("ReceivedQty") & ","
                     strQry = strQry & " 0,"
                     'Modify strQry for stock table for inserting column value for source
