@@ -284,8 +284,12 @@ Public Class ProductionOrrTests
         Dim year As Guid, location = NewLocation(year), item = NewProduct("Item " & Tag())
         Db.Execute("UPDATE ProductType SET Prefix = 'R' WHERE ProductTypeID = (SELECT ProductTypeID FROM Product WHERE ProductID = @p0)", item)
         Dim company = NewId().ToString()
+        Dim packing = NewProduct("Pack " & Tag(), "PM")
+        Db.Execute("UPDATE ProductType SET Prefix = 'P' WHERE ProductTypeID = (SELECT ProductTypeID FROM Product WHERE ProductID = @p0)", packing)
         Assert.Equal("L23R0001", orr.AssignNewARNo(item.ToString(), location.ToString(), #1/15/2024#, company, year.ToString()))
+        Assert.Equal("L23P0001", orr.AssignNewARNo(packing.ToString(), location.ToString(), #1/15/2024#, company, year.ToString()))
         Assert.Equal("L23R0002", orr.AssignNewARNo(item.ToString(), location.ToString(), #1/16/2024#, company, year.ToString()))
+        Assert.Equal("L23P0002", orr.AssignNewARNo(packing.ToString(), location.ToString(), #1/16/2024#, company, year.ToString()))
         Assert.False(orr.Exists_ArNo(location.ToString(), "L23R0002"))
     End Sub
 

@@ -379,18 +379,22 @@ Public Class StoresIstmTests
         Dim document = DocumentTable(company, location, store, "IST", #10/7/2024#)
         Dim lines = Table("Product", "ItemID", "ArID", "Arnumber", "Quantity")
         lines.Rows.Add(Quoted(product), Quoted(lot), arNumber, "6")
-        Dim post = Function()
+        Dim post = Function(withLines As DataTable)
                        Using connection As New System.Data.SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP"))
                            connection.Open()
                            Dim transaction = connection.BeginTransaction()
-                           Dim result = istm.CmdsndTransfer_Click_Qty(DataSetOf(document.Copy(), lines.Copy()), connection, transaction)
+                           Dim result = istm.CmdsndTransfer_Click_Qty(DataSetOf(document.Copy(), withLines.Copy()), connection, transaction)
                            transaction.Commit()
                            Return result
                        End Using
                    End Function
-        Assert.Equal("Please define Batch Rate in SND", post())
+        Assert.Equal("Please define Batch Rate in SND", post(lines))
         Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4, MRP) VALUES (@p0, @p1, @p2, @p3, 12.5, 20)", sndProduct, sndLocation, arNumber, state)
-        Assert.Equal("Saved", post())
+        ' A later line without a batch rate stops the whole transfer, the lines before it included.
+        Dim unrated = NewLot(product, store, location), both = lines.Copy()
+        both.Rows.Add(Quoted(product), Quoted(unrated), Db.Query("SELECT ArNumber FROM ProductAr WHERE ProductArID = @p0", unrated).Rows(0)(0), "1")
+        Assert.Equal("Please define Batch Rate in SND", post(both))
+        Assert.Equal("Saved", post(lines))
         Dim ledger = Snd("SELECT DOC_ID, IN_QTY, RATE, ACC_ID, MFG_DATE FROM sndStockLedger WHERE PROD_ID = @p0 AND LOC_ID = @p1", sndProduct, sndLocation).Rows.Cast(Of DataRow).Single()
         Assert.Equal({6D, 12.5D}, {CDec(ledger("IN_QTY")), CDec(ledger("RATE"))})
         Assert.Equal("ACC1", ledger("ACC_ID"))
@@ -667,10 +671,10 @@ Public Class StoresGrnTests
         lines.Columns.Add("stockID")
         lines.Rows(0)("stockID") = Quoted(stock)
         lines.ImportRow(lines.Rows(0))
-        lines.Rows(1)("stockID") = "" : lines.Rows(1)("ReceivedQty") = "5" : lines.Rows(1)("ChallanQty") = "5"
+        lines.Rows(1)("stockID") = "" : lines.Rows(1)("ReceivedQty") = "5" : lines.Rows(1)("ChallanQty") = "5" : lines.Rows(1)("StdID") = Guid.Empty.ToString()
         grn.UpdateData(data, #4/1/2024#, "0B0F8891-6BD2-11D6-9EF3-0000E873C734", document.ToString())
-        Dim added = Db.Query("SELECT s.AccountID, p.Status FROM Stock s JOIN StockPurchase p ON p.StockID = s.StockID WHERE s.DocumentID = @p0 AND s.StockID <> @p1", document, stock).Rows.Cast(Of DataRow).Single()
-        Assert.Equal({supplier, "Quarantine"}, {added("AccountID"), added("Status")})
+        Dim added = Db.Query("SELECT s.AccountID, p.Status, p.SupplierStandardID FROM Stock s JOIN StockPurchase p ON p.StockID = s.StockID WHERE s.DocumentID = @p0 AND s.StockID <> @p1", document, stock).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({supplier, "Quarantine", Guid.Empty}, {added("AccountID"), added("Status"), added("SupplierStandardID")})
         Assert.Equal(55D, CDec(Db.Query("SELECT ReceivedQuantity FROM PurchaseOrderProduct WHERE PurchaseOrderProductID = @p0", orderLine).Rows(0)(0)))
     End Sub
 
