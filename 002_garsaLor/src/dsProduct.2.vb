@@ -202,7 +202,7 @@ Partial Public Class dsProduct
                         strQry = strQry & "'" & strProdQCId & "'"
                         strQry = strQry & ",'" & strProductId & "'"
                         strQry = strQry & "," & IIf(Trim(dr("ParameterID")) <> "", "'" & dr("ParameterID") & "'", "Null")
-                        strQry = strQry & ",'" & dr("BaseValue") & "'"
+                        strQry = strQry & ",'" & Replace(dr("BaseValue"), "'", "''") & "'"
                         strQry = strQry & ",'" & dtdate.ToString("MM/dd/yyyy") & "'"
                         strQry = strQry & ")"
                     With cmdExecuteQuery
