@@ -273,13 +273,13 @@ Partial Public Class dsProduct
 
                     End With
 
-                    ' Unlike the attribute loop, this reads Rows directly. A row marked Deleted in
-                    ' the table would throw on access and roll back the whole save.
+                    ' Unlike the attribute loop, this reads Rows directly, so rows marked Deleted in
+                    ' the table are skipped here.
                     For i = 0 To DsInsertSND.Tables("CombiProducts").Rows.Count - 1
 
                         ' Blank component IDs are skipped. QTY and FREE_QTY are passed through
                         ' unchecked.
-                        If Trim(DsInsertSND.Tables("CombiProducts").Rows(i)("COMBI_PROD_ID")) = "" Then
+                        If DsInsertSND.Tables("CombiProducts").Rows(i).RowState = DataRowState.Deleted OrElse Trim(DsInsertSND.Tables("CombiProducts").Rows(i)("COMBI_PROD_ID")) = "" Then
 
                         Else
 
