@@ -506,7 +506,8 @@ Public Class PurchaseQuotationCQCTests
     <Fact>
     Public Sub SavesComparativeStatementAndMarksQuotations()
         Dim product = NewProduct(), inquiryId = NewId()
-        Dim quoted = NewQuotationLine(product, inquiryId, 10D)
+        Dim quoted = NewQuotationLine(product, inquiryId, 10D), inquiryLine = NewId()
+        Db.Execute("INSERT INTO PurchaseInquiryProduct (PurchaseInquiryProductID, PurchaseInquiryID, ProductID, Status) VALUES (@p0, @p1, @p2, 'Quotation')", inquiryLine, inquiryId, product)
         Dim rows = cqc.OpenQuotation("", TypeOf_(product), company, location, #6/1/2024#)
         rows.Tables(0).TableName = "RowData"
         Dim quotations As New DataSet
@@ -517,6 +518,8 @@ Public Class PurchaseQuotationCQCTests
         Dim saved = Db.Query("SELECT ProductCQC.ProductID, ProductCQCQuotation.LandedCost, ProductCQCQuotation.Remark FROM ProductCQC INNER JOIN ProductCQCQuotation ON ProductCQCQuotation.ProductCQCID = ProductCQC.PurchaseCQCID WHERE ProductCQCQuotation.QuotationProductID = @p0", quoted(1)).Rows.Cast(Of DataRow).Single()
         Assert.Equal({product, "10", "Cheapest"}, {saved(0).ToString().ToUpper(), CDec(saved(1)).ToString("0"), saved(2).ToString()})
         Assert.Equal("CQC", Scalar("SELECT Status FROM QuotationProduct WHERE QuotationProductID = @p0", quoted(1)))
+        Assert.Equal("CQC", Scalar("SELECT Status FROM Quotation WHERE QuotationID = @p0", quoted(0)))
+        Assert.Equal("CQC", Scalar("SELECT Status FROM PurchaseInquiryProduct WHERE PurchaseInquiryProductID = @p0", inquiryLine))
     End Sub
 End Class
 
@@ -557,10 +560,10 @@ Public Class PurchaseCQCTests
     Public Sub OpensQuotationsOfAProductCheapestFirst()
         Dim product = NewProduct()
         Dim dear = NewQuotation(product, 20D), cheap = NewQuotation(product, 15D)
-        Dim data = New dsPurchaseCQC().OpenCQC(Quoted(dear(0)) & "," & Quoted(cheap(0)), "", product, "")
+        Dim data = cqc.OpenCQC(Quoted(dear(0)) & "," & Quoted(cheap(0)), "", product, "")
         Assert.Equal({cheap(0), dear(0)}, data.Tables("ProductQuotation").AsEnumerable().Select(Function(r) r("QuotationID").ToString()))
         Assert.Equal(2, data.Tables("ProductCharges").Rows.Count)
-        Assert.Equal({cheap(2)}, cqc.LoadClass(New dsPurchaseCQC().OpenCQC(Quoted(cheap(0)), "", product, ""), "", False).Tables("Product").AsEnumerable().Select(Function(r) r("PurchaseChargeID").ToString()))
+        Assert.Equal({cheap(2)}, cqc.LoadClass(cqc.OpenCQC(Quoted(cheap(0)), "", product, ""), "", False).Tables("Product").AsEnumerable().Select(Function(r) r("PurchaseChargeID").ToString()))
         Assert.Equal(cheap(2), cqc.FillChargeDetails(cheap(0), product, "").Tables("ChargeDetails").Rows.Cast(Of DataRow).Single()("PurchaseChargeID"))
     End Sub
 
@@ -792,6 +795,7 @@ Public Class PurchaseOrderTests
         Dim offer = order.GetProduct(TypeOf_(product), quotationId)
         Assert.Equal("Form C", offer.Tables("CQCProduct").Rows.Cast(Of DataRow).Single()("TaxName"))
         Assert.Single(offer.Tables("QuoDetails").Rows)
+        Assert.Single(order.GetProduct(TypeOf_(product), "").Tables("CQCProduct").Rows)
         Assert.Equal(Quoted(product), order.QuoProductSchemaRS(offer).Tables("QuoProducts").Rows.Cast(Of DataRow).Single()("ProductID"))
         Assert.Equal(9.5D, CDec(order.GetStandard(product, quotationId).Tables("BasicPrice").Rows.Cast(Of DataRow).Single()("LandedCost")))
         Assert.Equal(TypeOf_(product), order.GetProdType(product).Tables(0).Rows.Cast(Of DataRow).Single()("ProductTypeID"))
