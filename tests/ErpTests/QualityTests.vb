@@ -308,6 +308,7 @@ Public Class QualityChargeFormulaTests
         Assert.Equal(header, formula("PurchasechargeID"))
         Assert.Equal("[ [" & codeA & "] - [" & codeB & "]]", formula("Name"))
         Assert.Equal({codeA & "+", codeB & "-"}, Bases(formula("PurchaseChargeFormulaID")))
+        Assert.Equal("", formulas.InsertData(header.ToString(), NewCode(), Grid({"", a.ToString(), codeA})))
     End Sub
 
     <Fact>

@@ -106,6 +106,9 @@ Public Class WebServiceTests
             Assert.Equal("Y", Db.Query("SELECT LOCKED FROM comYearMstr WHERE YearPK = @p0", year1(0)).Rows(0)(0))
             Assert.Equal("N", Db.Query("SELECT LOCKED FROM comYearMstr WHERE YearPK = @p0", year2(0)).Rows(0)(0))
         Next
+        Dim lastLocation = NewId(), lastModule = NewId(), lastYear = AddYear(lastLocation, lastModule, 1, 12)
+        Assert.Equal("Sorry we have no more accounting periods after this year", monthClose.ChangeMonth("CO", lastModule, lastLocation, lastYear(0), #12/31/2021#))
+        Assert.Equal({"1/12"}, OpenPeriods(lastLocation))
     End Sub
 
     <Fact>
