@@ -70,16 +70,16 @@ Partial Public Class dsCustomer
                 strSQLQuery = strSQLQuery & "'" & AccountID & "',"
                 strSQLQuery = strSQLQuery & "'" & strLoc & "',"
                 strSQLQuery = strSQLQuery & "'" & strAccID & "',"
-                strSQLQuery = strSQLQuery & IIf(.Item("BADD1") <> "", "'" & .Item("BADD1") & "'", "Null") & ","
-                strSQLQuery = strSQLQuery & IIf(.Item("BADD2") <> "", "'" & .Item("BADD2") & "'", "Null") & ",'-',"
-                strSQLQuery = strSQLQuery & IIf(.Item("BCITY") <> "", "'" & .Item("BCITY") & "'", "Null") & ","
-                strSQLQuery = strSQLQuery & IIf(.Item("BSTATE_ID") <> "", "'" & .Item("BSTATE_ID") & "'", "Null") & ",'-',"
-                strSQLQuery = strSQLQuery & IIf(.Item("BTEL_NO") <> "", "'" & .Item("BTEL_NO") & "'", "Null") & ","
-                strSQLQuery = strSQLQuery & IIf(.Item("BFAX_NO") <> "", "'" & .Item("BFAX_NO") & "'", "Null") & ","
-                strSQLQuery = strSQLQuery & IIf(.Item("BEMAIL") <> "", "'" & .Item("BEMAIL") & "'", "Null") & ","
+                strSQLQuery = strSQLQuery & IIf(.Item("BADD1") <> "", "'" & ReplaceQuote(.Item("BADD1"), False) & "'", "Null") & ","
+                strSQLQuery = strSQLQuery & IIf(.Item("BADD2") <> "", "'" & ReplaceQuote(.Item("BADD2"), False) & "'", "Null") & ",'-',"
+                strSQLQuery = strSQLQuery & IIf(.Item("BCITY") <> "", "'" & ReplaceQuote(.Item("BCITY"), False) & "'", "Null") & ","
+                strSQLQuery = strSQLQuery & IIf(.Item("BSTATE_ID") <> "", "'" & ReplaceQuote(.Item("BSTATE_ID"), False) & "'", "Null") & ",'-',"
+                strSQLQuery = strSQLQuery & IIf(.Item("BTEL_NO") <> "", "'" & ReplaceQuote(.Item("BTEL_NO"), False) & "'", "Null") & ","
+                strSQLQuery = strSQLQuery & IIf(.Item("BFAX_NO") <> "", "'" & ReplaceQuote(.Item("BFAX_NO"), False) & "'", "Null") & ","
+                strSQLQuery = strSQLQuery & IIf(.Item("BEMAIL") <> "", "'" & ReplaceQuote(.Item("BEMAIL"), False) & "'", "Null") & ","
 
 
-                strSQLQuery = strSQLQuery & IIf(.Item("BPIN") <> "", "'" & .Item("BPIN") & "'", "Null") & ","
+                strSQLQuery = strSQLQuery & IIf(.Item("BPIN") <> "", "'" & ReplaceQuote(.Item("BPIN"), False) & "'", "Null") & ","
                 strSQLQuery = strSQLQuery & IIf(.Item("LST") <> "", "'" & .Item("LST") & "'", "Null") & ","
                 strSQLQuery = strSQLQuery & IIf(.Item("CST") <> "", "'" & .Item("CST") & "'", "Null") & ","
 
@@ -116,9 +116,9 @@ Partial Public Class dsCustomer
                     strSQLQuery = strSQLQuery & "'" & dsCompany.Tables(0).Rows(j).Item("COM_ID") & "',"
                     strSQLQuery = strSQLQuery & "'" & strAccID & "',"
 
-                    strSQLQuery = strSQLQuery & "'" & dsLocDtls.Tables("Loc").Rows(iLoc).Item("ACC_CODE") & "',"
+                    strSQLQuery = strSQLQuery & "'" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(iLoc).Item("ACC_CODE"), False) & "',"
 
-                    strSQLQuery = strSQLQuery & "'" & dsLocDtls.Tables("Loc").Rows(iLoc).Item("ACC_NAME") & "',"
+                    strSQLQuery = strSQLQuery & "'" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(iLoc).Item("ACC_NAME"), False) & "',"
                     strSQLQuery = strSQLQuery & "'D','" & DateInDBFormat(dtCurrDate, False) & "',"
                     strSQLQuery = strSQLQuery & "0,"
                     strSQLQuery = strSQLQuery & "0,"
@@ -176,22 +176,22 @@ Partial Public Class dsCustomer
                     strSQLQuery = "INSERT INTO SndAccountsAddress (LOC_ID,COM_ID, ACC_ID, ACC_ADDR_ID, PERSON, ADD1, ADD2, CITY, STATE_ID,PIN, TEL_NO, FAX_NO, EMAIL_ID, URL) VALUES("
 
                     strSQLQuery = strSQLQuery & "'" & Trim(dsLocDtls.Tables("Loc").Rows(iLoc).Item("LOC_ID")) & "',"
-                    strSQLQuery = strSQLQuery & IIf(IsDBNull(dsCompany.Tables(0).Rows(j).Item("COM_ID")), "", "'" & dsCompany.Tables(0).Rows(j).Item("COM_ID")) & "',"
+                    strSQLQuery = strSQLQuery & "'" & IIf(IsDBNull(dsCompany.Tables(0).Rows(j).Item("COM_ID")), "", dsCompany.Tables(0).Rows(j).Item("COM_ID")) & "',"
 
                     strSQLQuery = strSQLQuery & "'" & strAccID & "',"
                     strSQLQuery = strSQLQuery & "'D',"
 
-                    strSQLQuery = strSQLQuery & IIf(.Item("DPERSON") <> "", "'" & .Item("DPERSON") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DADD1") <> "", "'" & .Item("DADD1") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DADD2") <> "", "'" & .Item("DADD2") & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DPERSON") <> "", "'" & ReplaceQuote(.Item("DPERSON"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DADD1") <> "", "'" & ReplaceQuote(.Item("DADD1"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DADD2") <> "", "'" & ReplaceQuote(.Item("DADD2"), False) & "'", "Null") & ","
 
-                    strSQLQuery = strSQLQuery & IIf(.Item("DCITY") <> "", "'" & .Item("DCITY") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DSTATE_ID") <> "", "'" & .Item("DSTATE_ID") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DPIN") <> "", "'" & .Item("DPIN") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DTEL_NO") <> "", "'" & .Item("DTEL_NO") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DFAX_NO") <> "", "'" & .Item("DFAX_NO") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DEMAIL") <> "", "'" & .Item("DEMAIL") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("DURL") <> "", "'" & .Item("DURL") & "'", "Null") & ")"
+                    strSQLQuery = strSQLQuery & IIf(.Item("DCITY") <> "", "'" & ReplaceQuote(.Item("DCITY"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DSTATE_ID") <> "", "'" & ReplaceQuote(.Item("DSTATE_ID"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DPIN") <> "", "'" & ReplaceQuote(.Item("DPIN"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DTEL_NO") <> "", "'" & ReplaceQuote(.Item("DTEL_NO"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DFAX_NO") <> "", "'" & ReplaceQuote(.Item("DFAX_NO"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DEMAIL") <> "", "'" & ReplaceQuote(.Item("DEMAIL"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("DURL") <> "", "'" & ReplaceQuote(.Item("DURL"), False) & "'", "Null") & ")"
 
                     With myCMD
                         .CommandType = CommandType.Text
@@ -212,20 +212,20 @@ Partial Public Class dsCustomer
 
                     strSQLQuery = strSQLQuery & "'" & Trim(dsLocDtls.Tables("Loc").Rows(iLoc).Item("LOC_ID")) & "',"
 
-                    strSQLQuery = strSQLQuery & IIf(IsDBNull(dsCompany.Tables(0).Rows(j).Item("COM_ID")), "", "'" & dsCompany.Tables(0).Rows(j).Item("COM_ID")) & "',"
+                    strSQLQuery = strSQLQuery & "'" & IIf(IsDBNull(dsCompany.Tables(0).Rows(j).Item("COM_ID")), "", dsCompany.Tables(0).Rows(j).Item("COM_ID")) & "',"
                     strSQLQuery = strSQLQuery & "'" & strAccID & "',"
                     strSQLQuery = strSQLQuery & "'B',"
-                    strSQLQuery = strSQLQuery & IIf(.Item("BPERSON") <> "", "'" & .Item("BPERSON") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BADD1") <> "", "'" & .Item("BADD1") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BADD2") <> "", "'" & .Item("BADD2") & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BPERSON") <> "", "'" & ReplaceQuote(.Item("BPERSON"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BADD1") <> "", "'" & ReplaceQuote(.Item("BADD1"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BADD2") <> "", "'" & ReplaceQuote(.Item("BADD2"), False) & "'", "Null") & ","
 
-                    strSQLQuery = strSQLQuery & IIf(.Item("BCITY") <> "", "'" & .Item("BCITY") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BSTATE_ID") <> "", "'" & .Item("BSTATE_ID") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BPIN") <> "", "'" & .Item("BPIN") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BTEL_NO") <> "", "'" & .Item("BTEL_NO") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BFAX_NO") <> "", "'" & .Item("BFAX_NO") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BEMAIL") <> "", "'" & .Item("BEMAIL") & "'", "Null") & ","
-                    strSQLQuery = strSQLQuery & IIf(.Item("BURL") <> "", "'" & .Item("BURL") & "'", "Null") & ")"
+                    strSQLQuery = strSQLQuery & IIf(.Item("BCITY") <> "", "'" & ReplaceQuote(.Item("BCITY"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BSTATE_ID") <> "", "'" & ReplaceQuote(.Item("BSTATE_ID"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BPIN") <> "", "'" & ReplaceQuote(.Item("BPIN"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BTEL_NO") <> "", "'" & ReplaceQuote(.Item("BTEL_NO"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BFAX_NO") <> "", "'" & ReplaceQuote(.Item("BFAX_NO"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BEMAIL") <> "", "'" & ReplaceQuote(.Item("BEMAIL"), False) & "'", "Null") & ","
+                    strSQLQuery = strSQLQuery & IIf(.Item("BURL") <> "", "'" & ReplaceQuote(.Item("BURL"), False) & "'", "Null") & ")"
 
                     With myCMD
                         .CommandType = CommandType.Text
@@ -239,7 +239,7 @@ Partial Public Class dsCustomer
                 'For setting credit daya & credit limit for SndAccountLimit table 
                 With dsTeamDtls.Tables.Item("Team" & dsLocDtls.Tables("Loc").Rows(iLoc).Item("LOC_ID"))
                     For iRow = 0 To .Rows.Count - 1
-                        If Not IsDBNull(.Rows(iRow).Item("Lob_Id")) OrElse .Rows(iRow).Item("Lob_Id") <> "" Then
+                        If Not IsDBNull(.Rows(iRow).Item("Lob_Id")) AndAlso .Rows(iRow).Item("Lob_Id") <> "" Then
 
                             strSQLQuery = "INSERT INTO SndAccountLimit (LOC_ID,COM_ID,ACC_ID, LOB_ID, CUST_TYPE_ID, CUST_CREDIT_LIMIT, CUST_MIN_DESP_LIMIT, CUST_MAX_INV_LIMIT, CUST_CREDIT_DAYS, CUST_MKTH_ANAL_ID, OCTROI,OVERDUE_INTEREST ,CQ_DD ,OP_BAL,OL_BAL,ISACTIVE,TRANSPORTER_ID,BANK_ACC_ID) VALUES("
 
