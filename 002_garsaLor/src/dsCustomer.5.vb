@@ -16,12 +16,12 @@ Partial Public Class dsCustomer
         Dim dt As SqlClient.SqlTransaction
         Dim dsMC As dsMiscelleanous
         Dim Lob As Integer
-        dt = cnSND.BeginTransaction
         dsMC = New dsMiscelleanous
         ds = New DataSet
         com = New SqlClient.SqlCommand
         sdad = New SqlClient.SqlDataAdapter
         Try
+            dt = cnSND.BeginTransaction
             '05/01/2013
             drLoc = dsLocDtls.Tables("Loc").Rows(0)
             dsMC.UpdateAuditLog(drLoc.Item("LOGINLOC_ID"), drLoc.Item("USER_ID"), CDate(drLoc.Item("LOGIN_DATE")), "FrmCustomerMaster", "EDIT", strSystemIP, dt, cnSND)
@@ -81,9 +81,9 @@ Partial Public Class dsCustomer
 
 
                     strSQLQuery = "UPDATE COMCUSTOMERMSTR "
-                    strSQLQuery = strSQLQuery & " set CustomerCode='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE") & "',"
-                    strSQLQuery = strSQLQuery & " CustomerName='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME") & "', "
-                    strSQLQuery = strSQLQuery & " CustomerShortName='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE") & "'"
+                    strSQLQuery = strSQLQuery & " set CustomerCode='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE"), False) & "',"
+                    strSQLQuery = strSQLQuery & " CustomerName='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME"), False) & "', "
+                    strSQLQuery = strSQLQuery & " CustomerShortName='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE"), False) & "'"
                     strSQLQuery = strSQLQuery & " where customerID='" & strCustomerID & "'"
                     With com
                         .CommandType = CommandType.Text
@@ -99,18 +99,18 @@ Partial Public Class dsCustomer
                         With dsAddress.Tables(dsLocDtls.Tables("Loc").Rows(intLoc).Item("LOC_ID")).rows(0)
 
                             strSQLQuery = "UPDATE COMCUSTOMERMSTR "
-                            strSQLQuery = strSQLQuery & " set CustomerCode='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE") & "',"
-                            strSQLQuery = strSQLQuery & " CustomerName='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME") & "', "
-                            strSQLQuery = strSQLQuery & " CustomerShortName='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE") & "', "
-                            strSQLQuery = strSQLQuery & " Address1=" & IIf(.Item("BADD1") <> "", "'" & .Item("BADD1") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Address2=" & IIf(.Item("BADD2") <> "", "'" & .Item("BADD2") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " City=" & IIf(.Item("BCITY") <> "", "'" & .Item("BCITY") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " State=" & IIf(.Item("BSTATE_ID") <> "", "'" & .Item("BSTATE_ID") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Country=" & IIf(.Item("BCOUNTRY_ID") <> "", "'" & .Item("BCOUNTRY_ID") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Phone=" & IIf(.Item("BTEL_NO") <> "", "'" & .Item("BTEL_NO") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Fax=" & IIf(.Item("BFAX_NO") <> "", "'" & .Item("BFAX_NO") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Email=" & IIf(.Item("BEMAIL") <> "", "'" & .Item("BEMAIL") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " PIN=" & IIf(.Item("BPIN") <> "", "'" & .Item("BPIN") & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " set CustomerCode='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE"), False) & "',"
+                            strSQLQuery = strSQLQuery & " CustomerName='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME"), False) & "', "
+                            strSQLQuery = strSQLQuery & " CustomerShortName='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE"), False) & "', "
+                            strSQLQuery = strSQLQuery & " Address1=" & IIf(.Item("BADD1") <> "", "'" & ReplaceQuote(.Item("BADD1"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Address2=" & IIf(.Item("BADD2") <> "", "'" & ReplaceQuote(.Item("BADD2"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " City=" & IIf(.Item("BCITY") <> "", "'" & ReplaceQuote(.Item("BCITY"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " State=" & IIf(.Item("BSTATE_ID") <> "", "'" & ReplaceQuote(.Item("BSTATE_ID"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Country=" & IIf(.Item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.Item("BCOUNTRY_ID"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Phone=" & IIf(.Item("BTEL_NO") <> "", "'" & ReplaceQuote(.Item("BTEL_NO"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Fax=" & IIf(.Item("BFAX_NO") <> "", "'" & ReplaceQuote(.Item("BFAX_NO"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Email=" & IIf(.Item("BEMAIL") <> "", "'" & ReplaceQuote(.Item("BEMAIL"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " PIN=" & IIf(.Item("BPIN") <> "", "'" & ReplaceQuote(.Item("BPIN"), False) & "'", "Null") & ","
                             strSQLQuery = strSQLQuery & " LST=" & IIf(.Item("LST") <> "", "'" & .Item("LST") & "'", "Null") & ","
                             strSQLQuery = strSQLQuery & " CST=" & IIf(.Item("CST") <> "", "'" & .Item("CST") & "'", "Null") & ","
                             strSQLQuery = strSQLQuery & " DLNO1=" & IIf(.Item("DLN") <> "", "'" & .Item("DLN") & "'", "Null") & ","
@@ -137,15 +137,15 @@ Partial Public Class dsCustomer
 
 
                             strSQLQuery = "UPDATE comcustomerloc SET "
-                            strSQLQuery = strSQLQuery & " Address1=" & IIf(.Item("BADD1") <> "", "'" & .Item("BADD1") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Address2=" & IIf(.Item("BADD2") <> "", "'" & .Item("BADD2") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " City=" & IIf(.Item("BCITY") <> "", "'" & .Item("BCITY") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " State=" & IIf(.Item("BSTATE_ID") <> "", "'" & .Item("BSTATE_ID") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Country=" & IIf(.Item("BCOUNTRY_ID") <> "", "'" & .Item("BCOUNTRY_ID") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Phone=" & IIf(.Item("BTEL_NO") <> "", "'" & .Item("BTEL_NO") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Fax=" & IIf(.Item("BFAX_NO") <> "", "'" & .Item("BFAX_NO") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " Email=" & IIf(.Item("BEMAIL") <> "", "'" & .Item("BEMAIL") & "'", "Null") & ","
-                            strSQLQuery = strSQLQuery & " PIN=" & IIf(.Item("BPIN") <> "", "'" & .Item("BPIN") & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Address1=" & IIf(.Item("BADD1") <> "", "'" & ReplaceQuote(.Item("BADD1"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Address2=" & IIf(.Item("BADD2") <> "", "'" & ReplaceQuote(.Item("BADD2"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " City=" & IIf(.Item("BCITY") <> "", "'" & ReplaceQuote(.Item("BCITY"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " State=" & IIf(.Item("BSTATE_ID") <> "", "'" & ReplaceQuote(.Item("BSTATE_ID"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Country=" & IIf(.Item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.Item("BCOUNTRY_ID"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Phone=" & IIf(.Item("BTEL_NO") <> "", "'" & ReplaceQuote(.Item("BTEL_NO"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Fax=" & IIf(.Item("BFAX_NO") <> "", "'" & ReplaceQuote(.Item("BFAX_NO"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " Email=" & IIf(.Item("BEMAIL") <> "", "'" & ReplaceQuote(.Item("BEMAIL"), False) & "'", "Null") & ","
+                            strSQLQuery = strSQLQuery & " PIN=" & IIf(.Item("BPIN") <> "", "'" & ReplaceQuote(.Item("BPIN"), False) & "'", "Null") & ","
                             strSQLQuery = strSQLQuery & " LST=" & IIf(.Item("LST") <> "", "'" & .Item("LST") & "'", "Null") & ","
                             strSQLQuery = strSQLQuery & " CST=" & IIf(.Item("CST") <> "", "'" & .Item("CST") & "'", "Null") & ","
                             strSQLQuery = strSQLQuery & " DLNO1=" & IIf(.Item("DLN") <> "", "'" & .Item("DLN") & "'", "Null") & ","
@@ -171,8 +171,8 @@ Partial Public Class dsCustomer
                         strAdd = Space(5)
                         strAdd = ""
                         strAdd = "UPDATE SndAccounts SET "
-                        strAdd = strAdd & " ACC_CODE='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE") & "', "
-                        strAdd = strAdd & " ACC_NAME='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME") & "', "
+                        strAdd = strAdd & " ACC_CODE='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE"), False) & "', "
+                        strAdd = strAdd & " ACC_NAME='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME"), False) & "', "
                         strAdd = strAdd & " ACC_ADDR_ID='" & strBADDRID & "',"
 
                         strAdd = strAdd & " CASH_DISC='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("CASH_DISC") & "',"
@@ -199,8 +199,8 @@ Partial Public Class dsCustomer
                                 strAdd = Space(5)
                                 strAdd = ""
                                 strAdd = "UPDATE SndAccounts SET"
-                                strAdd = strAdd & " ACC_CODE='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE") & "', "
-                                strAdd = strAdd & " ACC_NAME='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME") & "', "
+                                strAdd = strAdd & " ACC_CODE='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_CODE"), False) & "', "
+                                strAdd = strAdd & " ACC_NAME='" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_NAME"), False) & "', "
                                 '17/02/2012
                                 strAdd = strAdd & " ACC_ADDR_ID='" & strBADDRID & "',"
                                 '17/02/2012
@@ -243,17 +243,17 @@ Partial Public Class dsCustomer
                                 com.ExecuteNonQuery()
 
                                 strAdd = "UPDATE SndAccountsAddress SET "
-                                strAdd = strAdd & " PERSON= " & IIf(.Item("DPERSON") <> "", "'" & .Item("DPERSON") & "'", "Null") & ","
-                                strAdd = strAdd & " ADD1=" & IIf(.Item("DADD1") <> "", "'" & .Item("DADD1") & "'", "Null") & ","
-                                strAdd = strAdd & " ADD2=" & IIf(.Item("DADD2") <> "", "'" & .Item("DADD2") & "'", "Null") & ","
-                                strAdd = strAdd & " CITY=" & IIf(.Item("DCITY") <> "", "'" & .Item("DCITY") & "'", "Null") & ","
-                                strAdd = strAdd & " STATE_ID=" & IIf(.Item("DSTATE_ID") <> "", "'" & .Item("DSTATE_ID") & "'", "Null") & ","
-                                strAdd = strAdd & " COUNTRY_ID=" & IIf(.Item("DCOUNTRY_ID") <> "", "'" & .Item("DCOUNTRY_ID") & "'", "Null") & ","
-                                strAdd = strAdd & " PIN=" & IIf(.Item("DPIN") <> "", "'" & .Item("DPIN") & "'", "Null") & ","
-                                strAdd = strAdd & " TEL_NO= " & IIf(.Item("DTEL_NO") <> "", "'" & .Item("DTEL_NO") & "'", "Null") & ","
-                                strAdd = strAdd & " FAX_NO=" & IIf(.Item("DFAX_NO") <> "", "'" & .Item("DFAX_NO") & "'", "Null") & ","
-                                strAdd = strAdd & " EMAIL_ID=" & IIf(.Item("DEMAIL") <> "", "'" & .Item("DEMAIL") & "'", "Null") & ","
-                                strAdd = strAdd & " URL= " & IIf(.Item("DURL") <> "", "'" & .Item("DURL") & "'", "Null") & ""
+                                strAdd = strAdd & " PERSON= " & IIf(.Item("DPERSON") <> "", "'" & ReplaceQuote(.Item("DPERSON"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " ADD1=" & IIf(.Item("DADD1") <> "", "'" & ReplaceQuote(.Item("DADD1"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " ADD2=" & IIf(.Item("DADD2") <> "", "'" & ReplaceQuote(.Item("DADD2"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " CITY=" & IIf(.Item("DCITY") <> "", "'" & ReplaceQuote(.Item("DCITY"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " STATE_ID=" & IIf(.Item("DSTATE_ID") <> "", "'" & ReplaceQuote(.Item("DSTATE_ID"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " COUNTRY_ID=" & IIf(.Item("DCOUNTRY_ID") <> "", "'" & ReplaceQuote(.Item("DCOUNTRY_ID"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " PIN=" & IIf(.Item("DPIN") <> "", "'" & ReplaceQuote(.Item("DPIN"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " TEL_NO= " & IIf(.Item("DTEL_NO") <> "", "'" & ReplaceQuote(.Item("DTEL_NO"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " FAX_NO=" & IIf(.Item("DFAX_NO") <> "", "'" & ReplaceQuote(.Item("DFAX_NO"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " EMAIL_ID=" & IIf(.Item("DEMAIL") <> "", "'" & ReplaceQuote(.Item("DEMAIL"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " URL= " & IIf(.Item("DURL") <> "", "'" & ReplaceQuote(.Item("DURL"), False) & "'", "Null") & ""
 
                                 strAdd = strAdd & " where ACC_ID='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_ID") & "' and  LOC_ID='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("LOC_ID") & "'"
                                 strAdd = strAdd & " AND COM_ID='" & ds.Tables(0).Rows(intS).Item("COM_ID") & "' and ACC_ADDR_ID='D'"
@@ -268,17 +268,17 @@ Partial Public Class dsCustomer
                                 com.ExecuteNonQuery()
 
                                 strAdd = "UPDATE SndAccountsAddress SET "
-                                strAdd = strAdd & " PERSON= " & IIf(.Item("BPERSON") <> "", "'" & .Item("BPERSON") & "'", "Null") & ","
-                                strAdd = strAdd & " ADD1=" & IIf(.Item("BADD1") <> "", "'" & .Item("BADD1") & "'", "Null") & ","
-                                strAdd = strAdd & " ADD2=" & IIf(.Item("BADD2") <> "", "'" & .Item("BADD2") & "'", "Null") & ","
-                                strAdd = strAdd & " CITY=" & IIf(.Item("BCITY") <> "", "'" & .Item("BCITY") & "'", "Null") & ","
-                                strAdd = strAdd & " STATE_ID=" & IIf(.Item("BSTATE_ID") <> "", "'" & .Item("BSTATE_ID") & "'", "Null") & ","
-                                strAdd = strAdd & " COUNTRY_ID=" & IIf(.Item("BCOUNTRY_ID") <> "", "'" & .Item("BCOUNTRY_ID") & "'", "Null") & ","
-                                strAdd = strAdd & " PIN=" & IIf(.Item("BPIN") <> "", "'" & .Item("BPIN") & "'", "Null") & ","
-                                strAdd = strAdd & " TEL_NO= " & IIf(.Item("BTEL_NO") <> "", "'" & .Item("BTEL_NO") & "'", "Null") & ","
-                                strAdd = strAdd & " FAX_NO=" & IIf(.Item("BFAX_NO") <> "", "'" & .Item("BFAX_NO") & "'", "Null") & ","
-                                strAdd = strAdd & " EMAIL_ID=" & IIf(.Item("BEMAIL") <> "", "'" & .Item("BEMAIL") & "'", "Null") & ","
-                                strAdd = strAdd & " URL= " & IIf(.Item("BURL") <> "", "'" & .Item("BURL") & "'", "Null") & ""
+                                strAdd = strAdd & " PERSON= " & IIf(.Item("BPERSON") <> "", "'" & ReplaceQuote(.Item("BPERSON"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " ADD1=" & IIf(.Item("BADD1") <> "", "'" & ReplaceQuote(.Item("BADD1"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " ADD2=" & IIf(.Item("BADD2") <> "", "'" & ReplaceQuote(.Item("BADD2"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " CITY=" & IIf(.Item("BCITY") <> "", "'" & ReplaceQuote(.Item("BCITY"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " STATE_ID=" & IIf(.Item("BSTATE_ID") <> "", "'" & ReplaceQuote(.Item("BSTATE_ID"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " COUNTRY_ID=" & IIf(.Item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.Item("BCOUNTRY_ID"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " PIN=" & IIf(.Item("BPIN") <> "", "'" & ReplaceQuote(.Item("BPIN"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " TEL_NO= " & IIf(.Item("BTEL_NO") <> "", "'" & ReplaceQuote(.Item("BTEL_NO"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " FAX_NO=" & IIf(.Item("BFAX_NO") <> "", "'" & ReplaceQuote(.Item("BFAX_NO"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " EMAIL_ID=" & IIf(.Item("BEMAIL") <> "", "'" & ReplaceQuote(.Item("BEMAIL"), False) & "'", "Null") & ","
+                                strAdd = strAdd & " URL= " & IIf(.Item("BURL") <> "", "'" & ReplaceQuote(.Item("BURL"), False) & "'", "Null") & ""
 
                                 strAdd = strAdd & " where ACC_ID='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("ACC_ID") & "' and  LOC_ID='" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("LOC_ID") & "'"
                                 strAdd = strAdd & " AND COM_ID='" & ds.Tables(0).Rows(intS).Item("COM_ID") & "' and ACC_ADDR_ID='B'"
@@ -299,7 +299,7 @@ Partial Public Class dsCustomer
                         If Not dsTeamDtls.Tables("Team" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("LOC_ID")) Is Nothing Then
                             With dsTeamDtls.Tables("Team" & dsLocDtls.Tables("Loc").Rows(intLoc).Item("LOC_ID"))
                                 For Lob = 0 To .rows.count - 1
-                                    If IsDBNull(.Rows(Lob).Item("Lob_Id")) = False OrElse .Rows(Lob).Item("Lob_Id") <> "" Then
+                                    If IsDBNull(.Rows(Lob).Item("Lob_Id")) = False AndAlso .Rows(Lob).Item("Lob_Id") <> "" Then
                                         If Not dsAddress.Tables(dsLocDtls.Tables("Loc").Rows(intLoc).Item("LOC_ID")) Is Nothing Then
                                             'ADDED ON 01/01/2013
                                             strAdd = "UPDATE SndAccountLimit SET "
@@ -350,12 +350,15 @@ Partial Public Class dsCustomer
             strMsg = "Customer Code " & strCustomerCode & " Updated."
         Catch ex As Exception
             strMsg = "ERROR : " & ex.Message
-            dt.Rollback()
+            If Not dt Is Nothing Then
+                dt.Rollback()
+            End If
             objException = ex
+        Finally
+            If cnSND.State = ConnectionState.Open Then
+                cnSND.Close()
+            End If
         End Try
-        If cnSND.State = ConnectionState.Open Then
-            cnSND.Close()
-        End If
 
         cnSND = Nothing
         dba = Nothing
