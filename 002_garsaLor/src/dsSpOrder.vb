@@ -1256,14 +1256,16 @@ Public Class dsSpOrder
 
             ' The aggregate query returns a single row, so only the first read is used.
             While sqlDataReader.Read()
-                dtDocDat = IIf(IsDBNull(sqlDataReader.Item("DocumentDate")), "", sqlDataReader.Item("DocumentDate"))
+                dtDocDat = IIf(IsDBNull(sqlDataReader.Item("DocumentDate")), Nothing, sqlDataReader.Item("DocumentDate"))
                 Exit While
 
             End While
             sqlDataReader.Close()
             sqlCommand = Nothing
         Catch ex As Exception
-            sqlDataReader.Close()
+            If sqlDataReader IsNot Nothing Then
+                sqlDataReader.Close()
+            End If
             sqlCommand = Nothing
             exError = ex
 
