@@ -676,7 +676,7 @@ Public Class dsSpOrderProcess
             ' MAX always yields exactly one row, even when no counter matches, so this loop reads
             ' that single row and leaves.
             While objDataReader.Read()
-                GetDocDat = IIf(IsDBNull(objDataReader("DocumentDate")) = True, "", objDataReader("DocumentDate"))
+                GetDocDat = IIf(IsDBNull(objDataReader("DocumentDate")) = True, Nothing, objDataReader("DocumentDate"))
                 Exit While
             End While
             objDataReader.Close()
@@ -684,7 +684,9 @@ Public Class dsSpOrderProcess
             objCommand = Nothing
 
         Catch ex As Exception
-            objDataReader.Close()
+            If objDataReader IsNot Nothing Then
+                objDataReader.Close()
+            End If
             objCommand = Nothing
             objException = ex
         Finally
