@@ -1065,7 +1065,9 @@ Public Class dsSpGRN
             sqlReader.Close()
             sqlCommand = Nothing
         Catch ex As Exception
-            sqlReader.Close()
+            If sqlReader IsNot Nothing Then
+                sqlReader.Close()
+            End If
             sqlCommand = Nothing
             repException = ex
         End Try
