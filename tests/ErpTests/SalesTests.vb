@@ -428,6 +428,7 @@ Public Class SalesHierarchyTests
         Assert.StartsWith("Sorry! This Name already exists", hierarchy.CmdSave_Click(Entry(DBNull.Value, attribute, "N2", "North", "", location)))
         Dim row = Find(attribute).Single()
         Assert.Equal("Zone", row("LocationName"))
+        Assert.IsType(Of DBNull)(Db.Query("SELECT ParentID FROM cmsMarketingHierarchy WHERE MarketingHierarchyID = @p0", row("MarketingHierarchyID")).Rows(0)(0))
         hierarchy.CmdSave_Click(Entry(row("MarketingHierarchyID"), attribute, "N1", "North east", "", location))
         Assert.Equal("North east(N1)", Find(attribute).Single()("MarketingHierarchyName") & "(" & Find(attribute).Single()("MarketingHierarchyCode") & ")")
     End Sub
@@ -670,6 +671,7 @@ Public Class SalesInvoiceTests
         Dim o As New SampleOrder(120)
         Dim row = invoices.cmdView_Click(o.Company.ToString(), o.Order.ToString(), o.Location.ToString(), o.Location.ToString(), o.LoginDate).Tables("ProdAlloc").Rows.Cast(Of DataRow).Single()
         Assert.Equal("120|100|100", String.Format("{0:0}|{1:0}|{2:0}", row("OrderQty"), row("AvailQty"), row("AllocQty")))
+        Assert.Single(invoices.cmdView_Click("", o.Order.ToString(), o.Location.ToString(), o.Location.ToString(), o.LoginDate).Tables("ProdAlloc").Rows)
     End Sub
 
     <Fact>
@@ -677,6 +679,7 @@ Public Class SalesInvoiceTests
         Dim o As New SampleOrder
         Dim data = invoices.getBatchAlloc(o.Company.ToString(), o.Order.ToString(), o.Location.ToString(), o.Product.ToString(), o.Location.ToString(), o.LoginDate)
         Assert.Equal({"B1"}, data.Tables("Batch").AsEnumerable().Select(Function(r) r("BatchID").ToString()))
+        Assert.Equal({"B1"}, data.Tables("BatchAlloc").AsEnumerable().Select(Function(r) r("BatchID").ToString()))
         Assert.Equal(o.Employee, invoices.GetEmpAlloc(o.Order.ToString(), o.Location.ToString(), o.Product.ToString()).Tables("EmpAlloc").Rows.Cast(Of DataRow).Single()("EmployeeID"))
         Dim products = invoices.GetProductList(o.Order.ToString())
         Dim locations = invoices.GetLocationList(o.Order.ToString(), o.Product.ToString())
@@ -744,6 +747,7 @@ Public Class SalesInvoiceTests
         Dim o As New SampleOrder
         o.Invoice(4)
         Assert.Equal(o.LoginDate, invoices.GetDocDat(o.Company.ToString(), o.Location.ToString()))
+        Assert.Equal(Date.MinValue, invoices.GetDocDat(Guid.NewGuid().ToString(), o.Location.ToString()))
     End Sub
 End Class
 
@@ -1011,6 +1015,14 @@ Public Class SalesExportOrderTests
         Assert.Equal("PO-1", header("Buyer_PO_No"))
         Assert.Equal(lob, header("LOBID"))
         Assert.Equal(10D, CDec(export.FillSalesOrderDtls(id).Tables("SalesOrderDtls").Rows.Cast(Of DataRow).Single()("Qty")))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            NewOrder()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal({83.5D, 83.5D}, Db.Query("SELECT Exchange_Rate FROM ExpSalesOrder WHERE AccountID = @p0", customer).AsEnumerable().Select(Function(r) CDec(r(0))))
     End Sub
 
     <Fact>
@@ -1093,6 +1105,20 @@ Public Class SalesExportInvoiceTests
         Dim failure = Assert.Throws(Of ApplicationException)(Function() sale.Invoice(4))
         Assert.Contains("Stock Not Available in ProductAr", failure.Message)
         Assert.Empty(Db.Query("SELECT * FROM ExpInvoice WHERE OrderID = @p0", sale.Order).Rows)
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 3 WHERE ProductArID = @p0", sale.ProductAr)
+        Assert.Throws(Of ApplicationException)(Function() sale.Invoice(4))
+        Assert.Empty(Db.Query("SELECT * FROM ExpInvoice WHERE OrderID = @p0", sale.Order).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceDrawsABatchFromTwoStockRows()
+        Dim sale As New ExportSale
+        Db.Execute("UPDATE ProductAr SET ApprovedQty = 3 WHERE ProductArID = @p0", sale.ProductAr)
+        Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, StoreID, ArNumber, ApprovedQty, LandedRate, ExpiryDate, MfgDate, Status, BatchNo, Hold) " &
+                   "SELECT @p0, LocationID, ProductID, StoreID, 'X1', 3, 2, '20261231', '20240101', 'Approved', 'X1', 0 FROM ProductAr WHERE ProductArID = @p1", Guid.NewGuid(), sale.ProductAr)
+        sale.Invoice(4)
+        Assert.Equal(4D, CDec(Db.Query("SELECT SUM(s.OutQuantity) FROM Stock s INNER JOIN ExpInvoice e ON e.DocumentID = s.DocumentID WHERE e.OrderID = @p0", sale.Order).Rows(0)(0)))
+        Assert.Equal(4D, CDec(Db.Query("SELECT Inv_Qty FROM ExpSalesOrderDtls WHERE DocumentID = @p0", sale.Order).Rows(0)(0)))
     End Sub
 End Class
 
