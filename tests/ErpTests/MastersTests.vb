@@ -771,6 +771,18 @@ Public Class MastersCustomerTests
     End Sub
 
     <Fact>
+    Public Sub SavesAndEditsACustomerWhoseNameHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("D'Souza Traders", "", "Pune")
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Dim customer = Db.Query("SELECT CustomerID FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0).ToString()
+        ds = Screen("D'Souza & Sons", accId, "Cuncolim's Ward")
+        Assert.Equal("Customer Code  Updated.", New dsCustomer().UpdateData(ds(0), ds(1), ds(2), customer, "127.0.0.1"))
+        Assert.Equal("D'Souza & Sons", Db.Query("SELECT CustomerName FROM comCustomerMstr WHERE CustomerID = @p0", New Guid(customer)).Rows(0)(0))
+        Assert.Equal({"Cuncolim's Ward", "Cuncolim's Ward"}, Db.Query("SELECT CITY FROM SndAccountsAddress WHERE ACC_ID = @p0", accId).AsEnumerable().Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
     Public Sub ACustomerAtAnUnknownDepotIsNotSaved()
         Db.Execute("INSERT INTO SndHoLocation (COM_ID, LOC_ID, LOC_NAME) VALUES (@p0, @p1, 'Depot')", com, loc)
         Dim ds = Screen("Qwerty Traders", "", "Pune")
