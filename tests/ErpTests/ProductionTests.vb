@@ -1431,11 +1431,32 @@ Public Class ProductionBprApproveTests
         Dim input = AddInput(packStage, carton, 2D)
         Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
         Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 2, 1)", input, alternate)
-        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D), expired = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Db.Execute("UPDATE ProductAr SET ExpiryDate = CASE WHEN ProductArID = @p0 THEN '2030-01-31' ELSE '2024-01-01' END WHERE ProductArID IN (@p0, @p1)", lot, expired)
         Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
         Dim allocated = exploded.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
         Assert.Equal(lot.ToString(), allocated("ProductArID").ToString(), True)
         Assert.Equal(9D, CDec(allocated("AllocatedQty")))
+        Assert.Equal(expired.ToString(), exploded.Tables("BMRAllocationLog").Rows.Cast(Of DataRow).Single()("ProductArID").ToString(), True)
+    End Sub
+
+    <Fact>
+    Public Sub AllocatesLotsReservedForThePackFirst()
+        Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM"), alternate = NewProduct("Alt " & Tag(), "PM")
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        Dim input = AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 2, 1)", input, alternate)
+        Dim store = NewStore(location, PlantStore), lot = NewLot(location, carton, store, "AR" & Tag(), 50D), altLot = NewLot(location, alternate, store, "AR" & Tag(), 50D)
+        ' A lot of the item is reserved for the pack, a lot of its alternate for the item.
+        For Each reserved In {New With {.Lot = lot, .Qty = 5D, .For = pack}, New With {.Lot = altLot, .Qty = 3D, .For = carton}}
+            Dim reserve = NewId()
+            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, @p2)", reserve, reserved.Lot, reserved.Qty)
+            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, reserved.For)
+        Next
+        Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
+        Dim allocated = exploded.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
+        Assert.Equal({lot.ToString() & "=5", altLot.ToString() & "=3", lot.ToString() & "=1"}, allocated)
     End Sub
 End Class
 
