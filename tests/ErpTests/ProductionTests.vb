@@ -594,9 +594,14 @@ Public Class ProductionBmrReviewTests
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2025-01-31', Hold = 0 WHERE ProductArID = @p0", lot)
         Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", reserve, lot)
         Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
+        Dim valid = NewLot(location, alternate, store, "AR" & Tag(), 50D), held = NewId()
+        Db.Execute("UPDATE ProductAr SET ExpiryDate = '2030-01-31', Hold = 0 WHERE ProductArID = @p0", valid)
+        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", held, valid)
+        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", held, item)
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
         Dim logged = result.Tables("BMRAllocationLog").Select("LogData = 'Below Expiry : Expiry date of the product is 30/06/2025 and the expiry date of the item is 31/01/2025'")
         Assert.Equal(lot.ToString(), logged.Single()("ProductArID").ToString(), True)
+        Assert.Equal(valid.ToString(), result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Last()("ProductArID").ToString(), True)
     End Sub
 
     <Fact>
