@@ -40,8 +40,10 @@ Public Class MastersProductTypeTests
         Assert.True(types.IsCodeUnique(c.ToLower()))
         Assert.True(types.IsNameUnique("Type " & c))
         Assert.True(types.IsPrefixUnique("p" & c))
-        Assert.Equal("", types.UpdateData(row("ProductTypeId"), c, "Renamed " & c, "RM", "0", #1/1/2024#))
+        Assert.Equal("", types.UpdateData(row("ProductTypeId"), c, "Renamed " & c, "PM", "0", #2/1/2024#))
         Assert.Equal("Renamed " & c, Db.Query("SELECT Name FROM ProductType WHERE Code = @p0", c).Rows(0)(0))
+        Dim edited = Db.Query("SELECT ProductTypeDefination, StartDate FROM ProductType WHERE Code = @p0", c).Rows(0)
+        Assert.Equal({"PM", "2024-02-01"}, {CStr(edited(0)), CDate(edited(1)).ToString("yyyy-MM-dd")})
         Assert.Equal("", types.DeleteData(row("ProductTypeId")))
         Assert.False(types.IsCodeUnique(c))
     End Sub
@@ -61,8 +63,9 @@ Public Class MastersProductGroupTests
         Assert.Equal(c, row("Code"))
         Assert.True(groups.IsCodeUnique(c.ToLower()))
         Assert.True(groups.IsNameUnique("Group " & c))
-        Assert.Equal("", groups.UpdateData(row("ProductGroupId"), c, "Renamed " & c, #1/1/2024#))
+        Assert.Equal("", groups.UpdateData(row("ProductGroupId"), c, "Renamed " & c, #2/1/2024#))
         Assert.Equal("Renamed " & c, Db.Query("SELECT Name FROM ProductGroup WHERE Code = @p0", c).Rows(0)(0))
+        Assert.Equal(#2/1/2024#, CDate(Db.Query("SELECT StartDate FROM ProductGroup WHERE Code = @p0", c).Rows(0)(0)))
         Assert.Equal("", groups.DeleteData(row("ProductGroupId")))
         Assert.False(groups.IsCodeUnique(c))
     End Sub
@@ -84,8 +87,10 @@ Public Class MastersProductClassTests
         Assert.Equal(lob.ToString(), row("LobID").ToString().ToLower())
         Assert.True(classes.IsCodeUnique(c.ToLower()))
         Assert.True(classes.IsNameUnique("Class " & c))
-        Assert.Equal("", classes.UpdateData(row("ProductClassID"), c, "Renamed " & c, #1/1/2024#, group.ToString(), lob.ToString()))
-        Assert.Equal("Renamed " & c, Db.Query("SELECT Name FROM ProductClass WHERE Code = @p0", c).Rows(0)(0))
+        Dim newLob = Guid.NewGuid()
+        Assert.Equal("", classes.UpdateData(row("ProductClassID"), c, "Renamed " & c, #2/1/2024#, group.ToString(), newLob.ToString()))
+        Dim renamed = Db.Query("SELECT Name, StartDate, LobID FROM ProductClass WHERE Code = @p0", c).Rows(0)
+        Assert.Equal({"Renamed " & c, "2024-02-01", newLob.ToString()}, {CStr(renamed(0)), CDate(renamed(1)).ToString("yyyy-MM-dd"), renamed(2).ToString().ToLower()})
         Assert.Equal("", classes.DeleteData(row("ProductClassID")))
         Assert.False(classes.IsCodeUnique(c))
     End Sub
@@ -546,7 +551,9 @@ Public Class MastersLoginDataTests
         Dim location = NewLocation(), user = MastersRows.Code()
         Db.Execute("INSERT INTO comUserMstr (UserID, FullName, Pwd, YN) VALUES (@p0, 'Full', 'pw', 'Y')", user)
         Db.Execute("INSERT INTO comUserGroupLocation (UserGroupLocationID, UserID, GroupID, LocationID, YN) VALUES (@p0, @p1, @p2, @p3, 'Y')", Guid.NewGuid(), user, Guid.NewGuid(), location)
-        Assert.Equal("Full", login.GetUserInfo(location.ToString()).Tables("Mytable").Rows.Cast(Of DataRow).Single()("FullName"))
+        Dim users = login.GetUserInfo(location.ToString()).Tables("Mytable")
+        Assert.Equal("Full", users.Rows.Cast(Of DataRow).Single()("FullName"))
+        Assert.False(users.Columns.Contains("Pwd"))
         Assert.Equal("Invalid password", login.ValidateLogin(company.ToString(), "", location.ToString(), user, "bad", "", "", #5/6/2024#))
         Assert.Equal("", login.ValidateLogin(company.ToString(), "", location.ToString(), user, "pw", "", "", #5/6/2024#))
         Assert.Equal("06/05/2024", login.getParameterValue("Last_LoginDate"))
@@ -761,6 +768,18 @@ Public Class MastersCustomerTests
         Assert.Equal("Nagpur", opened("City"))
         Assert.Equal(second.loc, Db.Query("SELECT LOC_ID FROM SndAccounts WHERE ACC_ID = @p0", opened("SND_ACC_ID")).Rows(0)(0))
         Assert.Single(New dsCustomer().GetCustomerList(second.com, second.loc, "").Tables("List").Rows)
+    End Sub
+
+    <Fact>
+    Public Sub SavesAndEditsACustomerWhoseNameHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("D'Souza Traders", "", "Pune")
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Dim customer = Db.Query("SELECT CustomerID FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0).ToString()
+        ds = Screen("D'Souza & Sons", accId, "Cuncolim's Ward")
+        Assert.Equal("Customer Code  Updated.", New dsCustomer().UpdateData(ds(0), ds(1), ds(2), customer, "127.0.0.1"))
+        Assert.Equal("D'Souza & Sons", Db.Query("SELECT CustomerName FROM comCustomerMstr WHERE CustomerID = @p0", New Guid(customer)).Rows(0)(0))
+        Assert.Equal({"Cuncolim's Ward", "Cuncolim's Ward"}, Db.Query("SELECT CITY FROM SndAccountsAddress WHERE ACC_ID = @p0", accId).AsEnumerable().Select(Function(r) CStr(r(0))))
     End Sub
 
     <Fact>

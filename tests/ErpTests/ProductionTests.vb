@@ -284,8 +284,12 @@ Public Class ProductionOrrTests
         Dim year As Guid, location = NewLocation(year), item = NewProduct("Item " & Tag())
         Db.Execute("UPDATE ProductType SET Prefix = 'R' WHERE ProductTypeID = (SELECT ProductTypeID FROM Product WHERE ProductID = @p0)", item)
         Dim company = NewId().ToString()
+        Dim packing = NewProduct("Pack " & Tag(), "PM")
+        Db.Execute("UPDATE ProductType SET Prefix = 'P' WHERE ProductTypeID = (SELECT ProductTypeID FROM Product WHERE ProductID = @p0)", packing)
         Assert.Equal("L23R0001", orr.AssignNewARNo(item.ToString(), location.ToString(), #1/15/2024#, company, year.ToString()))
+        Assert.Equal("L23P0001", orr.AssignNewARNo(packing.ToString(), location.ToString(), #1/15/2024#, company, year.ToString()))
         Assert.Equal("L23R0002", orr.AssignNewARNo(item.ToString(), location.ToString(), #1/16/2024#, company, year.ToString()))
+        Assert.Equal("L23P0002", orr.AssignNewARNo(packing.ToString(), location.ToString(), #1/16/2024#, company, year.ToString()))
         Assert.False(orr.Exists_ArNo(location.ToString(), "L23R0002"))
     End Sub
 
@@ -547,11 +551,34 @@ Public Class ProductionBmrReviewTests
         Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), alternate = NewProduct("Alt " & Tag())
         Dim line = AddInput(stage, item, 5D)
         Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, 1)", line, alternate)
-        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D), second = NewProduct("Alt " & Tag())
+        Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, 2)", line, second)
+        NewLot(location, second, NewStore(location, PlantStore), "AR" & Tag(), 50D)
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
         Dim allocated = result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
         Assert.Equal(lot.ToString(), allocated("ProductArID").ToString(), True)
         Assert.Equal(5D, CDec(allocated("AllocatedQty")))
+    End Sub
+
+    <Fact>
+    Public Sub AllocatesLotReservedForTheProductFirst()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), reserve = NewId()
+        AddInput(stage, item, 5D)
+        Dim lot = NewLot(location, item, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 3)", reserve, lot)
+        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, product)
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Assert.Equal({3D, 2D}, result.Tables("BMRAllocation").AsEnumerable().Select(Function(r) CDec(r("AllocatedQty"))).ToArray())
+        Assert.Equal(5D, CDec(result.Tables("Shortage").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+    End Sub
+
+    <Fact>
+    Public Sub SumsWhatTwoLinesOfOneItemStillNeed()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag())
+        AddInput(stage, item, 5D)
+        AddInput(stage, item, 7D, 2)
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Assert.Equal("12", result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("ReqQty"))
     End Sub
 
     <Fact>
@@ -567,9 +594,14 @@ Public Class ProductionBmrReviewTests
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2025-01-31', Hold = 0 WHERE ProductArID = @p0", lot)
         Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", reserve, lot)
         Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
+        Dim valid = NewLot(location, alternate, store, "AR" & Tag(), 50D), held = NewId()
+        Db.Execute("UPDATE ProductAr SET ExpiryDate = '2030-01-31', Hold = 0 WHERE ProductArID = @p0", valid)
+        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", held, valid)
+        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", held, item)
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
-        Dim logged = result.Tables("BMRAllocationLog").Select("LogData = 'Below Expiry : Expiry date of the product is 06/30/2025 and the expiry date of the item is 31/01/2025'")
+        Dim logged = result.Tables("BMRAllocationLog").Select("LogData = 'Below Expiry : Expiry date of the product is 30/06/2025 and the expiry date of the item is 31/01/2025'")
         Assert.Equal(lot.ToString(), logged.Single()("ProductArID").ToString(), True)
+        Assert.Equal(valid.ToString(), result.Tables("BMRAllocation").Rows.Cast(Of DataRow).Last()("ProductArID").ToString(), True)
     End Sub
 
     <Fact>
@@ -954,6 +986,7 @@ Public Class ProductionDeclarationTests
                           End Sub
         Assert.False(declaration.IsQcReq(order.ToString()))
         addTransfer()
+        Assert.True(declaration.IsQcReq(order.ToString()))
         addTransfer()
         Assert.True(declaration.IsQcReq(order.ToString()))
     End Sub
@@ -968,7 +1001,10 @@ Public Class ProductionDeclarationTests
             .Rows.Add("declared", orderDocument, "Issue", order.ToString(), batch, "7", plant.ToString(), "1")
         Into(data, Table("Details", "StartDate", "ReasonID", "EquivQty", "EndDate", "BomStageID", "StageOrder", "ActYeild", "ProductID")) _
             .Rows.Add(#1/15/2024#, "", "95", #1/16/2024#, stage.ToString(), 1, "100", product.ToString())
-        Dim errors As String = ""
+        Dim errors As String = "", other = NewOrder(company, location, plant, product, bom, "BMR"), bare = data.Copy()
+        bare.Tables("Details").Clear()
+        Assert.Equal("Work Order No: 7 Updated Successfully", declaration.DataUpdation(bare, errors))
+        Assert.Equal("New", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", other).Rows(0)(0))
         Assert.Equal("Work Order No: 7 Updated Successfully", declaration.DataUpdation(data, errors))
         Assert.Equal("Prdn", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
         Dim declared = Db.Query("SELECT Status, EquivalentQuantity FROM ProductionOrderStage WHERE ProductionOrderID = @p0", order).Rows(0)
@@ -979,6 +1015,19 @@ Public Class ProductionDeclarationTests
         Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID, ProductID, Status) VALUES (NEWID(), @p0, @p1, @p2, 'NEW')", transfer, order, product)
         Assert.Equal("Successfull", declaration.FinalDeclaration(#1/20/2024#, product.ToString(), batch, order.ToString(), "100", errors, ""))
         Assert.Equal("PrdnEnd", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DeclaresBpiStageConsumingItsIssues()
+        Dim order = IssuedOrder(), batch = Db.Query("SELECT BatchNo, DocumentID FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)
+        Dim data As New DataSet
+        Into(data, Table("Save", "Flag", "dtdate", "actyeild", "stgid", "FormTag", "StrEmailID")).Rows.Add(False, #1/15/2024#, "95", stage.ToString(), "BPI", "")
+        Into(data, Table("Hdr", "Remarks", "BatchID", "IssueStatus", "ProductionOrderID", "BatchNo", "WrkOrdNo", "PlantID", "NoOfBatches")) _
+            .Rows.Add("declared", batch("DocumentID").ToString(), "Issue", order.ToString(), batch("BatchNo"), "7", plant.ToString(), "1")
+        Into(data, Table("Details", "StartDate", "ReasonID", "EquivQty", "EndDate", "BomStageID", "StageOrder", "ActYeild", "ProductID")) _
+            .Rows.Add(#1/15/2024#, "", "95", #1/16/2024#, stage.ToString(), 1, "100", product.ToString())
+        Assert.Equal("Work Order No: 7 Updated Successfully", declaration.DataUpdation(data, ""))
+        Assert.Equal(0.0, declaration.GetWipCost(order.ToString()))
     End Sub
 End Class
 
@@ -998,6 +1047,12 @@ Public Class ProductionApproveTests
         Dim data As New DataSet
         Into(data, Table("Approve", "ProdOrdId")).Rows.Add(order.ToString())
         Assert.Equal(" Approved Successfully", approve.UpdateData_New(data))
+        ' The lists themselves go back to the approval, a ticked YN marking the batch to approve.
+        Dim ended = NewOrder(company, location, plant, product, bom, "BMR", "PrdnEnd"), opened = approve.OpenBatches("BMR", location.ToString())
+        opened.Tables("Approve").Rows(0)("YN") = True
+        Assert.Equal(" Approved Successfully", approve.UpdateData(opened))
+        Assert.Equal("PrdnApp", Db.Query("SELECT StatusProduction FROM ProductionOrder WHERE ProductionOrderID = @p0", ended).Rows(0)(0))
+        Assert.Equal(" Approved Successfully", approve.UpdateData_New(approve.CloseBatches("BMR", location.ToString())))
     End Sub
 
     <Fact>
@@ -1381,11 +1436,32 @@ Public Class ProductionBprApproveTests
         Dim input = AddInput(packStage, carton, 2D)
         Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
         Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 2, 1)", input, alternate)
-        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Dim lot = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D), expired = NewLot(location, alternate, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Db.Execute("UPDATE ProductAr SET ExpiryDate = CASE WHEN ProductArID = @p0 THEN '2030-01-31' ELSE '2024-01-01' END WHERE ProductArID IN (@p0, @p1)", lot, expired)
         Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
         Dim allocated = exploded.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
         Assert.Equal(lot.ToString(), allocated("ProductArID").ToString(), True)
         Assert.Equal(9D, CDec(allocated("AllocatedQty")))
+        Assert.Equal(expired.ToString(), exploded.Tables("BMRAllocationLog").Rows.Cast(Of DataRow).Single()("ProductArID").ToString(), True)
+    End Sub
+
+    <Fact>
+    Public Sub AllocatesLotsReservedForThePackFirst()
+        Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM"), alternate = NewProduct("Alt " & Tag(), "PM")
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        Dim input = AddInput(packStage, carton, 2D)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 2, 1)", input, alternate)
+        Dim store = NewStore(location, PlantStore), lot = NewLot(location, carton, store, "AR" & Tag(), 50D), altLot = NewLot(location, alternate, store, "AR" & Tag(), 50D)
+        ' A lot of the item is reserved for the pack, a lot of its alternate for the item.
+        For Each reserved In {New With {.Lot = lot, .Qty = 5D, .For = pack}, New With {.Lot = altLot, .Qty = 3D, .For = carton}}
+            Dim reserve = NewId()
+            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, @p2)", reserve, reserved.Lot, reserved.Qty)
+            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, reserved.For)
+        Next
+        Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
+        Dim allocated = exploded.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
+        Assert.Equal({lot.ToString() & "=5", altLot.ToString() & "=3", lot.ToString() & "=1"}, allocated)
     End Sub
 End Class
 
@@ -1411,6 +1487,7 @@ Public Class ProductionBprIssueTests
         Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate, DocumentNumber, UserDocumentNumber) VALUES (@p0, @p1, @p2, 'BPR', '2024-01-15', 4, '4')", document, company, location)
         Db.Execute("INSERT INTO ProductionOrderProduct (ProductionOrderProductID, ProductionOrderID, ProductID, BomId, PlanQuantity, Status, DocumentID) VALUES (NEWID(), @p0, @p1, @p2, 45, 'Approved', @p3)", order, pack, packBom, document)
         Assert.Equal({"4"}, issue.GetData(company.ToString(), location.ToString(), "").Tables("Data").AsEnumerable().Select(Function(r) r("BPR_NO").ToString()).Distinct())
+        Assert.Single(issue.GetData(company.ToString(), location.ToString(), "").Tables("Data").Rows)
         Dim allocation = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'").Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()
         Assert.Equal(lot.ToString(), allocation("ProductArID").ToString(), True)
         Assert.Equal(9D, CDec(allocation("AllocatedQty")))
@@ -1430,14 +1507,16 @@ Public Class ProductionBprIssueTests
         Assert.Equal(5D, CDec(issue.GetAllocData("'" & order.ToString() & "'").Tables("Allocation").Rows.Cast(Of DataRow).Single()("IssuedQty")))
     End Sub
 
-    ''' <summary>An approved packing of 45 (9 cartons) whose cartons lie in two lots: 4.1234 expiring first, then 50.</summary>
-    Private Function CartonNeeds(ByRef first As Guid, ByRef second As Guid) As Guid
+    ''' <summary>An approved packing of 45 (9 cartons a BOM line) whose cartons lie in two lots: 4.1234 expiring first, then 50 (or secondQty).</summary>
+    Private Function CartonNeeds(ByRef first As Guid, ByRef second As Guid, Optional secondQty As Decimal = 50D, Optional lines As Integer = 1) As Guid
         Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Prdn"), carton = NewProduct("Carton " & Tag(), "PM"), store = NewStore(location), document = NewId()
         Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
-        AddInput(packStage, carton, 2D)
+        For n = 1 To lines
+            AddInput(packStage, carton, 2D)
+        Next
         Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
         first = NewLot(location, carton, store, "AR" & Tag(), 4.1234D)
-        second = NewLot(location, carton, store, "AR" & Tag(), 50D)
+        second = NewLot(location, carton, store, "AR" & Tag(), secondQty)
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2025-01-31' WHERE ProductArID = @p0", first)
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2026-01-31' WHERE ProductArID = @p0", second)
         Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate, DocumentNumber, UserDocumentNumber) VALUES (@p0, @p1, @p2, 'BPR', '2024-01-15', 4, '4')", document, company, location)
@@ -1463,6 +1542,21 @@ Public Class ProductionBprIssueTests
     Private Shared Function Allocated(data As DataSet) As String()
         Return data.Tables("BMRAllocation").Select("ItemRoundOffValue = '2'").Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0.####") & "/" & CDec(r("TotAllocatedQty")).ToString("0.####")).ToArray()
     End Function
+
+    ''' <summary>Two BOM lines of 9 cartons each against lots of 4.1234 and 10: each lot is given once, and 3.8766 stays unmet.</summary>
+    Private Function EachLotOnce(first As Guid, second As Guid) As String()
+        Return {first.ToString() & "=4.1234", second.ToString() & "=4.8766", second.ToString() & "=5.1234", "=3.8766"}
+    End Function
+
+    Private Shared Function Lots(data As DataSet) As String()
+        Return data.Tables("BMRAllocation").Rows.Cast(Of DataRow).Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0.####")).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub GivesEachLotOnceAndKeepsTheShortfall()
+        Dim first, second As Guid, order = CartonNeeds(first, second, 10D, 2)
+        Assert.Equal(EachLotOnce(first, second), Lots(issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'")))
+    End Sub
 
     <Fact>
     Public Sub RoundsLotTotalsToTheCompanyDefaultWhenTheItemHasNone()
@@ -1493,26 +1587,46 @@ Public Class ProductionBprIssueTests
                              End Sub)
         Assert.Equal({first.ToString() & "=4.1234/4.12", second.ToString() & "=4.8766/4.88"}, Allocated(screen))
     End Sub
+
+    <Fact>
+    Public Sub BmrIssueGivesEachLotOnceAndKeepsTheShortfall()
+        BprApprove()
+        Dim first, second As Guid, order = CartonNeeds(first, second, 10D, 2)
+        Dim needs = issue.ExplodeBomPM(location.ToString(), company.ToString(), "'" & order.ToString() & "'").Tables("BOMPM").Copy()
+        Dim bmr As New dsBMRIssue
+        Dim line = Db.Query("SELECT ProductionOrderProductID FROM ProductionOrderProduct WHERE ProductionOrderID = @p0", order).Rows(0)(0).ToString()
+        Dim screen = bmr.ExplodeBomPM(location.ToString(), company.ToString(), "'" & line & "'")
+        screen.Tables.Remove("BMRAllocation")
+        screen.Tables.Add(needs)
+        Using connection = New DataBaseAccessSystem().dbConnection()
+            bmr.CopyProductArToTemp(location.ToString(), connection)
+        End Using
+        Assert.Equal(EachLotOnce(first, second), Lots(screen))
+    End Sub
 End Class
 
 <Collection("Database")>
 Public Class ProductionIssuePrintTests
     <Fact>
     Public Sub PrintsBmrMaterialTicketAndPickList()
-        Dim user = Tag()
+        Dim user = Tag(), other = Tag()
         Assert.Equal("rptMunfMatTicket", New dsBMRIssue().CmdMatTkt_Click(TicketLines(user), "BMR Issue"))
         Assert.Equal(3D, CDec(Db.Query("SELECT Qty FROM rptMunfMatTicket WHERE Username = @p0", user).Rows(0)(0)))
+        Call New dsBMRIssue().CmdPickList_Click(TicketLines(other))
         Call New dsBMRIssue().CmdPickList_Click(TicketLines(user))
         Assert.Equal(3D, CDec(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", user).Rows(0)(0)))
+        Assert.Single(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", other).Rows)
     End Sub
 
     <Fact>
     Public Sub PrintsBprMaterialTicketAndPickList()
-        Dim user = Tag()
+        Dim user = Tag(), other = Tag()
         Call New dsBPRIssue().CmdMatTkt_Click(TicketLines(user))
         Assert.Equal(3D, CDec(Db.Query("SELECT Qty FROM rptMunfMatTicket WHERE Username = @p0", user).Rows(0)(0)))
+        Call New dsBPRIssue().CmdPickList_Click(TicketLines(other))
         Call New dsBPRIssue().CmdPickList_Click(TicketLines(user))
         Assert.Equal(3D, CDec(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", user).Rows(0)(0)))
+        Assert.Single(Db.Query("SELECT IssueQty FROM rptMunfPickList WHERE UserName = @p0", other).Rows)
     End Sub
 End Class
 
@@ -1609,5 +1723,6 @@ Public Class ProductionOlrmTests
         Assert.Equal("Doc No: 1 Inserted Successfully", olrm.InsertData(data, "tester"))
         Assert.Equal(3D, CDec(Db.Query("SELECT InQuantity FROM Stock WHERE ProductArID = @p0 AND Source = 'J'", lot).Rows(0)(0)))
         Assert.Single(olrm.OpenOLRM(company.ToString(), "Document.LocationID = '" & location.ToString() & "'").Tables("Hdr").Rows)
+        Assert.Empty(olrm.OpenOLRM(NewId().ToString(), "Document.LocationID = '" & location.ToString() & "'").Tables("Hdr").Rows)
     End Sub
 End Class
