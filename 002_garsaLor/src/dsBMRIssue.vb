@@ -1632,11 +1632,11 @@ Public Class dsBMRIssue
         Dim objDBConnection As New DataBaseAccessSystem
         Dim ObjConn As SqlClient.SqlConnection = objDBConnection.dbConnection()
         Try
-            ' Only the rows of the users named in dstdata are removed, so pick lists prepared by
-            ' other users are kept.
+            ' Only the rows of the users named in dstdata are removed, each user once, so pick
+            ' lists prepared by other users are kept.
             Dim strInsert As String = " Delete rptMunfPickList where UserName = @UserName"
 
-            For Each drUser As DataRow In dstdata.Tables(0).Rows
+            For Each drUser As DataRow In New DataView(dstdata.Tables(0)).ToTable(True, "UserName").Rows
                 With ObjCmd
                     .CommandType = CommandType.Text
                     .CommandText = strInsert

@@ -1356,17 +1356,17 @@ Public Class dsBPRIssue
         ObjConn = DbAccess.dbConnection
 
         Try
-            ' Only the rows of the users named in dstdata are removed, so pick lists prepared by
-            ' other users are kept.
+            ' Only the rows of the users named in dstdata are removed, each user once, so pick
+            ' lists prepared by other users are kept.
             strSql = " Delete rptMunfPickList where UserName = @UserName"
 
-            For i = 0 To dstdata.Tables(0).Rows.Count - 1
+            For Each drUser As DataRow In New DataView(dstdata.Tables(0)).ToTable(True, "UserName").Rows
                 With ObjCmd
                     .CommandType = CommandType.Text
                     .CommandText = strSql
                     .Connection = ObjConn
                     .Parameters.Clear()
-                    .Parameters.AddWithValue("@UserName", dstdata.Tables(0).Rows(i)("UserName").ToString)
+                    .Parameters.AddWithValue("@UserName", drUser("UserName").ToString)
                     .ExecuteNonQuery()
                 End With
             Next

@@ -566,8 +566,9 @@ Public Class dsFaBankMaster
                 ' ExecuteScalar reads the first row only, so with several location rows only the
                 ' first linked account is updated. Nothing means the bank has no location row, and
                 ' the branch tables are left alone.
-                If Not .ExecuteScalar Is Nothing AndAlso Not IsDBNull(.ExecuteScalar) Then
-                    AccId = sqlCmd.ExecuteScalar
+                Dim objAccId As Object = .ExecuteScalar
+                If Not objAccId Is Nothing AndAlso Not IsDBNull(objAccId) Then
+                    AccId = objAccId
                     ' Only the name and address fields, plus the account type in SndCashBank, are
                     ' carried over. Other copied values keep what the add wrote.
                     strFinalQuery = " Update SndHoAccountInterface Set "
