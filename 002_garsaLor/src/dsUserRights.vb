@@ -91,7 +91,7 @@ Public Class dsUserRights
             strSQL = strSQL & " FROM comLocMstr CROSS JOIN comGroupMstr LEFT OUTER JOIN"
             strSQL = strSQL & " comUserGroupLocation ON comLocMstr.LocationID = comUserGroupLocation.LocationID AND "
             strSQL = strSQL & " comUserGroupLocation.GroupID = comGroupMstr.GroupID AND "
-            strSQL = strSQL & " comUserGroupLocation.UserID LIKE '%' + @UserID + '%' where comlocmstr.companyid = @CompanyID ORDER BY comLocMstr.LocName "
+            strSQL = strSQL & " comUserGroupLocation.UserID = @UserID where comlocmstr.companyid = @CompanyID ORDER BY comLocMstr.LocName "
             With mycmd
                 .Connection = mycon
                 .CommandType = CommandType.Text
@@ -257,7 +257,7 @@ Public Class dsUserRights
                                 mycmd.Parameters.Add("@GroupID", SqlDbType.VarChar).Value = .Item("GroupID").ToString
                                 mycmd.Parameters.Add("@LocationID", SqlDbType.VarChar).Value = mdataset.Tables("comLocMstr").Rows(xx)("LocationID").ToString
                                 mycmd.Parameters.Add("@CompanyID", SqlDbType.VarChar).Value = mdataset.Tables("User").Rows(0)("CompanyID").ToString
-                                mycmd.Parameters.Add("@YN", SqlDbType.Char).Value = .Item("YN")
+                                mycmd.Parameters.Add("@YN", SqlDbType.Char).Value = If(mdataset.Tables("comLocMstr").Rows(xx)("YN") = "Y", .Item("YN"), "N")
 
                                 mycmd.ExecuteNonQuery()
                             Else
@@ -271,7 +271,7 @@ Public Class dsUserRights
                                 mycmd.Parameters.Add("@GroupID", SqlDbType.VarChar).Value = .Item("GroupID").ToString
                                 mycmd.Parameters.Add("@LocationID", SqlDbType.VarChar).Value = mdataset.Tables("comLocMstr").Rows(xx)("LocationID").ToString
                                 mycmd.Parameters.Add("@CompanyID", SqlDbType.VarChar).Value = mdataset.Tables("User").Rows(0)("CompanyID").ToString
-                                mycmd.Parameters.Add("@YN", SqlDbType.Char).Value = .Item("YN")
+                                mycmd.Parameters.Add("@YN", SqlDbType.Char).Value = If(mdataset.Tables("comLocMstr").Rows(xx)("YN") = "Y", .Item("YN"), "N")
                                 mycmd.ExecuteNonQuery()
                             End If
                         End With
