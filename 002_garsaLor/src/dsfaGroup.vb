@@ -194,7 +194,7 @@ Public Class dsfaGroup
                 strSQLString += " ) AS tblMain "
 
 
-                If exclude <> "" Then
+                If Not IsDBNull(exclude) AndAlso exclude <> "" Then
                     strSQLString += " LEFT OUTER JOIN"
                     ' This is an anti-join. It drops accounts already linked to another group
                     ' whose type code is listed in Exclude. Links to the current group do not
