@@ -74,9 +74,9 @@ Public Class dsFaCurrency
         objCommand.Transaction = tran
         Try
             ' The next CID is the current maximum plus one, read inside the same transaction
-            ' as the insert. On an empty table Max returns NULL and ToString gives an empty
-            ' string. The addition below then fails and the insert is rolled back.
-            objCommand.CommandText = "select Max(CID) From currency"
+            ' as the insert. On an empty table the maximum is taken as 0, so the first CID
+            ' is 1.
+            objCommand.CommandText = "select IsNull(Max(CID), 0) From currency"
             cnt = objCommand.ExecuteScalar.ToString
             ' cnt is a String, and VB converts it and adds numerically here, so "41" becomes
             ' 42, not "411".
@@ -376,9 +376,10 @@ Public Class dsFaCurrency
         Dim ExchDateTo As Date
         Dim Row As Integer
         Try
-            ' Replaces whatever the new range overlaps, in four steps inside one transaction.
-            ' It drops periods lying wholly inside the new range, trims the period that runs
-            ' into its start, and pushes back the period that runs past its end. It then
+            ' Replaces whatever the new range overlaps, in five steps inside one transaction.
+            ' It drops periods lying wholly inside the new range, copies the part after the
+            ' range of a period that encloses it, trims the period that runs into its start,
+            ' and pushes back the period that runs past its end. It then
             ' inserts the new period. Example: with A = 1 Jan–15 Feb and B = 16 Feb–31 Mar and
             ' a new range of 1 Feb–28 Feb, nothing is deleted. A becomes 1 Jan–31 Jan, B
             ' becomes 1 Mar–31 Mar, and 1 Feb–28 Feb is inserted.
@@ -392,8 +393,26 @@ Public Class dsFaCurrency
             ' must be cleared or the names would be declared twice.
             objCommand.Parameters.Clear()
             objCommand.Parameters.AddWithValue("@CurrencyId", If(CurrencyIDDetails, ""))
-            objCommand.Parameters.AddWithValue("@FromDate", DtExchangeFromDate)
-            objCommand.Parameters.AddWithValue("@ToDate", DtExchangeToDate)
+            objCommand.Parameters.AddWithValue("@FromDate", DtExchangeFromDate.Date)
+            objCommand.Parameters.AddWithValue("@ToDate", DtExchangeToDate.Date)
+            objCommand.ExecuteNonQuery()
+            ' A period that starts before @FromDate and ends after @ToDate encloses the new
+            ' range. Its part after @ToDate is kept as a separate period before the trim below
+            ' cuts the original back.
+            strQuery = "Insert Into CurrencyDtls"
+            strQuery += " (CurrencyId, FromDate, ToDate, PExchangeRate, SExchangeRate, ExchangeRate)"
+            strQuery += " Select CurrencyId, @NewFromDate, ToDate, PExchangeRate, SExchangeRate, ExchangeRate" _
+                & " From CurrencyDtls" _
+                & " Where CurrencyId = @CurrencyId" _
+                & " And FromDate < @FromDate" _
+                & " And ToDate > @ToDate"
+            objCommand.CommandType = CommandType.Text
+            objCommand.CommandText = strQuery
+            objCommand.Parameters.Clear()
+            objCommand.Parameters.AddWithValue("@NewFromDate", DtExchangeToDate.Date.AddDays(1))
+            objCommand.Parameters.AddWithValue("@CurrencyId", If(CurrencyIDDetails, ""))
+            objCommand.Parameters.AddWithValue("@FromDate", DtExchangeFromDate.Date)
+            objCommand.Parameters.AddWithValue("@ToDate", DtExchangeToDate.Date)
             objCommand.ExecuteNonQuery()
             ''where to date is exchange from date
             strQuery = "Update CurrencyDtls "
@@ -408,9 +427,9 @@ Public Class dsFaCurrency
             objCommand.CommandType = CommandType.Text
             objCommand.CommandText = strQuery
             objCommand.Parameters.Clear()
-            objCommand.Parameters.AddWithValue("@NewToDate", DtExchangeFromDate.AddDays(-1))
+            objCommand.Parameters.AddWithValue("@NewToDate", DtExchangeFromDate.Date.AddDays(-1))
             objCommand.Parameters.AddWithValue("@CurrencyId", If(CurrencyIDDetails, ""))
-            objCommand.Parameters.AddWithValue("@FromDate", DtExchangeFromDate)
+            objCommand.Parameters.AddWithValue("@FromDate", DtExchangeFromDate.Date)
             objCommand.ExecuteNonQuery()
             ' This mirrors the trim above: a period that starts on or before @ToDate but runs
             ' past it is moved to start the day after. It runs after the trim, so a single
@@ -424,9 +443,9 @@ Public Class dsFaCurrency
             objCommand.CommandType = CommandType.Text
             objCommand.CommandText = strQuery
             objCommand.Parameters.Clear()
-            objCommand.Parameters.AddWithValue("@NewFromDate", DtExchangeToDate.AddDays(1))
+            objCommand.Parameters.AddWithValue("@NewFromDate", DtExchangeToDate.Date.AddDays(1))
             objCommand.Parameters.AddWithValue("@CurrencyId", If(CurrencyIDDetails, ""))
-            objCommand.Parameters.AddWithValue("@ToDate", DtExchangeToDate)
+            objCommand.Parameters.AddWithValue("@ToDate", DtExchangeToDate.Date)
             objCommand.ExecuteNonQuery()
             strQuery = "Insert Into CurrencyDtls"
             strQuery += " (CurrencyId, FromDate, ToDate, PExchangeRate, SExchangeRate, ExchangeRate)"
@@ -445,7 +464,7 @@ Public Class dsFaCurrency
             objCommand.Parameters.AddWithValue("@SExchangeRate", SExchangeRate)
             objCommand.Parameters.AddWithValue("@ExchangeRate", ExchangeRate)
             objCommand.ExecuteNonQuery()
-            ' All four statements commit together. If any one fails, the rollback leaves the
+            ' All five statements commit together. If any one fails, the rollback leaves the
             ' old periods unchanged.
             objTrans.Commit()
             objTrans = Nothing
