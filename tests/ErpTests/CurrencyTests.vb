@@ -39,10 +39,10 @@ Public Class CurrencyTests
     End Sub
 
     <Fact>
-    Public Sub AddingToAnEmptyTableFailsAndInsertsNothing()
+    Public Sub AddsTheFirstCurrencyAsCid1()
         Db.Execute("DELETE FROM Currency")
-        Assert.Throws(Of ApplicationException)(Function() currency.cmdSave_Click("None", "NONE", company))
-        Assert.Equal(0, CInt(Db.Query("SELECT COUNT(*) FROM Currency").Rows(0)(0)))
+        Assert.Equal(" Data Saved Successfully", currency.cmdSave_Click("First", "FIRST", company))
+        Assert.Equal(1, CInt(Db.Query("SELECT CID FROM Currency WHERE Code = 'FIRST'").Rows(0)(0)))
     End Sub
 
     <Fact>
@@ -84,9 +84,12 @@ Public Class CurrencyTests
         AddPeriod(id, #2/16/2024#, #3/31/2024#, 2D)
         AddPeriod(id, #2/5/2024#, #2/6/2024#, 9D)
         currency.cmdSaveEditDetails_Click(#2/1/2024#, #2/29/2024#, 5D, 5D, 5D, id.ToString())
-        Dim periods = Db.Query("SELECT FromDate, ToDate, ExchangeRate FROM CurrencyDtls WHERE CurrencyId = @p0 ORDER BY FromDate", id) _
-            .AsEnumerable().Select(Function(r) String.Format("{0:MMdd}-{1:MMdd}:{2:0}", r("FromDate"), r("ToDate"), r("ExchangeRate"))).ToArray()
-        Assert.Equal({"0101-0131:1", "0201-0229:5", "0301-0331:2"}, periods)
+        Dim periods = Function() Db.Query("SELECT FromDate, ToDate, ExchangeRate FROM CurrencyDtls WHERE CurrencyId = @p0 ORDER BY FromDate", id) _
+            .AsEnumerable().Select(Function(r) String.Format("{0:MMdd}-{1:MMdd HH:mm}:{2:0}", r("FromDate"), r("ToDate"), r("ExchangeRate"))).ToArray()
+        Assert.Equal({"0101-0131 00:00:1", "0201-0229 00:00:5", "0301-0331 00:00:2"}, periods())
+        ' A range inside one period, given with a time of day, keeps the period's days on both sides.
+        currency.cmdSaveEditDetails_Click(#3/10/2024 9:30:00 AM#, #3/20/2024 9:30:00 AM#, 7D, 7D, 7D, id.ToString())
+        Assert.Equal({"0101-0131 00:00:1", "0201-0229 00:00:5", "0301-0309 00:00:2", "0310-0320 00:00:7", "0321-0331 00:00:2"}, periods())
     End Sub
 End Class
 
