@@ -418,10 +418,10 @@ Public Class MastersUserRightsTests
         Return table
     End Function
 
-    Private Function Screen(user As String, location As Guid, group As Guid, yn As String) As DataSet
+    Private Function Screen(user As String, location As Guid, group As Guid, yn As String, Optional locationYn As String = "Y") As DataSet
         Dim ds = userRights.fill_flxlocationGroup(user, company.ToString())
         For Each row As DataRow In ds.Tables("comLocMstr").Rows
-            row("YN") = "Y"
+            row("YN") = locationYn
         Next
         For Each row As DataRow In ds.Tables("comGroupLocMstr").Rows
             row("YN") = If(row("GroupID").Equals(group), yn, "N")
@@ -444,8 +444,12 @@ Public Class MastersUserRightsTests
         Dim ds = userRights.fill_flxlocationGroup(user, company.ToString())
         Assert.Equal("Y", ds.Tables("comLocMstr").Rows.Cast(Of DataRow).Single()("YN"))
         Assert.Equal("Y", ds.Tables("comGroupLocMstr").Select("GroupID = '" & group.ToString() & "'").Single()("YN"))
+        Dim part = userRights.fill_flxlocationGroup(user.Substring(1), company.ToString())
+        Assert.Equal("N", part.Tables("comGroupLocMstr").Select("GroupID = '" & group.ToString() & "'").Single()("YN"))
 
         Assert.Equal("Data saved sucessfully", userRights.CmdSave_Click(Screen(user, location, group, "N")))
+        Assert.Empty(Links(user))
+        Assert.Equal("Data saved sucessfully", userRights.CmdSave_Click(Screen(user, location, group, "Y", "N")))
         Assert.Empty(Links(user))
         Assert.Equal("Keeper", Db.Query("SELECT Designation FROM comUserMstr WHERE UserID = @p0", user).Rows(0)(0))
 
