@@ -365,6 +365,10 @@ Public Class FinanceGroupTests
         Assert.Equal(code, grouped())
         groups.CmdAddRemove_Click(Accounts("AccountID", account), code, False, False)
         Assert.Equal(DBNull.Value, grouped())
+        Dim groupType = Guid.NewGuid(), plain = "G" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Db.Execute("INSERT INTO faGroupTypeMstr (GroupTypeID, GroupTypeCode, HasAccountLocationMapping) VALUES (@p0, 'PLAIN', 0)", groupType)
+        groups.CmdOk_Click(plain, "No exclusions", "PLAIN", 1, groupType.ToString(), "", True, Hierarchy(plain, 1))
+        Assert.Single(groups.tvw_DoubleClick(plain, "", False).Tables("faChartOfAccounts").Select("AccountID = '" & account.ToString() & "'"))
     End Sub
 
     <Fact>
