@@ -1,4 +1,0 @@
-Partial Public Class FrmPurchaseInquir
-    Inherits System.Windows.Forms.Form
-
-End Class
