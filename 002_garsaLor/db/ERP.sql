@@ -3360,7 +3360,7 @@ INSERT INTO CodeType (CodeTypeID, Code, Name) VALUES ('C013FA8B-3FA9-11D6-B3AE-0
 INSERT INTO CodeType (CodeTypeID, Code, Name) VALUES ('87C386EB-D785-11D7-9323-0050BA8C68AC', 'TAXFORM', 'Tax Form')
 GO
 
--- read by DsGRNApproval.FillCombos, dsSamplingApproval.frmSampling_Load, dsOAR.FillStore, dsORR.FillStore, dsDeliveryChallan.GetStore, DSolrm.FillCombo
+-- read by DsGRNApproval.FillCombos, dsSamplingApproval.frmSampling_Load, dsOAR.FillStore, dsORR.FillStore, dsDeliveryChallan.GetStore, dsOLRM.FillCombo
 -- (Store.Type = the store type of Module1.constRejectStore, the receipt/reject store)
 INSERT INTO Code (CodeID, Code, Name, StartDate, CodeTypeID, IsSystem) VALUES ('C013FA8D-3FA9-11D6-B3AE-0050BA899FDD', 'RS', 'RECEIPT STORE', '2001-04-01', 'C013FA8B-3FA9-11D6-B3AE-0050BA899FDD', 1)
 -- read by dsPtn.FillCombo (Code.Name 'BSR'), dsDeliveryChallan.GetStore, dsBMRReview.CopyProductArToTemp (Store.Type = the store type of Module1.BSR)
@@ -3480,7 +3480,7 @@ GO
 INSERT INTO CodeType (CodeTypeID, Name) VALUES ('1172B39A-C3C7-4128-AE59-A45C08EF136A', 'SNOP Status')
 GO
 
--- read by dsOLRM.FillCombo (DSolrm.vb: material return reasons)
+-- read by dsOLRM.FillCombo (dsOLRM.vb: material return reasons)
 INSERT INTO CodeType (CodeTypeID, Name) VALUES ('083E3335-20CF-4887-B21E-227555F4A02E', 'OLR Reason')
 GO
 
