@@ -16,9 +16,6 @@ Partial Public Class dsBPRApprove
         Dim objDStmp As New DataSet
         Dim objSQLEx As Exception = Nothing
 
-        'Date: 20140714
-        'Issue: Issue 34062
-
         Try
             Dim strSQLString As String
             strSQLString = ""
