@@ -201,7 +201,7 @@ Public Class dsApprovals
                     With DstData.Tables(0).Rows(intcounter)
                         ' The same command is passed so the insert runs inside this transaction;
                         ' InsertNewApproval never sets Transaction itself.
-                        InsertNewApproval(CStr(.Item("DocumentID").ToString), CStr(.Item("Doc_value").ToString), CInt(.Item("App_level").ToString), sqlconData, sqlcmdCommand)
+                        InsertNewApproval(.Item("DocumentID").ToString, .Item("Doc_value").ToString, CInt(.Item("App_level").ToString), sqlconData, sqlcmdCommand)
                     End With
                 Else
                     ' Only PO and PIN documents have a status column updated here.

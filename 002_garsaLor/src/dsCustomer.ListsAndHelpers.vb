@@ -82,9 +82,9 @@ Partial Public Class dsCustomer
         Dim strDay As Integer
         Dim strMonth As Integer
         Dim strYear As Integer
-        strDay = CType(dtDate.Day, Integer)
-        strMonth = CType(dtDate.Month, Integer)
-        strYear = CType(dtDate.Year, Integer)
+        strDay = dtDate.Day
+        strMonth = dtDate.Month
+        strYear = dtDate.Year
         If strMonth.ToString.Length = 1 Then
             DateInDBFormat = "0" & strMonth.ToString & "/"
         Else
@@ -106,7 +106,7 @@ Partial Public Class dsCustomer
         If Trim(strDateinDDMMYYYY) = "" Or Trim(strDateinDDMMYYYY) = "__/__/____" Or Trim(strDateinDDMMYYYY) = "/  /" Then
             Return " NULL "
         End If
-        Dim arrayDateSplit As String() = Split(strDateinDDMMYYYY.ToString(), "/")
+        Dim arrayDateSplit As String() = Split(strDateinDDMMYYYY, "/")
         strDateinDDMMYYYY = (arrayDateSplit(1) + "/" + arrayDateSplit(0) + "/" + arrayDateSplit(2))
         Return "'" & strDateinDDMMYYYY & "'"
     End Function
