@@ -768,8 +768,7 @@ Public Class dsDeliveryChallan
             ' like ENLC00000001 for only DCDFREQ = Y
             '/////////////////////////////////////////////////////////////////////////////////////////////////////////
             Dim lngNumber As Double
-            Dim strParameterValue As String = mdsMiscelleanous.getParameterValue("DCDFREQ")
-            If strParameterValue = "Y" Then
+            If mdsMiscelleanous.getParameterValue("DCDFREQ") = "Y" Then
                 lngNumber = _
                     mdsMiscelleanous.Get_Doc_ID( _
                     con, transaction, _
