@@ -355,12 +355,12 @@ Public Class dsGRNApproval
                     ' GetTotalLandedCostForSTMS. Packing GRNs add the additional-material cost on
                     ' top.
                     Select Case FlexGridData.Tables(0).Rows(iLoop).Item("GRNTypeID")
-                        Case "0B0F8891-6BD2-11D6-9EF3-0000E873C734" ' for goods grn
+                        Case constSuppGRN ' for goods grn
                             dblTotalLandedCost = GetTotalLandedCostGRNApp(oConn, sqlTrans, _
                             FlexGridData.Tables(0).Rows(iLoop).Item("ItemID"), FlexGridData.Tables(0).Rows(iLoop).Item("PoID"), 0, FlexGridData.Tables(0).Rows(iLoop).Item("ARID"))
-                        Case "22516CFC-E42B-4C26-9AFD-D5D40F63B752", "32516CFC-E42B-4C26-9AFD-D5D40F63B752" ' for stms
+                        Case constSTMIn, constSTMIn_WCR ' for stms
                             dblTotalLandedCost = GetTotalLandedCostForSTMS(oCmd, FlexGridData.Tables(0).Rows(iLoop).Item("ARID"))
-                        Case "0B0F8892-6BD2-11D6-9EF3-0000E873C734" ' for packing grn
+                        Case constPGRN ' for packing grn
                             dblTotalLandedCost = GetTotalLandedCostForSTMS(oCmd, FlexGridData.Tables(0).Rows(iLoop).Item("ARID"))
                             dblTempAddLandedCost = GetLandedCostforPGRN(oConn, sqlTrans, FlexGridData.Tables(0).Rows(iLoop).Item("ARID")) 'for addtional material
                             ' For example, 40 from GetTotalLandedCostForSTMS plus 5 of additional

@@ -584,12 +584,12 @@ Public Class dsDeliveryChallan
 
             '****** If DCTYPE = 'WIP' then produced receipt store pickup only ******
             '****** Else everything other than receipt store pickup and receipt store dropoff *******
-            If StrDCID = "B78AF37B-F497-11D7-A0F4-0000E873C734" Then '*** If DC Type = 'WIP' *****
+            If StrDCID = constDcTypeRejection Then '*** If DC Type = 'WIP' *****
                 strSQLQuery = "Select Cast(Store.StoreID as Varchar(50)) as StoreID,Code,Name," & _
                 "Cast(Store.Type as Varchar(50)) as Type,StartDate,EndDate,Cast(Store.LocationID as Varchar(50)) as LocationID From Store" & _
                 " Where Type = 'C013FA8D-3FA9-11D6-B3AE-0050BA899FDD'"
                 strSQLQuery = strSQLQuery & " And LocationID = @LocationID"
-            ElseIf StrDCID = "64D2F5C6-9DC5-40C2-BD71-160E7DDAB6AB" Then '**** If DC Type = 'PMM' *********
+            ElseIf StrDCID = constCaptiveInvoice Then '**** If DC Type = 'PMM' *********
                 strSQLQuery = "Select Cast(Store.StoreID as Varchar(50)) as StoreID,Code,Name," & _
                 "Cast(Store.Type as Varchar(50)) as Type,StartDate,EndDate,Cast(Store.LocationID as Varchar(50)) as LocationID" & _
                 " From Store Where Type = 'C013FA8E-3FA9-11D6-B3AE-0050BA899FDD'"
