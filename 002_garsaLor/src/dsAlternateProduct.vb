@@ -9,64 +9,64 @@ Public Class dsAlternateProduct
     ''' </summary>
     Public Function FillCombo() As DataSet
 
-        Dim AdAcountabilities As New SqlDataAdapter()
-        Dim CmAccountabilities As New SqlCommand()
+        Dim AdForm As New SqlDataAdapter()
+        Dim CmdForm As New SqlCommand()
 
         Dim StrSQL As String
 
         Dim DbAccess As New DataBaseAccessSystem
-        Dim CnAccountabilities As SqlConnection
+        Dim CnProduct As SqlConnection
 
         Dim DsForm As DataSet
 
         'Open Data Connection
         DsForm = New DataSet()
-        CnAccountabilities = DbAccess.dbConnection()
+        CnProduct = DbAccess.dbConnection()
         Dim objErr As System.Exception = Nothing
 
         Try
             ' IDs are cast to varchar(50) so the tables hold them as strings.
             StrSQL = "Select cast(Product.ProductID as varchar(50))as ProductID, Product.Code,Product.OldCode, Product.Name From Product Order by Name"
 
-            With CmAccountabilities
+            With CmdForm
                 .CommandType = CommandType.Text
                 .CommandText = StrSQL
-                .Connection = CnAccountabilities
+                .Connection = CnProduct
             End With
             ' The connection is set just above, so this skips the fill only when dbConnection
             ' returned Nothing.
-            If Not IsNothing(CmAccountabilities.Connection) Then
-                AdAcountabilities.SelectCommand = CmAccountabilities
-                AdAcountabilities.Fill(DsForm, "Product")
+            If Not IsNothing(CmdForm.Connection) Then
+                AdForm.SelectCommand = CmdForm
+                AdForm.Fill(DsForm, "Product")
             End If
 
             ' A product with several standards gives several rows, linked back by ProductID.
             StrSQL = "select Code.Name AS PharmaName,cast(Code.CodeID as varchar(50)) As ProductStandardID,cast(Productstandard.ProductID as varchar(50)) as ProductID From Code INNER JOIN "
             StrSQL = StrSQL + " ProductStandard ON ProductStandard.StandardID = Code.CodeID"
 
-            With CmAccountabilities
+            With CmdForm
                 .CommandType = CommandType.Text
                 .CommandText = StrSQL
-                .Connection = CnAccountabilities
+                .Connection = CnProduct
             End With
-            If Not IsNothing(CmAccountabilities.Connection) Then
-                AdAcountabilities.SelectCommand = CmAccountabilities
-                AdAcountabilities.Fill(DsForm, "Std")
+            If Not IsNothing(CmdForm.Connection) Then
+                AdForm.SelectCommand = CmdForm
+                AdForm.Fill(DsForm, "Std")
             End If
 
             FillCombo = DsForm
             DsForm = Nothing
-            AdAcountabilities = Nothing
-            CmAccountabilities = Nothing
+            AdForm = Nothing
+            CmdForm = Nothing
         Catch e As Exception
             DsForm = Nothing
-            AdAcountabilities = Nothing
-            CmAccountabilities = Nothing
+            AdForm = Nothing
+            CmdForm = Nothing
             objErr = e
         End Try
         ' This runs after the Try, so the connection is closed both on success and on error.
-        If CnAccountabilities.State = ConnectionState.Open Then CnAccountabilities.Close()
-        CnAccountabilities = Nothing
+        If CnProduct.State = ConnectionState.Open Then CnProduct.Close()
+        CnProduct = Nothing
         DbAccess = Nothing
 
         'if Error then Throw it to the interface
@@ -93,7 +93,7 @@ Public Class dsAlternateProduct
         Dim AdForm As New SqlDataAdapter
         Dim CnProduct As SqlConnection = DbAccess.dbConnection()
         Dim CmdForm As New SqlCommand
-        Dim DrPatient As SqlDataReader = Nothing
+        Dim DrStageProduct As SqlDataReader = Nothing
         Dim objErr As System.Exception = Nothing
         Dim strStageProduct As String
         Try
@@ -119,17 +119,17 @@ Public Class dsAlternateProduct
                 .Parameters.AddWithValue("@BomStageID", If(StrStageID, ""))
                 .Parameters.AddWithValue("@ProductID", If(strStageProductID, ""))
                 .Parameters.AddWithValue("@StandardID", If(strPharmaGroupID, ""))
-                DrPatient = CmdForm.ExecuteReader(CommandBehavior.Default)
+                DrStageProduct = CmdForm.ExecuteReader(CommandBehavior.Default)
             End With
-            If DrPatient.HasRows Then
-                Do While DrPatient.Read
-                    strStageProduct = DrPatient.Item("BomStageProductID")
+            If DrStageProduct.HasRows Then
+                Do While DrStageProduct.Read
+                    strStageProduct = DrStageProduct.Item("BomStageProductID")
                     Exit Do
                 Loop
             End If
             ' The reader must be closed before the adapter runs another command on the same
             ' connection.
-            DrPatient.Close()
+            DrStageProduct.Close()
             ' Trim of Nothing gives "", so when no stage input matched, the query is skipped and
             ' the DataSet comes back with no "AltProduct" table.
             If Len(Trim(strStageProduct)) <> 0 Then
