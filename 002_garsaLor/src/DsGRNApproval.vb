@@ -250,13 +250,13 @@ Public Class dsGRNApproval
     Public Function GetSamplingQty(ByVal tProdArId As String) As Double
         Dim cmdSamplingQty As New SqlClient.SqlCommand
         Dim sqda As New SqlClient.SqlDataAdapter
-        Dim dbHBTaxClass As New DataBaseAccessSystem
+        Dim objDB As New DataBaseAccessSystem
         Dim dsSamplingQty As New DataSet
         Dim sqlConn As SqlClient.SqlConnection
         Dim strSQLQuery As String
         Dim MyException As Exception = Nothing
 
-        sqlConn = dbHBTaxClass.dbConnection()
+        sqlConn = objDB.dbConnection()
         Try
             ' Returns only the first sampling quantity, without ReSamplingQty, unlike the
             ' SamplingQty column of GetSampledItems. It returns 0 when the AR is not found, and a
@@ -288,7 +288,7 @@ Public Class dsGRNApproval
         End Try
         If sqlConn.State = ConnectionState.Open Then sqlConn.Close()
         sqlConn = Nothing
-        dbHBTaxClass = Nothing
+        objDB = Nothing
 
         If Not (MyException Is Nothing) Then
             Throw New ApplicationException(MyException.Message & vbCrLf & TypeName(Me) & ":" & MyException.TargetSite.Name)
@@ -825,13 +825,13 @@ Public Class dsGRNApproval
     Private Function GetRFDetails(ByVal tstrPOID As String, ByVal tstrProductID As String) As DataSet
         Dim cmdRFDet As New SqlClient.SqlCommand
         Dim sqda As New SqlClient.SqlDataAdapter
-        Dim dbHBTaxClass As New DataBaseAccessSystem
+        Dim objDB As New DataBaseAccessSystem
         Dim dsRFDet As New DataSet
         Dim sqlConn As SqlClient.SqlConnection
         Dim strSQLQuery As String
         Dim MyException As Exception = Nothing
 
-        sqlConn = dbHBTaxClass.dbConnection()
+        sqlConn = objDB.dbConnection()
         Try
 
             ' DISTINCT drops repeats of the same charge. Only charges with an RFMappingMstr entry
@@ -872,7 +872,7 @@ Public Class dsGRNApproval
         End Try
         If sqlConn.State = ConnectionState.Open Then sqlConn.Close()
         sqlConn = Nothing
-        dbHBTaxClass = Nothing
+        objDB = Nothing
         If Not (MyException Is Nothing) Then
             Throw New ApplicationException(MyException.Message & vbCrLf & TypeName(Me) & ":" & MyException.TargetSite.Name)
         End If
@@ -891,13 +891,13 @@ Public Class dsGRNApproval
     Public Function GetQAParameter(ByVal tstrProductID As String) As DataSet
         Dim cmdQAParam As New SqlClient.SqlCommand
         Dim sqda As New SqlClient.SqlDataAdapter
-        Dim dbHBTaxClass As New DataBaseAccessSystem
+        Dim objDB As New DataBaseAccessSystem
         Dim dsQAParam As New DataSet
         Dim sqlConn As SqlClient.SqlConnection
         Dim strSQLQuery As String
         Dim MyException As Exception = Nothing
 
-        sqlConn = dbHBTaxClass.dbConnection()
+        sqlConn = objDB.dbConnection()
         Try
             ' Returns the QC parameters defined for one product, using its own connection. An
             ' empty table means the product needs no QC values.
@@ -935,7 +935,7 @@ Public Class dsGRNApproval
 
         If sqlConn.State = ConnectionState.Open Then sqlConn.Close()
         sqlConn = Nothing
-        dbHBTaxClass = Nothing
+        objDB = Nothing
         If Not (MyException Is Nothing) Then
             Throw New ApplicationException(MyException.Message & vbCrLf & TypeName(Me) & ":" & MyException.TargetSite.Name)
         End If
