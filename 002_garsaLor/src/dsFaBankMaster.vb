@@ -503,9 +503,9 @@ Public Class dsFaBankMaster
             strQry = "Update faBankBranchMstr"
             With dataTable.Rows(0)
                 strQry = strQry & " Set Name = '" & .Item("BankName").ToString.Replace("'", "''") & "', Address1 = '"
-                strQry = strQry & .Item("Address1").ToString.ToString.Replace("'", "''") & "', Address2 = '"
-                strQry = strQry & .Item("Address2").ToString.ToString.Replace("'", "''") & "', Address3 = '"
-                strQry = strQry & .Item("Address3").ToString.ToString.Replace("'", "''") & "',   City = '"
+                strQry = strQry & .Item("Address1").ToString.Replace("'", "''") & "', Address2 = '"
+                strQry = strQry & .Item("Address2").ToString.Replace("'", "''") & "', Address3 = '"
+                strQry = strQry & .Item("Address3").ToString.Replace("'", "''") & "',   City = '"
                 strQry = strQry & .Item("City").ToString.Replace("'", "''") & "', State = '"
                 strQry = strQry & .Item("State").ToString.Replace("'", "''") & "', Country = '"
                 strQry = strQry & .Item("Country").ToString.Replace("'", "''") & "', Phone = '"
@@ -576,16 +576,16 @@ Public Class dsFaBankMaster
                         strFinalQuery = strFinalQuery & " Acc_Name = '" & .Item("BankName").ToString.Replace("'", "''") & "', Acc_Add1 = '" & .Item("Address1").ToString.Replace("'", "''") & "', "
                         strFinalQuery = strFinalQuery & " Acc_Add2 = '" & .Item("Address2").ToString.Replace("'", "''") & "', Acc_City = '" & .Item("City").ToString.Replace("'", "''") & "' "
                     End With
-                    strFinalQuery = strFinalQuery & " Where Acc_Id = '" & CStr(AccId) & "'"
+                    strFinalQuery = strFinalQuery & " Where Acc_Id = '" & AccId & "'"
                     .CommandType = CommandType.Text
                     .CommandText = strFinalQuery
                     .ExecuteNonQuery()
-                    strFinalQuery = " Update SndAccounts Set Acc_Name = '" & dataTable.Rows(0).Item("BankName").ToString.Replace("'", "''") & "' Where Acc_Id = '" & CStr(AccId) & "'"
+                    strFinalQuery = " Update SndAccounts Set Acc_Name = '" & dataTable.Rows(0).Item("BankName").ToString.Replace("'", "''") & "' Where Acc_Id = '" & AccId & "'"
                     .CommandType = CommandType.Text
                     .CommandText = strFinalQuery
                     .ExecuteNonQuery()
                     strFinalQuery = " Update SndCashBank Set BankName = '" & dataTable.Rows(0).Item("BankName").ToString.Replace("'", "''") & "', BankAdd1 ='" & dataTable.Rows(0).Item("Address1").ToString.Replace("'", "''") & "', "
-                    strFinalQuery = strFinalQuery & "  BankAdd2 = '" & dataTable.Rows(0).Item("Address2").ToString.Replace("'", "''") & "', BankAccountType = '" & dataTable.Rows(0).Item("BankAccountType").ToString.Replace("'", "''") & "' Where Acc_Id = '" & CStr(AccId) & "'"
+                    strFinalQuery = strFinalQuery & "  BankAdd2 = '" & dataTable.Rows(0).Item("Address2").ToString.Replace("'", "''") & "', BankAccountType = '" & dataTable.Rows(0).Item("BankAccountType").ToString.Replace("'", "''") & "' Where Acc_Id = '" & AccId & "'"
 
                     .CommandType = CommandType.Text
                     .CommandText = strFinalQuery
