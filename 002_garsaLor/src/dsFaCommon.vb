@@ -335,7 +335,7 @@ Module dsFaCommon
 
             With dstFlx
                 If .Tables("HDR").Rows(0).Item("DocumentID") = "" Then 'Insert
-                    strVDocumentID = CType(GetNewGuid(sqlCmd), String)
+                    strVDocumentID = GetNewGuid(sqlCmd)
                     .Tables("GLDR").DefaultView.RowFilter = "AccountType='BANK'"
                     strBankCode = ""
                     If .Tables("GLDR").DefaultView.Count > 0 Then
@@ -943,7 +943,7 @@ Module dsFaCommon
                         Else
                             strVDocumentNumber = strVDocumentNumber & intMonthId & "/"
                         End If
-                        strVDocumentNumber = strVDocumentNumber & CStr(strCounter).PadLeft(intPaddingWidth, "0"c)
+                        strVDocumentNumber = strVDocumentNumber & strCounter.PadLeft(intPaddingWidth, "0"c)
                     End With
 
                 Else
@@ -1553,7 +1553,7 @@ Module dsFaCommon
         Dim strRevDocID As String
         Dim strBankCode As String
         Try
-            strRevDocID = CType(GetNewGuid(sqlCmd), String)
+            strRevDocID = GetNewGuid(sqlCmd)
             With dstDeleteDocument.Tables("HDR").Rows(0)
                 strReverseDocType = GetRevDocType(CType(.Item("DocType"), String), sqlCmd)
                 If strReverseDocType = "" Or strReverseDocType Is Nothing Then
@@ -1593,7 +1593,7 @@ Module dsFaCommon
                     strDocumentID2 = CType(objCmd.ExecuteScalar(), String)
                     objCmd = Nothing
                     Dim strRevDocID2 As String
-                    strRevDocID2 = CType(GetNewGuid(sqlCmd), String)
+                    strRevDocID2 = GetNewGuid(sqlCmd)
                     Dim strReverseDocType2 As String
                     strReverseDocType2 = "PSJV"
                     If Not IsNothing(strDocumentID2) Then
@@ -1631,7 +1631,7 @@ Module dsFaCommon
                 With dsSJV.Tables("DNCS").Rows(int)
                     strDocStatus = .Item("Status")
                     If strDocStatus = "V" Then
-                        strRevDocID = CType(GetNewGuid(sqlCmd), String)
+                        strRevDocID = GetNewGuid(sqlCmd)
                         ReverseDocument(strRevDocID.ToString, "RDNV", CType(dstDeleteDocument.Tables("HDR").Rows(0).Item("intMonthID"), String), sqlCmd, dstDeleteDocument.Tables("HDR"), "", CStr(.Item("Documentid")))
                     ElseIf strDocStatus = "S" OrElse strDocStatus = "N" OrElse strDocStatus = "A" Then
                         str = " Update Fadocuments set Status='D'"
