@@ -458,9 +458,9 @@ Public Class dsFaPurchaseBooking
                     End If
 
 
-                    strDocumentID = IIf(IsDBNull(drCurrItemCharge.Item("StockDocumentID")), "", CStr(drCurrItemCharge.Item("StockDocumentID").ToString))
-                    strPoID = CStr(drCurrItemCharge.Item("PurchaseOrderID").ToString)
-                    strProductID = CStr(drCurrItemCharge.Item("ProductID").ToString)
+                    strDocumentID = IIf(IsDBNull(drCurrItemCharge.Item("StockDocumentID")), "", drCurrItemCharge.Item("StockDocumentID").ToString)
+                    strPoID = drCurrItemCharge.Item("PurchaseOrderID").ToString
+                    strProductID = drCurrItemCharge.Item("ProductID").ToString
                     ' intColumn indexes ItemCharge's DefaultView, so the callee relies on this
                     ' same filter and sort staying in place. "TaxDN" finds the TAXDN table because
                     ' DataSet table lookup ignores case when names are unique.
