@@ -1038,9 +1038,7 @@ Public Class dsExportOrderProcess
     Public Function ReportConnection() As String
         Dim objException As Exception = Nothing
         Try
-            Dim strReportDataConnection As String
-            strReportDataConnection = System.Configuration.ConfigurationSettings.AppSettings("ReportDataConnection")
-            Return strReportDataConnection
+            Return System.Configuration.ConfigurationSettings.AppSettings("ReportDataConnection")
         Catch ex As Exception
             ReportConnection = ""
             'Setting Object into Exception Object for Throwing Exception

@@ -792,7 +792,6 @@ Module dsFaCommon
     End Function
 
     Friend Function GenerateDocNo(ByVal strTableName As String, ByVal strFieldName As String, ByVal strDocType As String, ByVal strYearID As String, ByVal strLocationID As String, ByVal strMonthID As String, ByVal strbankcode As String, ByVal intMonthId As String, ByVal sqlcmd As SqlCommand, ByVal dtDocDate As Date) As String
-        Dim strVDocumentNumber As String
         Dim objEx As Exception = Nothing
 
         Try
@@ -814,9 +813,7 @@ Module dsFaCommon
             sqlcmd.ExecuteNonQuery()
 
 
-            strVDocumentNumber = CType(sqlcmd.Parameters("@UserDocumentNumber").Value, String)
-
-            Return strVDocumentNumber
+            Return CType(sqlcmd.Parameters("@UserDocumentNumber").Value, String)
         Catch objEx
         Finally
             If Not (objEx Is Nothing) Then
