@@ -52,7 +52,6 @@ Public Class dsFaChequePrint
         Dim dadAdmin As New SqlClient.SqlDataAdapter
         Dim excError As Exception = Nothing
         Dim dtrUser As DataRow
-        Dim strDt As String
 
         Try
 
@@ -60,8 +59,7 @@ Public Class dsFaChequePrint
             dtrUser = dstForm.Tables(0).Rows(0)
             ' The procedure name is sent as command text with positional parameters. The order of
             ' the names must match the procedure's parameter order.
-            strDt = " SpFaGetBankChequeDetailsForChequePrint @Fdate,@Todate,@BankBranchID,@RePrint,@VoucherNo"
-            strSQL = strDt
+            strSQL = " SpFaGetBankChequeDetailsForChequePrint @Fdate,@Todate,@BankBranchID,@RePrint,@VoucherNo"
             With cmdAdmin.Parameters
                 ' Dates are sent as MM/dd/yyyy strings, not as date values.
                 .AddWithValue("@Fdate", CDate(dtrUser("Fdate")).ToString("MM/dd/yyyy"))

@@ -88,7 +88,6 @@ Partial Public Class dsGRN
         Dim objsqlcommand As SqlCommand
         Dim LocName As String
         Dim strClause As String
-        Dim intT As Integer
 
 
         Try
@@ -178,8 +177,7 @@ Partial Public Class dsGRN
             ' The lot number and its counter key use the four-digit calendar year of the document
             ' date, so a date in 2024 gives "2024". Because Year is part of the counter key, the
             ' serial starts again at 1 in each new calendar year.
-            intT = Year(dtDocumentDate)
-            strYear = intT.ToString
+            strYear = Year(dtDocumentDate).ToString
 
             ' Type prefix "FG" gets no serial: the lot number is just "FG" and LotNumbers is not
             ' read or changed.
