@@ -52,7 +52,7 @@ Partial Public Class dsGRN
             'Create DocumentID
             lstrDocumentID = lobjGarsaLorTemp.GetNewID(lcon, ltran)
 
-            If strGRNTypeID = "22516CFC-E42B-4C26-9AFD-D5D40F63B752" Then
+            If strGRNTypeID = constSTMIn Then
                 lstrSQLString = "update DeliveryChallan set grnDocumentID = @grnDocumentID "
                 lstrSQLString = lstrSQLString & " where Documentid = @InTransitID and "
                 lstrSQLString = lstrSQLString & " grnDocumentID is null"

@@ -39,13 +39,13 @@ Partial Public Class dsGRN
                             strQry = strQry & " ,Cost"
                         Case Else
                             Select Case strGRNTypeID
-                                Case "0B0F8891-6BD2-11D6-9EF3-0000E873C734"
+                                Case constSuppGRN
                                     'PO GRN
                                     strQry = strQry & " ,Cost"
-                                Case "22516CFC-E42B-4C26-9AFD-D5D40F63B752", "32516CFC-E42B-4C26-9AFD-D5D40F63B752", "458525F0-472A-4F94-B9B4-E78D6ADA0039"
+                                Case constSTMIn, constSTMIn_WCR, constCapGRN
                                     'Adding cost column name for True Up In ,Addtional GRN, Openning Stock
                                     strQry = strQry & " ,Cost"
-                                Case "0B0F8892-6BD2-11D6-9EF3-0000E873C734"
+                                Case constPGRN
                                     'Other GRN
                                     strQry = strQry & " ,Cost"
                                 Case Else
@@ -86,7 +86,7 @@ Partial Public Class dsGRN
                     Select Case strPOID
                         Case "", "0"
                             Select Case strGRNTypeID
-                                Case "22516CFC-E42B-4C26-9AFD-D5D40F63B752", "32516CFC-E42B-4C26-9AFD-D5D40F63B752", "458525F0-472A-4F94-B9B4-E78D6ADA0039"
+                                Case constSTMIn, constSTMIn_WCR, constCapGRN
                                     'In case Additional GRN or Openning Stock then we are insert value which is given by user in cost column in Stock table
                                     dblLandedRate = Val(.Item("LandedRate")) '(We have changed to get the value from landed rate column insted of cost.
                                     strQry = strQry & "" & dblLandedRate * Val(.Item("ReceivedQty")) & ","
@@ -96,17 +96,17 @@ Partial Public Class dsGRN
                             End Select
                         Case Else
                             Select Case strGRNTypeID
-                                Case "0B0F8891-6BD2-11D6-9EF3-0000E873C734"
+                                Case constSuppGRN
                                     'Call dunction to get the value of cost and inserted in Stock
                                     strQry = strQry & "" & GetLandedCost(SqlCommand, strPOID, .Item("ItemID"), strLocationID, .Item("ReceivedQty"), _
                                     Val(.Item("ConvFactor")), .Item("StdID"), Val(.Item("ExgRate")), dblLandedRate, strProcSourceID, dtDocDate) & ","
-                                Case "22516CFC-E42B-4C26-9AFD-D5D40F63B752", "32516CFC-E42B-4C26-9AFD-D5D40F63B752", "458525F0-472A-4F94-B9B4-E78D6ADA0039"
+                                Case constSTMIn, constSTMIn_WCR, constCapGRN
                                     'In case of Addtional GRN and openning stock
                                     dblLandedRate = CDbl((.Item("LandedRate")))
 
                                     '.Item("Cost") is giving wrong calculation in stock table.so using landedrate,
                                     strQry = strQry & "" & Val(.Item("LandedRate")) * Val(.Item("ReceivedQty")) & ","
-                                Case "0B0F8892-6BD2-11D6-9EF3-0000E873C734"
+                                Case constPGRN
                                     dblLandedRate = CDbl((.Item("LandedRate"))) 'Be on the safe side
                                     strQry = strQry & "" & Val(.Item("LandedRate")) * Val(.Item("ReceivedQty")) & ","
                                 Case Else
@@ -257,7 +257,7 @@ Partial Public Class dsGRN
                     End With
 
                     Dim intCntr As Integer
-                    If strGRNTypeID <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "32516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then
+                    If strGRNTypeID <> constSTMIn And strGRNTypeID <> constSTMIn_WCR And strGRNTypeID <> constCapGRN Then
 
                         If strPOID <> "" And strPOID <> "0" Then
                             strQry = ""
