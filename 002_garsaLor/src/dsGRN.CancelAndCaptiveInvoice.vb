@@ -188,7 +188,7 @@ Partial Public Class dsGRN
             ' For the two GRN definitions listed here, received quantities on purchase-order lines
             ' are left as they are. For every other definition they are reduced by the reversed
             ' quantity.
-            If strDefID.ToUpper <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752".ToUpper And strDefID.ToUpper <> "32516CFC-E42B-4C26-9AFD-D5D40F63B752".ToUpper Then
+            If strDefID.ToUpper <> constSTMIn.ToUpper And strDefID.ToUpper <> constSTMIn_WCR.ToUpper Then
 
                 strStrSql = ""
                 ' This filters on the original document, so it reads the original receipt rows and

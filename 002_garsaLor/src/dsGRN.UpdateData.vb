@@ -98,7 +98,7 @@ Partial Public Class dsGRN
                 .ExecuteNonQuery()
             End With
 
-            If strGRNTypeID <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then 'Reversing Pending Qty
+            If strGRNTypeID <> constSTMIn And strGRNTypeID <> constCapGRN Then 'Reversing Pending Qty
                 ReversePOQty(mstrConnection, trnUpdate, strLocationID, strDocumentID)
 
                 'added to delete the asset details and reinsert while updating
@@ -142,7 +142,7 @@ Partial Public Class dsGRN
                     strProcSourceID = drProduct("ProcSourceID")
                     dblLandedRate = 0
                     If drProduct("PoID") = "" Or drProduct("PoID") = "0" Then
-                        If strGRNTypeID = "22516CFC-E42B-4C26-9AFD-D5D40F63B752" Or strGRNTypeID = "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then
+                        If strGRNTypeID = constSTMIn Or strGRNTypeID = constCapGRN Then
                             dblLandedRate = drProduct("LandedRate")
                             mstrQuery = mstrQuery & "cost =" & Val(drProduct("LandedRate")) * Val(drProduct("ReceivedQty")) & ","
                         Else
@@ -150,7 +150,7 @@ Partial Public Class dsGRN
                         End If
 
                     Else
-                        If strGRNTypeID <> "constPGRN" And strGRNTypeID <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then
+                        If strGRNTypeID <> "constPGRN" And strGRNTypeID <> constSTMIn And strGRNTypeID <> constCapGRN Then
                             mstrQuery = mstrQuery & "Cost =" & GetLandedCost(cmdHub, drProduct("PoID"), drProduct("ItemID"), strLocationID, drProduct("ReceivedQty"), Val(drProduct("ConvFactor")), drProduct("StdID"), Val(drProduct("ExgRate")), dblLandedRate, strProcSourceID, dtDocumentDate) & ","
 
                         Else
@@ -279,7 +279,7 @@ Partial Public Class dsGRN
 
                     End With
 
-                    If strGRNTypeID <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then 'Updating Pending Qty
+                    If strGRNTypeID <> constSTMIn And strGRNTypeID <> constCapGRN Then 'Updating Pending Qty
                         If DsInsert.Tables("GRNProduct").Rows(mintcount)("PoID") <> "" Then
                             mstrQuery = ""
                             Dim drpoMain As DataRow
@@ -333,10 +333,10 @@ Partial Public Class dsGRN
                             mstrQuery = mstrQuery & " 0,"
                         Else
 
-                            If strGRNTypeID <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then
+                            If strGRNTypeID <> constSTMIn And strGRNTypeID <> constCapGRN Then
                                 mstrQuery = mstrQuery & "" & GetLandedCost(cmdHub, drStock("PoID"), drStock("ItemID"), strLocationID, drStock("ReceivedQty"), Val(drStock("ConvFactor")), drStock("StdID"), Val(drStock("ExgRate")), dblLandedRate, strProcSourceID, dtDocumentDate) & ","
                             Else
-                                If strGRNTypeID = "22516CFC-E42B-4C26-9AFD-D5D40F63B752" Or strGRNTypeID = "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then
+                                If strGRNTypeID = constSTMIn Or strGRNTypeID = constCapGRN Then
                                     mstrQuery = mstrQuery & "" & Val(drStock("LandedRate")) * Val(drStock("ReceivedQty")) & ","
                                 Else
                                     If strGRNTypeID = "constPGRN" Then
@@ -502,7 +502,7 @@ Partial Public Class dsGRN
                             .ExecuteNonQuery()
                         End With
 
-                        If strGRNTypeID <> "22516CFC-E42B-4C26-9AFD-D5D40F63B752" And strGRNTypeID <> "458525F0-472A-4F94-B9B4-E78D6ADA0039" Then 'Updating Pending Qty
+                        If strGRNTypeID <> constSTMIn And strGRNTypeID <> constCapGRN Then 'Updating Pending Qty
                             If DsInsert.Tables("GRNProduct").Rows(mintcount)("PoID") <> "" Then
                                 mstrQuery = ""
                                 Dim drpo As DataRow
