@@ -11,12 +11,12 @@ Public Class dsExportOrder
     ''' business, location and company.
     ''' </summary>
     Public Function FillCustomers(ByVal StrCom_Id As String, ByVal StrLoc_Id As String, ByVal StrLob_Id As String) As DataSet
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -44,7 +44,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 ' Concatenating with "" turns a Nothing argument into an empty string, so a
                 ' parameter is always supplied as text.
                 .Parameters.AddWithValue("@LobId", StrLob_Id & "")
@@ -58,10 +58,10 @@ Public Class dsExportOrder
             Exception = Exc
             Return Nothing
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -75,12 +75,12 @@ Public Class dsExportOrder
         End Try
     End Function
     Public Function FillCurrency(ByVal StrCom_Id As String) As DataSet
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -92,7 +92,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@ComId", StrCom_Id & "")
             End With
             daDataLoad.SelectCommand = cmdDataLoad
@@ -102,10 +102,10 @@ Public Class dsExportOrder
             Exception = Exc
             Return Nothing
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -119,12 +119,12 @@ Public Class dsExportOrder
     ''' This returns the exchange rate for the currency on the given date, or 0 when none is found.
     ''' </summary>
     Public Function FillCurrencyRate(ByVal strCurrencyId As String, ByVal strlogindate As Date) As Double
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -137,7 +137,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@CurrencyId", strCurrencyId & "")
                 .Parameters.AddWithValue("@LoginDate", strlogindate.Date)
             End With
@@ -157,10 +157,10 @@ Public Class dsExportOrder
             Return 0
         Finally
 
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -175,12 +175,12 @@ Public Class dsExportOrder
     ''' login date.
     ''' </summary>
     Public Function FillProduct(ByVal strCountryID As String, ByVal gdtLoginDate As Date) As DataSet
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -193,7 +193,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@CountryId", strCountryID & "")
                 .Parameters.AddWithValue("@LoginDate", gdtLoginDate.Date)
             End With
@@ -204,10 +204,10 @@ Public Class dsExportOrder
             Exception = Exc
             Return Nothing
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -222,12 +222,12 @@ Public Class dsExportOrder
     ''' inst_price reads as 0, and no matching row also gives 0.
     ''' </summary>
     Public Function FillProdRate(ByVal strcustomer As String, ByVal strlogindate As Date, ByVal strloc As String, ByVal strprod As String) As Double
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -247,7 +247,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@LocId", strloc & "")
                 .Parameters.AddWithValue("@ProdId", strprod & "")
                 .Parameters.AddWithValue("@CustomerId", strcustomer & "")
@@ -264,10 +264,10 @@ Public Class dsExportOrder
             Exception = Exc
             Return 0
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -282,12 +282,12 @@ Public Class dsExportOrder
     ''' one transaction.
     ''' </summary>
     Public Function UpdateOrderdata(ByVal strDOC_ID As String, ByVal dsProd_dtls As DataSet) As String
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim Exception As System.Exception = Nothing
         Dim daDataLoad As SqlDataAdapter
         Dim DBAccess As New DataBaseAccessSystem
-        conPubs = DBAccess.dbConnection
-        Dim tasLoadCrd As SqlTransaction = conPubs.BeginTransaction
+        conDataLoad = DBAccess.dbConnection
+        Dim tasLoadCrd As SqlTransaction = conDataLoad.BeginTransaction
         Dim cmdDataLoad As New SqlCommand
         daDataLoad = New SqlDataAdapter
         Dim strSql As String = ""
@@ -300,7 +300,7 @@ Public Class dsExportOrder
                 With cmdDataLoad
                     .CommandType = CommandType.Text
                     .CommandText = strSql
-                    .Connection = conPubs
+                    .Connection = conDataLoad
                     .Transaction = tasLoadCrd
                     .Parameters.AddWithValue("@DocId", strDOC_ID & "")
                     ' Line items are replaced, not merged. The inserts run only when the delete
@@ -322,7 +322,7 @@ Public Class dsExportOrder
                                 With cmdDataLoad
                                     .CommandType = CommandType.Text
                                     .CommandText = strSql
-                                    .Connection = conPubs
+                                    .Connection = conDataLoad
                                     .Transaction = tasLoadCrd
                                     ' The command is reused from the delete, so its parameters
                                     ' must be cleared. Without this, adding @DocId a second time
@@ -356,10 +356,10 @@ Public Class dsExportOrder
             tasLoadCrd.Rollback()
             Exception = ex
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             DBAccess = Nothing
             tasLoadCrd = Nothing
             cmdDataLoad = Nothing
@@ -375,12 +375,12 @@ Public Class dsExportOrder
     ''' The inserted lines are the same as those in UpdateOrderdata.
     ''' </summary>
     Public Function InsertData(ByVal strCompanyID As String, ByVal strLocationID As String, ByVal strLOBID As String, ByVal strYearID As String, ByVal dtDocumentDate As Date, ByVal strCurrencyID As String, ByVal dblExchangeRate As Double, ByVal strloggedUser As String, ByVal strbillAcc_ID As String, ByVal strshipAcc_ID As String, ByVal strordCurrency As String, ByVal dsProd_dtls As DataSet, ByVal dblorderExchangeRate As Double, ByVal strPoNo As String, ByVal dtpPODate As Date, ByVal strPorforINV As String, ByVal dtpPorforDate As Date) As String
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataSave As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
-        conPubs = DBAccess.dbConnection
-        Dim tasLoadCrd As SqlTransaction = conPubs.BeginTransaction
+        conDataLoad = DBAccess.dbConnection
+        Dim tasLoadCrd As SqlTransaction = conDataLoad.BeginTransaction
         Dim dsMisc As New dsMiscelleanous
         dsDataSave = New DataSet
         Dim cmdDataLoad As New SqlCommand
@@ -390,14 +390,14 @@ Public Class dsExportOrder
         Dim intDOC_No As Integer = 0
         Try
             cmdDataLoad.CommandText = "Select newid()"
-            cmdDataLoad.Connection = conPubs
+            cmdDataLoad.Connection = conDataLoad
             cmdDataLoad.Transaction = tasLoadCrd
             ' The new GUID becomes DocumentID for the document header, the order header and every
             ' line. It is fetched inside the transaction on the same connection.
             strDOC_ID = cmdDataLoad.ExecuteScalar().ToString()
             ' Get_Doc_ID receives the open connection and the transaction of this save. The number
             ' it returns is written both as DocumentNumber and as UserDocumentNumber.
-            intDOC_No = dsMisc.Get_Doc_ID(conPubs, tasLoadCrd, strCompanyID, strLocationID, "EXSO", strYearID, dtDocumentDate, "", "", "")
+            intDOC_No = dsMisc.Get_Doc_ID(conDataLoad, tasLoadCrd, strCompanyID, strLocationID, "EXSO", strYearID, dtDocumentDate, "", "", "")
             strSql = "insert into document(DocumentID,"
             strSql += " CompanyID,LocationID,LOBID,YearID,DocumentType,BookID,DocumentDate,DocumentNumber,"
             strSql += " UserDocumentNumber,DueDate,ReConcilationDate,CurrencyID,ExchangeRate,"
@@ -415,7 +415,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Transaction = tasLoadCrd
                 .Parameters.AddWithValue("@DocId", strDOC_ID & "")
                 .Parameters.AddWithValue("@CompanyID", strCompanyID & "")
@@ -445,7 +445,7 @@ Public Class dsExportOrder
                     With cmdDataLoad
                         .CommandType = CommandType.Text
                         .CommandText = strSql
-                        .Connection = conPubs
+                        .Connection = conDataLoad
                         .Transaction = tasLoadCrd
                         .Parameters.Clear()
                         .Parameters.AddWithValue("@DocId", strDOC_ID & "")
@@ -475,7 +475,7 @@ Public Class dsExportOrder
                                     With cmdDataLoad
                                         .CommandType = CommandType.Text
                                         .CommandText = strSql
-                                        .Connection = conPubs
+                                        .Connection = conDataLoad
                                         .Transaction = tasLoadCrd
                                         .Parameters.Clear()
                                         .Parameters.AddWithValue("@DocId", strDOC_ID & "")
@@ -501,10 +501,10 @@ Public Class dsExportOrder
             tasLoadCrd.Rollback()
             Exception = ex
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             DBAccess = Nothing
             tasLoadCrd = Nothing
             dsMisc = Nothing
@@ -518,12 +518,12 @@ Public Class dsExportOrder
         End Try
     End Function
     Public Function FillSalesOrder(ByVal BuildFilterString As String) As DataSet
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -535,7 +535,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
             End With
             daDataLoad.SelectCommand = cmdDataLoad
             daDataLoad.Fill(dsDataLoad, "SalesOrder")
@@ -544,10 +544,10 @@ Public Class dsExportOrder
             Exception = Exc
             Return Nothing
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -558,12 +558,12 @@ Public Class dsExportOrder
         End Try
     End Function
     Public Function FillSalesOrderDtls(ByVal strDocId As String) As DataSet
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -573,7 +573,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@DocId", strDocId & "")
             End With
             daDataLoad.SelectCommand = cmdDataLoad
@@ -583,10 +583,10 @@ Public Class dsExportOrder
             Exception = Exc
             Return Nothing
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -600,12 +600,12 @@ Public Class dsExportOrder
     ''' This returns True only while the order may still be changed.
     ''' </summary>
     Public Function CheckOrderStatus(ByVal strDoc_ID As String) As Boolean
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -631,7 +631,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@DocId", strDoc_ID & "")
             End With
             ' The string 'True' or 'False' converts to Boolean on return. An order with no detail
@@ -642,10 +642,10 @@ Public Class dsExportOrder
             Exception = ex
             Return False
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -656,12 +656,12 @@ Public Class dsExportOrder
         End Try
     End Function
     Public Function RtrnOrderStatus(ByVal strDoc_ID As String) As String
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -685,7 +685,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@DocId", strDoc_ID & "")
             End With
             ' With no detail rows, this returns Nothing rather than a status label.
@@ -694,10 +694,10 @@ Public Class dsExportOrder
             Exception = ex
             Return ""
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -712,13 +712,13 @@ Public Class dsExportOrder
     ''' Nothing.
     ''' </summary>
     Public Function DeleteOrderdata(ByVal strDOC_ID As String) As String
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         ' BeginTransaction requires an open connection, so this relies on dbConnection returning
         ' one that is already open.
-        Dim tasLoadCrd As SqlTransaction = conPubs.BeginTransaction
+        Dim tasLoadCrd As SqlTransaction = conDataLoad.BeginTransaction
         Dim cmdDataLoad As New SqlCommand
         Dim daDataLoad As New SqlDataAdapter
         Dim strSql As String = ""
@@ -730,7 +730,7 @@ Public Class dsExportOrder
                 With cmdDataLoad
                     .CommandType = CommandType.Text
                     .CommandText = strSql
-                    .Connection = conPubs
+                    .Connection = conDataLoad
                     .Transaction = tasLoadCrd
                     .Parameters.AddWithValue("@DocId", strDOC_ID & "")
                     .ExecuteNonQuery()
@@ -743,10 +743,10 @@ Public Class dsExportOrder
             tasLoadCrd.Rollback()
             Exception = ex
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             DBAccess = Nothing
             tasLoadCrd = Nothing
             cmdDataLoad = Nothing
@@ -764,24 +764,24 @@ Public Class dsExportOrder
     Public Function ReportCredentials() As DataSet
         Dim ua As String
         Dim strSql As String = ""
-        Dim dsDepartmentList As New DataSet
+        Dim dsCredentials As New DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim conCustomer As SqlConnection = DBAccess.dbConnection()
-        Dim cmdDepartmentList As New SqlCommand
-        Dim daDepartmentList As New SqlDataAdapter
+        Dim cmdCredentials As New SqlCommand
+        Dim daCredentials As New SqlDataAdapter
         Try
             strSql = " select ParamValue from comParameter where ParamName = 'NetworkCredentials' "
-            With cmdDepartmentList
+            With cmdCredentials
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = conCustomer
             End With
-            daDepartmentList.SelectCommand = cmdDepartmentList
-            daDepartmentList.Fill(dsDepartmentList, "comParameter")
-            ' The reference is captured when Return runs, so setting dsDepartmentList to Nothing
+            daCredentials.SelectCommand = cmdCredentials
+            daCredentials.Fill(dsCredentials, "comParameter")
+            ' The reference is captured when Return runs, so setting dsCredentials to Nothing
             ' in Finally does not affect what the caller receives.
-            Return dsDepartmentList
+            Return dsCredentials
         Catch Exc As Exception
             Exception = Exc
             Return Nothing
@@ -791,9 +791,9 @@ Public Class dsExportOrder
             End If
             conCustomer = Nothing
             DBAccess = Nothing
-            cmdDepartmentList = Nothing
-            dsDepartmentList = Nothing
-            daDepartmentList = Nothing
+            cmdCredentials = Nothing
+            dsCredentials = Nothing
+            daCredentials = Nothing
             If Not Exception Is Nothing Then
                 Throw New System.ApplicationException(Exception.Message & vbCrLf & TypeName(Me) & ":" & Exception.TargetSite.Name)
             End If
@@ -859,12 +859,12 @@ Public Class dsExportOrder
         End Try
     End Function
     Public Function GetLobID(ByVal strsndlobid As String) As String
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -874,7 +874,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@SndLobId", strsndlobid & "")
             End With
             ' If no non-company line of business has this Snd_LOB_ID, ExecuteScalar returns
@@ -885,10 +885,10 @@ Public Class dsExportOrder
             Exception = ex
             Return ""
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing
@@ -903,12 +903,12 @@ Public Class dsExportOrder
     ''' missing match throws in the same way.
     ''' </summary>
     Public Function GetSndLobID(ByVal strsndlobid As String) As String
-        Dim conPubs As SqlConnection
+        Dim conDataLoad As SqlConnection
         Dim dsDataLoad As DataSet
         Dim Exception As System.Exception = Nothing
         Dim DBAccess As New DataBaseAccessSystem
         Dim cmdDataLoad As New SqlCommand
-        conPubs = DBAccess.dbConnection
+        conDataLoad = DBAccess.dbConnection
         Dim daDataLoad As New SqlDataAdapter
         dsDataLoad = New DataSet
         Dim strSql As String
@@ -918,7 +918,7 @@ Public Class dsExportOrder
             With cmdDataLoad
                 .CommandType = CommandType.Text
                 .CommandText = strSql
-                .Connection = conPubs
+                .Connection = conDataLoad
                 .Parameters.AddWithValue("@LobId", strsndlobid & "")
             End With
             Return cmdDataLoad.ExecuteScalar().ToString
@@ -926,10 +926,10 @@ Public Class dsExportOrder
             Exception = ex
             Return ""
         Finally
-            If conPubs.State = ConnectionState.Open Then
-                conPubs.Close()
+            If conDataLoad.State = ConnectionState.Open Then
+                conDataLoad.Close()
             End If
-            conPubs = Nothing
+            conDataLoad = Nothing
             daDataLoad = Nothing
             cmdDataLoad = Nothing
             DBAccess = Nothing

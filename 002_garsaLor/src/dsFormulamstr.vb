@@ -5,13 +5,13 @@ Public Class dsFormulamstr
 
         Dim DstData As New DataSet
         Dim SException As Exception
-        Dim CnPubs As SqlConnection
+        Dim CnFormula As SqlConnection
         Dim DbaAdapter As SqlDataAdapter
         Dim DbAccess As New DataBaseAccessSystem
         Dim DbCommand As New SqlCommand
 
         DbaAdapter = New SqlDataAdapter
-        CnPubs = DbAccess.dbConnection
+        CnFormula = DbAccess.dbConnection
         SException = Nothing
 
         Try
@@ -20,7 +20,7 @@ Public Class dsFormulamstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnFormula
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -38,10 +38,10 @@ Public Class dsFormulamstr
             DbaAdapter = Nothing
             SException = ex
         End Try
-        If CnPubs.State = ConnectionState.Open Then
-            CnPubs.Close()
+        If CnFormula.State = ConnectionState.Open Then
+            CnFormula.Close()
         End If
-        CnPubs = Nothing
+        CnFormula = Nothing
         DbAccess = Nothing
         If Not SException Is Nothing Then
             Throw New ApplicationException(SException.Message & Chr(13) & Chr(10) & TypeName(Me) & ":" & SException.TargetSite.Name)
@@ -52,16 +52,16 @@ Public Class dsFormulamstr
     Public Function CmdSave_Click(ByVal DstData As DataSet, ByVal StrMode As String) As String
 
         Dim SException As Exception
-        Dim CnPubs As SqlConnection
+        Dim CnFormula As SqlConnection
         Dim DbAccess As New DataBaseAccessSystem
         Dim ObjMisc As New dsMiscelleanous
-        CnPubs = DbAccess.dbConnection
-        Dim TrnScn As SqlTransaction = CnPubs.BeginTransaction(IsolationLevel.ReadCommitted)
+        CnFormula = DbAccess.dbConnection
+        Dim TrnScn As SqlTransaction = CnFormula.BeginTransaction(IsolationLevel.ReadCommitted)
         Dim DbaAdapter As New SqlDataAdapter
         Dim DbCommand As New SqlCommand
         SException = Nothing
         Try
-            Dim ID As String = ObjMisc.GetNewID(CnPubs, TrnScn)
+            Dim ID As String = ObjMisc.GetNewID(CnFormula, TrnScn)
             Dim Strsql As String
             With DstData.Tables("FormulaMstr").Rows(0)
                 Strsql = "Insert into QCFormulaMstr Values(@ID,@Code,@Name,@Formula)"
@@ -72,7 +72,7 @@ Public Class dsFormulamstr
             End With
 
             With DbCommand
-                .Connection = CnPubs
+                .Connection = CnFormula
                 .CommandType = CommandType.Text
                 .CommandText = Strsql
                 .Transaction = TrnScn
@@ -86,7 +86,7 @@ Public Class dsFormulamstr
                     DbCommand.Parameters.AddWithValue("@InputID", .Item("InputID").ToString)
                 End With
                 With DbCommand
-                    .Connection = CnPubs
+                    .Connection = CnFormula
                     .CommandType = CommandType.Text
                     .CommandText = Strsql
                     .Transaction = TrnScn
@@ -103,10 +103,10 @@ Public Class dsFormulamstr
             DbCommand = Nothing
             SException = ex
         End Try
-        If CnPubs.State = ConnectionState.Open Then
-            CnPubs.Close()
+        If CnFormula.State = ConnectionState.Open Then
+            CnFormula.Close()
         End If
-        CnPubs = Nothing
+        CnFormula = Nothing
         DbAccess = Nothing
         If Not SException Is Nothing Then
             Throw New ApplicationException(SException.Message & Chr(13) & Chr(10) & TypeName(Me) & ":" & SException.TargetSite.Name)
@@ -119,13 +119,13 @@ Public Class dsFormulamstr
 
         Dim DstData As New DataSet
         Dim SException As Exception
-        Dim CnPubs As SqlConnection
+        Dim CnFormula As SqlConnection
         Dim DbaAdapter As SqlDataAdapter
         Dim DbAccess As New DataBaseAccessSystem
         Dim DbCommand As New SqlCommand
 
         DbaAdapter = New SqlDataAdapter
-        CnPubs = DbAccess.dbConnection
+        CnFormula = DbAccess.dbConnection
         SException = Nothing
 
         Try
@@ -137,7 +137,7 @@ Public Class dsFormulamstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnFormula
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -155,10 +155,10 @@ Public Class dsFormulamstr
             DbaAdapter = Nothing
             SException = ex
         End Try
-        If CnPubs.State = ConnectionState.Open Then
-            CnPubs.Close()
+        If CnFormula.State = ConnectionState.Open Then
+            CnFormula.Close()
         End If
-        CnPubs = Nothing
+        CnFormula = Nothing
         DbAccess = Nothing
         If Not SException Is Nothing Then
             Throw New ApplicationException(SException.Message & Chr(13) & Chr(10) & TypeName(Me) & ":" & SException.TargetSite.Name)
@@ -171,13 +171,13 @@ Public Class dsFormulamstr
 
         Dim DstData As New DataSet
         Dim SException As Exception
-        Dim CnPubs As SqlConnection
+        Dim CnFormula As SqlConnection
         Dim DbaAdapter As SqlDataAdapter
         Dim DbAccess As New DataBaseAccessSystem
         Dim DbCommand As New SqlCommand
 
         DbaAdapter = New SqlDataAdapter
-        CnPubs = DbAccess.dbConnection
+        CnFormula = DbAccess.dbConnection
         SException = Nothing
 
         Try
@@ -190,7 +190,7 @@ Public Class dsFormulamstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnFormula
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -208,10 +208,10 @@ Public Class dsFormulamstr
             DbaAdapter = Nothing
             SException = ex
         End Try
-        If CnPubs.State = ConnectionState.Open Then
-            CnPubs.Close()
+        If CnFormula.State = ConnectionState.Open Then
+            CnFormula.Close()
         End If
-        CnPubs = Nothing
+        CnFormula = Nothing
         DbAccess = Nothing
         If Not SException Is Nothing Then
             Throw New ApplicationException(SException.Message & Chr(13) & Chr(10) & TypeName(Me) & ":" & SException.TargetSite.Name)
