@@ -6,15 +6,15 @@ Public Class dsExportOrderProcess
 
         'Declaration Part
         Dim objException As Exception = Nothing
-        Dim dsBusinessGroupName As DataSet
+        Dim dstCustomer As DataSet
         Dim sqlDBConnection As SqlClient.SqlConnection
-        Dim daBusinessGroupName As SqlClient.SqlDataAdapter
+        Dim daCustomer As SqlClient.SqlDataAdapter
         Dim DBConnection As New DataBaseAccessSystem
         Dim sqlCmd As New SqlCommand
         'Initilising Connection Part
         sqlDBConnection = DBConnection.dbConnection
-        daBusinessGroupName = New SqlClient.SqlDataAdapter
-        dsBusinessGroupName = New DataSet
+        daCustomer = New SqlClient.SqlDataAdapter
+        dstCustomer = New DataSet
         Try
             'Declaring Local Variable
             Dim strSQLQuery As String = ""
@@ -37,18 +37,18 @@ Public Class dsExportOrderProcess
                 .Connection = sqlDBConnection
                 .Parameters.AddWithValue("@LocationID", If(StrLoc_Id, ""))
             End With
-            daBusinessGroupName.SelectCommand = sqlCmd
-            daBusinessGroupName.Fill(dsBusinessGroupName, "Customer")
+            daCustomer.SelectCommand = sqlCmd
+            daCustomer.Fill(dstCustomer, "Customer")
 
             strSQLQuery = "select ParamValue from comParameter where ParamName='gStrPackingList'"
             sqlCmd.CommandType = CommandType.Text
             sqlCmd.CommandText = strSQLQuery
             sqlCmd.Connection = sqlDBConnection
 
-            daBusinessGroupName.SelectCommand = sqlCmd
-            daBusinessGroupName.Fill(dsBusinessGroupName, "TBpackingdtls")
+            daCustomer.SelectCommand = sqlCmd
+            daCustomer.Fill(dstCustomer, "TBpackingdtls")
 
-            Return dsBusinessGroupName
+            Return dstCustomer
         Catch ex As Exception
             'Setting Object into Exception Object for Throwing Exception
             objException = ex
@@ -56,7 +56,7 @@ Public Class dsExportOrderProcess
             'destroying of objects
             If sqlDBConnection.State = ConnectionState.Open Then sqlDBConnection.Close()
             sqlDBConnection = Nothing
-            daBusinessGroupName = Nothing
+            daCustomer = Nothing
             sqlCmd = Nothing
             DBConnection = Nothing
 
@@ -151,15 +151,15 @@ Public Class dsExportOrderProcess
 
         'Declaration Part
         Dim objException As Exception = Nothing
-        Dim dsBusinessGroupName As DataSet
+        Dim dsProdDetails As DataSet
         Dim sqlDBConnection As SqlClient.SqlConnection
-        Dim daBusinessGroupName As SqlClient.SqlDataAdapter
+        Dim daProdDetails As SqlClient.SqlDataAdapter
         Dim DBConnection As New DataBaseAccessSystem
         Dim sqlCmd As New SqlCommand
         'Initilising Connection Part
         sqlDBConnection = DBConnection.dbConnection
-        daBusinessGroupName = New SqlClient.SqlDataAdapter
-        dsBusinessGroupName = New DataSet
+        daProdDetails = New SqlClient.SqlDataAdapter
+        dsProdDetails = New DataSet
         Try
             'Declaring Local Variable
             Dim strSQLQuery As String = ""
@@ -185,10 +185,10 @@ Public Class dsExportOrderProcess
                 .Connection = sqlDBConnection
                 .Parameters.AddWithValue("@DocumentID", If(strDocumentID, ""))
             End With
-            daBusinessGroupName.SelectCommand = sqlCmd
-            daBusinessGroupName.Fill(dsBusinessGroupName, "ProdDetails")
+            daProdDetails.SelectCommand = sqlCmd
+            daProdDetails.Fill(dsProdDetails, "ProdDetails")
 
-            Return dsBusinessGroupName
+            Return dsProdDetails
         Catch ex As Exception
             'Setting Object into Exception Object for Throwing Exception
             objException = ex
@@ -196,7 +196,7 @@ Public Class dsExportOrderProcess
             'destroying of objects
             If sqlDBConnection.State = ConnectionState.Open Then sqlDBConnection.Close()
             sqlDBConnection = Nothing
-            daBusinessGroupName = Nothing
+            daProdDetails = Nothing
             sqlCmd = Nothing
             DBConnection = Nothing
 
