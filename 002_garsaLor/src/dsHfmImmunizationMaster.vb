@@ -7,7 +7,7 @@ Public Class dsHfmImmunizationMaster
         Dim objException As Exception = Nothing
         Dim cnAdmin As SqlConnection
         Dim clsDBConnectionObj As DataBaseAccessSystem
-        Dim clsDMS_ISS_LoanObj As dsMiscelleanous
+        Dim clsMiscObj As dsMiscelleanous
         Dim sqlTranx As SqlTransaction
         Dim sqlCmd As SqlCommand
         Dim StrMaxid As String
@@ -19,10 +19,10 @@ Public Class dsHfmImmunizationMaster
         sqlTranx = cnAdmin.BeginTransaction
         sqlCmd = New SqlCommand
 
-        clsDMS_ISS_LoanObj = New dsMiscelleanous
+        clsMiscObj = New dsMiscelleanous
 
         Try
-            StrMaxid = clsDMS_ISS_LoanObj.GetNewID(cnAdmin, sqlTranx)
+            StrMaxid = clsMiscObj.GetNewID(cnAdmin, sqlTranx)
 
             With sqlCmd
                 .Connection = cnAdmin
