@@ -106,7 +106,7 @@ Public Class dsLoanDeductionNew
 
                         MyStr = "INSERT INTO faDocuments  (DocumentID, EntryNo, EntryDate, DocType,"
                         MyStr &= " DueDate, RefNo, Narration, Status, UserID, CompanyID, LocationID, YearID, MonthID, SND_DOC_ID)           "
-                        MyStr = MyStr & " values ('" & DocumentID & "','" & RefNo & "','" & CDate(Now.Date).ToString("MM/dd/yyyy") & "','EEV', null,'" & RefNo & "',@Narration ,'N',@UserID,@CompanyID ,"
+                        MyStr = MyStr & " values ('" & DocumentID & "','" & RefNo & "','" & Now.Date.ToString("MM/dd/yyyy") & "','EEV', null,'" & RefNo & "',@Narration ,'N',@UserID,@CompanyID ,"
                         MyStr = MyStr & "@LocationID,@YearID,@MonthID, null ) "
                         With cmdNew
                             .Connection = sqlConnec
@@ -268,7 +268,7 @@ Public Class dsLoanDeductionNew
 
                         MyStr = "INSERT INTO faDocuments  (DocumentID, EntryNo, EntryDate, DocType,"
                         MyStr &= " DueDate, RefNo, Narration, Status, UserID, CompanyID, LocationID, YearID, MonthID, SND_DOC_ID)           "
-                        MyStr = MyStr & " values ('" & DocumentID & "','" & RefNo & "','" & CDate(Now.Date).ToString("MM/dd/yyyy") & "','JVRG', null,'" & RefNo & "',@Narration ,'N',@UserID,@CompanyID ,"
+                        MyStr = MyStr & " values ('" & DocumentID & "','" & RefNo & "','" & Now.Date.ToString("MM/dd/yyyy") & "','JVRG', null,'" & RefNo & "',@Narration ,'N',@UserID,@CompanyID ,"
                         MyStr = MyStr & "@LocationID,@YearID,@MonthID, null ) "
                         With cmdNew
                             .Connection = sqlConnec

@@ -17,7 +17,7 @@ Public Class dsProductClass
             IsCodeUnique = False
             With ObjCommand
                 .CommandType = CommandType.Text
-                .CommandText = "select * from ProductClass where Upper(Code) ='" & UCase(Trim(Replace(CStr(StrCode), CStr("'"), CStr("''")))) & "'"
+                .CommandText = "select * from ProductClass where Upper(Code) ='" & UCase(Trim(Replace(StrCode, "'", "''"))) & "'"
                 .Connection = ObjCon
             End With
 
@@ -65,7 +65,7 @@ Public Class dsProductClass
             IsNameUnique = False
             With ObjCommand
                 .CommandType = CommandType.Text
-                .CommandText = "select * from ProductClass where Name ='" & UCase(Trim(Replace(CStr(StrCode), CStr("'"), CStr("''")))) & "'"
+                .CommandText = "select * from ProductClass where Name ='" & UCase(Trim(Replace(StrCode, "'", "''"))) & "'"
                 .Connection = ObjCon
             End With
 
@@ -119,11 +119,11 @@ Public Class dsProductClass
             StrTempSql = "INSERT INTO [ProductClass]"
             StrTempSql = StrTempSql & "([ProductClassID], [Code], [Name], [StartDate], [EndDate], [ProductGroupID], [LobID]) VALUES("
             StrTempSql = StrTempSql & "  '" + NewID + "'"
-            StrTempSql = StrTempSql & ",  " & IIf(Trim(StrTxtCode) <> "", "'" & Trim(Replace(CStr(StrTxtCode), CStr("'"), CStr("''"))) & "'", "Null")
-            StrTempSql = StrTempSql & ",  " & IIf(Trim(StrName) <> "", "'" & Trim(Replace(CStr(StrName), CStr("'"), CStr("''"))) & "'", "Null")
-            StrTempSql = StrTempSql & ",  '" + CDate(StrStartDate).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "'"
-            StrTempSql = StrTempSql & ",  " + "Null, '" + Replace(CStr(StrProductGroupId), CStr("'"), CStr("''")) + "'"
-            StrTempSql = StrTempSql & ", '" + Replace(CStr(StrLobId), CStr("'"), CStr("''")) + "'"
+            StrTempSql = StrTempSql & ",  " & IIf(Trim(StrTxtCode) <> "", "'" & Trim(Replace(StrTxtCode, "'", "''")) & "'", "Null")
+            StrTempSql = StrTempSql & ",  " & IIf(Trim(StrName) <> "", "'" & Trim(Replace(StrName, "'", "''")) & "'", "Null")
+            StrTempSql = StrTempSql & ",  '" + StrStartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "'"
+            StrTempSql = StrTempSql & ",  " + "Null, '" + Replace(StrProductGroupId, "'", "''") + "'"
+            StrTempSql = StrTempSql & ", '" + Replace(StrLobId, "'", "''") + "'"
             StrTempSql = StrTempSql & ")"
 
             With ObjCommand
@@ -174,13 +174,13 @@ Public Class dsProductClass
             UpdateData = ""
             Dim StrTempSqlU As String
             StrTempSqlU = "UPDATE [ProductClass] SET "
-            StrTempSqlU = StrTempSqlU & "  [Code] = " & IIf(Trim(StrTxtCode) <> "", "'" & Trim(Replace(CStr(StrTxtCode), CStr("'"), CStr("''"))) & "'", "Null")
-            StrTempSqlU = StrTempSqlU & ", [Name] = " & IIf(Trim(StrName) <> "", "'" & Trim(Replace(CStr(StrName), CStr("'"), CStr("''"))) & "'", "Null")
-            StrTempSqlU &= ", [ProductGroupID] = '" & Trim(Replace(CStr(StrProductGroupId), CStr("'"), CStr("''"))) & "'"
+            StrTempSqlU = StrTempSqlU & "  [Code] = " & IIf(Trim(StrTxtCode) <> "", "'" & Trim(Replace(StrTxtCode, "'", "''")) & "'", "Null")
+            StrTempSqlU = StrTempSqlU & ", [Name] = " & IIf(Trim(StrName) <> "", "'" & Trim(Replace(StrName, "'", "''")) & "'", "Null")
+            StrTempSqlU &= ", [ProductGroupID] = '" & Trim(Replace(StrProductGroupId, "'", "''")) & "'"
             StrTempSqlU &= ", [StartDate] = @StartDate, [LobID] = @LobID "
             ObjCommand.Parameters.AddWithValue("@StartDate", StrStartDate.Date)
             ObjCommand.Parameters.AddWithValue("@LobID", IIf(Trim(StrLobId) <> "", Trim(StrLobId), DBNull.Value))
-            StrTempSqlU &= "WHERE [ProductClassID] = '" & Trim(Replace(CStr(StrTxtCodeId), CStr("'"), CStr("''"))) & "'"
+            StrTempSqlU &= "WHERE [ProductClassID] = '" & Trim(Replace(StrTxtCodeId, "'", "''")) & "'"
 
             With ObjCommand
                 .CommandType = CommandType.Text 'Indicate the command type the command could be a text,stored procedure etc.
@@ -228,7 +228,7 @@ Public Class dsProductClass
         Try
             Dim StrTempSqlD As String
             StrTempSqlD = "DELETE FROM [ProductClass] "
-            StrTempSqlD &= "WHERE [ProductClassID] = '" & Trim(Replace(CStr(StrTxtCodeId), CStr("'"), CStr("''"))) & "'"
+            StrTempSqlD &= "WHERE [ProductClassID] = '" & Trim(Replace(StrTxtCodeId, "'", "''")) & "'"
 
             With ObjCommand
                 .CommandType = CommandType.Text 'Indicate the command type the command could be a text,stored procedure etc.
@@ -282,7 +282,7 @@ Public Class dsProductClass
             StrTempSql = StrTempSql & "[ProductGroup].[Code] AS ProductGroupCode, [ProductGroup].[Name] AS ProductGroupName"
             StrTempSql = StrTempSql & " FROM [ProductClass] INNER JOIN [ProductGroup] ON [ProductClass].[ProductGroupID] = [ProductGroup].[ProductGroupID] "
             If blnIsProductCowise Then
-                strFilter = "ProductGroup.CompanyID='" & Replace(CStr(strCompanyID), CStr("'"), CStr("''")) & "'" & IIf(Trim(strFilter) <> "", " And " & strFilter, "")
+                strFilter = "ProductGroup.CompanyID='" & Replace(strCompanyID, "'", "''") & "'" & IIf(Trim(strFilter) <> "", " And " & strFilter, "")
             End If
 
             If Trim(strFilter) <> "" Then
@@ -343,7 +343,7 @@ Public Class dsProductClass
             StrTempSql = StrTempSql & "Name,Code, StartDate,EndDate FROM [ProductGroup] "
 
             If mblnIsProductCowise Then
-                strFilter = " CompanyID = '" & Replace(CStr(strCompanyID), CStr("'"), CStr("''")) & "'" & IIf(Trim(strFilter) <> "", " And " & strFilter, "")
+                strFilter = " CompanyID = '" & Replace(strCompanyID, "'", "''") & "'" & IIf(Trim(strFilter) <> "", " And " & strFilter, "")
             End If
 
             If (Trim(strFilter)) <> "" Then
