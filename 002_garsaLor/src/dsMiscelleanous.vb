@@ -276,7 +276,6 @@ Public Class dsMiscelleanous
         End If
     End Function
 
-    'As per Change Order 074 On 20060209
     'this function validates document date newly introduced function to validate Document date
     Friend Function ValidateNewDocumentDate(ByVal tstrCompanyID As String, ByVal tstrLocationID As String, ByVal tstrDocumentType As String, ByVal tstrBookID As String) As Boolean
         Dim objException As Exception = Nothing
