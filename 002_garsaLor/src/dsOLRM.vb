@@ -320,31 +320,31 @@ Public Class dsOLRM
         Dim sqlconn As SqlConnection
         Dim intRow As Integer
         Dim objdataaccess As New DataBaseAccessSystem
-        Dim objdataset As New dsMiscelleanous
+        Dim objMisc As New dsMiscelleanous
         Dim arnoicd As String
-        Dim rsPharma As SqlDataReader = Nothing
+        Dim rsCode As SqlDataReader = Nothing
         Dim da As New SqlDataAdapter()
         Dim Com As New SqlCommand()
         Dim detid As String
         Dim ardatsid As String
         Dim arnono As String
         Dim ardatdno As String
-        Dim dareasonname As String
+        Dim strTypeID As String
         Dim ardatidd As String
         Dim ArNoCD As String
 
 
         sqlconn = objdataaccess.dbConnection
-        Dim codeid As String
+        Dim strDocumentID As String
         Dim tran As SqlTransaction
 
         tran = sqlconn.BeginTransaction(IsolationLevel.ReadCommitted)
 
         Dim ExceptionObj As Exception = Nothing
         Try
-            codeid = objdataset.GetNewID(sqlconn, tran)
+            strDocumentID = objMisc.GetNewID(sqlconn, tran)
 
-            originalDocID = objdataset.Get_Doc_ID(sqlconn, tran, DsInsert.Tables("Document").Rows(0).Item("CompanyID"), DsInsert.Tables("Document").Rows(0).Item("LocationID"), "OLR", DsInsert.Tables("Document").Rows(0).Item("YearID"), DsInsert.Tables("Document").Rows(0).Item("DocumentDate"), "", "", "")
+            originalDocID = objMisc.Get_Doc_ID(sqlconn, tran, DsInsert.Tables("Document").Rows(0).Item("CompanyID"), DsInsert.Tables("Document").Rows(0).Item("LocationID"), "OLR", DsInsert.Tables("Document").Rows(0).Item("YearID"), DsInsert.Tables("Document").Rows(0).Item("DocumentDate"), "", "", "")
 
             strsqlstring = ""
             strsqlstring = " INSERT INTO Document(" & _
@@ -366,7 +366,7 @@ Public Class dsOLRM
                     "[PreparedDate]," & _
                     "[CreatedBy]" & _
                     ") VALUES("
-            strsqlstring = strsqlstring & "  '" & codeid & "'"
+            strsqlstring = strsqlstring & "  '" & strDocumentID & "'"
             strsqlstring = strsqlstring & ",  " & IIf(Trim(DsInsert.Tables("Document").Rows(0).Item("CompanyID")) <> "", "@CompanyID", "Null")
             strsqlstring = strsqlstring & ",  " & IIf(Trim(DsInsert.Tables("Document").Rows(0).Item("LocationID")) <> "", "@LocationID", "Null")
             strsqlstring = strsqlstring & ",  " & IIf(Trim(DsInsert.Tables("Document").Rows(0).Item("LobID")) <> "", "@LobID", "Null")
@@ -399,22 +399,22 @@ Public Class dsOLRM
                 .CommandType = CommandType.Text
                 .CommandText = strsqlstring
                 .Connection = sqlconn
-                rsPharma = Com.ExecuteReader(CommandBehavior.Default)
+                rsCode = Com.ExecuteReader(CommandBehavior.Default)
             End With
-            If rsPharma.HasRows Then
-                While rsPharma.Read
-                    dareasonname = rsPharma("CodeID")
+            If rsCode.HasRows Then
+                While rsCode.Read
+                    strTypeID = rsCode("CodeID")
                     Exit While
                 End While
             Else
-                rsPharma.Close()
+                rsCode.Close()
                 InsertData = "Insufficient Data for Insertion"
                 tran.Rollback()
                 Exit Try
             End If
-            rsPharma.Close()
+            rsCode.Close()
 
-            detid = objdataset.GetNewID(sqlconn, tran)
+            detid = objMisc.GetNewID(sqlconn, tran)
 
             strsqlstring = ""
             strsqlstring += " INSERT INTO ProductionDocument([ProductionDocumentID], "
@@ -425,8 +425,8 @@ Public Class dsOLRM
             strsqlstring = strsqlstring & " [ProductID], "
             strsqlstring = strsqlstring & " [ProductionOrderID] ,[Status],[RefID]) VALUES("
             strsqlstring = strsqlstring & "  '" & detid & "'"
-            strsqlstring = strsqlstring & ", '" & codeid & "'"
-            strsqlstring = strsqlstring & ", '" & dareasonname & "'"
+            strsqlstring = strsqlstring & ", '" & strDocumentID & "'"
+            strsqlstring = strsqlstring & ", '" & strTypeID & "'"
             strsqlstring = strsqlstring & ",  @ToStoreID"
             strsqlstring = strsqlstring & ",  @PlantID"
             strsqlstring = strsqlstring & ",  @ProductID"
@@ -482,7 +482,7 @@ Public Class dsOLRM
                                 da.SelectCommand = Com
                                 da.Fill(DsArNo, "ArDate")
                             End If
-                            ardatsid = objdataset.GetNewID(sqlconn, tran)
+                            ardatsid = objMisc.GetNewID(sqlconn, tran)
                             ardatidd = " INSERT INTO [ProductAr] ([ProductArID], [LocationID], [ProductID], [StandardID],"
                             ardatidd = ardatidd + " [StoreID], [ArNumber], [ArDate], [ApprovedDate], [ExpiryDate],[BatchNo],[MfgDate],[ManufacturerID],[GRNDocumentID],[SupplierID], [LandedRate],"
                             ardatidd = ardatidd + " [ApprovedQty], [SamplingQty], [AllocatedQty], [WipQty], [ReserveQty], [Status])" + " VALUES ('" + ardatsid + " ', @LocationID,"
@@ -597,7 +597,7 @@ Public Class dsOLRM
                                 .ExecuteNonQuery()
                             End With
                         End If
-                        arnono = objdataset.GetNewID(sqlconn, tran)
+                        arnono = objMisc.GetNewID(sqlconn, tran)
                         strsqlstring = ""
                         strsqlstring += " INSERT INTO Stock(" & _
                                     "[StockID], " & _
@@ -617,7 +617,7 @@ Public Class dsOLRM
                                     "[IsPosted]" & _
                                      ") VALUES("
                         strsqlstring = strsqlstring & "  '" & arnono & "'"
-                        strsqlstring = strsqlstring & ",  '" & codeid & "'"
+                        strsqlstring = strsqlstring & ",  '" & strDocumentID & "'"
                         strsqlstring = strsqlstring & ",  " & IIf(Trim(DsInsert.Tables("Details").Rows(intRow).Item("ItemID")) <> "", "@ProductID", "Null")
                         If LCase(Trim(ArNoCD)) = "false" Then
                             strsqlstring = strsqlstring + ",'" & ardatsid & "'"
@@ -660,8 +660,8 @@ Public Class dsOLRM
             InsertData = "ERROR : " & ex.Message
             tran.Rollback()
             Com = Nothing
-            If rsPharma IsNot Nothing Then
-                rsPharma.Close()
+            If rsCode IsNot Nothing Then
+                rsCode.Close()
             End If
             ExceptionObj = ex
         End Try
@@ -684,7 +684,7 @@ Public Class dsOLRM
                                 ByVal f_StoreID As String, _
                                 ByVal f_ARNumber As String) As String
         Dim sqlstr As String
-        Dim objdataset As New dsMiscelleanous
+        Dim objMisc As New dsMiscelleanous
         Dim rstRecdAr As SqlDataReader = Nothing
         Dim cmdinsert As New SqlCommand
         Dim ExceptionObj As Exception = Nothing

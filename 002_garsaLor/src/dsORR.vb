@@ -262,13 +262,13 @@ Public Class dsORR
         Dim cmdtocmd As New SqlCommand
         Dim myConnection As DataBaseAccessSystem
         Dim cnt As SqlConnection
-        Dim ObjARStockEntry As dsMiscelleanous
+        Dim ObjMisc As dsMiscelleanous
         Dim strAutID As String
         Dim blnExists As Boolean
 
         myConnection = New DataBaseAccessSystem()
         cnt = myConnection.dbConnection()
-        ObjARStockEntry = New dsMiscelleanous
+        ObjMisc = New dsMiscelleanous
         Dim objException As Exception = Nothing
         Try
             With cmdtocmd
@@ -327,7 +327,7 @@ Public Class dsORR
         Dim strStockPrefix As String = ""
         Dim strDocNumber As String
         Dim myGUID As String
-        Dim ObjARStockEntry As New dsMiscelleanous
+        Dim ObjMisc As New dsMiscelleanous
 
         sqlTrans = objConn.BeginTransaction(IsolationLevel.ReadCommitted)
         Dim objException As Exception = Nothing
@@ -435,7 +435,7 @@ Public Class dsORR
                 Counters_NewID = " insert into Counters "
                 Counters_NewID += " ( CounterID, CompanyID, LocationID, DocumentType, BookID, YearID , SerialNumber, DocumentDate, ProductTypeID, ItemTypePrefix,LocationPrefix )"
                 Counters_NewID += " values ( "
-                Counters_NewID += " '" & ObjARStockEntry.GetNewID(objConn, sqlTrans) & "', "
+                Counters_NewID += " '" & ObjMisc.GetNewID(objConn, sqlTrans) & "', "
                 Counters_NewID += " @CompanyID, "
                 Counters_NewID += " @LocationID, "
                 Counters_NewID += " @DocumentType, "
@@ -602,7 +602,7 @@ Public Class dsORR
         Dim ObjGstock As dsGRNSampling = Nothing
         Dim DaProInsert As System.Data.SqlClient.SqlDataAdapter = Nothing
         Dim SqlCmd As SqlCommand = Nothing
-        Dim SidRéCode As SqlDataReader = Nothing
+        Dim SdrCode As SqlDataReader = Nothing
         Dim SqlTran As SqlTransaction = Nothing
         Dim strProdPolicy As String
         Dim strData As String = ""
@@ -615,7 +615,7 @@ Public Class dsORR
         DaProInsert = New System.Data.SqlClient.SqlDataAdapter
         objConn = objAccess.dbConnection
         SqlCmd = New SqlCommand
-        SidRéCode = Nothing
+        SdrCode = Nothing
         SqlTran = objConn.BeginTransaction(IsolationLevel.ReadCommitted)
 
         ObjGstock = New dsGRNSampling
@@ -682,13 +682,13 @@ Public Class dsORR
                 strData = "Select Cast(Code.CodeID as Varchar(50)) as CodeID from Code Where Code = 'ORR'"
                 With SqlCmd
                     .CommandText = strData
-                    SidRéCode = SqlCmd.ExecuteReader(CommandBehavior.Default)
+                    SdrCode = SqlCmd.ExecuteReader(CommandBehavior.Default)
                 End With
-                While SidRéCode.Read
-                    strCodeID = CType(SidRéCode("CodeID"), String)
+                While SdrCode.Read
+                    strCodeID = CType(SdrCode("CodeID"), String)
                     Exit While
                 End While
-                SidRéCode.Close()
+                SdrCode.Close()
                 Dim PrdGUID As String
                 PrdGUID = ObjDoc.GetNewID(objConn, SqlTran)
                 'ProductionDocument
@@ -859,12 +859,12 @@ Public Class dsORR
             End If
             SqlTran.Commit()
             strMsg = "Document No.  " & DocID & " Inserted Successfully"
-            DsRejStoreArData = Nothing : SidRéCode = Nothing : DaProInsert = Nothing
+            DsRejStoreArData = Nothing : SdrCode = Nothing : DaProInsert = Nothing
             ObjDoc = Nothing : SqlTran = Nothing : SqlCmd = Nothing
         Catch ex As Exception
             strMsg = "ERROR : " & ex.Message
             SqlTran.Rollback()
-            DsRejStoreArData = Nothing : SidRéCode = Nothing : DaProInsert = Nothing
+            DsRejStoreArData = Nothing : SdrCode = Nothing : DaProInsert = Nothing
             ObjDoc = Nothing : SqlTran = Nothing : SqlCmd = Nothing
             objException = ex
         End Try
