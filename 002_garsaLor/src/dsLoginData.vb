@@ -345,8 +345,8 @@ Public Class dsLoginData
         Dim apdter As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter
         Dim ds As DataSet = New DataSet
         Dim cnSQL As SqlClient.SqlConnection
-        Dim objDs As New DataBaseAccessSystem
-        cnSQL = objDs.dbConnection()
+        Dim objdbsystem As New DataBaseAccessSystem
+        cnSQL = objdbsystem.dbConnection()
         Dim strsql As String
         Dim err As Exception = Nothing
         Dim strWhere As String
@@ -403,7 +403,7 @@ Public Class dsLoginData
             cnSQL.Close()
         End If
         cnSQL = Nothing
-        objDs = Nothing
+        objdbsystem = Nothing
         If Not err Is Nothing Then
             Throw New ApplicationException(err.Message + ControlChars.CrLf + TypeName(Me) & ":" & err.TargetSite.Name)
         End If

@@ -183,7 +183,7 @@ Partial Public Class dsProduct
     Public Function OpenAttributes(ByVal strProductID As String) As DataSet
         Dim MconnAccounts As System.Data.SqlClient.SqlConnection
         Dim MExcept As System.Exception = Nothing
-        Dim Param As New DataSet
+        Dim dsAttributes As New DataSet
         Dim Ds As DataSet
         Dim DBCommand As New System.Data.SqlClient.SqlCommand()
         Dim DBAdapter As New System.Data.SqlClient.SqlDataAdapter()
@@ -208,16 +208,16 @@ Partial Public Class dsProduct
             With DBAdapter
                 .SelectCommand = DBCommand
                 ' Fill opens the connection if it is closed and closes it again afterwards.
-                .Fill(Param)
+                .Fill(dsAttributes)
             End With
-            Ds = Param
+            Ds = dsAttributes
         Catch ex As Exception
             MExcept = ex
         End Try
 
         If MconnAccounts IsNot Nothing AndAlso MconnAccounts.State = ConnectionState.Open Then MconnAccounts.Close()
         MconnAccounts = Nothing
-        Param = Nothing
+        dsAttributes = Nothing
         objAccessSystem = Nothing
         DBCommand = Nothing
         DBAdapter = Nothing

@@ -797,7 +797,7 @@ Public Class dsPtn
         Dim strReturn As String
         Dim StrEmail As String
         Dim strDocType As String
-        Dim sampleBPRRSltedt As dsBMRPropose
+        Dim objBMRPropose As dsBMRPropose
         MyCMd = New SqlCommand
         sqltrans = ObjConn.BeginTransaction()
         Exception = Nothing
@@ -1126,8 +1126,8 @@ Public Class dsPtn
 
             strDocType = "PTN"
             If CBool(StrEmail) Then
-                sampleBPRRSltedt = New dsBMRPropose
-                sampleBPRRSltedt.Email(strDocID, StrEmailID, strDocType, Errmsg)
+                objBMRPropose = New dsBMRPropose
+                objBMRPropose.Email(strDocID, StrEmailID, strDocType, Errmsg)
             End If
         Catch ex As System.Exception
             strResult = "ERROR : " & ex.Message
