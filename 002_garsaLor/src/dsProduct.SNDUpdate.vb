@@ -414,8 +414,8 @@ Partial Public Class dsProduct
         Dim DBCommand As New System.Data.SqlClient.SqlCommand()
         Dim DBAdapter As New System.Data.SqlClient.SqlDataAdapter()
 
-        Dim DtCustomer As New DataTable
-        DtCustomer.TableName = "GetnewProductDetails"
+        Dim DtProduct As New DataTable
+        DtProduct.TableName = "GetnewProductDetails"
 
         Try
             strSQL = "  select cast (ProductID as varchar(100)) as ProductID, cast (p.LobID as varchar(100)) as LobID,"
@@ -428,10 +428,10 @@ Partial Public Class dsProduct
                 .CommandText = strSQL
 
                 DBAdapter.SelectCommand = DBCommand
-                DBAdapter.Fill(DtCustomer)
+                DBAdapter.Fill(DtProduct)
             End With
 
-            getnewProductDetails = DtCustomer
+            getnewProductDetails = DtProduct
 
         Catch ex As Exception
             getnewProductDetails = Nothing

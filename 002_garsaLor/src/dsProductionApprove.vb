@@ -350,7 +350,7 @@ Last:
                         If .Item("SND_PROD_ID") <> "" Then
                             Dim sDocIde As String
                             Dim csSQL As String
-                            Dim sscope As String
+                            Dim strYearID As String
 
                             ' The date goes into the SQL text as a quoted MM/dd/yyyy literal,
                             ' so the server must read it month first.
@@ -364,7 +364,7 @@ Last:
                             ' If no accounting year covers the document date, ExecuteScalar
                             ' returns Nothing, ToString throws, and the SND transaction is
                             ' rolled back.
-                            sscope = ObjCmd.ExecuteScalar.ToString()
+                            strYearID = ObjCmd.ExecuteScalar.ToString()
 
                             ' LOC_STATE keys the batch rate lookup, and LOC_ACC_ID becomes the
                             ' ledger ACC_ID.
@@ -410,10 +410,10 @@ Last:
                             ' business, then TGRN, GR and the accounting year. Get_Doc_ID keys
                             ' its counter on the same values, so each prefix has its own
                             ' serial.
-                            sDocIde = Trim(.Item("snd_com_id")) & Trim(.Item("snd_Loc_id")) & .Item("snd_Lob_id") & "TGRN" & "GR" & Trim(sscope)
+                            sDocIde = Trim(.Item("snd_com_id")) & Trim(.Item("snd_Loc_id")) & .Item("snd_Lob_id") & "TGRN" & "GR" & Trim(strYearID)
                             ' Get_Doc_ID returns a Double. Assigning it to the String gives
                             ' its plain digits, so 42 becomes "42".
-                            strSndDocID = Get_Doc_ID("SND", .Item("snd_com_id"), .Item("snd_Loc_id"), .Item("snd_Lob_id"), "TGRN", "GR", Trim(sscope), objSndConn, SqlTrans_SND, .Item("DOC_DATE"), .Item("snd_Lob_id"))
+                            strSndDocID = Get_Doc_ID("SND", .Item("snd_com_id"), .Item("snd_Loc_id"), .Item("snd_Lob_id"), "TGRN", "GR", Trim(strYearID), objSndConn, SqlTrans_SND, .Item("DOC_DATE"), .Item("snd_Lob_id"))
 
                             ' Pads the serial to seven digits: serial 42 gives "0000042",
                             ' which is appended to the prefix. A serial longer than seven
@@ -442,7 +442,7 @@ Last:
                             ObjCmd.Parameters.AddWithValue("@ComID", Trim(.Item("snd_com_id")))
                             ObjCmd.Parameters.AddWithValue("@LobID", Trim(.Item("snd_Lob_id")))
                             ObjCmd.Parameters.AddWithValue("@DocNo", Trim(strSndDocID))
-                            ObjCmd.Parameters.AddWithValue("@YearID", If(sscope, ""))
+                            ObjCmd.Parameters.AddWithValue("@YearID", If(strYearID, ""))
 
 
                             With ObjCmd

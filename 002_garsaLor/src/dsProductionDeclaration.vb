@@ -485,7 +485,7 @@ Public Class dsProductionDeclaration
                 .ExecuteNonQuery()
             End With
 
-            Dim srt As String
+            Dim strSamplingQty As String
             StrSql = " Select isNULL(Sum(Quantity),0) as Quantity from ProductionOrder "
             StrSql = StrSql & " inner join ProductionDocument on ProductionOrder.ProductionOrderID=ProductionDocument.ProductionOrderID "
             StrSql = StrSql & " inner join PTNData on PTNData.DocumentID = ProductionDocument.DocumentID "
@@ -496,7 +496,7 @@ Public Class dsProductionDeclaration
                 .Connection = objConn
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                srt = .ExecuteScalar().ToString
+                strSamplingQty = .ExecuteScalar().ToString
             End With
 
             StrSql = " Select paramvalue from Comparameter Where paramName like 'lobforFGS'"
@@ -529,7 +529,7 @@ Public Class dsProductionDeclaration
                 arDate = arDate.Date
             End If
 
-            If Not srt = 0 Then
+            If Not strSamplingQty = 0 Then
                 'For Creating ProductARWIp for adding Batchsize as sampleqty
                 StrSql = "INSERT INTO ProductArWIP(ProductArWIPID, LocationID,ProductID, "
                 StrSql = StrSql & " StandardID, StoreID, ArNumber,ArDate,ApprovedDate,ApprovedQty, LandedRate,"
@@ -537,7 +537,7 @@ Public Class dsProductionDeclaration
                 StrSql = StrSql & " Select newid() as ProductArWIPID,LocationID,ProductID,'" & strLOBForFgs & " ',StoreID,@ArNumber as  ArNumber,@ArDate,ApprovedDate,ApprovedQty,"
                 ObjCmd.Parameters.AddWithValue("@ArNumber", If(StrProdArNo, ""))
                 ObjCmd.Parameters.AddWithValue("@ArDate", arDate)
-                StrSql = StrSql & " LandedRate,ExpiryDate,'" & srt & "' as SamplingQty,AllocatedQty,WipQty,ReserveQty,'Sampling',BatchNo,MfgDate,ManufacturerID,"
+                StrSql = StrSql & " LandedRate,ExpiryDate,'" & strSamplingQty & "' as SamplingQty,AllocatedQty,WipQty,ReserveQty,'Sampling',BatchNo,MfgDate,ManufacturerID,"
                 StrSql = StrSql & " @ProdOrderID,SupplierID from productarwip "
                 StrSql = StrSql & " Where ProductID =@ProductID and BatchNo=@BatchNo "
                 With ObjCmd
