@@ -326,7 +326,7 @@ Public Class dsORR
         Dim dsStockTypePrefix As New DataSet
         Dim strStockPrefix As String = ""
         Dim strDocNumber As String
-        Dim myGUID As String
+        Dim strSerialNumber As String
         Dim ObjMisc As New dsMiscelleanous
 
         sqlTrans = objConn.BeginTransaction(IsolationLevel.ReadCommitted)
@@ -510,12 +510,12 @@ Public Class dsORR
                 End With
             End If
 
-            myGUID = CType(intSerialNumber, String)
+            strSerialNumber = CType(intSerialNumber, String)
 
-            If Len(Trim(myGUID)) > 3 Then
+            If Len(Trim(strSerialNumber)) > 3 Then
                 strDocNumber = Trim(strLocationPrefix) & Trim(strStockPrefix) & Trim(ProductTypePrefix) & CType(intSerialNumber, String)
             Else
-                strDocNumber = Trim(strLocationPrefix) & Trim(strStockPrefix) & Trim(ProductTypePrefix) & Microsoft.VisualBasic.Left(Trim("0000"), 4 - Len(myGUID)) & CType(intSerialNumber, String)
+                strDocNumber = Trim(strLocationPrefix) & Trim(strStockPrefix) & Trim(ProductTypePrefix) & Microsoft.VisualBasic.Left(Trim("0000"), 4 - Len(strSerialNumber)) & CType(intSerialNumber, String)
             End If
             sqlTrans.Commit()
         Catch ex As Exception
