@@ -452,7 +452,7 @@ Public Class dsStockAdjustment
         objException = Nothing
     End Function
     Private Function GetStkCost(ByVal tLRate As Double, ByVal tQty As Double) As Double
-        Return CDbl(tLRate * tQty)
+        Return tLRate * tQty
     End Function
 
     Public Function GetDocDat(ByVal strCompanyID As String, ByVal strLocationID As String) As String
