@@ -317,9 +317,7 @@ Partial Public Class dsPurchaseOrder
             Dim dst As New DataSet()
             'get the schema
             dst = QuoProductSchemaRS(dstResult)
-            Dim dtblIncoming As DataTable
-            dtblIncoming = dst.Tables("QuoProducts").Copy
-            dstResult.Tables.Add(dtblIncoming)
+            dstResult.Tables.Add(dst.Tables("QuoProducts").Copy)
 
         Catch ex As Exception
             objException = ex

@@ -187,24 +187,16 @@ Partial Public Class dsPurchaseOrder
             DsDetailCharge = DetailsChargesSchema(dtsTEST)
 
             'adding the products to the final dataset
-            Dim dttPOImagePO As DataTable
-            dttPOImagePO = DSProductsSchemaRS.Tables("POProductsImageRs").Copy
-            dtsTEST.Tables.Add(dttPOImagePO)
+            dtsTEST.Tables.Add(DSProductsSchemaRS.Tables("POProductsImageRs").Copy)
 
             'adding details to POPdtcharges
-            Dim dttDetails As DataTable
-            dttDetails = DsDetailCharge.Tables("Details").Copy
-            dtsTEST.Tables.Add(dttDetails)
+            dtsTEST.Tables.Add(DsDetailCharge.Tables("Details").Copy)
 
             'adding Charges to POPdtcharges
-            Dim dttCharges As DataTable
-            dttCharges = DsDetailCharge.Tables("Charges").Copy
-            dtsTEST.Tables.Add(dttCharges)
+            dtsTEST.Tables.Add(DsDetailCharge.Tables("Charges").Copy)
 
             'adding delievery to POPdtcharges
-            Dim dttDelivery As DataTable
-            dttDelivery = DsDetailCharge.Tables("Delivery").Copy
-            dtsTEST.Tables.Add(dttDelivery)
+            dtsTEST.Tables.Add(DsDetailCharge.Tables("Delivery").Copy)
 
         Catch ExceptionObj As Exception
             ex = ExceptionObj           ''Set the Exception object for Throwing from Business Layer to Presentation Layer

@@ -548,11 +548,9 @@ Public Class dsPurchaseQuotation
         End Try
         Dim dsData As New DataSet
         dsData = GetData(dsQuotation)
-        Dim objTableQuotationDetails As DataTable = dsData.Tables(0).Copy
-        dsQuotation.Tables.Add(objTableQuotationDetails)
+        dsQuotation.Tables.Add(dsData.Tables(0).Copy)
 
-        Dim objTableQuotationCharges As DataTable = dsData.Tables(1).Copy
-        dsQuotation.Tables.Add(objTableQuotationCharges)
+        dsQuotation.Tables.Add(dsData.Tables(1).Copy)
 
         OpenQuotation = dsQuotation
         dsQuotation = Nothing
