@@ -1006,9 +1006,7 @@ Public Class dsSpGRN
                     .CommandType = CommandType.Text
                     .CommandText = getSQL
                 End With
-                Dim strLOBID As String
-                strLOBID = sqlCommand.ExecuteScalar.ToString
-                getDblClickList = strLOBID
+                getDblClickList = sqlCommand.ExecuteScalar.ToString
             End If
 
         Catch ex As Exception

@@ -1489,9 +1489,7 @@ ByVal dstData As DataSet, _
             Next
             ' The names of everyone collected in dtb go into ErrMsg.
             If dtb.Rows.Count > 0 Then
-                Dim ErMsg As String
-                ErMsg = ErrorMailName(dtb, ObjConn)
-                ErrMsg = "Email id not in proper format : Email not send to " & ErMsg
+                ErrMsg = "Email id not in proper format : Email not send to " & ErrorMailName(dtb, ObjConn)
 
             End If
         Catch ex As Exception
