@@ -2,12 +2,12 @@ Imports System.Data.SqlClient
 Partial Public Class dsPurchaseOrder
     Public Function OpenOrder(ByVal strCompanyID As String, ByVal strLocationID As String, ByVal StrLobID As String, ByVal strProductTypeID As String, ByVal strPOAMDID As String, ByVal IsPOAmend As Boolean, Optional ByVal strFilter As String = "") As DataSet
         Dim dstFinal As DataSet
-        Dim dscommand As New dsMiscelleanous
+        Dim objMisc As New dsMiscelleanous
         Dim Dataadapt As New System.Data.SqlClient.SqlDataAdapter
         Dim Datacommand As New System.Data.SqlClient.SqlCommand
-        Dim dtsTEST As DataSet
-        Dim testSQL As String
-        dtsTEST = New DataSet
+        Dim dstOrder As DataSet
+        Dim strSQL As String
+        dstOrder = New DataSet
         Dim DATABASEACCESS As New DataBaseAccessSystem
         Dim dbconnection As SqlConnection
         dbconnection = DATABASEACCESS.dbConnection
@@ -20,188 +20,188 @@ Partial Public Class dsPurchaseOrder
                 .Add("@ProductTypeID", SqlDbType.VarChar).Value = If(strProductTypeID, "")
                 .Add("@POAMDID", SqlDbType.VarChar).Value = If(strPOAMDID, "")
             End With
-            testSQL = ""
-            testSQL = " SELECT DISTINCT cast(PurchaseOrder.PurchaseOrderID as varchar(50)) as PurchaseOrderID, cast(PurchaseOrder.RefId as varchar(50)) as RefId, cast(PurchaseOrder.DocumentID as varchar(50)) as DocumentID, cast(PurchaseOrder.PurchaseOrderDefinationID as varchar(50)) as PurchaseOrderDefinationID, "
-            testSQL += " PurchaseOrder.AmendmentNo, PurchaseOrder.RefNo,cast(PurchaseOrder.AccountID as varchar(50)) as AccountID, cast(PurchaseOrder.AddressID as varchar(50)) as AddressID, comAddress.Address1 + comAddress.Address2 + comAddress.Address1 as Supp_Addr, cast(PurchaseOrder.TransportID as varchar(50)) as TransportID, PurchaseOrder.PaymentTerms,"
-            testSQL += " PurchaseOrder.PaymentTermsID, /*Code.Code+' - '+*/Code.Name as payterms, PurchaseOrder.DeliveryInstructions, PurchaseOrder.SpecialInstructions, PurchaseOrder.CreditDays,"
-            testSQL += " PurchaseOrder.AcknowledgementNo As AckNo, PurchaseOrder.AcknowledgementDate As AckDate, PurchaseOrder.AcknowledgementRemarks As AckRemarks,"
-            testSQL += " PurchaseOrder.ValidFromDate, PurchaseOrder.ValidUptodate, PurchaseOrder.Status As POStatus, Document.UserDocumentNumber, Document.UserDocumentNumber, Document.UserDocumentNumber As OrderNumber,"
-            testSQL += " Document.Remarks, Document.DocumentDate AS OrderDate, PurchaseOrderDefination.Name As OrderDefinition, cast(ComSuppMstr.SupplierID as varchar(50)) as SupplierID, ComSuppMstr.SupplierCode as VendorCode, ComSuppMstr.SupplierName AS VendorName, Transport.Code AS TransportCode,"
-            testSQL += " Transport.Name AS TransportName,currency.Code as CurrencyCode, Document.ExchangeRate, comlookup.DataDesc as SupplierType, ProductType.Name as ProductType,SuppApprvdProducts, IsServicePo"
-            testSQL += " FROM         PurchaseOrder INNER JOIN"
-            testSQL += " Document ON PurchaseOrder.DocumentID = Document.DocumentID "
-            testSQL += " inner join currency on currency.currencyID = Document.currencyID"
-            testSQL += " Left Outer JOIN"
-            testSQL += " PurchaseOrderDefination ON PurchaseOrder.PurchaseOrderDefinationID = PurchaseOrderDefination.PurchaseOrderDefinationID INNER JOIN"
-            testSQL += " comSuppMstr ON PurchaseOrder.AccountID = comSuppMstr.SupplierID LEFT OUTER JOIN"
-            testSQL += " faChartOfAccounts ON comSuppMstr.AccountCode = faChartOfAccounts.AccountCode LEFT OUTER JOIN"
-            testSQL += " Transport ON PurchaseOrder.TransportID = Transport.TransportID INNER JOIN"
-            testSQL += " PurchaseOrderProduct ON PurchaseOrder.PurchaseOrderID = PurchaseOrderProduct.PurchaseOrderID INNER JOIN"
-            testSQL += " Product ON PurchaseOrderProduct.ProductID = Product.ProductID LEFT OUTER JOIN"
-            testSQL += " Code ON PurchaseOrder.PaymentTermsID = Code.CodeID LEFT OUTER JOIN"
-            testSQL += " comAddress ON PurchaseOrder.AddressID = comAddress.AddressID "
-            testSQL += " inner join comLookUP on "
-            testSQL += " comLookUP.LookUpData = comSuppMstr.SupplierType"
-            testSQL += " Left Join ProductType on ProductType.ProductTypeID = PurchaseOrder.ProductTypeID"
-            testSQL += " WHERE (Document.CompanyID = @CompanyID) "
-            If dscommand.getParameterValue("ViewAllLocation") <> "Y" Then
-                testSQL += " And Document.LocationID = @LocationID"
+            strSQL = ""
+            strSQL = " SELECT DISTINCT cast(PurchaseOrder.PurchaseOrderID as varchar(50)) as PurchaseOrderID, cast(PurchaseOrder.RefId as varchar(50)) as RefId, cast(PurchaseOrder.DocumentID as varchar(50)) as DocumentID, cast(PurchaseOrder.PurchaseOrderDefinationID as varchar(50)) as PurchaseOrderDefinationID, "
+            strSQL += " PurchaseOrder.AmendmentNo, PurchaseOrder.RefNo,cast(PurchaseOrder.AccountID as varchar(50)) as AccountID, cast(PurchaseOrder.AddressID as varchar(50)) as AddressID, comAddress.Address1 + comAddress.Address2 + comAddress.Address1 as Supp_Addr, cast(PurchaseOrder.TransportID as varchar(50)) as TransportID, PurchaseOrder.PaymentTerms,"
+            strSQL += " PurchaseOrder.PaymentTermsID, /*Code.Code+' - '+*/Code.Name as payterms, PurchaseOrder.DeliveryInstructions, PurchaseOrder.SpecialInstructions, PurchaseOrder.CreditDays,"
+            strSQL += " PurchaseOrder.AcknowledgementNo As AckNo, PurchaseOrder.AcknowledgementDate As AckDate, PurchaseOrder.AcknowledgementRemarks As AckRemarks,"
+            strSQL += " PurchaseOrder.ValidFromDate, PurchaseOrder.ValidUptodate, PurchaseOrder.Status As POStatus, Document.UserDocumentNumber, Document.UserDocumentNumber, Document.UserDocumentNumber As OrderNumber,"
+            strSQL += " Document.Remarks, Document.DocumentDate AS OrderDate, PurchaseOrderDefination.Name As OrderDefinition, cast(ComSuppMstr.SupplierID as varchar(50)) as SupplierID, ComSuppMstr.SupplierCode as VendorCode, ComSuppMstr.SupplierName AS VendorName, Transport.Code AS TransportCode,"
+            strSQL += " Transport.Name AS TransportName,currency.Code as CurrencyCode, Document.ExchangeRate, comlookup.DataDesc as SupplierType, ProductType.Name as ProductType,SuppApprvdProducts, IsServicePo"
+            strSQL += " FROM         PurchaseOrder INNER JOIN"
+            strSQL += " Document ON PurchaseOrder.DocumentID = Document.DocumentID "
+            strSQL += " inner join currency on currency.currencyID = Document.currencyID"
+            strSQL += " Left Outer JOIN"
+            strSQL += " PurchaseOrderDefination ON PurchaseOrder.PurchaseOrderDefinationID = PurchaseOrderDefination.PurchaseOrderDefinationID INNER JOIN"
+            strSQL += " comSuppMstr ON PurchaseOrder.AccountID = comSuppMstr.SupplierID LEFT OUTER JOIN"
+            strSQL += " faChartOfAccounts ON comSuppMstr.AccountCode = faChartOfAccounts.AccountCode LEFT OUTER JOIN"
+            strSQL += " Transport ON PurchaseOrder.TransportID = Transport.TransportID INNER JOIN"
+            strSQL += " PurchaseOrderProduct ON PurchaseOrder.PurchaseOrderID = PurchaseOrderProduct.PurchaseOrderID INNER JOIN"
+            strSQL += " Product ON PurchaseOrderProduct.ProductID = Product.ProductID LEFT OUTER JOIN"
+            strSQL += " Code ON PurchaseOrder.PaymentTermsID = Code.CodeID LEFT OUTER JOIN"
+            strSQL += " comAddress ON PurchaseOrder.AddressID = comAddress.AddressID "
+            strSQL += " inner join comLookUP on "
+            strSQL += " comLookUP.LookUpData = comSuppMstr.SupplierType"
+            strSQL += " Left Join ProductType on ProductType.ProductTypeID = PurchaseOrder.ProductTypeID"
+            strSQL += " WHERE (Document.CompanyID = @CompanyID) "
+            If objMisc.getParameterValue("ViewAllLocation") <> "Y" Then
+                strSQL += " And Document.LocationID = @LocationID"
             End If
-            testSQL += " And Document.LOBID = @LobID"
-            testSQL += " And (Document.DocumentType = 'PO' or Document.DocumentType = 'AMN')  "
+            strSQL += " And Document.LOBID = @LobID"
+            strSQL += " And (Document.DocumentType = 'PO' or Document.DocumentType = 'AMN')  "
             If Trim(strProductTypeID) <> "" Then
-                testSQL += " And Product.ProductTypeID like @ProductTypeID"
+                strSQL += " And Product.ProductTypeID like @ProductTypeID"
             End If
             If Trim(strFilter) <> "" Then
-                testSQL += " AND " & strFilter
+                strSQL += " AND " & strFilter
             End If
             If IsPOAmend = True Then
-                testSQL += " AND PurchaseOrder.PurchaseOrderID = @POAMDID"
+                strSQL += " AND PurchaseOrder.PurchaseOrderID = @POAMDID"
             End If
 
-            testSQL += " Order by Document.UserDocumentNumber, PurchaseOrder.AmendmentNo"
+            strSQL += " Order by Document.UserDocumentNumber, PurchaseOrder.AmendmentNo"
             With Datacommand
                 .CommandType = CommandType.Text
-                .CommandText = testSQL
+                .CommandText = strSQL
                 .Connection = dbconnection
             End With
             If IsNothing(Datacommand.Connection) = False Then
                 Dataadapt.SelectCommand = Datacommand
-                Dataadapt.Fill(dtsTEST, "PO")
+                Dataadapt.Fill(dstOrder, "PO")
             End If
 
             'CC Analysis
-            testSQL = " SELECT PurchaseOrderCCAnalysis.PurchaseOrderID, Level1Name, Level2Name, "
-            testSQL += " Level3Name, Level4Name, comlineofbusiness.lobid, comlineofbusiness.Lobname"
-            testSQL += " FROM PurchaseOrderCCAnalysis Left outer join comlineofbusiness on comlineofbusiness.lobid=PurchaseOrderCCAnalysis.lobid"
+            strSQL = " SELECT PurchaseOrderCCAnalysis.PurchaseOrderID, Level1Name, Level2Name, "
+            strSQL += " Level3Name, Level4Name, comlineofbusiness.lobid, comlineofbusiness.Lobname"
+            strSQL += " FROM PurchaseOrderCCAnalysis Left outer join comlineofbusiness on comlineofbusiness.lobid=PurchaseOrderCCAnalysis.lobid"
             If (IsPOAmend = True) Then
-                testSQL += " where PurchaseOrderID = @POAMDID"
+                strSQL += " where PurchaseOrderID = @POAMDID"
             Else
-                testSQL += " where " & strFilter.Replace("PurchaseOrder.", "")
+                strSQL += " where " & strFilter.Replace("PurchaseOrder.", "")
             End If
 
             With Datacommand
-                .CommandText = testSQL
+                .CommandText = strSQL
             End With
             Dataadapt.SelectCommand = Datacommand
-            Dataadapt.Fill(dtsTEST, "CCAnalysis")
+            Dataadapt.Fill(dstOrder, "CCAnalysis")
 
             'Purchase Order product detail
-            testSQL = ""
-            testSQL += " SELECT cast(PurchaseOrder.PurchaseOrderID as varchar(50)) as PurchaseOrderID,"
-            testSQL += " cast(PurchaseOrder.RefId as varchar(50)) as RefId, "
-            testSQL += " cast(PurchaseOrderProduct.ProductCQCQuotationID as varchar(50)) as ProductCQCQuotationID ,cast( PurchaseOrderProduct.QuotationID as varchar(50)) as QuotationID,"
-            testSQL += " cast(PurchaseOrderProduct.RateContractProductID as varchar(50)) as RateContractProductID, cast(PurchaseOrderProduct.ProductID as varchar(50)) as ProductID ,"
-            testSQL += " PurchaseOrderProduct.Description, cast(PurchaseOrderProduct.StandardID as varchar(50)) as StandardID,"
-            testSQL += " PurchaseOrderProduct.DeliveryTo AS DeliveryToId, PurchaseOrderProduct.DeliveryDate,cast( PurchaseOrderProduct.PurchaseOrderProductID as varchar(50)) as PurchaseOrderProductID, "
-            testSQL += " (PurchaseOrderProduct.Quantity) as Quantity, (PurchaseOrderProduct.ReceivedQuantity) as ReceivedQuantity,"
-            testSQL += " (PurchaseOrderProduct.FQty) as FQty,"
-            testSQL += " PurchaseOrderProduct.BasicPrice, PurchaseOrderProduct.Per,"
-            testSQL += " PurchaseOrderProduct.LandedCost, PurchaseOrderProduct.Status, PurchaseOrderProduct.IsAmended,"
-            testSQL += " Product.Code AS ProductCode, Product.OldCode, Product.Name AS ProductName, cast(Code.CodeID as varchar(50)) as UnitID,"
-            testSQL += " Code.Code AS UnitCode, Code.Name AS UnitName,"
-            testSQL += " Code_1.Code AS StandardCode, Code_1.Name AS StandardName,"
-            testSQL += " Document_1.DocumentDate AS PODate, Document_1.DocumentNumber AS PONumber,"
-            testSQL += " Document_2.DocumentDate As QtnDate, Document_2.UserDocumentNumber As QtnNumber, "
-            testSQL += " comLocMstr.Name as LocationName, PurchaseOrderProduct.TaxForm, cast(PurchaseOrderProduct.BrandID as varchar(50)) as BrandID,PurchaseOrderProduct.sysdate, PurchaseOrderProduct.UOMID as UOM, PurchaseOrderProductIndent.PurchaseIndentID as IndentID,PurchaseOrderProductIndent.IndentQuantity as IndentQty "
-            testSQL += " FROM Document Document_2"
-            testSQL += " INNER JOIN Quotation ON Document_2.DocumentID = Quotation.DocumentID"
-            testSQL += " RIGHT OUTER JOIN PurchaseOrder"
-            testSQL += " INNER JOIN PurchaseOrderProduct ON PurchaseOrder.PurchaseOrderID = PurchaseOrderProduct.PurchaseOrderID"
-            testSQL += " Left Outer JOIN PurchaseOrderProductIndent ON PurchaseOrderProduct.PurchaseOrderProductID = PurchaseOrderProductIndent.PurchaseOrderProductID "
-            testSQL += " INNER JOIN Product ON PurchaseOrderProduct.ProductID = Product.ProductID"
-            testSQL += " INNER JOIN Code ON Product.POUOM = Code.CodeID"
-            testSQL += " LEFT OUTER JOIN Code Code_1 ON PurchaseOrderProduct.StandardID = Code_1.CodeID"
-            testSQL += " INNER JOIN Document Document_1 ON PurchaseOrder.DocumentID = Document_1.DocumentID ON Quotation.QuotationID = PurchaseOrderProduct.QuotationID"
-            testSQL += " INNER JOIN comLocMstr ON comLocMstr.LocationID = PurchaseOrderProduct.DeliveryTo "
-            testSQL += " WHERE (Document_1.DocumentType = 'PO' OR  Document_1.DocumentType = 'AMN')"
-            If Trim(strFilter) <> "" Then testSQL += " AND " & Replace(strFilter, "document.", "document_1.", 1, -1, CompareMethod.Text)
+            strSQL = ""
+            strSQL += " SELECT cast(PurchaseOrder.PurchaseOrderID as varchar(50)) as PurchaseOrderID,"
+            strSQL += " cast(PurchaseOrder.RefId as varchar(50)) as RefId, "
+            strSQL += " cast(PurchaseOrderProduct.ProductCQCQuotationID as varchar(50)) as ProductCQCQuotationID ,cast( PurchaseOrderProduct.QuotationID as varchar(50)) as QuotationID,"
+            strSQL += " cast(PurchaseOrderProduct.RateContractProductID as varchar(50)) as RateContractProductID, cast(PurchaseOrderProduct.ProductID as varchar(50)) as ProductID ,"
+            strSQL += " PurchaseOrderProduct.Description, cast(PurchaseOrderProduct.StandardID as varchar(50)) as StandardID,"
+            strSQL += " PurchaseOrderProduct.DeliveryTo AS DeliveryToId, PurchaseOrderProduct.DeliveryDate,cast( PurchaseOrderProduct.PurchaseOrderProductID as varchar(50)) as PurchaseOrderProductID, "
+            strSQL += " (PurchaseOrderProduct.Quantity) as Quantity, (PurchaseOrderProduct.ReceivedQuantity) as ReceivedQuantity,"
+            strSQL += " (PurchaseOrderProduct.FQty) as FQty,"
+            strSQL += " PurchaseOrderProduct.BasicPrice, PurchaseOrderProduct.Per,"
+            strSQL += " PurchaseOrderProduct.LandedCost, PurchaseOrderProduct.Status, PurchaseOrderProduct.IsAmended,"
+            strSQL += " Product.Code AS ProductCode, Product.OldCode, Product.Name AS ProductName, cast(Code.CodeID as varchar(50)) as UnitID,"
+            strSQL += " Code.Code AS UnitCode, Code.Name AS UnitName,"
+            strSQL += " Code_1.Code AS StandardCode, Code_1.Name AS StandardName,"
+            strSQL += " Document_1.DocumentDate AS PODate, Document_1.DocumentNumber AS PONumber,"
+            strSQL += " Document_2.DocumentDate As QtnDate, Document_2.UserDocumentNumber As QtnNumber, "
+            strSQL += " comLocMstr.Name as LocationName, PurchaseOrderProduct.TaxForm, cast(PurchaseOrderProduct.BrandID as varchar(50)) as BrandID,PurchaseOrderProduct.sysdate, PurchaseOrderProduct.UOMID as UOM, PurchaseOrderProductIndent.PurchaseIndentID as IndentID,PurchaseOrderProductIndent.IndentQuantity as IndentQty "
+            strSQL += " FROM Document Document_2"
+            strSQL += " INNER JOIN Quotation ON Document_2.DocumentID = Quotation.DocumentID"
+            strSQL += " RIGHT OUTER JOIN PurchaseOrder"
+            strSQL += " INNER JOIN PurchaseOrderProduct ON PurchaseOrder.PurchaseOrderID = PurchaseOrderProduct.PurchaseOrderID"
+            strSQL += " Left Outer JOIN PurchaseOrderProductIndent ON PurchaseOrderProduct.PurchaseOrderProductID = PurchaseOrderProductIndent.PurchaseOrderProductID "
+            strSQL += " INNER JOIN Product ON PurchaseOrderProduct.ProductID = Product.ProductID"
+            strSQL += " INNER JOIN Code ON Product.POUOM = Code.CodeID"
+            strSQL += " LEFT OUTER JOIN Code Code_1 ON PurchaseOrderProduct.StandardID = Code_1.CodeID"
+            strSQL += " INNER JOIN Document Document_1 ON PurchaseOrder.DocumentID = Document_1.DocumentID ON Quotation.QuotationID = PurchaseOrderProduct.QuotationID"
+            strSQL += " INNER JOIN comLocMstr ON comLocMstr.LocationID = PurchaseOrderProduct.DeliveryTo "
+            strSQL += " WHERE (Document_1.DocumentType = 'PO' OR  Document_1.DocumentType = 'AMN')"
+            If Trim(strFilter) <> "" Then strSQL += " AND " & Replace(strFilter, "document.", "document_1.", 1, -1, CompareMethod.Text)
             If IsPOAmend = True Then
-                testSQL += " AND PurchaseOrder.PurchaseOrderID = @POAMDID"
+                strSQL += " AND PurchaseOrder.PurchaseOrderID = @POAMDID"
             End If
-            testSQL += " ORDER BY PurchaseOrder.PurchaseOrderID,PurchaseOrderProduct.SEQID "
+            strSQL += " ORDER BY PurchaseOrder.PurchaseOrderID,PurchaseOrderProduct.SEQID "
 
             'get the sorting of items according to the seqid's
             With Datacommand
                 .CommandType = CommandType.Text
-                .CommandText = testSQL
+                .CommandText = strSQL
                 .Connection = dbconnection
             End With
             If IsNothing(Datacommand.Connection) = False Then
                 Dataadapt.SelectCommand = Datacommand
-                Dataadapt.Fill(dtsTEST, "POProduct")
+                Dataadapt.Fill(dstOrder, "POProduct")
             End If
 
             'Purchase Order Charges
-            testSQL = ""
-            testSQL = " SELECT cast(PurchaseOrder.PurchaseOrderID as varchar(50)) as PurchaseOrderID, cast(PurchaseOrderProductCharge.PurchaseOrderProductChargeID as varchar(50)) as PurchaseOrderProductChargeID, cast(PurchaseOrderProductCharge.ProductID as varchar(50)) as ProductID,"
-            testSQL += " cast(PurchaseOrderProductCharge.StandardID as varchar(50)) as StandardID, cast(PurchaseOrderProductCharge.PurchaseChargeID as varchar(50)) as PurchaseChargeID, PurchaseOrderProductCharge.Sr_No,"
-            testSQL += " cast(PurchaseOrderProductCharge.PurchaseChargeFormulaID as varchar(50)) as PurchaseChargeFormulaID, PurchaseOrderProductCharge.ChargeRate,"
-            testSQL += " PurchaseOrderProductCharge.ChargeOn, PurchaseOrderProductCharge.ChargeValue, PurchaseCharge.Code, PurchaseCharge.Name As ChargeName,"
-            testSQL += " PurchaseCharge.Basis, PurchaseCharge.IsAdd, PurchaseChargeFormula.Code AS FormulaCode,"
-            testSQL += " PurchaseChargeFormula.Name AS FormulaName, Product.Name AS ProductName"
-            testSQL += " FROM PurchaseOrder INNER JOIN"
-            testSQL += " PurchaseOrderProductCharge ON PurchaseOrder.PurchaseOrderID = PurchaseOrderProductCharge.PurchaseOrderID INNER JOIN"
-            testSQL += " PurchaseCharge ON PurchaseOrderProductCharge.PurchaseChargeID = PurchaseCharge.PurchaseChargeID Left Outer JOIN"
-            testSQL += " PurchaseChargeFormula ON"
-            testSQL += " PurchaseOrderProductCharge.PurchaseChargeFormulaID = PurchaseChargeFormula.PurchaseChargeFormulaID  INNER JOIN"
-            testSQL += " Product ON PurchaseOrderProductCharge.ProductID = Product.ProductID INNER JOIN"
-            testSQL += " Document ON PurchaseOrder.DocumentID = Document.DocumentID"
-            testSQL += " WHERE (Document.DocumentType = 'PO' OR Document.DocumentType = 'AMN')"
-            If Trim(strFilter) <> "" Then testSQL += " AND " & strFilter
+            strSQL = ""
+            strSQL = " SELECT cast(PurchaseOrder.PurchaseOrderID as varchar(50)) as PurchaseOrderID, cast(PurchaseOrderProductCharge.PurchaseOrderProductChargeID as varchar(50)) as PurchaseOrderProductChargeID, cast(PurchaseOrderProductCharge.ProductID as varchar(50)) as ProductID,"
+            strSQL += " cast(PurchaseOrderProductCharge.StandardID as varchar(50)) as StandardID, cast(PurchaseOrderProductCharge.PurchaseChargeID as varchar(50)) as PurchaseChargeID, PurchaseOrderProductCharge.Sr_No,"
+            strSQL += " cast(PurchaseOrderProductCharge.PurchaseChargeFormulaID as varchar(50)) as PurchaseChargeFormulaID, PurchaseOrderProductCharge.ChargeRate,"
+            strSQL += " PurchaseOrderProductCharge.ChargeOn, PurchaseOrderProductCharge.ChargeValue, PurchaseCharge.Code, PurchaseCharge.Name As ChargeName,"
+            strSQL += " PurchaseCharge.Basis, PurchaseCharge.IsAdd, PurchaseChargeFormula.Code AS FormulaCode,"
+            strSQL += " PurchaseChargeFormula.Name AS FormulaName, Product.Name AS ProductName"
+            strSQL += " FROM PurchaseOrder INNER JOIN"
+            strSQL += " PurchaseOrderProductCharge ON PurchaseOrder.PurchaseOrderID = PurchaseOrderProductCharge.PurchaseOrderID INNER JOIN"
+            strSQL += " PurchaseCharge ON PurchaseOrderProductCharge.PurchaseChargeID = PurchaseCharge.PurchaseChargeID Left Outer JOIN"
+            strSQL += " PurchaseChargeFormula ON"
+            strSQL += " PurchaseOrderProductCharge.PurchaseChargeFormulaID = PurchaseChargeFormula.PurchaseChargeFormulaID  INNER JOIN"
+            strSQL += " Product ON PurchaseOrderProductCharge.ProductID = Product.ProductID INNER JOIN"
+            strSQL += " Document ON PurchaseOrder.DocumentID = Document.DocumentID"
+            strSQL += " WHERE (Document.DocumentType = 'PO' OR Document.DocumentType = 'AMN')"
+            If Trim(strFilter) <> "" Then strSQL += " AND " & strFilter
             If IsPOAmend = True Then
-                testSQL += " AND PurchaseOrder.PurchaseOrderID = @POAMDID"
+                strSQL += " AND PurchaseOrder.PurchaseOrderID = @POAMDID"
             End If
-            testSQL += " ORDER BY PurchaseOrderProductCharge.Sr_No"
+            strSQL += " ORDER BY PurchaseOrderProductCharge.Sr_No"
 
             With Datacommand
                 .CommandType = CommandType.Text
-                .CommandText = testSQL
+                .CommandText = strSQL
                 .Connection = dbconnection
             End With
             If IsNothing(Datacommand.Connection) = False Then
                 Dataadapt.SelectCommand = Datacommand
-                Dataadapt.Fill(dtsTEST, "POProductsCharge")
+                Dataadapt.Fill(dstOrder, "POProductsCharge")
             End If
             ' TO GET ALL THE PO ADVANCE PAYMENTS
 
             If Trim(strFilter) <> "" Then
-                testSQL = "Select AdvancePaymentID,PurchaseorderID,CompanyID,LocationID,LOBID,YearID,PONO,Amount as ADV_AMT,PayableAt,For_Adv,ReqBY,USERname,CurrencyID,ExchangeRate,Remarks,LoginDate from PurchaseorderAdvancePayment where " & strFilter.Replace("PurchaseOrder.", "")
+                strSQL = "Select AdvancePaymentID,PurchaseorderID,CompanyID,LocationID,LOBID,YearID,PONO,Amount as ADV_AMT,PayableAt,For_Adv,ReqBY,USERname,CurrencyID,ExchangeRate,Remarks,LoginDate from PurchaseorderAdvancePayment where " & strFilter.Replace("PurchaseOrder.", "")
                 With Datacommand
                     .CommandType = CommandType.Text
-                    .CommandText = testSQL
+                    .CommandText = strSQL
                     .Connection = dbconnection
                 End With
                 If IsNothing(Datacommand.Connection) = False Then
                     Dataadapt.SelectCommand = Datacommand
-                    Dataadapt.Fill(dtsTEST, "POAdvancePayment")
+                    Dataadapt.Fill(dstOrder, "POAdvancePayment")
                 End If
             End If
 
             Dim DSProductsSchemaRS As DataSet
             DSProductsSchemaRS = New DataSet
-            DSProductsSchemaRS = POProductSchemaRS(dtsTEST)
+            DSProductsSchemaRS = POProductSchemaRS(dstOrder)
 
             Dim DsDetailCharge As DataSet
             DsDetailCharge = New DataSet
-            DsDetailCharge = DetailsChargesSchema(dtsTEST)
+            DsDetailCharge = DetailsChargesSchema(dstOrder)
 
             'adding the products to the final dataset
-            dtsTEST.Tables.Add(DSProductsSchemaRS.Tables("POProductsImageRs").Copy)
+            dstOrder.Tables.Add(DSProductsSchemaRS.Tables("POProductsImageRs").Copy)
 
             'adding details to POPdtcharges
-            dtsTEST.Tables.Add(DsDetailCharge.Tables("Details").Copy)
+            dstOrder.Tables.Add(DsDetailCharge.Tables("Details").Copy)
 
             'adding Charges to POPdtcharges
-            dtsTEST.Tables.Add(DsDetailCharge.Tables("Charges").Copy)
+            dstOrder.Tables.Add(DsDetailCharge.Tables("Charges").Copy)
 
             'adding delievery to POPdtcharges
-            dtsTEST.Tables.Add(DsDetailCharge.Tables("Delivery").Copy)
+            dstOrder.Tables.Add(DsDetailCharge.Tables("Delivery").Copy)
 
         Catch ExceptionObj As Exception
             ex = ExceptionObj           ''Set the Exception object for Throwing from Business Layer to Presentation Layer
         End Try
-        dstFinal = dtsTEST
+        dstFinal = dstOrder
         If dbconnection.State = ConnectionState.Open Then
             dbconnection.Close()
         End If
