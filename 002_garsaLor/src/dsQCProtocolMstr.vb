@@ -5,13 +5,13 @@ Public Class dsQCProtocolMstr
 
         Dim DstData As New DataSet
         Dim SException As Exception
-        Dim CnPubs As SqlConnection
+        Dim CnQCProtocol As SqlConnection
         Dim DbaAdapter As SqlDataAdapter
         Dim DbAccess As New DataBaseAccessSystem
         Dim DbCommand As New SqlCommand
 
         DbaAdapter = New SqlDataAdapter
-        CnPubs = DbAccess.dbConnection
+        CnQCProtocol = DbAccess.dbConnection
         SException = Nothing
 
         Try
@@ -28,7 +28,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
             End With
             If DbCommand.ExecuteScalar = 0 Then
                 StrSql = " Select Cast(NULL as UniqueIdentifier) as TestingID, Cast(NULL as Varchar(50)) as  TestingName , CAST(NULL as Varchar(8000)) as Description,CAST(NULL as Varchar(800)) as Specification,"
@@ -54,7 +54,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -68,7 +68,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -80,7 +80,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -91,7 +91,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = StrSql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -108,10 +108,10 @@ Public Class dsQCProtocolMstr
             DbaAdapter = Nothing
             SException = ex
         End Try
-        If CnPubs.State = ConnectionState.Open Then
-            CnPubs.Close()
+        If CnQCProtocol.State = ConnectionState.Open Then
+            CnQCProtocol.Close()
         End If
-        CnPubs = Nothing
+        CnQCProtocol = Nothing
         DbAccess = Nothing
         If Not SException Is Nothing Then
             Throw New ApplicationException(SException.Message & Chr(13) & Chr(10) & TypeName(Me) & ":" & SException.TargetSite.Name)
@@ -123,13 +123,13 @@ Public Class dsQCProtocolMstr
 
         Dim DstData As New DataSet
         Dim SException As Exception
-        Dim CnPubs As SqlConnection
+        Dim CnQCProtocol As SqlConnection
         Dim DbaAdapter As SqlDataAdapter
         Dim DbAccess As New DataBaseAccessSystem
         Dim DbCommand As New SqlCommand
 
         DbaAdapter = New SqlDataAdapter
-        CnPubs = DbAccess.dbConnection
+        CnQCProtocol = DbAccess.dbConnection
         SException = Nothing
 
         Try
@@ -141,7 +141,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = strsql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -154,7 +154,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = strsql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
             End With
 
             If Not IsNothing(DbCommand.Connection) Then
@@ -169,10 +169,10 @@ Public Class dsQCProtocolMstr
             DbaAdapter = Nothing
             SException = ex
         End Try
-        If CnPubs.State = ConnectionState.Open Then
-            CnPubs.Close()
+        If CnQCProtocol.State = ConnectionState.Open Then
+            CnQCProtocol.Close()
         End If
-        CnPubs = Nothing
+        CnQCProtocol = Nothing
         DbAccess = Nothing
         If Not SException Is Nothing Then
             Throw New ApplicationException(SException.Message & Chr(13) & Chr(10) & TypeName(Me) & ":" & SException.TargetSite.Name)
@@ -183,11 +183,11 @@ Public Class dsQCProtocolMstr
     Public Function CmdSave_Click(ByVal DstData As DataSet) As String
 
         Dim SException As Exception
-        Dim CnPubs As SqlConnection
+        Dim CnQCProtocol As SqlConnection
         Dim DbAccess As New DataBaseAccessSystem
         Dim ObjMisc As New dsMiscelleanous
-        CnPubs = DbAccess.dbConnection
-        Dim TrnScn As SqlTransaction = CnPubs.BeginTransaction(IsolationLevel.ReadCommitted)
+        CnQCProtocol = DbAccess.dbConnection
+        Dim TrnScn As SqlTransaction = CnQCProtocol.BeginTransaction(IsolationLevel.ReadCommitted)
         Dim DbaAdapter As New SqlDataAdapter
         Dim DbCommand As New SqlCommand
         SException = Nothing
@@ -206,7 +206,7 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = Strsql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
                 .Transaction = TrnScn
             End With
             If DbCommand.ExecuteScalar <> 0 Then
@@ -221,11 +221,11 @@ Public Class dsQCProtocolMstr
             With DbCommand
                 .CommandType = CommandType.Text
                 .CommandText = Strsql
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
                 .ExecuteNonQuery()
             End With
             Dim ID As String
-            ID = ObjMisc.GetNewID(CnPubs, TrnScn)
+            ID = ObjMisc.GetNewID(CnQCProtocol, TrnScn)
             With DstData.Tables("mstr").Rows(0)
                 Strsql = "Insert into QcProtocolmstr "
                 Strsql = Strsql & " Values(@ID,@ProductID,"
@@ -239,7 +239,7 @@ Public Class dsQCProtocolMstr
                 DbCommand.Parameters.AddWithValue("@Remarks", .Item("Remarks").ToString)
             End With
             With DbCommand
-                .Connection = CnPubs
+                .Connection = CnQCProtocol
                 .CommandType = CommandType.Text
                 .CommandText = Strsql
                 .Transaction = TrnScn
@@ -281,7 +281,7 @@ Public Class dsQCProtocolMstr
                     DbCommand.Parameters.AddWithValue("@ARPrint", .Item("ARPrint").ToString)
                 End With
                 With DbCommand
-                    .Connection = CnPubs
+                    .Connection = CnQCProtocol
                     .CommandType = CommandType.Text
                     .CommandText = Strsql
                     .Transaction = TrnScn
@@ -298,10 +298,10 @@ Public Class dsQCProtocolMstr
             DbCommand = Nothing
             SException = ex
         End Try
-        If CnPubs.State = ConnectionState.Open Then
-            CnPubs.Close()
+        If CnQCProtocol.State = ConnectionState.Open Then
+            CnQCProtocol.Close()
         End If
-        CnPubs = Nothing
+        CnQCProtocol = Nothing
         DbAccess = Nothing
         If Not SException Is Nothing Then
             Throw New ApplicationException(SException.Message & Chr(13) & Chr(10) & TypeName(Me) & ":" & SException.TargetSite.Name)

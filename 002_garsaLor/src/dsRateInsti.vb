@@ -740,14 +740,14 @@ Public Class dsRateInsti
         Dim objDataAdap As New SqlDataAdapter()
         Dim objCmd As New SqlCommand()
         myconnectionOpen = Nothing
-        Dim candAdd As DataSet
+        Dim dsProducts As DataSet
         Dim strSql As String
 
         '******************************************************************
 
         Try
             myconnectionOpen = ocon.dbConnection()
-            candAdd = New DataSet
+            dsProducts = New DataSet
             strSql = " Select top 0 CAST(NULL as varchar(100)) as PROD_ID,CAST(NULL as VARCHAR(50)) as PROD_CODE,"
             strSql = strSql & " CAST(NULL as varchar(200)) as PROD_NAME,CAST(NULL as VARCHAR(50)) as BATCH,"
             strSql = strSql & " CAST(NULL as smalldatetime) as FROM_DATE,CAST(NULL as smalldatetime) as TO_DATE,"
@@ -760,7 +760,7 @@ Public Class dsRateInsti
                 'Sets the database connection
                 .Connection = myconnectionOpen
                 objDataAdap.SelectCommand = objCmd
-                objDataAdap.Fill(candAdd, "Prod")
+                objDataAdap.Fill(dsProducts, "Prod")
             End With
             '****************************************************
             'Get all the company related products here 
@@ -791,14 +791,14 @@ Public Class dsRateInsti
                 'Sets the database connection
                 .Connection = myconnectionOpen
                 objDataAdap.SelectCommand = objCmd
-                objDataAdap.Fill(candAdd, "ProdDt")
+                objDataAdap.Fill(dsProducts, "ProdDt")
             End With
-            OpenProduct = candAdd
+            OpenProduct = dsProducts
             'Free the memory
             objCmd = Nothing
             ocon = Nothing
             objDataAdap = Nothing
-            candAdd = Nothing
+            dsProducts = Nothing
 
         Catch ex As Exception
             'Throw the Exception to the layer above
