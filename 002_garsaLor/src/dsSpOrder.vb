@@ -587,7 +587,7 @@ Public Class dsSpOrder
         Dim strResult_location As String = ""
         Dim strResult_product As String = ""
 
-        Dim strResult As DataSet
+        Dim dstResult As DataSet
 
         DBCommand = New DataBaseAccessSystem
         sqlConnection = DBCommand.dbConnection
@@ -649,10 +649,10 @@ Public Class dsSpOrder
             sqlDataAdapter.SelectCommand = sqlCommand
             sqlDataAdapter.Fill(oDataSet, "Employee")
 
-            strResult = oDataSet
+            dstResult = oDataSet
 
         Catch ex As Exception
-            strResult = Nothing
+            dstResult = Nothing
             exError = ex
         End Try
         If sqlConnection.State = ConnectionState.Open Then
@@ -671,7 +671,7 @@ Public Class dsSpOrder
         End If
         exError = Nothing
 
-        Return strResult
+        Return dstResult
     End Function
 
     Public Function cmdFind_Click(ByVal gStrCompanyCode As String, ByVal gStrLocationID As String, ByVal gStrFinancialyearID As String, ByVal strDocumentNo As String, ByVal strRefNo As String, ByVal strStatus As String) As DataSet
@@ -682,7 +682,7 @@ Public Class dsSpOrder
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim sqlDataAdapter As SqlDataAdapter
-        Dim strResult As DataSet
+        Dim dstResult As DataSet
         DBCommand = New DataBaseAccessSystem
         sqlConnection = DBCommand.dbConnection
         sqlCommand = New SqlCommand
@@ -750,9 +750,9 @@ Public Class dsSpOrder
 
             sqlDataAdapter.SelectCommand = sqlCommand
             sqlDataAdapter.Fill(oDataSet, "Document")
-            strResult = oDataSet
+            dstResult = oDataSet
         Catch ex As Exception
-            strResult = Nothing
+            dstResult = Nothing
             exError = ex
         End Try
 
@@ -772,7 +772,7 @@ Public Class dsSpOrder
         End If
         exError = Nothing
 
-        Return strResult
+        Return dstResult
     End Function
 
     ''' <summary>
@@ -789,7 +789,7 @@ Public Class dsSpOrder
         Dim oDataSet As New DataSet
         Dim NewRowLocation As DataRow
         Dim sqlDataAdapter As SqlDataAdapter
-        Dim strResult As DataSet
+        Dim dstResult As DataSet
         DBCommand = New DataBaseAccessSystem
         sqlConnection = DBCommand.dbConnection
         sqlCommand = New SqlCommand
@@ -898,9 +898,9 @@ Public Class dsSpOrder
             oDataSet.Tables("Designation").Rows.Add(NewRowLocation)
             oDataSet.AcceptChanges()
 
-            strResult = oDataSet
+            dstResult = oDataSet
         Catch ex As Exception
-            strResult = Nothing
+            dstResult = Nothing
             exError = ex
         End Try
 
@@ -920,7 +920,7 @@ Public Class dsSpOrder
         End If
         exError = Nothing
 
-        Return strResult
+        Return dstResult
     End Function
 
     Public Function GetDetails(ByVal getDocumentID As String) As DataSet
@@ -931,7 +931,7 @@ Public Class dsSpOrder
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim sqlDataAdapter As SqlDataAdapter
-        Dim strResult As DataSet
+        Dim dstResult As DataSet
         DBCommand = New DataBaseAccessSystem
         sqlConnection = DBCommand.dbConnection
         sqlCommand = New SqlCommand
@@ -965,10 +965,10 @@ Public Class dsSpOrder
             sqlDataAdapter.SelectCommand = sqlCommand
             sqlDataAdapter.Fill(oDataSet, "OrderDtls")
 
-            strResult = oDataSet
+            dstResult = oDataSet
 
         Catch ex As Exception
-            strResult = Nothing
+            dstResult = Nothing
             exError = ex
         End Try
         If sqlConnection.State = ConnectionState.Open Then
@@ -987,7 +987,7 @@ Public Class dsSpOrder
         End If
         exError = Nothing
 
-        Return strResult
+        Return dstResult
     End Function
 
     Public Function CheckDocStatus(ByVal strDocID As String) As String
@@ -1157,7 +1157,7 @@ Public Class dsSpOrder
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim sqlDataAdapter As SqlDataAdapter
-        Dim strResult As DataSet
+        Dim dstResult As DataSet
         DBCommand = New DataBaseAccessSystem
         sqlConnection = DBCommand.dbConnection
         sqlCommand = New SqlCommand
@@ -1201,10 +1201,10 @@ Public Class dsSpOrder
             sqlDataAdapter.SelectCommand = sqlCommand
             sqlDataAdapter.Fill(oDataSet, "Employee")
 
-            strResult = oDataSet
+            dstResult = oDataSet
 
         Catch ex As Exception
-            strResult = Nothing
+            dstResult = Nothing
             exError = ex
         End Try
 
@@ -1224,7 +1224,7 @@ Public Class dsSpOrder
         End If
         exError = Nothing
 
-        Return strResult
+        Return dstResult
     End Function
 
     ''' <summary>
