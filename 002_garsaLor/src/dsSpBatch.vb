@@ -275,7 +275,7 @@ Public Class dsSpBatch
                         CmBatch.Parameters.Clear()
                         CmBatch.CommandText = strSsql
 
-                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError.ToString
+                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError
                         CmBatch.Parameters.Add("@ProductID", SqlDbType.VarChar).Value = .Item("ProductID")
                         CmBatch.Parameters.Add("@BatchID", SqlDbType.VarChar).Value = .Item("BatchID")
                         CmBatch.Parameters.Add("@MfgDate", SqlDbType.DateTime).Value = .Item("MfgDate")
@@ -322,7 +322,7 @@ Public Class dsSpBatch
                         strSsql += " from productbatch cross join store  where ProductBatchID=@ProductBatchID"
                         CmBatch.Parameters.Clear()
                         CmBatch.CommandText = strSsql
-                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError.ToString
+                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError
                         CmBatch.Parameters.Add("@ArDate", SqlDbType.DateTime).Value = .Item("ArDate")
                         CmBatch.ExecuteNonQuery()
                     End If

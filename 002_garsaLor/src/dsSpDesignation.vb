@@ -220,7 +220,7 @@ Public Class dsSpDesignation
                     cmd.Parameters.Add("@lobid", SqlDbType.VarChar).Value = drRowDesig("lobid")
                     cmd.Parameters.Add("@DesigCode", SqlDbType.VarChar).Value = drRowDesig("DesigCode")
                     cmd.Parameters.Add("@DesigName", SqlDbType.VarChar).Value = drRowDesig("DesigName")
-                    cmd.Parameters.Add("@designationid", SqlDbType.VarChar).Value = strNewDesigID.ToString()
+                    cmd.Parameters.Add("@designationid", SqlDbType.VarChar).Value = strNewDesigID
                     ' This value is stored in IsDeleted, so "N" makes the new row live for the <>
                     ' 'Y' filters.
                     cmd.Parameters.Add("@IsActive", SqlDbType.VarChar).Value = "N"

@@ -417,7 +417,7 @@ Public Class dsSpGRN
                     sqlCommand.CommandText = strSQL
                     sqlCommand.Parameters.Add("@DocumentType", SqlDbType.VarChar).Value = "GRN"
                     sqlCommand.Parameters.Add("@LocationID", SqlDbType.VarChar).Value = .Item("LocationID").ToString
-                    sqlCommand.Parameters.Add("@LOBID", SqlDbType.VarChar).Value = strLobID.ToString
+                    sqlCommand.Parameters.Add("@LOBID", SqlDbType.VarChar).Value = strLobID
                     sqlCommand.Parameters.Add("@DocumentNumber", SqlDbType.VarChar).Value = strDocumentNumber
                     sqlCommand.Parameters.Add("@CompanyID", SqlDbType.VarChar).Value = .Item("CompanyID")
                     sqlCommand.Parameters.Add("@YearID", SqlDbType.VarChar).Value = .Item("YearID")
@@ -442,7 +442,7 @@ Public Class dsSpGRN
                         sqlCommand.CommandText = strSQL
                         sqlCommand.Parameters.Add("@CompanyID", SqlDbType.VarChar).Value = .Item("CompanyID")
                         sqlCommand.Parameters.Add("@LocationID", SqlDbType.VarChar).Value = .Item("LocationID")
-                        sqlCommand.Parameters.Add("@LOBID", SqlDbType.VarChar).Value = strLobID.ToString
+                        sqlCommand.Parameters.Add("@LOBID", SqlDbType.VarChar).Value = strLobID
                         sqlCommand.Parameters.Add("@YearID", SqlDbType.VarChar).Value = .Item("YearID")
                         ' Dates travel as MM/dd/yyyy text in VarChar parameters, and SQL
                         ' Server converts them under the session's date settings. In a .NET
@@ -649,7 +649,7 @@ Public Class dsSpGRN
                                     strSQL = strSQL & " @BatchNo, @MfgDate, @SupplierID ) "
                                     sqlCommand.Parameters.Clear()
                                     sqlCommand.CommandText = strSQL
-                                    sqlCommand.Parameters.Add("@ProductArID", SqlDbType.VarChar).Value = strproductarid.ToString
+                                    sqlCommand.Parameters.Add("@ProductArID", SqlDbType.VarChar).Value = strproductarid
                                     sqlCommand.Parameters.Add("@LocationID", SqlDbType.VarChar).Value = .Item("LocationID").ToString
                                     sqlCommand.Parameters.Add("@ProductID", SqlDbType.VarChar).Value = .Item("ProductID").ToString
                                     sqlCommand.Parameters.Add("@ArNumber", SqlDbType.VarChar).Value = .Item("BatchNo")

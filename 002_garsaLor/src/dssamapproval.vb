@@ -250,7 +250,7 @@ Public Class dsSAMApproval
             JournalNumber = ""
 
             With ds.Tables("Month").Rows(0)
-                strDocResult = dsFaCommon.InsertDocument1(strNewFinDocID.ToString, dtLoginDate, .Item("CompanyID").ToString, strLocID, gConstMinimumDate, StrUserID, .Item("YearID").ToString, .Item("MonthID").ToString, dtLoginDate, "JVRG", "JVRG for " & strDocType, "", gConstMinimumDate, "", gConstMinimumDate, "", "", sqlCommand, .Item("intMonthID"), strPostType, JournalNumber, "N")
+                strDocResult = dsFaCommon.InsertDocument1(strNewFinDocID, dtLoginDate, .Item("CompanyID").ToString, strLocID, gConstMinimumDate, StrUserID, .Item("YearID").ToString, .Item("MonthID").ToString, dtLoginDate, "JVRG", "JVRG for " & strDocType, "", gConstMinimumDate, "", gConstMinimumDate, "", "", sqlCommand, .Item("intMonthID"), strPostType, JournalNumber, "N")
             End With
             For i = 0 To ds.Tables("SamData").Rows.Count - 1
                 With ds.Tables("SamData").Rows(i)
