@@ -225,7 +225,7 @@ Public Class dsSpBatch
     ''' </summary>
     Public Function CmdSave_Click(ByVal dstFlx As DataSet) As String
         Dim strSsql As String = ""
-        Dim strError As String
+        Dim strProductBatchID As String
         Dim exc As Exception = Nothing
         Dim DbAcc As New DataBaseAccessSystem
         Dim CnBatch As SqlClient.SqlConnection = DbAcc.dbConnection()
@@ -262,11 +262,11 @@ Public Class dsSpBatch
 
                     If i < 1 Then
                         CmBatch.Parameters.Clear()
-                        ' The new key comes from the server's newid(). From here on, strError
+                        ' The new key comes from the server's newid(). From here on, strProductBatchID
                         ' holds the new ProductBatchID, which is also used by the ProductAR
                         ' insert.
                         CmBatch.CommandText = "Select newid()"
-                        strError = CmBatch.ExecuteScalar.ToString
+                        strProductBatchID = CmBatch.ExecuteScalar.ToString
 
                         strSsql = "insert into ProductBatch"
                         strSsql = strSsql + " (ProductBatchID, ProductID, BatchID, MfgDate, ExpDate, SupplierID, Rate) values"
@@ -275,7 +275,7 @@ Public Class dsSpBatch
                         CmBatch.Parameters.Clear()
                         CmBatch.CommandText = strSsql
 
-                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError
+                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strProductBatchID
                         CmBatch.Parameters.Add("@ProductID", SqlDbType.VarChar).Value = .Item("ProductID")
                         CmBatch.Parameters.Add("@BatchID", SqlDbType.VarChar).Value = .Item("BatchID")
                         CmBatch.Parameters.Add("@MfgDate", SqlDbType.DateTime).Value = .Item("MfgDate")
@@ -322,7 +322,7 @@ Public Class dsSpBatch
                         strSsql += " from productbatch cross join store  where ProductBatchID=@ProductBatchID"
                         CmBatch.Parameters.Clear()
                         CmBatch.CommandText = strSsql
-                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError
+                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strProductBatchID
                         CmBatch.Parameters.Add("@ArDate", SqlDbType.DateTime).Value = .Item("ArDate")
                         CmBatch.ExecuteNonQuery()
                     End If
@@ -343,7 +343,7 @@ Public Class dsSpBatch
                     i = CmBatch.ExecuteScalar
 
                     If i < 1 Then
-                        strError = .Item("ProductBatchID").ToString
+                        strProductBatchID = .Item("ProductBatchID").ToString
 
                         ' ProductID and BatchID are not changed; only the supplier, dates and
                         ' rate.
@@ -357,7 +357,7 @@ Public Class dsSpBatch
                         CmBatch.Parameters.Add("@MfgDate", SqlDbType.DateTime).Value = .Item("MfgDate")
                         CmBatch.Parameters.Add("@ExpDate", SqlDbType.DateTime).Value = .Item("ExpDate")
                         CmBatch.Parameters.Add("@Rate", SqlDbType.Decimal).Value = .Item("Rate")
-                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strError
+                        CmBatch.Parameters.Add("@ProductBatchID", SqlDbType.VarChar).Value = strProductBatchID
                         CmBatch.ExecuteNonQuery()
 
                         'update product AR Table
