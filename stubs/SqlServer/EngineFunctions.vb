@@ -332,8 +332,7 @@ Partial Public Class Session
     ''' <summary>Reads "decimal(18,2)", "varchar(50)", "int" as a type.</summary>
     Public Shared Function ParseTypeText(s As String) As TType
         Dim ident As Boolean
-        Dim t = TType.FromDecl(s.Replace(" text(", "(").Replace(" real(", "(").Replace(" integer(", "(").Replace(" blob(", "("), ident)
-        Return t
+        Return TType.FromDecl(s.Replace(" text(", "(").Replace(" real(", "(").Replace(" integer(", "(").Replace(" blob(", "("), ident)
     End Function
 
     ''' <summary>CAST/CONVERT and the implicit conversions of assignments.</summary>

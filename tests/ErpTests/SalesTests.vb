@@ -95,8 +95,7 @@ Public MustInherit Class SalesRows
 
         Public Function Invoice(quantity As Integer) As String
             Dim message As String = Nothing
-            Dim result = New dsSpInvoice().SaveInvoice(Company.ToString(), Lob.ToString(), Year.ToString(), Guid.NewGuid().ToString(), "admin", LoginDate, 1, Location.ToString(), Guid.NewGuid().ToString(), Guid.NewGuid().ToString(), Allocation(quantity), message)
-            Return result
+            Return New dsSpInvoice().SaveInvoice(Company.ToString(), Lob.ToString(), Year.ToString(), Guid.NewGuid().ToString(), "admin", LoginDate, 1, Location.ToString(), Guid.NewGuid().ToString(), Guid.NewGuid().ToString(), Allocation(quantity), message)
         End Function
 
         Public Function InvoiceID() As String
