@@ -287,7 +287,7 @@ Module dsFaCommon
         Try
 
             With dtHDR.Rows(0)
-                InsertDocument1(strRevDocID, CType(.Item("LoginDate"), Date), CType(.Item("CompanyID"), String), CType(.Item("LocationID"), String), Module1.gConstMinimumDate, CType(.Item("UserID"), String), CType(.Item("YearID"), String), CType(.Item("MonthID"), String), CType(.Item("LoginDate"), Date), strRevDocType, CType(.Item("Narration"), String), "", Module1.gConstMinimumDate, "", Module1.gConstMinimumDate, "", "", sqlcmd, CInt(intMonthID), False, strBankCode, "N")
+                InsertDocument1(strRevDocID, CType(.Item("LoginDate"), Date), CType(.Item("CompanyID"), String), CType(.Item("LocationID"), String), ModuleCommon.gConstMinimumDate, CType(.Item("UserID"), String), CType(.Item("YearID"), String), CType(.Item("MonthID"), String), CType(.Item("LoginDate"), Date), strRevDocType, CType(.Item("Narration"), String), "", ModuleCommon.gConstMinimumDate, "", ModuleCommon.gConstMinimumDate, "", "", sqlcmd, CInt(intMonthID), False, strBankCode, "N")
             End With
 
 

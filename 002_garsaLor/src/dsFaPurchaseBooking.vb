@@ -1256,7 +1256,7 @@ Exitme:
             strSQL = " SELECT faStatus.Status, faStatus.StatusName, faStatus.StatusLevel"
             strSQL = strSQL & " FROM faStatus INNER JOIN"
             strSQL = strSQL & " faDocTypeStatusMapping ON faStatus.Status = faDocTypeStatusMapping.Status"
-            strSQL = strSQL & " where doctype ='" & Module1.ReplaceQuote(strDocType, False) & "'"
+            strSQL = strSQL & " where doctype ='" & ModuleCommon.ReplaceQuote(strDocType, False) & "'"
             strSQL = strSQL & " ORDER BY faStatus.StatusLevel"
 
             With cmd

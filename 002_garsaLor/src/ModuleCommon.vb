@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Net.Mail
 
-Module Module1
+Module ModuleCommon
 
     Public Const constfaDocStatusReversed As String = "X"
     Public Const constfaDocStatusRejected As String = "R"
