@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' Each screen of 001_Admin opened as its Sub Main opens it (under Xvfb where there is no display).
+' Each screen of Admin opened as its Sub Main opens it (under Xvfb where there is no display).
 Public Class AdminScreenTests
     Private Shared Sub AssertOpensInPlace(form As Form, tabs As String, pages As String())
         form.Show()

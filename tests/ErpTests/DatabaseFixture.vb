@@ -8,7 +8,7 @@ Imports System.Xml.Linq
 
 ''' <summary>
 ''' Starts the SQL Server stand-in (stubs/SqlServer) on a free port with a fresh data folder,
-''' loads every catalog script of 002_garsaLor/db into it, and writes the connection strings
+''' loads every catalog script of garsaLor/db into it, and writes the connection strings
 ''' that DataBaseAccessSystem reads into this test assembly's config.
 ''' </summary>
 Public Class DatabaseFixture
@@ -24,7 +24,7 @@ Public Class DatabaseFixture
         dataFolder = Path.Combine(Path.GetTempPath(), "erp-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dataFolder)
         Dim args = String.Format("--port {0} --data ""{1}""", Port, dataFolder)
-        For Each script As String In Directory.GetFiles(Path.Combine(Root, "002_garsaLor", "db"), "*.sql")
+        For Each script As String In Directory.GetFiles(Path.Combine(Root, "garsaLor", "db"), "*.sql")
             args &= String.Format(" {0}=""{1}""", Path.GetFileNameWithoutExtension(script), script)
         Next
         server = StartStandIn("SqlServer", args, TimeSpan.FromMinutes(2))

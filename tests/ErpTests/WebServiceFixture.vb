@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Xml.Linq
 
 ''' <summary>
-''' Serves garsaLor's web services for the proxy tests: copies the site of 002_garsaLor/src (the
+''' Serves garsaLor's web services for the proxy tests: copies the site of garsaLor/src (the
 ''' .asmx files and bin/) into a temporary folder with a Web.config whose connection strings point
 ''' at the test's SQL Server stand-in, and starts the xsp4 stand-in (stubs/Xsp4) on it on a free
 ''' port. Needs the "Database" collection's DatabaseFixture to be started first.
@@ -17,7 +17,7 @@ Public Class WebServiceFixture
     Private ReadOnly server As Process
 
     Public Sub New()
-        Dim source = Path.Combine(DatabaseFixture.Root, "002_garsaLor", "src")
+        Dim source = Path.Combine(DatabaseFixture.Root, "garsaLor", "src")
         site = Path.Combine(Path.GetTempPath(), "erp-site-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(site, "bin"))
         For Each asmx In Directory.GetFiles(source, "*.asmx")

@@ -1,4 +1,4 @@
--- The SND posting catalog (DataConnectionString_SND_POSTING): the tables that 002_garsaLor reaches
+-- The SND posting catalog (DataConnectionString_SND_POSTING): the tables that garsaLor reaches
 -- through dbConnection_SND_POSTING. Loaded by the SQL Server stand-in as catalog ERP_SND.
 
 CREATE TABLE SndHoProduct (

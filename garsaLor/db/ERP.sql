@@ -1,5 +1,5 @@
 -- The main catalog (DataConnectionString; also DataConnectionString_JV_POSTING and ReportDataConnection):
--- every table, reference row and stored procedure that 002_garsaLor uses. Loaded by the SQL Server
+-- every table, reference row and stored procedure that garsaLor uses. Loaded by the SQL Server
 -- stand-in as catalog ERP (batches split on GO).
 
 CREATE TABLE Currency (
