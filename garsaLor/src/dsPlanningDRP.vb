@@ -271,7 +271,7 @@ Public Class dsPlanningDRP
         Dim MonID As Integer
         Dim Row As Integer
         Dim ColL As String
-        Dim Val As String
+        Dim StrParamName As String
         Dim Rw As Integer
         Dim Rows As Integer
         Try
@@ -465,17 +465,17 @@ Public Class dsPlanningDRP
                             SqlCom.CommandText = strSQLString
                             SqlCom.Parameters.Add("@SnopDPRProductID", SqlDbType.VarChar).Value = strSPnopDPRProductID
                             ColL = ""
-                            Val = ""
+                            StrParamName = ""
 
                             For Rows = 1 To 40
                                 ColL = "L" & Rows.ToString
 
-                                Val = "@" & ColL
+                                StrParamName = "@" & ColL
 
                                 If dstData.Tables("DRP").Columns.Contains(ColL) Then
-                                    SqlCom.Parameters.Add(Val, SqlDbType.VarChar).Value = .Item(ColL)
+                                    SqlCom.Parameters.Add(StrParamName, SqlDbType.VarChar).Value = .Item(ColL)
                                 Else
-                                    SqlCom.Parameters.Add(Val, SqlDbType.VarChar).Value = DBNull.Value
+                                    SqlCom.Parameters.Add(StrParamName, SqlDbType.VarChar).Value = DBNull.Value
                                 End If
                             Next
                             SqlCom.Parameters.Add("@CWH", SqlDbType.VarChar).Value = .Item("CWH")

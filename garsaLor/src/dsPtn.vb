@@ -778,7 +778,7 @@ Public Class dsPtn
     Public Function InsertData(ByVal DsInsert As DataSet, ByVal FormTag As String, ByVal StrEmailID As String, ByRef Errmsg As String) As String
 
         Dim MyDs As DataSet
-        Dim InStr As String
+        Dim StrSql As String
         Dim strResult As String = Nothing
         Dim strDocID As String
         Dim strDocNo As Double
@@ -806,22 +806,22 @@ Public Class dsPtn
 
             strDocID = DB.GetNewID(ObjConn, sqltrans)
 
-            InStr = ""
+            StrSql = ""
 
             strDocNo = DB.Get_Doc_ID(ObjConn, sqltrans, DsInsert.Tables("Document").Rows(0).Item("CompanyID"), DsInsert.Tables("Document").Rows(0).Item("LocationID"), "PTN", DsInsert.Tables("Document").Rows(0).Item("YearID"), DsInsert.Tables("Document").Rows(0).Item("DocumentDate"), "", "", "")
 
             'update the Document Table
             If FormTag = "BPI" Then
-                InStr = ""
-                InStr += " Update ProductionOrder Set StatusProduction = 'Prdn' "
-                InStr += " ,StartDate='" & CDate(DsInsert.Tables("Details").Rows(0).Item("StartDate")).ToString("MM/dd/yyyy") & "'"
-                InStr += " Where ProductionOrderID = @ProductionOrderID and StartDate is null"
+                StrSql = ""
+                StrSql += " Update ProductionOrder Set StatusProduction = 'Prdn' "
+                StrSql += " ,StartDate='" & CDate(DsInsert.Tables("Details").Rows(0).Item("StartDate")).ToString("MM/dd/yyyy") & "'"
+                StrSql += " Where ProductionOrderID = @ProductionOrderID and StartDate is null"
                 MyCMd.Parameters.Clear()
                 MyCMd.Parameters.AddWithValue("@ProductionOrderID", DsInsert.Tables("Hdr").Rows(0).Item("ProductionOrderID") & "")
                 With MyCMd
                     .Connection = ObjConn
                     .CommandType = CommandType.Text
-                    .CommandText = InStr
+                    .CommandText = StrSql
                     .Transaction = sqltrans
                     .ExecuteNonQuery()
                 End With
@@ -829,23 +829,23 @@ Public Class dsPtn
 
 
             'update the Document Table
-            InStr = ""
-            InStr += " INSERT INTO [Document]([DocumentID], [CompanyID], [LocationID], [YearID], [DocumentType], [BookID], [DocumentDate], [DocumentNumber],"
-            InStr += " [CurrencyID], [ExchangeRate], [Remarks], [PreparedBy], [PreparedDate])"
-            InStr += " Values ('" & strDocID
-            InStr += "',@CompanyID"
-            InStr += ",@LocationID"
-            InStr += ",@YearID"
-            InStr += ",'PTN'"
-            InStr += ",Null"
-            InStr += ",'" & CDate(DsInsert.Tables("Document").Rows(0).Item("DocumentDate")).ToString("MM/dd/yyyy")
-            InStr += "'," & strDocNo
-            InStr += ",@CurrencyID"
-            InStr += ",1"
-            InStr += ",Null"
-            InStr += ", @PreparedBy"
-            InStr += ", '" & CDate(DsInsert.Tables("Document").Rows(0).Item("LoginDate")).ToString("MM/dd/yyyy") & "'"
-            InStr += " )"
+            StrSql = ""
+            StrSql += " INSERT INTO [Document]([DocumentID], [CompanyID], [LocationID], [YearID], [DocumentType], [BookID], [DocumentDate], [DocumentNumber],"
+            StrSql += " [CurrencyID], [ExchangeRate], [Remarks], [PreparedBy], [PreparedDate])"
+            StrSql += " Values ('" & strDocID
+            StrSql += "',@CompanyID"
+            StrSql += ",@LocationID"
+            StrSql += ",@YearID"
+            StrSql += ",'PTN'"
+            StrSql += ",Null"
+            StrSql += ",'" & CDate(DsInsert.Tables("Document").Rows(0).Item("DocumentDate")).ToString("MM/dd/yyyy")
+            StrSql += "'," & strDocNo
+            StrSql += ",@CurrencyID"
+            StrSql += ",1"
+            StrSql += ",Null"
+            StrSql += ", @PreparedBy"
+            StrSql += ", '" & CDate(DsInsert.Tables("Document").Rows(0).Item("LoginDate")).ToString("MM/dd/yyyy") & "'"
+            StrSql += " )"
 
             MyCMd.Parameters.Clear()
             MyCMd.Parameters.AddWithValue("@CompanyID", DsInsert.Tables("Document").Rows(0).Item("CompanyID") & "")
@@ -858,16 +858,16 @@ Public Class dsPtn
             With MyCMd
                 .Connection = ObjConn
                 .CommandType = CommandType.Text
-                .CommandText = InStr
+                .CommandText = StrSql
                 .Transaction = sqltrans
                 .ExecuteNonQuery()
             End With
 
             'Get The Code ID For PTN
-            InStr = " Select cast(CodeID as varchar(50))as CodeID from Code Where Code = 'PTN'"
+            StrSql = " Select cast(CodeID as varchar(50))as CodeID from Code Where Code = 'PTN'"
             With MyCMd
                 .CommandType = CommandType.Text
-                .CommandText = InStr
+                .CommandText = StrSql
                 .Connection = ObjConn
                 MyDR = MyCMd.ExecuteReader(CommandBehavior.Default)
             End With
@@ -884,18 +884,18 @@ Public Class dsPtn
             MyDR.Close()
 
             'Update ProductionDocument
-            InStr = ""
-            InStr += " INSERT INTO [ProductionDocument]([ProductionDocumentID], [DocumentID], [TypeID], [FromStoreID], [ToStoreID], [PlantID], [ProductID], [ProductionOrderID], [EOPANO], [Status])"
-            InStr += " Values ('" & DB.GetNewID(ObjConn, sqltrans)
-            InStr += "','" & strDocID
-            InStr += "','" & TypeID
-            InStr += "',Null"
-            InStr += ",@ToStoreID"
-            InStr += ",@PlantID"
-            InStr += ",@ProductID"
-            InStr += ",@ProductionOrderID"
-            InStr += ",@EOPANO"
-            InStr += ",'Updated')"
+            StrSql = ""
+            StrSql += " INSERT INTO [ProductionDocument]([ProductionDocumentID], [DocumentID], [TypeID], [FromStoreID], [ToStoreID], [PlantID], [ProductID], [ProductionOrderID], [EOPANO], [Status])"
+            StrSql += " Values ('" & DB.GetNewID(ObjConn, sqltrans)
+            StrSql += "','" & strDocID
+            StrSql += "','" & TypeID
+            StrSql += "',Null"
+            StrSql += ",@ToStoreID"
+            StrSql += ",@PlantID"
+            StrSql += ",@ProductID"
+            StrSql += ",@ProductionOrderID"
+            StrSql += ",@EOPANO"
+            StrSql += ",'Updated')"
 
             MyCMd.Parameters.Clear()
             MyCMd.Parameters.AddWithValue("@ToStoreID", DsInsert.Tables("Hdr").Rows(0).Item("ToStoreID") & "")
@@ -907,7 +907,7 @@ Public Class dsPtn
             With MyCMd
                 .Connection = ObjConn
                 .CommandType = CommandType.Text
-                .CommandText = InStr
+                .CommandText = StrSql
                 .Transaction = sqltrans
                 .ExecuteNonQuery()
             End With
@@ -916,12 +916,12 @@ Public Class dsPtn
                 For i = 0 To DsInsert.Tables("Details").Rows.Count - 1
                     'Update ProductionOrderProduct
                     If IsPackAvailable(DsInsert.Tables("Hdr").Rows(0).Item("ProductionOrderID"), ObjConn, sqltrans) = True Then
-                        InStr = ""
-                        InStr += " Update ProductionOrderProduct Set "
-                        InStr += " ActualQuantity = isnull(ActualQuantity,0) + " & Val(DsInsert.Tables("Details").Rows(i).Item("NoOfPacks"))
-                        InStr += " Where ProductionOrderID = @ProductionOrderID And "
-                        InStr += " ProductID = @ProductID"
-                        InStr += " AND DocumentID=@DocumentID"
+                        StrSql = ""
+                        StrSql += " Update ProductionOrderProduct Set "
+                        StrSql += " ActualQuantity = isnull(ActualQuantity,0) + " & Val(DsInsert.Tables("Details").Rows(i).Item("NoOfPacks"))
+                        StrSql += " Where ProductionOrderID = @ProductionOrderID And "
+                        StrSql += " ProductID = @ProductID"
+                        StrSql += " AND DocumentID=@DocumentID"
                         MyCMd.Parameters.Clear()
                         MyCMd.Parameters.AddWithValue("@ProductionOrderID", DsInsert.Tables("Hdr").Rows(0).Item("ProductionOrderID") & "")
                         MyCMd.Parameters.AddWithValue("@ProductID", DsInsert.Tables("Details").Rows(i).Item("ProductID") & "")
@@ -929,28 +929,28 @@ Public Class dsPtn
                         With MyCMd
                             .Connection = ObjConn
                             .CommandType = CommandType.Text
-                            .CommandText = InStr
+                            .CommandText = StrSql
                             .Transaction = sqltrans
                             .ExecuteNonQuery()
                         End With
                     End If
                     If FormTag = "BPI" Then
 
-                        InStr = ""
-                        InStr += " Update ProductionOrderStage Set "
-                        InStr += " EquivalentQuantity = " & Val(DsInsert.Tables("Details").Rows(i).Item("NoOfPacks"))
-                        InStr += " ,Status = 'Declared' "
-                        InStr += " ,StartDate = '" & CDate(DsInsert.Tables("Details").Rows(i).Item("StartDate")).ToString("MM/dd/yyyy") & "'"
-                        InStr += " ,EndDate = '" & CDate(DsInsert.Tables("Details").Rows(i).Item("EndDate")).ToString("MM/dd/yyyy") & "'"
-                        InStr += " Where ProductionOrderID = @ProductionOrderID"
-                        InStr += " And productid = @ProductID"
+                        StrSql = ""
+                        StrSql += " Update ProductionOrderStage Set "
+                        StrSql += " EquivalentQuantity = " & Val(DsInsert.Tables("Details").Rows(i).Item("NoOfPacks"))
+                        StrSql += " ,Status = 'Declared' "
+                        StrSql += " ,StartDate = '" & CDate(DsInsert.Tables("Details").Rows(i).Item("StartDate")).ToString("MM/dd/yyyy") & "'"
+                        StrSql += " ,EndDate = '" & CDate(DsInsert.Tables("Details").Rows(i).Item("EndDate")).ToString("MM/dd/yyyy") & "'"
+                        StrSql += " Where ProductionOrderID = @ProductionOrderID"
+                        StrSql += " And productid = @ProductID"
                         MyCMd.Parameters.Clear()
                         MyCMd.Parameters.AddWithValue("@ProductionOrderID", DsInsert.Tables("Hdr").Rows(0).Item("ProductionOrderID") & "")
                         MyCMd.Parameters.AddWithValue("@ProductID", DsInsert.Tables("Details").Rows(i).Item("ProductID") & "")
                         With MyCMd
                             .Connection = ObjConn
                             .CommandType = CommandType.Text
-                            .CommandText = InStr
+                            .CommandText = StrSql
                             .Transaction = sqltrans
                             .ExecuteNonQuery()
                         End With
@@ -960,53 +960,53 @@ Public Class dsPtn
                     If strArID = "" Then
 
                         strArID = DB.GetNewID(ObjConn, sqltrans)
-                        InStr = ""
-                        InStr += " INSERT INTO [ProductAr]([ProductArID], [LocationID], [ProductID], "
-                        InStr += " [StandardID], [StoreID], [ArNumber],[BatchNo], [ArDate], [ApprovedDate], "
-                        InStr += " [ApprovedQty], [LandedRate], [ExpiryDate], [SamplingQty], "
-                        InStr += " [AllocatedQty], [WipQty], [ReserveQty], [Status],[MfgDate])"
+                        StrSql = ""
+                        StrSql += " INSERT INTO [ProductAr]([ProductArID], [LocationID], [ProductID], "
+                        StrSql += " [StandardID], [StoreID], [ArNumber],[BatchNo], [ArDate], [ApprovedDate], "
+                        StrSql += " [ApprovedQty], [LandedRate], [ExpiryDate], [SamplingQty], "
+                        StrSql += " [AllocatedQty], [WipQty], [ReserveQty], [Status],[MfgDate])"
                         MyCMd.Parameters.Clear()
-                        InStr += " Values ("
-                        InStr += "'" & strArID
-                        InStr += "',@LocationID"
-                        InStr += ",@ProductID"
+                        StrSql += " Values ("
+                        StrSql += "'" & strArID
+                        StrSql += "',@LocationID"
+                        StrSql += ",@ProductID"
                         If FormTag = "BPI" And DsInsert.Tables("Details").Rows(i).Item("PhGroup") <> "" Then
-                            InStr += ",@StandardID"
+                            StrSql += ",@StandardID"
                             MyCMd.Parameters.AddWithValue("@StandardID", DsInsert.Tables("Details").Rows(i).Item("PhGroup") & "")
                         Else
-                            InStr += ",Null"
+                            StrSql += ",Null"
                         End If
-                        InStr += ",@StoreID"
-                        InStr += ",@BatchNo"
-                        InStr += ",@BatchNo"
+                        StrSql += ",@StoreID"
+                        StrSql += ",@BatchNo"
+                        StrSql += ",@BatchNo"
                         MyCMd.Parameters.AddWithValue("@LocationID", DsInsert.Tables("Document").Rows(0).Item("LocationID") & "")
                         MyCMd.Parameters.AddWithValue("@ProductID", DsInsert.Tables("Details").Rows(i).Item("ProductID") & "")
                         MyCMd.Parameters.AddWithValue("@StoreID", DsInsert.Tables("Hdr").Rows(0).Item("ToStoreID") & "")
                         MyCMd.Parameters.AddWithValue("@BatchNo", DsInsert.Tables("Hdr").Rows(0).Item("BatchNo") & "")
-                        InStr += ",'" & CDate(DsInsert.Tables("Document").Rows(0).Item("DocumentDate")).ToString("MM/dd/yyyy")
-                        InStr += "','" & CDate(DsInsert.Tables("Document").Rows(0).Item("DocumentDate")).ToString("MM/dd/yyyy")
-                        InStr += "' ,0 "
-                        InStr += ", " & GetLandedRate(ObjConn, sqltrans, DsInsert.Tables("Details").Rows(i).Item("ProductID"))
+                        StrSql += ",'" & CDate(DsInsert.Tables("Document").Rows(0).Item("DocumentDate")).ToString("MM/dd/yyyy")
+                        StrSql += "','" & CDate(DsInsert.Tables("Document").Rows(0).Item("DocumentDate")).ToString("MM/dd/yyyy")
+                        StrSql += "' ,0 "
+                        StrSql += ", " & GetLandedRate(ObjConn, sqltrans, DsInsert.Tables("Details").Rows(i).Item("ProductID"))
                         If Not IsDBNull(MyDs.Tables("tbMfgExp").Rows(0).Item("ExpiryDate")) Then
-                            InStr += ",'" & Format(MyDs.Tables("tbMfgExp").Rows(0).Item("ExpiryDate"), "MM/dd/yyyy") & "'"
+                            StrSql += ",'" & Format(MyDs.Tables("tbMfgExp").Rows(0).Item("ExpiryDate"), "MM/dd/yyyy") & "'"
                         Else
-                            InStr += ",NULL"
+                            StrSql += ",NULL"
                         End If
-                        InStr += ",0"
-                        InStr += ",0"
-                        InStr += ",0"
-                        InStr += ",0"
-                        InStr += ",'NEW'"
+                        StrSql += ",0"
+                        StrSql += ",0"
+                        StrSql += ",0"
+                        StrSql += ",0"
+                        StrSql += ",'NEW'"
                         If Not IsDBNull(MyDs.Tables("tbMfgExp").Rows(0).Item("ManufacturingDate")) Then
-                            InStr += ",'" & Format(MyDs.Tables("tbMfgExp").Rows(0).Item("ManufacturingDate"), "MM/dd/yyyy") & "'"
+                            StrSql += ",'" & Format(MyDs.Tables("tbMfgExp").Rows(0).Item("ManufacturingDate"), "MM/dd/yyyy") & "'"
                         Else
-                            InStr += ",NULL"
+                            StrSql += ",NULL"
                         End If
-                        InStr += " )"
+                        StrSql += " )"
                         With MyCMd
                             .Connection = ObjConn
                             .CommandType = CommandType.Text
-                            .CommandText = InStr
+                            .CommandText = StrSql
                             .Transaction = sqltrans
                             .ExecuteNonQuery()
                         End With
@@ -1018,56 +1018,56 @@ Public Class dsPtn
                     'Insert Statement for Stock-------------------------------------------
 
                     strStockID = DB.GetNewID(ObjConn, sqltrans)
-                    InStr = ""
-                    InStr += " Insert Into Stock (StockID, DocumentID, ProductID, StandardID, ProductArID, Batch, StoreID, AccountID, InQuantity, Outquantity, "
-                    InStr += " Source, Cost, ReasonID, Status, IsPosted) "
+                    StrSql = ""
+                    StrSql += " Insert Into Stock (StockID, DocumentID, ProductID, StandardID, ProductArID, Batch, StoreID, AccountID, InQuantity, Outquantity, "
+                    StrSql += " Source, Cost, ReasonID, Status, IsPosted) "
                     MyCMd.Parameters.Clear()
-                    InStr += " Values ("
-                    InStr += "'" & strStockID
-                    InStr += "','" & strDocID
-                    InStr += "',@ProductID"
+                    StrSql += " Values ("
+                    StrSql += "'" & strStockID
+                    StrSql += "','" & strDocID
+                    StrSql += "',@ProductID"
                     If FormTag = "BPI" And DsInsert.Tables("Details").Rows(i).Item("PhGroup") <> "" Then
-                        InStr += ",@StandardID"
+                        StrSql += ",@StandardID"
                         MyCMd.Parameters.AddWithValue("@StandardID", DsInsert.Tables("Details").Rows(i).Item("PhGroup") & "")
                     Else
-                        InStr += ",Null"
+                        StrSql += ",Null"
                     End If
-                    InStr += ", '" & strArID
-                    InStr += "',@Batch"
-                    InStr += ",@StoreID"
-                    InStr += ",@AccountID"
-                    InStr += ",@InQuantity"
+                    StrSql += ", '" & strArID
+                    StrSql += "',@Batch"
+                    StrSql += ",@StoreID"
+                    StrSql += ",@AccountID"
+                    StrSql += ",@InQuantity"
                     MyCMd.Parameters.AddWithValue("@ProductID", DsInsert.Tables("Details").Rows(i).Item("ProductID") & "")
                     MyCMd.Parameters.AddWithValue("@Batch", DsInsert.Tables("Hdr").Rows(0).Item("BatchNo") & "")
                     MyCMd.Parameters.AddWithValue("@StoreID", DsInsert.Tables("Hdr").Rows(0).Item("ToStoreID") & "")
                     MyCMd.Parameters.AddWithValue("@AccountID", DsInsert.Tables("Document").Rows(0).Item("LocationID") & "")
                     MyCMd.Parameters.AddWithValue("@InQuantity", DsInsert.Tables("Details").Rows(i).Item("NoOfPacks"))
-                    InStr += ",0"            'Out Quantity
-                    InStr += ",'P'"   'Source
-                    InStr += ",1"
-                    InStr += ",Null"
-                    InStr += ",'NEW'"
-                    InStr += ",0"
-                    InStr += ")"
+                    StrSql += ",0"            'Out Quantity
+                    StrSql += ",'P'"   'Source
+                    StrSql += ",1"
+                    StrSql += ",Null"
+                    StrSql += ",'NEW'"
+                    StrSql += ",0"
+                    StrSql += ")"
                     With MyCMd
                         .Connection = ObjConn
                         .CommandType = CommandType.Text
-                        .CommandText = InStr
+                        .CommandText = StrSql
                         .Transaction = sqltrans
                         .ExecuteNonQuery()
                     End With
 
                     'Update The PTN Details Table
-                    InStr = ""
-                    InStr += " Insert Into PTNData (PTNDataID, DocumentID, StockID, PTNTypeID, ProductID, Quantity) "
-                    InStr += " Values ("
-                    InStr += "'" & DB.GetNewID(ObjConn, sqltrans)
-                    InStr += "','" & strDocID
-                    InStr += "','" & strStockID
-                    InStr += "',@PtnTypeID"
-                    InStr += ",@ProductID"
-                    InStr += ",@Quantity"
-                    InStr += ")"
+                    StrSql = ""
+                    StrSql += " Insert Into PTNData (PTNDataID, DocumentID, StockID, PTNTypeID, ProductID, Quantity) "
+                    StrSql += " Values ("
+                    StrSql += "'" & DB.GetNewID(ObjConn, sqltrans)
+                    StrSql += "','" & strDocID
+                    StrSql += "','" & strStockID
+                    StrSql += "',@PtnTypeID"
+                    StrSql += ",@ProductID"
+                    StrSql += ",@Quantity"
+                    StrSql += ")"
                     MyCMd.Parameters.Clear()
                     MyCMd.Parameters.AddWithValue("@PtnTypeID", DsInsert.Tables("Details").Rows(i).Item("PtnTypeID") & "")
                     MyCMd.Parameters.AddWithValue("@ProductID", DsInsert.Tables("Details").Rows(i).Item("ProductID") & "")
@@ -1075,7 +1075,7 @@ Public Class dsPtn
                     With MyCMd
                         .Connection = ObjConn
                         .CommandType = CommandType.Text
-                        .CommandText = InStr
+                        .CommandText = StrSql
                         .Transaction = sqltrans
                         .ExecuteNonQuery()
                     End With
@@ -1099,26 +1099,26 @@ Public Class dsPtn
                     GoTo EndExit
                 End If
             End If
-            InStr = ""
-            InStr += " Update ProductionOrder Set "
-            InStr += " ActualYeild = " & Math.Round((((Val(DsInsert.Tables("Hdr").Rows(0).Item("BatchesSizeTag"))) + (Val(TotalQuantity))) / ((Val(DsInsert.Tables("Hdr").Rows(0).Item("UOMTag"))) * (Val(DsInsert.Tables("Hdr").Rows(0).Item("BatchesSize"))))) * 100, 2)
-            InStr += ", ActualProductionQty = ISNULL(ActualProductionQty,0) + " & Val(TotalQuantity)
-            InStr += " Where ProductionOrderID = @ProductionOrderID"
+            StrSql = ""
+            StrSql += " Update ProductionOrder Set "
+            StrSql += " ActualYeild = " & Math.Round((((Val(DsInsert.Tables("Hdr").Rows(0).Item("BatchesSizeTag"))) + (Val(TotalQuantity))) / ((Val(DsInsert.Tables("Hdr").Rows(0).Item("UOMTag"))) * (Val(DsInsert.Tables("Hdr").Rows(0).Item("BatchesSize"))))) * 100, 2)
+            StrSql += ", ActualProductionQty = ISNULL(ActualProductionQty,0) + " & Val(TotalQuantity)
+            StrSql += " Where ProductionOrderID = @ProductionOrderID"
             MyCMd.Parameters.Clear()
             MyCMd.Parameters.AddWithValue("@ProductionOrderID", DsInsert.Tables("Hdr").Rows(0).Item("ProductionOrderID") & "")
             With MyCMd
                 .Connection = ObjConn
                 .CommandType = CommandType.Text
-                .CommandText = InStr
+                .CommandText = StrSql
                 .Transaction = sqltrans
                 .ExecuteNonQuery()
             End With
 
-            InStr = " Select ParamValue from comParameter where ParamName = 'SampleInvoiceEmail'"
+            StrSql = " Select ParamValue from comParameter where ParamName = 'SampleInvoiceEmail'"
             With MyCMd
                 .Connection = ObjConn
                 .CommandType = CommandType.Text
-                .CommandText = InStr
+                .CommandText = StrSql
                 StrEmail = .ExecuteScalar()
             End With
             sqltrans.Commit()
