@@ -889,7 +889,7 @@ Public Class dsBPRIssue
         Dim i As Integer
         Dim cmd As New SqlCommand
         Dim DbAccess As New DataBaseAccessSystem
-        Dim DtMisString As New dsMiscelleanous
+        Dim ObjMisc As New dsMiscelleanous
         Dim Conn As SqlConnection = DbAccess.dbConnection()
         ' Every statement in the loop below shares this transaction. A failure on any row
         ' rolls back all rows, including earlier ones.
@@ -926,7 +926,7 @@ Public Class dsBPRIssue
                     cmd.Parameters.Clear()
                     StrSql += " AccountID, InQuantity, OutQuantity, Source, Cost, ReasonID, Status, IsPosted) "
                     StrSql += " Values (@StockID, "
-                    cmd.Parameters.AddWithValue("@StockID", DtMisString.GetNewID(Conn, Trans))
+                    cmd.Parameters.AddWithValue("@StockID", ObjMisc.GetNewID(Conn, Trans))
                     StrSql += " @DocumentID, "
                     cmd.Parameters.AddWithValue("@DocumentID", DsData.Tables("Product").Rows(i)("DocumentID").ToString)
                     StrSql += " @ItemID, "
@@ -970,7 +970,7 @@ Public Class dsBPRIssue
                     StrSql += " ProductionOrderID, BomStageID, ProductID, "
                     StrSql += " ProductArID, Source, InQuantity, OutQuantity, Status)"
                     StrSql += " Values (@StockWipID,@DocumentID, "
-                    cmd.Parameters.AddWithValue("@StockWipID", DtMisString.GetNewID(Conn, Trans))
+                    cmd.Parameters.AddWithValue("@StockWipID", ObjMisc.GetNewID(Conn, Trans))
                     cmd.Parameters.AddWithValue("@DocumentID", DsData.Tables("Product").Rows(i)("DocumentID").ToString)
                     StrSql += " @PlantID, @ProductionOrderID, "
                     cmd.Parameters.AddWithValue("@PlantID", DsData.Tables("Product").Rows(i)("PlantID").ToString)
@@ -998,7 +998,7 @@ Public Class dsBPRIssue
                         StrSql += " [StandardID], [ProductArID], [StoreID], [AllocatedQuantity], "
                         StrSql += " [IssuedQty], [Status])"
                         StrSql += " Values(@ProductionOrderAllocationID, "
-                        cmd.Parameters.AddWithValue("@ProductionOrderAllocationID", DtMisString.GetNewID(Conn, Trans))
+                        cmd.Parameters.AddWithValue("@ProductionOrderAllocationID", ObjMisc.GetNewID(Conn, Trans))
                         StrSql += " @ProductionOrderID,"
                         cmd.Parameters.AddWithValue("@ProductionOrderID", DsData.Tables("Product").Rows(i)("ProductionOrderID").ToString)
                         If Not IsDBNull(DsData.Tables("Product").Rows(i)("ProductPackID")) Then
@@ -1151,7 +1151,7 @@ Public Class dsBPRIssue
     Public Sub EmailBodyIssue(ByVal DsData As DataSet, ByVal StrEmailID As String, ByRef Errmsg As String)
         Dim Conn As SqlConnection
         Dim DbAccess As New DataBaseAccessSystem
-        Dim DtMisString As New dsMiscelleanous
+        Dim ObjMisc As New dsMiscelleanous
         Dim Cmd1 As New SqlCommand
         Dim strBody As String = ""
         Dim strSql, strCompName, strTitle As String

@@ -17,7 +17,7 @@ Partial Public Class dsGRN
         Dim mstrstockid As String
         Dim mstrStockPurchaseID As String
         Dim dblLandedRate As Double
-        Dim mstrConnection As SqlConnection
+        Dim objConnection As SqlConnection
         Dim lstrError As String
         Dim mstrQuery As String
         Dim lstrNumber As String
@@ -33,9 +33,9 @@ Partial Public Class dsGRN
         Dim cmdHub As New SqlCommand
         Dim mintcount1 As Integer
         sdaGrnGridAccess = New SqlDataAdapter
-        mstrConnection = DBase.dbConnection()
+        objConnection = DBase.dbConnection()
         Dim trnUpdate As SqlTransaction
-        trnUpdate = mstrConnection.BeginTransaction(IsolationLevel.ReadCommitted)
+        trnUpdate = objConnection.BeginTransaction(IsolationLevel.ReadCommitted)
         Dim lstrstocpurchasetValue As String
         Dim ex As Exception = Nothing
         Dim mstrLotQuery As String
@@ -91,7 +91,7 @@ Partial Public Class dsGRN
             drHead = Nothing
 
             With cmdHub
-                .Connection = mstrConnection
+                .Connection = objConnection
                 .CommandType = CommandType.Text
                 .CommandText = mstrQuery
                 .Transaction = trnUpdate
@@ -99,13 +99,13 @@ Partial Public Class dsGRN
             End With
 
             If strGRNTypeID <> constSTMIn And strGRNTypeID <> constCapGRN Then 'Reversing Pending Qty
-                ReversePOQty(mstrConnection, trnUpdate, strLocationID, strDocumentID)
+                ReversePOQty(objConnection, trnUpdate, strLocationID, strDocumentID)
 
                 'added to delete the asset details and reinsert while updating
                 mstrQuery = " delete from GRNAnalysis where documentid = '" & strDocumentID & "'"
 
                 With cmdHub
-                    .Connection = mstrConnection
+                    .Connection = objConnection
                     .CommandType = CommandType.Text
                     .CommandText = mstrQuery
                     .Transaction = trnUpdate
@@ -167,7 +167,7 @@ Partial Public Class dsGRN
                     mstrQuery = mstrQuery & " WHERE StockID = " & drProduct("stockID") & " And DocumentID = '" & strDocumentID & "'"
                     drProduct = Nothing
                     With cmdHub
-                        .Connection = mstrConnection
+                        .Connection = objConnection
                         .CommandType = CommandType.Text
                         .CommandText = mstrQuery
                         .Transaction = trnUpdate
@@ -271,7 +271,7 @@ Partial Public Class dsGRN
                     drStockPur = Nothing
 
                     With cmdHub
-                        .Connection = mstrConnection
+                        .Connection = objConnection
                         .CommandType = CommandType.Text
                         .CommandText = mstrQuery
                         .Transaction = trnUpdate
@@ -294,7 +294,7 @@ Partial Public Class dsGRN
 
                 Else
                     If DsInsert.Tables("GRNProduct").Rows(mintcount)("stockID") = "" Then
-                        mstrstockid = TAaccess.GetNewID(mstrConnection, trnUpdate)
+                        mstrstockid = TAaccess.GetNewID(objConnection, trnUpdate)
                         mstrQuery = ""
                         Dim drStock As DataRow
 
@@ -353,7 +353,7 @@ Partial Public Class dsGRN
 
                         drStock = Nothing
                         With cmdHub
-                            .Connection = mstrConnection
+                            .Connection = objConnection
                             .CommandType = CommandType.Text
                             .CommandText = mstrQuery
                             .Transaction = trnUpdate
@@ -362,14 +362,14 @@ Partial Public Class dsGRN
 
                         mstrProductTypeID = Nothing
                         mstrProductTypeCode = Nothing
-                        GetProductTypeAndID(DsInsert.Tables("GRNProduct").Rows(mintcount)("ItemID"), mstrConnection, trnUpdate)
+                        GetProductTypeAndID(DsInsert.Tables("GRNProduct").Rows(mintcount)("ItemID"), objConnection, trnUpdate)
 
-                        GetLotNumber(DsInsert.Tables("Document").Rows(0)("CompanyID"), strLocationID, mstrProductTypeCode, mstrProductTypeID, DsInsert.Tables("Document").Rows(0)("YearID"), DsInsert.Tables("Document").Rows(0)("LoginDate"), trnUpdate, mstrConnection)
+                        GetLotNumber(DsInsert.Tables("Document").Rows(0)("CompanyID"), strLocationID, mstrProductTypeCode, mstrProductTypeID, DsInsert.Tables("Document").Rows(0)("YearID"), DsInsert.Tables("Document").Rows(0)("LoginDate"), trnUpdate, objConnection)
 
                         Dim drStockPur1 As DataRow
 
                         drStockPur1 = DsInsert.Tables("GRNProduct").Rows(mintcount)
-                        lstrstocpurchasetValue = TAaccess.GetNewID(mstrConnection, trnUpdate)
+                        lstrstocpurchasetValue = TAaccess.GetNewID(objConnection, trnUpdate)
 
                         mstrQuery = ""
                         mstrQuery = mstrQuery & " INSERT INTO StockPurchase (StockPurchaseID,StockID,PurchaseOrderID,ChallanQty,ReceivedQty,"
@@ -470,7 +470,7 @@ Partial Public Class dsGRN
                         drStockPur1 = Nothing
 
                         With cmdHub
-                            .Connection = mstrConnection
+                            .Connection = objConnection
                             .CommandType = CommandType.Text
                             .CommandText = mstrQuery
                             .Transaction = trnUpdate
@@ -495,7 +495,7 @@ Partial Public Class dsGRN
                         dr = Nothing
 
                         With cmdHub
-                            .Connection = mstrConnection
+                            .Connection = objConnection
                             .CommandType = CommandType.Text
                             .CommandText = mstrLotQuery
                             .Transaction = trnUpdate
@@ -523,7 +523,7 @@ Partial Public Class dsGRN
                         dr = DsInsert.Tables("GRNProduct").Rows(mintcount)
                         mstrQuery = "Select StockPurchaseID From StockPurchase Where StockID=" & dr("stockID").ToString & ""
                         With cmdHub
-                            .Connection = mstrConnection
+                            .Connection = objConnection
                             .CommandType = CommandType.Text
                             .CommandText = mstrQuery
                             .Transaction = trnUpdate
@@ -546,7 +546,7 @@ Partial Public Class dsGRN
                                 mstrQuery = mstrQuery & " Values( newid(), '" & strDocumentID & "','" & mstrStockPurchaseID & "','" & drview("AccountID").ToString & "','" & drview("Value").ToString & "')"
                                 drview = Nothing
                                 With cmdHub
-                                    .Connection = mstrConnection
+                                    .Connection = objConnection
                                     .CommandType = CommandType.Text
                                     .CommandText = mstrQuery
                                     .Transaction = trnUpdate
@@ -567,10 +567,10 @@ Partial Public Class dsGRN
             trnUpdate = Nothing
             ex = Ex1
         End Try
-        If mstrConnection.State = ConnectionState.Open Then
-            mstrConnection.Close()
+        If objConnection.State = ConnectionState.Open Then
+            objConnection.Close()
         End If
-        mstrConnection = Nothing
+        objConnection = Nothing
         DBase = Nothing
         If Not (ex Is Nothing) Then
             Throw New ApplicationException(ex.Message + vbNewLine + TypeName(Me) & ":" & ex.TargetSite.Name)

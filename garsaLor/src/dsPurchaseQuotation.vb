@@ -4,7 +4,7 @@ Public Class dsPurchaseQuotation
 
     Public Function FillCombo(ByVal strCompanyID As String, Optional ByVal strProductTypeID As String = "") As DataSet
         Dim dsFillCombo As New System.Data.DataSet
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim ObjOdbcDataAdapter As New SqlDataAdapter
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
@@ -12,17 +12,17 @@ Public Class dsPurchaseQuotation
         Try
             Dim strSql As String
 
-            AddParameter(ObjOdbcCommand, "@CompanyID", strCompanyID)
-            AddParameter(ObjOdbcCommand, "@ProductTypeID", strProductTypeID)
+            AddParameter(ObjSqlCommand, "@CompanyID", strCompanyID)
+            AddParameter(ObjSqlCommand, "@ProductTypeID", strProductTypeID)
             strSql = " Select cast(SupplierID as varchar(50)) as SupplierID,SupplierCode,SupplierName From comSuppMstr "
             strSql = strSql & " WHERE CompanyID=@CompanyID"
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
                 ObjOdbcDataAdapter.Fill(dsFillCombo, "Supplier")
             End If
             strSql = " SELECT cast(Product.ProductID as varchar(50)) as ProductID, Product.Code As ProductCode, Product.Name As ProductName, "
@@ -36,34 +36,34 @@ Public Class dsPurchaseQuotation
                 strSql = strSql & " WHERE IsActive = '1' "
             End If
             strSql = strSql & " Order By Product.Name"
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
                 ObjOdbcDataAdapter.Fill(dsFillCombo, "Product")
             End If
             FillCombo = dsFillCombo
 
             strSql = ""
             strSql = "Select ParamName,ParamValue From ComParameter Where ParamName in('AllowQuotationEditAfterUse')"
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
             ObjOdbcDataAdapter.Fill(dsFillCombo, "Parameter")
 
             dsFillCombo = Nothing
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             ObjOdbcDataAdapter = Nothing
 
         Catch ex
             dsFillCombo = Nothing
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             ObjOdbcDataAdapter = Nothing
         End Try
 
@@ -82,26 +82,26 @@ Public Class dsPurchaseQuotation
     Public Function GetDocDat(ByVal strCompanyID As String, ByVal strLocationID As String) As DataSet
         Dim dsFillCombo As New System.Data.DataSet
         Dim ObjOdbcDataAdapter As New SqlDataAdapter
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim ex As Exception = Nothing
         Try
             Dim strSql As String
-            AddParameter(ObjOdbcCommand, "@CompanyID", strCompanyID)
-            AddParameter(ObjOdbcCommand, "@LocationID", strLocationID)
+            AddParameter(ObjSqlCommand, "@CompanyID", strCompanyID)
+            AddParameter(ObjSqlCommand, "@LocationID", strLocationID)
             strSql = " Select max(DocumentDate) as DocumentDate from Counters where"
             strSql = strSql & " Counters.CompanyID = @CompanyID"
             strSql = strSql & " And Counters.LocationID = @LocationID"
 
 
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
                 ObjOdbcDataAdapter.Fill(dsFillCombo)
             End If
         Catch ex
@@ -110,7 +110,7 @@ Public Class dsPurchaseQuotation
         GetDocDat = dsFillCombo
         dsFillCombo = Nothing
         ObjOdbcDataAdapter = Nothing
-        ObjOdbcCommand = Nothing
+        ObjSqlCommand = Nothing
 
         If dbConnection.State = ConnectionState.Open Then
             dbConnection.Close()
@@ -126,7 +126,7 @@ Public Class dsPurchaseQuotation
     Public Function SetRightsLabels(ByVal StrFormName As String, ByVal StrLocId As String, ByVal StrLobId As String, ByVal StrCompId As String, ByVal StrUserId As String) As DataSet
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dsRights As DataSet
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim ObjOdbcDataAdapter As New SqlDataAdapter
         Dim dsFillCombo As New System.Data.DataSet
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
@@ -134,27 +134,27 @@ Public Class dsPurchaseQuotation
 
         Try
             Dim strSql As String
-            AddParameter(ObjOdbcCommand, "@FormName", StrFormName)
-            AddParameter(ObjOdbcCommand, "@LocId", StrLocId)
-            AddParameter(ObjOdbcCommand, "@UserId", StrUserId)
-            AddParameter(ObjOdbcCommand, "@CompId", StrCompId)
+            AddParameter(ObjSqlCommand, "@FormName", StrFormName)
+            AddParameter(ObjSqlCommand, "@LocId", StrLocId)
+            AddParameter(ObjSqlCommand, "@UserId", StrUserId)
+            AddParameter(ObjSqlCommand, "@CompId", StrCompId)
             strSql = "SELECT * FROM IBISRights WHERE UPPER(FormName) = @FormName AND LOC_ID = @LocId and USER_ID = @UserId AND COM_ID = @CompId "
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
-                If IsNothing(ObjOdbcCommand.Connection) = False Then
-                    ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+                If IsNothing(ObjSqlCommand.Connection) = False Then
+                    ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
                     ObjOdbcDataAdapter.Fill(dsFillCombo, "ExsistInfo")
                 End If
             End With
             dsRights = dsFillCombo
             dsFillCombo = Nothing
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             ObjOdbcDataAdapter = Nothing
         Catch ex
             dsFillCombo = Nothing
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             ObjOdbcDataAdapter = Nothing
         End Try
 
@@ -174,17 +174,17 @@ Public Class dsPurchaseQuotation
     Public Function FillInquiryCombo(ByVal gStrProductTypeID As String, ByVal strVendorID As String, ByVal strCompanyID As String, ByVal strLocationID As String) As DataSet
         Dim dsFillCombo As New System.Data.DataSet
         Dim ObjOdbcDataAdapter As New SqlDataAdapter
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dsMiscelleanous As New dsMiscelleanous
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim ex As Exception = Nothing
         Try
             Dim strSql As String
-            AddParameter(ObjOdbcCommand, "@VendorID", strVendorID)
-            AddParameter(ObjOdbcCommand, "@ProductTypeID", gStrProductTypeID)
-            AddParameter(ObjOdbcCommand, "@CompanyID", strCompanyID)
-            AddParameter(ObjOdbcCommand, "@LocationID", strLocationID)
+            AddParameter(ObjSqlCommand, "@VendorID", strVendorID)
+            AddParameter(ObjSqlCommand, "@ProductTypeID", gStrProductTypeID)
+            AddParameter(ObjSqlCommand, "@CompanyID", strCompanyID)
+            AddParameter(ObjSqlCommand, "@LocationID", strLocationID)
             strSql = " SELECT Distinct cast(Document.UserDocumentNumber as integer) As InquiryNo, cast(PurchaseInquiry.DocumentID as varchar(50)) As DocumentID, cast(PurchaseInquiry.VendorID as varchar(50)) As VendorID, "
             strSql = strSql & " Cast(PurchaseInquiry.PurchaseInquiryID as varchar(50)) As PurchaseInquiryID"
             strSql = strSql & " FROM PurchaseInquiry INNER JOIN"
@@ -197,20 +197,20 @@ Public Class dsPurchaseQuotation
             strSql = strSql & " And Document.CompanyID=@CompanyID"
             If dsMiscelleanous.getParameterValue("ViewAllLocation") <> "Y" Then strSql = strSql & " And Document.LocationID=@LocationID"
             strSql = strSql & " order by cast(Document.UserDocumentNumber as integer) "
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
                 ObjOdbcDataAdapter.Fill(dsFillCombo, "Inquiry")
             End If
         Catch ex
         End Try
         FillInquiryCombo = dsFillCombo
         dsFillCombo = Nothing
-        ObjOdbcCommand = Nothing
+        ObjSqlCommand = Nothing
         ObjOdbcDataAdapter = Nothing
         dsMiscelleanous = Nothing
         If dbConnection.State = ConnectionState.Open Then
@@ -227,15 +227,15 @@ Public Class dsPurchaseQuotation
 
     Public Function FillProductCombo(ByVal strProductTypeID As String, ByVal strInquiryID As String, Optional ByVal strInquiryNo As String = "") As DataSet
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim ObjOdbcDataAdapter As New SqlDataAdapter
         Dim dsFillCombo As New System.Data.DataSet
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim ex As Exception = Nothing
         Try
             Dim strSql As String
-            AddParameter(ObjOdbcCommand, "@InquiryID", strInquiryID)
-            AddParameter(ObjOdbcCommand, "@ProductTypeID", strProductTypeID)
+            AddParameter(ObjSqlCommand, "@InquiryID", strInquiryID)
+            AddParameter(ObjSqlCommand, "@ProductTypeID", strProductTypeID)
             If strInquiryNo <> "" Then
                 strSql = ""
                 strSql = " SELECT cast(PurchaseInquiryProduct.ProductID as varchar(50)) AS ProductID, Product.Name AS Name, cast(PurchaseInquiry.PurchaseInquiryID as varchar(50)) as PurchaseInquiryID, Product.Code AS Code,"
@@ -256,20 +256,20 @@ Public Class dsPurchaseQuotation
                 If Trim(strProductTypeID) <> "" Then strSql = strSql & " WHERE Product.ProductTypeID=@ProductTypeID"
                 strSql = strSql & " Order By Product.Name"
             End If
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
                 ObjOdbcDataAdapter.Fill(dsFillCombo, "Product")
             End If
         Catch ex
         End Try
         FillProductCombo = dsFillCombo
         dsFillCombo = Nothing
-        ObjOdbcCommand = Nothing
+        ObjSqlCommand = Nothing
         ObjOdbcDataAdapter = Nothing
 
         If dbConnection.State = ConnectionState.Open Then
@@ -286,7 +286,7 @@ Public Class dsPurchaseQuotation
 
     Public Function FillStandardCombo(ByVal strProductID As String) As DataSet
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim ObjOdbcDataAdapter As New SqlDataAdapter
         Dim dsFillCombo As New System.Data.DataSet
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
@@ -297,13 +297,13 @@ Public Class dsPurchaseQuotation
             strSql = strSql & " ProductStandard.ProductID = Product.ProductID and"
             strSql = strSql & " productstandard.StandardID = Code.CodeID"
             strSql = strSql & " ORDER BY Code.name"
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                ObjOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                ObjOdbcDataAdapter.SelectCommand = ObjSqlCommand
                 ObjOdbcDataAdapter.Fill(dsFillCombo, "Standard")
             End If
         Catch ex
@@ -311,7 +311,7 @@ Public Class dsPurchaseQuotation
         FillStandardCombo = dsFillCombo
 
         dsFillCombo = Nothing
-        ObjOdbcCommand = Nothing
+        ObjSqlCommand = Nothing
         ObjOdbcDataAdapter = Nothing
 
         If dbConnection.State = ConnectionState.Open Then
@@ -329,14 +329,14 @@ Public Class dsPurchaseQuotation
     Public Function CheckUniqueRecord(ByVal strCompanyID As String, ByVal strLocationID As String, Optional ByVal strFilter As String = "")
         Dim dsQuotation As New DataSet
         Dim objOleDbDataAdapter As New SqlDataAdapter
-        Dim objOleDbCommand As New SqlCommand
+        Dim objSqlCommand As New SqlCommand
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim ex As Exception = Nothing
         Try
             Dim strSql As String = ""
-            AddParameter(objOleDbCommand, "@CompanyID", strCompanyID)
-            AddParameter(objOleDbCommand, "@LocationID", strLocationID)
+            AddParameter(objSqlCommand, "@CompanyID", strCompanyID)
+            AddParameter(objSqlCommand, "@LocationID", strLocationID)
             strSql = " SELECT  Cast(Quotation.QuotationID as varchar(50)) AS QuotationID, cast(Quotation.DocumentID as varchar(50)) as DocumentID, cast(Document.CompanyID as varchar(50)) as CompanyID, cast(Document.LocationID as varchar(50)) as LocationID, cast(Document.LOBID as varchar(50)) as LOBID, cast(Document.YearID as varchar(50)) as YearID, Document.DocumentType, cast(Document.BookID as varchar(50)) as BookID,"
             strSql = strSql & " Document.UserDocumentNumber, Document.DocumentDate AS QuotationDate, Document.DocumentNumber AS QuotationNumber, Document.DueDate, Document.ReconcilationDate,"
             strSql = strSql & " cast(Document.CurrencyID as varchar(50)) as CurrencyID, Document.ExchangeRate, Document.Remarks AS QuotationReamrks, cast(Quotation.VendorID as varchar(50)) as VendorID,"
@@ -349,20 +349,20 @@ Public Class dsPurchaseQuotation
                 strSql = strSql & " AND " & strFilter
             End If
             strSql = strSql & " Order By Document.DocumentNumber"
-            With objOleDbCommand
+            With objSqlCommand
                 .CommandText = strSql
                 .CommandType = CommandType.Text
                 .Connection = dbConnection
             End With
-            If IsNothing(objOleDbCommand.Connection) = False Then
-                objOleDbDataAdapter.SelectCommand = objOleDbCommand
+            If IsNothing(objSqlCommand.Connection) = False Then
+                objOleDbDataAdapter.SelectCommand = objSqlCommand
                 objOleDbDataAdapter.Fill(dsQuotation, "Quotation")
             End If
         Catch ex
         End Try
         CheckUniqueRecord = dsQuotation
         dsQuotation = Nothing
-        objOleDbCommand = Nothing
+        objSqlCommand = Nothing
         objOleDbDataAdapter = Nothing
 
         If dbConnection.State = ConnectionState.Open Then
@@ -380,33 +380,33 @@ Public Class dsPurchaseQuotation
     Public Function GetDocDate(ByVal strCompanyID As String, ByVal strLocationID As String) As DataSet
         Dim dsQuotation As New System.Data.DataSet
         Dim objOleDbDataAdapter As New SqlDataAdapter
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim ex As Exception = Nothing
         Try
             Dim strSql As String
-            AddParameter(ObjOdbcCommand, "@CompanyID", strCompanyID)
-            AddParameter(ObjOdbcCommand, "@LocationID", strLocationID)
+            AddParameter(ObjSqlCommand, "@CompanyID", strCompanyID)
+            AddParameter(ObjSqlCommand, "@LocationID", strLocationID)
             strSql = " select DocumentDate from Counters where DocumentType = 'QTN'"
             strSql = strSql & " And Counters.CompanyID = @CompanyID"
             strSql = strSql & " And Counters.LocationID = @LocationID"
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = dbConnection
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                objOleDbDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                objOleDbDataAdapter.SelectCommand = ObjSqlCommand
                 objOleDbDataAdapter.Fill(dsQuotation, "DocDate")
             End If
             GetDocDate = dsQuotation
             dsQuotation = Nothing
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             objOleDbDataAdapter = Nothing
         Catch ex
             dsQuotation = Nothing
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             objOleDbDataAdapter = Nothing
         End Try
 
@@ -424,7 +424,7 @@ Public Class dsPurchaseQuotation
 
     Public Function OpenQuotation(ByVal strCompanyID As String, ByVal strLocationid As String, ByVal strProducttypeid As String, ByVal strBasicCharges As String, Optional ByVal strFilter As String = "", Optional ByVal strQuotationID As String = "") As DataSet
         Dim objOleDbDataAdapter As New SqlDataAdapter
-        Dim objOleDbCommand As New SqlCommand
+        Dim objSqlCommand As New SqlCommand
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dsMiscelleanous As New dsMiscelleanous
         Dim dsQuotation As New DataSet
@@ -432,11 +432,11 @@ Public Class dsPurchaseQuotation
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Try
             Dim strSql As String = ""
-            AddParameter(objOleDbCommand, "@CompanyID", strCompanyID)
-            AddParameter(objOleDbCommand, "@LocationID", strLocationid)
-            AddParameter(objOleDbCommand, "@ProductTypeID", strProducttypeid)
-            AddParameter(objOleDbCommand, "@QuotationID", strQuotationID)
-            AddParameter(objOleDbCommand, "@BasicCharges", strBasicCharges)
+            AddParameter(objSqlCommand, "@CompanyID", strCompanyID)
+            AddParameter(objSqlCommand, "@LocationID", strLocationid)
+            AddParameter(objSqlCommand, "@ProductTypeID", strProducttypeid)
+            AddParameter(objSqlCommand, "@QuotationID", strQuotationID)
+            AddParameter(objSqlCommand, "@BasicCharges", strBasicCharges)
             strSql = " SELECT  cast(Quotation.QuotationID as varchar(50)) AS QuotationID, cast(Quotation.DocumentID as varchar(50)) as DocumentID, cast(Document.CompanyID as varchar(50)) as CompanyID, cast(Document.LocationID as varchar(50)) as LocationID , cast(Document.LOBID as varchar(50)) as LOBID,"
             strSql = strSql & "cast( Document.YearID as varchar(50)) as YearID, Document.DocumentType, cast(Document.BookID as varchar(50)) as BookID, cast(Document.UserDocumentNumber as integer)as UserDocumentNumber, Document.DocumentDate AS QuotationDate,"
             strSql = strSql & " Document.DocumentNumber AS QuotationNumber, Document.DueDate, Document.ReconcilationDate,cast( Document.CurrencyID as varchar(50)) as CurrencyID,"
@@ -475,13 +475,13 @@ Public Class dsPurchaseQuotation
             strSql = strSql & " Quotation.Status, Quotation.FreeOnRoad "
             strSql = strSql & " Order By Document.UserDocumentNumber Desc,Document.DocumentDate Desc "
 
-            With objOleDbCommand
+            With objSqlCommand
                 .CommandText = strSql
                 .CommandType = CommandType.Text
                 .Connection = dbConnection
             End With
-            If IsNothing(objOleDbCommand.Connection) = False Then
-                objOleDbDataAdapter.SelectCommand = objOleDbCommand
+            If IsNothing(objSqlCommand.Connection) = False Then
+                objOleDbDataAdapter.SelectCommand = objSqlCommand
                 objOleDbDataAdapter.Fill(dsQuotation, "Quotation")
             End If
             strSql = ""
@@ -504,13 +504,13 @@ Public Class dsPurchaseQuotation
                 strSql = strSql & " where Quotation.QuotationID = @QuotationID"
             End If
             strSql = strSql & " ORDER BY Quotation.QuotationID, Document.UserDocumentNumber, Product.ProductID"
-            With objOleDbCommand
+            With objSqlCommand
                 .CommandText = strSql
                 .CommandType = CommandType.Text
                 .Connection = dbConnection
             End With
-            If IsNothing(objOleDbCommand.Connection) = False Then
-                objOleDbDataAdapter.SelectCommand = objOleDbCommand
+            If IsNothing(objSqlCommand.Connection) = False Then
+                objOleDbDataAdapter.SelectCommand = objSqlCommand
                 objOleDbDataAdapter.Fill(dsQuotation, "QuotationProduct")
             End If
 
@@ -533,13 +533,13 @@ Public Class dsPurchaseQuotation
                 strSql = strSql & " AND Quotation.QuotationID = @QuotationID"
             End If
             strSql = strSql & " ORDER BY QuotationProductCharge.Sr_No"
-            With objOleDbCommand
+            With objSqlCommand
                 .CommandText = strSql
                 .CommandType = CommandType.Text
                 .Connection = dbConnection
             End With
-            If IsNothing(objOleDbCommand.Connection) = False Then
-                objOleDbDataAdapter.SelectCommand = objOleDbCommand
+            If IsNothing(objSqlCommand.Connection) = False Then
+                objOleDbDataAdapter.SelectCommand = objSqlCommand
                 objOleDbDataAdapter.Fill(dsQuotation, "QuotationProductCharges")
             End If
 
@@ -554,7 +554,7 @@ Public Class dsPurchaseQuotation
 
         OpenQuotation = dsQuotation
         dsQuotation = Nothing
-        objOleDbCommand = Nothing
+        objSqlCommand = Nothing
         objOleDbDataAdapter = Nothing
         dsMiscelleanous = Nothing
         If dbConnection.State = ConnectionState.Open Then
@@ -703,7 +703,7 @@ Public Class dsPurchaseQuotation
         Dim intRCount As Integer
         Dim DrRow As DataRow
         Dim dblDocumentID As Double
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim sqlTrans As SqlTransaction = dbConnection.BeginTransaction(IsolationLevel.ReadCommitted)
         Dim strQuotationId As String
@@ -723,15 +723,15 @@ Public Class dsPurchaseQuotation
                 strQuotationProductId = objMiscellaneous.GetNewID(dbConnection, sqlTrans)
                 For Each DrRow In DsInsert.Tables(0).Rows
                     strGatepass = ""
-                    ObjOdbcCommand.Parameters.Clear()
-                    AddParameter(ObjOdbcCommand, "@CompanyID", DrRow.Item("CompanyID"))
-                    AddParameter(ObjOdbcCommand, "@LocationID", DrRow.Item("LocationID"))
-                    AddParameter(ObjOdbcCommand, "@LOBID", DrRow.Item("LOBID"))
-                    AddParameter(ObjOdbcCommand, "@YearID", DrRow.Item("YearID"))
-                    AddParameter(ObjOdbcCommand, "@UserDocumentNumber", IIf(CBool(AutoDocumentNumber), dblDocumentID, DrRow.Item("UserDocumentNumber")))
-                    AddParameter(ObjOdbcCommand, "@CurrencyID", DrRow.Item("CurrencyID"))
-                    AddParameter(ObjOdbcCommand, "@ExchangeRate", DrRow.Item("ExchangeRate"))
-                    AddParameter(ObjOdbcCommand, "@UserName", gstrUserName)
+                    ObjSqlCommand.Parameters.Clear()
+                    AddParameter(ObjSqlCommand, "@CompanyID", DrRow.Item("CompanyID"))
+                    AddParameter(ObjSqlCommand, "@LocationID", DrRow.Item("LocationID"))
+                    AddParameter(ObjSqlCommand, "@LOBID", DrRow.Item("LOBID"))
+                    AddParameter(ObjSqlCommand, "@YearID", DrRow.Item("YearID"))
+                    AddParameter(ObjSqlCommand, "@UserDocumentNumber", IIf(CBool(AutoDocumentNumber), dblDocumentID, DrRow.Item("UserDocumentNumber")))
+                    AddParameter(ObjSqlCommand, "@CurrencyID", DrRow.Item("CurrencyID"))
+                    AddParameter(ObjSqlCommand, "@ExchangeRate", DrRow.Item("ExchangeRate"))
+                    AddParameter(ObjSqlCommand, "@UserName", gstrUserName)
                     strGatepass = " INSERT INTO Document([DocumentID], [CompanyID], [LocationID], [LOBID], " & _
                             " [YearID], [DocumentType], [BookID], [DocumentDate], [DocumentNumber]," & _
                             " [UserDocumentNumber], [DueDate], [ReconcilationDate], [CurrencyID], [ExchangeRate]," & _
@@ -753,15 +753,15 @@ Public Class dsPurchaseQuotation
                     strGatepass = strGatepass & ",  @UserName"
                     strGatepass = strGatepass & ",  @UserName"
                     strGatepass = strGatepass & ")"
-                    With ObjOdbcCommand
+                    With ObjSqlCommand
                         .Connection = dbConnection
                         .CommandType = CommandType.Text
                         .CommandText = strGatepass
                         .Transaction = sqlTrans
                         .ExecuteNonQuery()
                     End With
-                    ObjOdbcCommand.Parameters.Clear()
-                    AddParameter(ObjOdbcCommand, "@VendorID", DrRow.Item("VendorID"))
+                    ObjSqlCommand.Parameters.Clear()
+                    AddParameter(ObjSqlCommand, "@VendorID", DrRow.Item("VendorID"))
                     strGatepass = " INSERT INTO [Quotation]([QuotationID], [DocumentID], " & _
                     " [VendorID], [ReferenceNumber], [ReferenceDate], [PaymentTerms], " & _
                     " [DeliveryInstructions], [SpecialInstructions], [FreeOnRoad], [ValidUptoDate], [Status]) " & _
@@ -777,7 +777,7 @@ Public Class dsPurchaseQuotation
                     strGatepass = strGatepass & ",  " & IIf(Trim(DrRow.Item("FreeOnRoad")) <> "", "'" & Trim(Replace(DrRow.Item("FreeOnRoad"), "'", "''")) & "'", "Null")
                     strGatepass = strGatepass & ",  " & IIf(DrRow.Item("ValidUptoDate") <> gConstMinimumDate, "'" & CDate(DrRow.Item("ValidUptoDate")).ToString("MM/dd/yyyy") & "'", "Null")
                     strGatepass = strGatepass & ", 'New' )"
-                    With ObjOdbcCommand
+                    With ObjSqlCommand
                         .Connection = dbConnection
                         .CommandType = CommandType.Text
                         .CommandText = strGatepass
@@ -794,12 +794,12 @@ Public Class dsPurchaseQuotation
                             DsInsert.Tables(2).DefaultView.RowFilter = " ProductID = '" & DsInsert.Tables("Details").DefaultView(intRCount).Item("ProductID") & "'"
                             If DsInsert.Tables(2).DefaultView.Count > 0 Then
                                 strQtnProductId = objMiscellaneous.GetNewID(dbConnection, sqlTrans)
-                                ObjOdbcCommand.Parameters.Clear()
-                                AddParameter(ObjOdbcCommand, "@PurchaseInquiryID", DsInsert.Tables(1).DefaultView(intRCount).Item("PurchaseInquiryID"))
-                                AddParameter(ObjOdbcCommand, "@ProductID", DsInsert.Tables(1).DefaultView(intRCount).Item("ProductID"))
-                                AddParameter(ObjOdbcCommand, "@StandardID", DsInsert.Tables(1).DefaultView(intRCount).Item("StandardID"))
-                                AddParameter(ObjOdbcCommand, "@LeadTime", DsInsert.Tables("Details").DefaultView(0).Item("LeadTime"))
-                                AddParameter(ObjOdbcCommand, "@CurrencyID", DsInsert.Tables(1).DefaultView(intRCount).Item("CurrencyID"))
+                                ObjSqlCommand.Parameters.Clear()
+                                AddParameter(ObjSqlCommand, "@PurchaseInquiryID", DsInsert.Tables(1).DefaultView(intRCount).Item("PurchaseInquiryID"))
+                                AddParameter(ObjSqlCommand, "@ProductID", DsInsert.Tables(1).DefaultView(intRCount).Item("ProductID"))
+                                AddParameter(ObjSqlCommand, "@StandardID", DsInsert.Tables(1).DefaultView(intRCount).Item("StandardID"))
+                                AddParameter(ObjSqlCommand, "@LeadTime", DsInsert.Tables("Details").DefaultView(0).Item("LeadTime"))
+                                AddParameter(ObjSqlCommand, "@CurrencyID", DsInsert.Tables(1).DefaultView(intRCount).Item("CurrencyID"))
                                 strGatepass = " INSERT INTO [QuotationProduct]([QuotationProductID], [QuotationID]," & _
                                 " [PurchaseInquiryID], [ProductID], [StandardID], [Qauntity], [LeadTime], [BasicPrice], [FormID]," & _
                                 " [CurrencyID], [ExchangeRate], [Per], [LandedCost], [Status])" & _
@@ -830,7 +830,7 @@ Public Class dsPurchaseQuotation
                                 strGatepass = strGatepass & ", 'New')"
                             End If
 
-                            With ObjOdbcCommand
+                            With ObjSqlCommand
                                 .Connection = dbConnection
                                 .CommandType = CommandType.Text
                                 .CommandText = strGatepass
@@ -846,10 +846,10 @@ Public Class dsPurchaseQuotation
                             If DsInsert.Tables(3).DefaultView.Count > 0 Then
                                 For jCount As Integer = 0 To DsInsert.Tables(3).DefaultView.Count - 1
                                     strQuotationProductchargeId = objMiscellaneous.GetNewID(dbConnection, sqlTrans)
-                                    ObjOdbcCommand.Parameters.Clear()
-                                    AddParameter(ObjOdbcCommand, "@ChargeID", DsInsert.Tables(3).DefaultView(jCount).Item("ChargeID"))
-                                    AddParameter(ObjOdbcCommand, "@SrNo", DsInsert.Tables(3).DefaultView(jCount).Item("Sr_no"))
-                                    AddParameter(ObjOdbcCommand, "@FormulaID", DsInsert.Tables(3).DefaultView(jCount).Item("FormulaID"))
+                                    ObjSqlCommand.Parameters.Clear()
+                                    AddParameter(ObjSqlCommand, "@ChargeID", DsInsert.Tables(3).DefaultView(jCount).Item("ChargeID"))
+                                    AddParameter(ObjSqlCommand, "@SrNo", DsInsert.Tables(3).DefaultView(jCount).Item("Sr_no"))
+                                    AddParameter(ObjSqlCommand, "@FormulaID", DsInsert.Tables(3).DefaultView(jCount).Item("FormulaID"))
                                     strGatepass = " INSERT INTO [QuotationProductCharge]([QuotationProductChargeID]," & _
                                         " [QuotationProductID], [PurchaseChargeID], [Sr_No], [PurchaseChargePosition], [PurchaseChargeFormulaID]," & _
                                         " [ChargeRate], [ChargeOn], [ChargeValue], [CalcChargeRate]) VALUES("
@@ -872,7 +872,7 @@ Public Class dsPurchaseQuotation
                                     strGatepass = strGatepass & ",  " & Val(DsInsert.Tables(3).DefaultView(jCount).Item("Netvalue"))
                                     strGatepass = strGatepass & ",  " & Val(DsInsert.Tables(3).DefaultView(jCount).Item("CalcChargeRate"))
                                     strGatepass = strGatepass & ")"
-                                    With ObjOdbcCommand
+                                    With ObjSqlCommand
                                         .Connection = dbConnection
                                         .CommandType = CommandType.Text
                                         .CommandText = strGatepass
@@ -889,13 +889,13 @@ Public Class dsPurchaseQuotation
             sqlTrans.Commit()
 
             InsertData = "Document Number " & dblDocumentID & " Inserted Successfully"
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             sqlTrans = Nothing
             objMiscellaneous = Nothing
         Catch ex
             InsertData = "ERROR : " & ex.Message
             sqlTrans.Rollback()
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             sqlTrans = Nothing
             objMiscellaneous = Nothing
         End Try
@@ -913,19 +913,19 @@ Public Class dsPurchaseQuotation
     End Function
 
     Private Sub UpdateInquiry(ByVal pstrInquiryID As String, ByVal pstrProductID As String, ByVal ObjConn As SqlConnection, ByVal sqltrans As SqlTransaction)
-        Dim objOdbcCommand As New SqlCommand
+        Dim objSqlCommand As New SqlCommand
         Dim objDestSystemDocs As New dsMiscelleanous
         Dim OdbcDataAdapter As New SqlDataAdapter
         Dim dsFillCombo As New System.Data.DataSet
         Dim ex As Exception = Nothing
         Try
             Dim strSql As String
-            AddParameter(objOdbcCommand, "@InquiryID", pstrInquiryID)
-            AddParameter(objOdbcCommand, "@ProductID", pstrProductID)
+            AddParameter(objSqlCommand, "@InquiryID", pstrInquiryID)
+            AddParameter(objSqlCommand, "@ProductID", pstrProductID)
             strSql = " Update PurchaseInquiryProduct set Status = 'Quotation'"
             strSql = strSql & " WHERE PurchaseInquiryProduct.PurchaseInquiryID = @InquiryID"
             strSql = strSql & " AND PurchaseInquiryProduct.ProductID = @ProductID"
-            With objOdbcCommand
+            With objSqlCommand
                 .Connection = ObjConn
                 .CommandType = CommandType.Text
                 .CommandText = strSql
@@ -936,18 +936,18 @@ Public Class dsPurchaseQuotation
             strSql = strSql & " FROM PurchaseInquiryProduct "
             strSql = strSql & " WHERE PurchaseInquiryID = @InquiryID"
             strSql = strSql & " AND Status <> 'Quotation'"
-            With objOdbcCommand
+            With objSqlCommand
                 .CommandType = CommandType.Text
                 .CommandText = strSql
                 .Connection = ObjConn
             End With
-            If IsNothing(objOdbcCommand.Connection) = False Then
-                OdbcDataAdapter.SelectCommand = objOdbcCommand
+            If IsNothing(objSqlCommand.Connection) = False Then
+                OdbcDataAdapter.SelectCommand = objSqlCommand
                 OdbcDataAdapter.Fill(dsFillCombo, "PurchaseInquiry")
             End If
             If dsFillCombo.Tables(0).DefaultView.Count > 0 Then
                 strSql = "UPDATE PurchaseInquiry SET Status='Quotation' WHERE PurchaseInquiryID=@InquiryID"
-                With objOdbcCommand
+                With objSqlCommand
                     .Connection = ObjConn
                     .CommandType = CommandType.Text
                     .CommandText = strSql
@@ -958,7 +958,7 @@ Public Class dsPurchaseQuotation
         Catch ex
         End Try
 
-        objOdbcCommand = Nothing
+        objSqlCommand = Nothing
         sqltrans = Nothing
         objDestSystemDocs = Nothing
         If ex Is Nothing = False Then
@@ -973,7 +973,7 @@ Public Class dsPurchaseQuotation
         Dim strQuotationNumber As String
         Dim strDocumentNumber As String
         Dim DrRow As DataRow
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim objOdbcDataAdapter As New SqlDataAdapter
         Dim DsValidate As New DataSet
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
@@ -992,15 +992,15 @@ Public Class dsPurchaseQuotation
             strQuotationNumber = ""
             strQuotationNumber = Trim(strQuotationNo)
             For Each DrRow In DsUpdate.Tables(0).Rows
-                ObjOdbcCommand.Parameters.Clear()
-                AddParameter(ObjOdbcCommand, "@UserName", gstrUserName)
-                AddParameter(ObjOdbcCommand, "@QuotationNo", strQuotationNo)
-                AddParameter(ObjOdbcCommand, "@CompanyID", DrRow.Item("CompanyID"))
-                AddParameter(ObjOdbcCommand, "@LocationID", DrRow.Item("LocationID"))
-                AddParameter(ObjOdbcCommand, "@LOBID", DrRow.Item("LOBID"))
-                AddParameter(ObjOdbcCommand, "@YearID", DrRow.Item("YearID"))
-                AddParameter(ObjOdbcCommand, "@DocumentID", strDocumentNumber)
-                AddParameter(ObjOdbcCommand, "@QuotationID", StrQuotationID)
+                ObjSqlCommand.Parameters.Clear()
+                AddParameter(ObjSqlCommand, "@UserName", gstrUserName)
+                AddParameter(ObjSqlCommand, "@QuotationNo", strQuotationNo)
+                AddParameter(ObjSqlCommand, "@CompanyID", DrRow.Item("CompanyID"))
+                AddParameter(ObjSqlCommand, "@LocationID", DrRow.Item("LocationID"))
+                AddParameter(ObjSqlCommand, "@LOBID", DrRow.Item("LOBID"))
+                AddParameter(ObjSqlCommand, "@YearID", DrRow.Item("YearID"))
+                AddParameter(ObjSqlCommand, "@DocumentID", strDocumentNumber)
+                AddParameter(ObjSqlCommand, "@QuotationID", StrQuotationID)
                 strComments = " UPDATE Document SET DocumentDate = '" & CDate(DrRow.Item("DocumentDate")).ToString("MM/dd/yyyy") & "'"
                 strComments = strComments & ", PreparedBy = @UserName"
                 strComments = strComments & ", ApprovedBy = @UserName"
@@ -1012,7 +1012,7 @@ Public Class dsPurchaseQuotation
                 strComments = strComments & " and YearID = @YearID"
                 strComments = strComments & " and  DocumentType = 'QTN'"
                 strComments = strComments & " and Document.DocumentID = @DocumentID"
-                With ObjOdbcCommand
+                With ObjSqlCommand
                     .Connection = dbConnection
                     .CommandType = CommandType.Text
                     .CommandText = strComments
@@ -1028,7 +1028,7 @@ Public Class dsPurchaseQuotation
                 strComments = strComments & ", SpecialInstructions = " & IIf(Trim(DrRow.Item("SpecialInstructions")) <> "", "'" & Trim(Replace(DrRow.Item("SpecialInstructions"), "'", "''")) & "'", "Null")
                 strComments = strComments & ", FreeOnRoad = " & IIf(Trim(DrRow.Item("FreeOnRoad")) <> "", "'" & Trim(Replace(DrRow.Item("FreeOnRoad"), "'", "''")) & "'", "Null")
                 strComments = strComments & " WHERE Quotation.QuotationID = @QuotationID"
-                With ObjOdbcCommand
+                With ObjSqlCommand
                     .Connection = dbConnection
                     .CommandType = CommandType.Text
                     .CommandText = strComments
@@ -1037,21 +1037,21 @@ Public Class dsPurchaseQuotation
                 End With
 
             Next
-            ObjOdbcCommand.Parameters.Clear()
-            AddParameter(ObjOdbcCommand, "@QuotationID", StrQuotationID)
+            ObjSqlCommand.Parameters.Clear()
+            AddParameter(ObjSqlCommand, "@QuotationID", StrQuotationID)
             strComments = "SELECT cast(QuotationProduct.QuotationProductID as varchar(50)) as QuotationProductID ,cast(PurchaseInquiryProduct.PurchaseInquiryProductID as varchar(50)) as PurchaseInquiryProductID "
             strComments = strComments & " FROM QuotationProduct INNER JOIN PurchaseInquiryProduct"
             strComments = strComments & " ON QuotationProduct.PurchaseInquiryID = PurchaseInquiryProduct.PurchaseInquiryID"
             strComments = strComments & " AND QuotationProduct.ProductID = PurchaseInquiryProduct.ProductID"
             strComments = strComments & " WHERE QuotationProduct.QuotationID =@QuotationID"
             strComments = strComments & " AND QuotationProduct.PurchaseInquiryID IS NOT Null"
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .Connection = dbConnection
                 .CommandType = CommandType.Text
                 .CommandText = strComments
             End With
-            If IsNothing(ObjOdbcCommand.Connection) = False Then
-                objOdbcDataAdapter.SelectCommand = ObjOdbcCommand
+            If IsNothing(ObjSqlCommand.Connection) = False Then
+                objOdbcDataAdapter.SelectCommand = ObjSqlCommand
                 objOdbcDataAdapter.Fill(DsValidate)
             End If
 
@@ -1061,11 +1061,11 @@ Public Class dsPurchaseQuotation
                         If DrRowItem.Item("QuotationProductID") <> "" Then
                             DsValidate.Tables(0).DefaultView.RowFilter = "QuotationProductID='" & DrRowItem.Item("QuotationProductID") & "'"
                             If DsValidate.Tables(0).DefaultView.Count > 0 Then
-                                ObjOdbcCommand.Parameters.Clear()
-                                AddParameter(ObjOdbcCommand, "@PurchaseInquiryProductID", DsValidate.Tables(0).DefaultView(0).Item("PurchaseInquiryProductID"))
+                                ObjSqlCommand.Parameters.Clear()
+                                AddParameter(ObjSqlCommand, "@PurchaseInquiryProductID", DsValidate.Tables(0).DefaultView(0).Item("PurchaseInquiryProductID"))
                                 strComments = "UPDATE PurchaseInquiryProduct SET Status ='New'"
                                 strComments = strComments & " WHERE PurchaseInquiryProductID =@PurchaseInquiryProductID"
-                                With ObjOdbcCommand
+                                With ObjSqlCommand
                                     .Connection = dbConnection
                                     .CommandType = CommandType.Text
                                     .CommandText = strComments
@@ -1076,11 +1076,11 @@ Public Class dsPurchaseQuotation
                         End If
                     End If
                     If DrRowItem.Item("QuotationProductID") <> "" Then
-                        ObjOdbcCommand.Parameters.Clear()
-                        AddParameter(ObjOdbcCommand, "@QuotationProductID", DrRowItem.Item("QuotationProductID"))
+                        ObjSqlCommand.Parameters.Clear()
+                        AddParameter(ObjSqlCommand, "@QuotationProductID", DrRowItem.Item("QuotationProductID"))
                         strComments = " Delete from QuotationProductCharge where "
                         strComments = strComments & " QuotationProductCharge.QuotationProductID = @QuotationProductID"
-                        With ObjOdbcCommand
+                        With ObjSqlCommand
                             .Connection = dbConnection
                             .CommandType = CommandType.Text
                             .CommandText = strComments
@@ -1089,7 +1089,7 @@ Public Class dsPurchaseQuotation
                         End With
                         strComments = " Delete from QuotationProduct where "
                         strComments = strComments & " QuotationProduct.QuotationProductID = @QuotationProductID"
-                        With ObjOdbcCommand
+                        With ObjSqlCommand
                             .Connection = dbConnection
                             .CommandType = CommandType.Text
                             .CommandText = strComments
@@ -1107,14 +1107,14 @@ Public Class dsPurchaseQuotation
                         End If
                         If DsUpdate.Tables("Details").DefaultView.Count > 0 Then
                             strPOId = objMISDocs.GetNewID(dbConnection, sqlTrans)
-                            ObjOdbcCommand.Parameters.Clear()
-                            AddParameter(ObjOdbcCommand, "@QuotationID", StrQuotationID)
-                            AddParameter(ObjOdbcCommand, "@PurchaseInquiryID", DrRowItem.Item("PurchaseInquiryID"))
-                            AddParameter(ObjOdbcCommand, "@ProductID", DrRowItem.Item("ProductID"))
-                            AddParameter(ObjOdbcCommand, "@StandardID", DrRowItem.Item("StandardID"))
-                            AddParameter(ObjOdbcCommand, "@LeadTime", DsUpdate.Tables("Details").DefaultView(0).Item("LeadTime"))
-                            AddParameter(ObjOdbcCommand, "@FormID", DsUpdate.Tables("Details").DefaultView(0).Item("FormID"))
-                            AddParameter(ObjOdbcCommand, "@CurrencyID", DrRowItem.Item("CurrencyID"))
+                            ObjSqlCommand.Parameters.Clear()
+                            AddParameter(ObjSqlCommand, "@QuotationID", StrQuotationID)
+                            AddParameter(ObjSqlCommand, "@PurchaseInquiryID", DrRowItem.Item("PurchaseInquiryID"))
+                            AddParameter(ObjSqlCommand, "@ProductID", DrRowItem.Item("ProductID"))
+                            AddParameter(ObjSqlCommand, "@StandardID", DrRowItem.Item("StandardID"))
+                            AddParameter(ObjSqlCommand, "@LeadTime", DsUpdate.Tables("Details").DefaultView(0).Item("LeadTime"))
+                            AddParameter(ObjSqlCommand, "@FormID", DsUpdate.Tables("Details").DefaultView(0).Item("FormID"))
+                            AddParameter(ObjSqlCommand, "@CurrencyID", DrRowItem.Item("CurrencyID"))
                             strComments = " INSERT INTO [QuotationProduct]([QuotationProductID], [QuotationID]," & _
                                 " [PurchaseInquiryID], [ProductID], [StandardID], [Qauntity], [LeadTime], [BasicPrice], [FormID],[CurrencyID]," & _
                                 " [ExchangeRate], [Per], [LandedCost], [Status]) VALUES("
@@ -1144,7 +1144,7 @@ Public Class dsPurchaseQuotation
                             strComments = strComments & ",  " & Val(DrRowItem.Item("LandedCost")) / Val(DsUpdate.Tables("Details").DefaultView(0).Item("Quantity")) & ""
                             strComments = strComments & ", 'New')"
 
-                            With ObjOdbcCommand
+                            With ObjSqlCommand
                                 .Connection = dbConnection
                                 .CommandType = CommandType.Text
                                 .CommandText = strComments
@@ -1164,15 +1164,15 @@ Public Class dsPurchaseQuotation
                             If DsUpdate.Tables("Charges").DefaultView.Count > 0 Then
                                 For iCount As Integer = 0 To DsUpdate.Tables("Charges").DefaultView.Count - 1
                                     strPurchaseInwardItemChargeID = objMISDocs.GetNewID(dbConnection, sqlTrans)
-                                    ObjOdbcCommand.Parameters.Clear()
-                                    AddParameter(ObjOdbcCommand, "@ChargeID", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargeID"))
-                                    AddParameter(ObjOdbcCommand, "@SrNo", DsUpdate.Tables("Charges").DefaultView(iCount).Item("Sr_no"))
-                                    AddParameter(ObjOdbcCommand, "@ChargePosition", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargePosition"))
-                                    AddParameter(ObjOdbcCommand, "@FormulaID", DsUpdate.Tables("Charges").DefaultView(iCount).Item("FormulaID"))
-                                    AddParameter(ObjOdbcCommand, "@ChargeValue", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargeValue"))
-                                    AddParameter(ObjOdbcCommand, "@ChargeOn", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargeOn"))
-                                    AddParameter(ObjOdbcCommand, "@Netvalue", DsUpdate.Tables("Charges").DefaultView(iCount).Item("Netvalue"))
-                                    AddParameter(ObjOdbcCommand, "@CalcChargeRate", DsUpdate.Tables("Charges").DefaultView(iCount).Item("CalcChargeRate"))
+                                    ObjSqlCommand.Parameters.Clear()
+                                    AddParameter(ObjSqlCommand, "@ChargeID", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargeID"))
+                                    AddParameter(ObjSqlCommand, "@SrNo", DsUpdate.Tables("Charges").DefaultView(iCount).Item("Sr_no"))
+                                    AddParameter(ObjSqlCommand, "@ChargePosition", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargePosition"))
+                                    AddParameter(ObjSqlCommand, "@FormulaID", DsUpdate.Tables("Charges").DefaultView(iCount).Item("FormulaID"))
+                                    AddParameter(ObjSqlCommand, "@ChargeValue", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargeValue"))
+                                    AddParameter(ObjSqlCommand, "@ChargeOn", DsUpdate.Tables("Charges").DefaultView(iCount).Item("ChargeOn"))
+                                    AddParameter(ObjSqlCommand, "@Netvalue", DsUpdate.Tables("Charges").DefaultView(iCount).Item("Netvalue"))
+                                    AddParameter(ObjSqlCommand, "@CalcChargeRate", DsUpdate.Tables("Charges").DefaultView(iCount).Item("CalcChargeRate"))
                                     strComments = " INSERT INTO [QuotationProductCharge]([QuotationProductChargeID]," & _
                                         " [QuotationProductID], [PurchaseChargeID], [Sr_No], [PurchaseChargePosition], [PurchaseChargeFormulaID]," & _
                                         " [ChargeRate], [ChargeOn], [ChargeValue], [CalcChargeRate]) VALUES("
@@ -1195,7 +1195,7 @@ Public Class dsPurchaseQuotation
                                     strComments = strComments & ",  @Netvalue"
                                     strComments = strComments & ",  @CalcChargeRate"
                                     strComments = strComments & ")"
-                                    With ObjOdbcCommand
+                                    With ObjSqlCommand
                                         .Connection = dbConnection
                                         .CommandType = CommandType.Text
                                         .CommandText = strComments
@@ -1212,7 +1212,7 @@ Public Class dsPurchaseQuotation
             If Trim(strDeleteRow2) <> "" Then
                 strItemText = Split(Trim(strDeleteRow2), "^")
                 For i = LBound(strItemText) To UBound(strItemText) - 1
-                    With ObjOdbcCommand
+                    With ObjSqlCommand
                         .Connection = dbConnection
                         .CommandType = CommandType.Text
                         .CommandText = Trim(strItemText(i))
@@ -1224,7 +1224,7 @@ Public Class dsPurchaseQuotation
             If Trim(strDeleteRow1) <> "" Then
                 strItemText = Split(Trim(strDeleteRow1), "^")
                 For i = LBound(strItemText) To UBound(strItemText) - 1
-                    With ObjOdbcCommand
+                    With ObjSqlCommand
                         .Connection = dbConnection
                         .CommandType = CommandType.Text
                         .CommandText = Trim(strItemText(i))
@@ -1235,13 +1235,13 @@ Public Class dsPurchaseQuotation
             End If
             sqlTrans.Commit()
             UpdateData = "Document Number " & strQuotationNo & " Updated Successfully"
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             sqlTrans = Nothing
             objMISDocs = Nothing
         Catch ex
             UpdateData = "ERROR : " & ex.Message
             sqlTrans.Rollback()
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             sqlTrans = Nothing
             objMISDocs = Nothing
         End Try
@@ -1264,7 +1264,7 @@ Public Class dsPurchaseQuotation
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim objMISDocs As New dsMiscelleanous
         Dim DrRow As DataRow
-        Dim ObjOdbcCommand As New SqlCommand
+        Dim ObjSqlCommand As New SqlCommand
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim sqlTrans As SqlTransaction = dbConnection.BeginTransaction(IsolationLevel.ReadCommitted)
         Dim ex As Exception = Nothing
@@ -1275,12 +1275,12 @@ Public Class dsPurchaseQuotation
                 For Each DrRow In DsStatusUpdate.Tables("Quotation").Rows
                     Dim strwhid As String = ""
                     strwhid = DrRow.Item("QuotationProductID")
-                    ObjOdbcCommand.Parameters.Clear()
-                    AddParameter(ObjOdbcCommand, "@ProductID", DrRow.Item("ProductID"))
+                    ObjSqlCommand.Parameters.Clear()
+                    AddParameter(ObjSqlCommand, "@ProductID", DrRow.Item("ProductID"))
                     strSql = " Update QuotationProduct set Status = 'Closed' where "
                     strSql = strSql & " QuotationProduct.QuotationProductID in ('" & Trim(Replace(DrRow.Item("QuotationProductID"), "'", " ")) & "') "
                     strSql = strSql & "And QuotationProduct.ProductID =  @ProductID"
-                    With ObjOdbcCommand
+                    With ObjSqlCommand
                         .Connection = dbConnection
                         .CommandType = CommandType.Text
                         .CommandText = strSql
@@ -1289,11 +1289,11 @@ Public Class dsPurchaseQuotation
                     End With
                 Next
             End If
-            ObjOdbcCommand.Parameters.Clear()
-            AddParameter(ObjOdbcCommand, "@QuotationID", StrQuotationID)
+            ObjSqlCommand.Parameters.Clear()
+            AddParameter(ObjSqlCommand, "@QuotationID", StrQuotationID)
             strSql = " Update Quotation set Status = 'Closed' where "
             strSql = strSql & " Quotation.QuotationID = @QuotationID"
-            With ObjOdbcCommand
+            With ObjSqlCommand
                 .Connection = dbConnection
                 .CommandType = CommandType.Text
                 .CommandText = strSql
@@ -1303,13 +1303,13 @@ Public Class dsPurchaseQuotation
 
             sqlTrans.Commit()
             Doc_Status_Update = "Document Closed  Successfully"
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             sqlTrans = Nothing
             objMISDocs = Nothing
         Catch ex
             Doc_Status_Update = "ERROR : " & ex.Message
             sqlTrans.Rollback()
-            ObjOdbcCommand = Nothing
+            ObjSqlCommand = Nothing
             sqlTrans = Nothing
             objMISDocs = Nothing
         End Try
@@ -1329,7 +1329,7 @@ Public Class dsPurchaseQuotation
     Public Function canEdit(ByVal pstrQuotationID As String) As Boolean
         Dim dsTemp As New DataSet
         Dim objOleDbDataAdapter As New SqlDataAdapter
-        Dim objOleDbCommand As New SqlCommand
+        Dim objSqlCommand As New SqlCommand
         Dim objDataBaseAccessSystem As New DataBaseAccessSystem
         Dim dbConnection As SqlConnection = objDataBaseAccessSystem.dbConnection()
         Dim ex As Exception = Nothing
@@ -1341,18 +1341,18 @@ Public Class dsPurchaseQuotation
                 canEdit = False
             Else
                 canEdit = True
-                AddParameter(objOleDbCommand, "@QuotationID", Trim(pstrQuotationID))
+                AddParameter(objSqlCommand, "@QuotationID", Trim(pstrQuotationID))
                 strSQL = "SELECT count(*) FROM PurchaseOrderProduct"
                 strSQL = strSQL & " WHERE QuotationID=@QuotationID"
                 strSQL = strSQL & " And Status <> 'Closed'"
 
-                With objOleDbCommand
+                With objSqlCommand
                     .CommandType = CommandType.Text
                     .CommandText = strSQL
                     .Connection = dbConnection
                 End With
-                If IsNothing(objOleDbCommand.Connection) = False Then
-                    objOleDbDataAdapter.SelectCommand = objOleDbCommand
+                If IsNothing(objSqlCommand.Connection) = False Then
+                    objOleDbDataAdapter.SelectCommand = objSqlCommand
                     objOleDbDataAdapter.Fill(dsTemp, "DocDate")
                 End If
                 If (dsTemp.Tables(0).Rows.Count > 0) Then
@@ -1364,7 +1364,7 @@ Public Class dsPurchaseQuotation
         End Try
         dsTemp = Nothing
         objOleDbDataAdapter = Nothing
-        objOleDbCommand = Nothing
+        objSqlCommand = Nothing
 
         If dbConnection.State = ConnectionState.Open Then
             dbConnection.Close()

@@ -13,7 +13,7 @@ Public Class dsSpOrder
         Dim exError As Exception = Nothing
         Dim strReturn As String
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlTransaction As SqlTransaction
         Dim DBCmd As SqlCommand
         Dim dsMisc As dsMiscelleanous
@@ -22,8 +22,8 @@ Public Class dsSpOrder
         Dim strNewDocID As String
         Dim intRow As Integer = 0
 
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         ' BeginTransaction needs an open connection, so dbConnection must hand one back already
         ' opened. This line is outside Try, so a failure here is neither wrapped nor rolled back
         ' by the handler below.
@@ -341,7 +341,7 @@ Public Class dsSpOrder
 
         sqlConnection = Nothing
         sqlTransaction = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         DBCmd = Nothing
 
         If exError IsNot Nothing Then
@@ -366,13 +366,13 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim NewRowLocation As DataRow
         Dim sqlDataAdapter As SqlDataAdapter
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
 
@@ -501,7 +501,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
         ' Clearing the local DataSet does not affect the value already assigned to the function
         ' result.
@@ -525,12 +525,12 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlTransaction As SqlTransaction
         Dim DBCmd As SqlCommand
         Dim dsMisc As dsMiscelleanous
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlTransaction = sqlConnection.BeginTransaction
         DBCmd = New SqlCommand
         dsMisc = New dsMiscelleanous
@@ -563,7 +563,7 @@ Public Class dsSpOrder
 
         sqlConnection = Nothing
         sqlTransaction = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         DBCmd = Nothing
 
         If exError IsNot Nothing Then
@@ -579,7 +579,7 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim sqlDataAdapter As SqlDataAdapter
@@ -589,8 +589,8 @@ Public Class dsSpOrder
 
         Dim dstResult As DataSet
 
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
 
@@ -660,7 +660,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
         oDataSet = Nothing
         sqlDataAdapter = Nothing
@@ -678,13 +678,13 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim sqlDataAdapter As SqlDataAdapter
         Dim dstResult As DataSet
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
 
@@ -761,7 +761,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
         oDataSet = Nothing
         sqlDataAdapter = Nothing
@@ -784,14 +784,14 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim NewRowLocation As DataRow
         Dim sqlDataAdapter As SqlDataAdapter
         Dim dstResult As DataSet
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
 
@@ -909,7 +909,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
         oDataSet = Nothing
         sqlDataAdapter = Nothing
@@ -927,13 +927,13 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim sqlDataAdapter As SqlDataAdapter
         Dim dstResult As DataSet
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
 
@@ -976,7 +976,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
         oDataSet = Nothing
         sqlDataAdapter = Nothing
@@ -995,11 +995,11 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim DBCmd As SqlCommand
         Dim strStatus As String
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         DBCmd = New SqlCommand
 
         Try
@@ -1030,7 +1030,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         DBCmd = Nothing
 
         If exError IsNot Nothing Then
@@ -1049,12 +1049,12 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim strResult As String
         Dim intResult As Integer
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         Try
             ' The one @DocumentID parameter serves all four queries, because the command and its
@@ -1133,7 +1133,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
 
         If exError IsNot Nothing Then
@@ -1153,13 +1153,13 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim oDataSet As New DataSet
         Dim sqlDataAdapter As SqlDataAdapter
         Dim dstResult As DataSet
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
         Try
@@ -1213,7 +1213,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
         oDataSet = Nothing
         sqlDataAdapter = Nothing
@@ -1235,9 +1235,9 @@ Public Class dsSpOrder
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
         Dim sqlCommand As New SqlCommand
-        Dim DBCommand As DataBaseAccessSystem
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        Dim ObjDBAccess As DataBaseAccessSystem
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         Dim sqlDataReader As SqlDataReader = Nothing
         Dim dtDocDat As Date
 
@@ -1277,7 +1277,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
 
         If exError IsNot Nothing Then
             Throw New System.ApplicationException(exError.Message + vbCrLf + TypeName(Me) + ":" + exError.TargetSite.Name)
@@ -1297,13 +1297,13 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim DS As DataSet
         Dim strResult As String
         Dim sqlDataAdapter As SqlDataAdapter
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
         DS = New DataSet
@@ -1376,7 +1376,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
 
         If exError IsNot Nothing Then
@@ -1394,12 +1394,12 @@ Public Class dsSpOrder
         Dim strSQL As String = ""
         Dim exError As Exception = Nothing
         Dim sqlConnection As SqlConnection
-        Dim DBCommand As DataBaseAccessSystem
+        Dim ObjDBAccess As DataBaseAccessSystem
         Dim sqlCommand As SqlCommand
         Dim DS As DataSet
         Dim sqlDataAdapter As SqlDataAdapter
-        DBCommand = New DataBaseAccessSystem
-        sqlConnection = DBCommand.dbConnection
+        ObjDBAccess = New DataBaseAccessSystem
+        sqlConnection = ObjDBAccess.dbConnection
         sqlCommand = New SqlCommand
         sqlDataAdapter = New SqlDataAdapter
         DS = New DataSet
@@ -1429,7 +1429,7 @@ Public Class dsSpOrder
         End If
 
         sqlConnection = Nothing
-        DBCommand = Nothing
+        ObjDBAccess = Nothing
         sqlCommand = Nothing
 
         If exError IsNot Nothing Then

@@ -12,7 +12,7 @@ Public Class dsSpRoadPermit
     Function Fillcombo(ByVal strCOM_ID As String) As DataSet
         Dim strSQLstring As String = ""
         Dim dstLocation As New DataSet
-        Dim strException As Exception = Nothing
+        Dim objException As Exception = Nothing
 
 
         Dim dbsql As New DataBaseAccessSystem
@@ -37,7 +37,7 @@ Public Class dsSpRoadPermit
         Catch ex As Exception
             Fillcombo = Nothing
             dstLocation = Nothing
-            strException = ex
+            objException = ex
         Finally
             If cnSQL.State = ConnectionState.Open Then
                 cnSQL.Close()
@@ -52,10 +52,10 @@ Public Class dsSpRoadPermit
             ' Throwing here replaces any value set in Catch, so callers get an exception, never
             ' Nothing or "Error". Only the message and the failing method name carry over; the
             ' original exception type and stack trace do not.
-            If Not strException Is Nothing Then
-                Throw New ApplicationException(strException.Message + ControlChars.NewLine + TypeName(Me) + ":" + strException.TargetSite.Name)
+            If Not objException Is Nothing Then
+                Throw New ApplicationException(objException.Message + ControlChars.NewLine + TypeName(Me) + ":" + objException.TargetSite.Name)
             End If
-            strException = Nothing
+            objException = Nothing
         End Try
 
         Return Fillcombo
@@ -68,7 +68,7 @@ Public Class dsSpRoadPermit
     Function CmdDelete_Click(ByVal strLocation As String, ByVal strPermit As String) As String
 
         Dim strSQLString As String = ""
-        Dim strException As Exception = Nothing
+        Dim objException As Exception = Nothing
 
         Dim dbsql As New DataBaseAccessSystem
         Dim cnSQL As SqlConnection = dbsql.dbConnection()
@@ -102,7 +102,7 @@ Public Class dsSpRoadPermit
         Catch ex As Exception
             sqlTrnsaction.Rollback()
             CmdDelete_Click = "Error"
-            strException = ex
+            objException = ex
         Finally
             If cnSQL.State = ConnectionState.Open Then
                 cnSQL.Close()
@@ -111,10 +111,10 @@ Public Class dsSpRoadPermit
             sqlTrnsaction = Nothing
             dbsql = Nothing
             cmdSQL = Nothing
-            If Not strException Is Nothing Then
-                Throw New ApplicationException(strException.Message + ControlChars.NewLine + TypeName(Me) + ":" + strException.TargetSite.Name)
+            If Not objException Is Nothing Then
+                Throw New ApplicationException(objException.Message + ControlChars.NewLine + TypeName(Me) + ":" + objException.TargetSite.Name)
             End If
-            strException = Nothing
+            objException = Nothing
         End Try
         Return CmdDelete_Click
 
@@ -128,7 +128,7 @@ Public Class dsSpRoadPermit
                             ByVal strStatus As String, ByVal StrCOM_ID As String) As DataSet
         Dim strSQLString As String = ""
         Dim dstRoadPermit As New DataSet
-        Dim strException As Exception = Nothing
+        Dim objException As Exception = Nothing
 
         Dim dbSql As New DataBaseAccessSystem
         Dim cnSQL As SqlConnection = dbSql.dbConnection()
@@ -175,7 +175,7 @@ Public Class dsSpRoadPermit
             cmdFind_Click = dstRoadPermit
         Catch ex As Exception
             cmdFind_Click = Nothing
-            strException = ex
+            objException = ex
         Finally
             If cnSQL.State = ConnectionState.Open Then
                 cnSQL.Close()
@@ -185,10 +185,10 @@ Public Class dsSpRoadPermit
             cmdSQL = Nothing
             dstRoadPermit = Nothing
             dadSQL = Nothing
-            If Not strException Is Nothing Then
-                Throw New ApplicationException(strException.Message + ControlChars.NewLine + TypeName(Me) + ":" + strException.TargetSite.Name)
+            If Not objException Is Nothing Then
+                Throw New ApplicationException(objException.Message + ControlChars.NewLine + TypeName(Me) + ":" + objException.TargetSite.Name)
             End If
-            strException = Nothing
+            objException = Nothing
         End Try
         Return cmdFind_Click
     End Function
@@ -199,7 +199,7 @@ Public Class dsSpRoadPermit
     ''' </summary>
     Function CmdSave_Click(ByVal dstFlx As DataSet, ByVal saveMode As String) As String
         Dim strSQLString As String = ""
-        Dim strException As Exception = Nothing
+        Dim objException As Exception = Nothing
         Dim intFlags As Integer
         Dim intFlagCheck As Integer
 
@@ -310,7 +310,7 @@ Public Class dsSpRoadPermit
             ' Rolling back undoes any insert or updates already run before the failure.
             sqlTrnsaction.Rollback()
             CmdSave_Click = "Error"
-            strException = ex
+            objException = ex
         Finally
             If cnSQL.State = ConnectionState.Open Then
                 cnSQL.Close()
@@ -319,10 +319,10 @@ Public Class dsSpRoadPermit
             sqlTrnsaction = Nothing
             dbsql = Nothing
             cmdSQL = Nothing
-            If Not strException Is Nothing Then
-                Throw New ApplicationException(strException.Message + ControlChars.NewLine + TypeName(Me) + ":" + strException.TargetSite.Name)
+            If Not objException Is Nothing Then
+                Throw New ApplicationException(objException.Message + ControlChars.NewLine + TypeName(Me) + ":" + objException.TargetSite.Name)
             End If
-            strException = Nothing
+            objException = Nothing
         End Try
         Return CmdSave_Click
 

@@ -15,7 +15,7 @@ Public Class dsSpTransport
         Dim dstTransport As New DataSet
         Dim cmdSQL As New SqlCommand
         Dim dadSQL As New SqlDataAdapter
-        Dim strException As Exception = Nothing
+        Dim objException As Exception = Nothing
         Try
             strSQLstring = "select cast(locationid as varchar(100)) as LocationID,code, Name as LocationName from comlocmstr where companyid = @CompanyID  order by Name"
 
@@ -36,7 +36,7 @@ Public Class dsSpTransport
         Catch ex As Exception
             frmSpTransport_Load = Nothing
             dstTransport = Nothing
-            strException = ex
+            objException = ex
         Finally
             If cnSQL.State = ConnectionState.Open Then
                 cnSQL.Close()
@@ -48,11 +48,11 @@ Public Class dsSpTransport
             dstTransport = Nothing
             dadSQL = Nothing
 
-            If Not strException Is Nothing Then
-                Throw New ApplicationException(strException.Message + ControlChars.NewLine + TypeName(Me) + ":" + strException.TargetSite.Name)
+            If Not objException Is Nothing Then
+                Throw New ApplicationException(objException.Message + ControlChars.NewLine + TypeName(Me) + ":" + objException.TargetSite.Name)
             End If
 
-            strException = Nothing
+            objException = Nothing
         End Try
         Return frmSpTransport_Load
     End Function
@@ -63,7 +63,7 @@ Public Class dsSpTransport
     ''' </summary>
     Function CmdSave_Click(ByVal dstData As DataSet, ByVal saveMode As String) As String
         Dim strSQLString As String = ""
-        Dim strException As Exception = Nothing
+        Dim objException As Exception = Nothing
         Dim intFlags As Integer
         Dim intFlagCheck As Integer
 
@@ -166,7 +166,7 @@ Public Class dsSpTransport
             ' Rolling back undoes the insert or update if it failed partway.
             sqlTrnsaction.Rollback()
             CmdSave_Click = "Error"
-            strException = ex
+            objException = ex
         Finally
             If cnSQL.State = ConnectionState.Open Then
                 cnSQL.Close()
@@ -177,10 +177,10 @@ Public Class dsSpTransport
             cmdSQL = Nothing
             ' Throwing here replaces the "Error" result, so callers get an ApplicationException
             ' instead of a return value.
-            If Not strException Is Nothing Then
-                Throw New ApplicationException(strException.Message + ControlChars.NewLine + TypeName(Me) + ":" + strException.TargetSite.Name)
+            If Not objException Is Nothing Then
+                Throw New ApplicationException(objException.Message + ControlChars.NewLine + TypeName(Me) + ":" + objException.TargetSite.Name)
             End If
-            strException = Nothing
+            objException = Nothing
         End Try
         Return CmdSave_Click
 
@@ -194,7 +194,7 @@ Public Class dsSpTransport
                             ByVal strPerson As String, ByVal strCity As String) As DataSet
         Dim strSQLString As String = ""
         Dim dstTransporter As New DataSet
-        Dim strException As Exception = Nothing
+        Dim objException As Exception = Nothing
 
         Dim dbsql As New DataBaseAccessSystem
         Dim cnSQL As SqlConnection = dbsql.dbConnection()
@@ -250,7 +250,7 @@ Public Class dsSpTransport
             cmdFind_Click = dstTransporter
         Catch ex As Exception
             cmdFind_Click = Nothing
-            strException = ex
+            objException = ex
         Finally
             If cnSQL.State = ConnectionState.Open Then
                 cnSQL.Close()
@@ -260,10 +260,10 @@ Public Class dsSpTransport
             cmdSQL = Nothing
             dstTransporter = Nothing
             dadSQL = Nothing
-            If Not strException Is Nothing Then
-                Throw New ApplicationException(strException.Message + ControlChars.NewLine + TypeName(Me) + ":" + strException.TargetSite.Name)
+            If Not objException Is Nothing Then
+                Throw New ApplicationException(objException.Message + ControlChars.NewLine + TypeName(Me) + ":" + objException.TargetSite.Name)
             End If
-            strException = Nothing
+            objException = Nothing
         End Try
         Return cmdFind_Click
     End Function
