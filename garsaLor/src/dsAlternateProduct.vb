@@ -274,8 +274,8 @@ Public Class dsAlternateProduct
                     .Parameters.AddWithValue("@BOMStageAlternateProductID", If(strNewID, ""))
                     .Parameters.AddWithValue("@BomStageProductID", If(strStageProduct, ""))
                     .Parameters.AddWithValue("@AltProductID", If(Not IsDBNull(DsInsert.Tables("AltProduct").Rows(I).Item("ProductID")), CObj(Trim(DsInsert.Tables("AltProduct").Rows(I).Item("ProductID"))), DBNull.Value))
-                    ' An empty StandardID is stored as NULL. Other values are trimmed.
-                    .Parameters.AddWithValue("@StandardID", If(Not DsInsert.Tables("AltProduct").Rows(I).Item("StandardID") = "", CObj(Trim(DsInsert.Tables("AltProduct").Rows(I).Item("StandardID"))), DBNull.Value))
+                    ' An empty or null StandardID is stored as NULL. Other values are trimmed.
+                    .Parameters.AddWithValue("@StandardID", If(Not IsDBNull(DsInsert.Tables("AltProduct").Rows(I).Item("StandardID")) AndAlso Not DsInsert.Tables("AltProduct").Rows(I).Item("StandardID") = "", CObj(Trim(DsInsert.Tables("AltProduct").Rows(I).Item("StandardID"))), DBNull.Value))
                     ' Val keeps the leading number and gives 0 for text without one. For example,
                     ' "3x" becomes 3 and "abc" becomes 0.
                     .Parameters.AddWithValue("@Quantity", If(Not IsDBNull(DsInsert.Tables("AltProduct").Rows(I).Item("Quantity")), CObj(Val(DsInsert.Tables("AltProduct").Rows(I).Item("Quantity"))), DBNull.Value))
