@@ -373,7 +373,7 @@ Public Class dsUserRights
             If Not strSQL = "" Then strSQL = " where " & strSQL.Substring(4, strSQL.Length - 4)
 
             strSQL = " select distinct comusermstr.UserID, comusermstr.FirstName, comusermstr.MiddleName, " & _
-                    " comusermstr.LastName, comusermstr.FullName, comusermstr.Department, pwd, " & _
+                    " comusermstr.LastName, comusermstr.FullName, comusermstr.Department, " & _
                     " comusermstr.Title, comusermstr.Designation,comusermstr.Email" & _
                     " from comusermstr " & strSQL
             mdr = Nothing
