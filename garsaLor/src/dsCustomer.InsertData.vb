@@ -107,34 +107,63 @@ Partial Public Class dsCustomer
                         strDtMsg = strDtMsg & " (CustomerID,CustomerCode,CustomerName,CustomerShortName,Address1,Address2,Address3,City,State,Country,Phone,Fax, "
                         strDtMsg = strDtMsg & " Email,Approved,LocImp,CustomerType,AccountCode,PIN,LST,CST,DLNO1,DLNO2,DLNO3,PANo,CentralExNo,CEDiv,Range,AccountID,IEC_NO,HS_NO,AD_CODE,TAN_NO,TIN_NO"
                         strDtMsg = strDtMsg & " ) VALUES( "
-                        strDtMsg = strDtMsg & " '" & strCusAccId & "','" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"), False) & "',"
-                        strDtMsg = strDtMsg & " '" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME"), False) & "',"
-                        strDtMsg = strDtMsg & " '" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"), False) & "',"
-                        strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & ReplaceQuote(.item("BADD1"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & ReplaceQuote(.item("BADD2"), False) & "'", "Null") & ",'-',"
-                        strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & ReplaceQuote(.item("BCITY"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & ReplaceQuote(.item("BSTATE_ID"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("BCOUNTRY_ID"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & ReplaceQuote(.item("BTEL_NO"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & ReplaceQuote(.item("BFAX_NO"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & ReplaceQuote(.item("BEMAIL"), False) & "'", "Null") & ",'-','-','-','-',"
-                        strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & ReplaceQuote(.item("BPIN"), False) & "'", "Null") & ","
+                        strDtMsg = strDtMsg & " @CustomerID,@CustomerCode,"
+                        strDtMsg = strDtMsg & " @CustomerName,"
+                        strDtMsg = strDtMsg & " @CustomerShortName,"
+                        strDtMsg = strDtMsg & "@Address1,"
+                        strDtMsg = strDtMsg & "@Address2,'-',"
+                        strDtMsg = strDtMsg & "@City,"
+                        strDtMsg = strDtMsg & "@State,"
+                        strDtMsg = strDtMsg & "@Country,"
+                        strDtMsg = strDtMsg & "@Phone,"
+                        strDtMsg = strDtMsg & "@Fax,"
+                        strDtMsg = strDtMsg & "@Email,'-','-','-','-',"
+                        strDtMsg = strDtMsg & "@PIN,"
 
-                        strDtMsg = strDtMsg & IIf(.item("LST") <> "", "'" & .item("LST") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("CST") <> "", "'" & .item("CST") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DLN") <> "", "'" & .item("DLN") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("DLN1") <> "", "'" & .ITEM("DLN1") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("DLN2") <> "", "'" & .ITEM("DLN2") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("PAN_NO") <> "", "'" & .ITEM("PAN_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("CE_NO") <> "", "'" & .ITEM("CE_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("CE_DIVISION") <> "", "'" & .ITEM("CE_DIVISION") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("RANGE") <> "", "'" & .ITEM("RANGE") & "'", "Null") & ",'" & gStrMainAccountID & "',"
-                        strDtMsg = strDtMsg & IIf(.item("IEC_NO") <> "", "'" & .item("IEC_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("HS_NO") <> "", "'" & .item("HS_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("AD_CODE") <> "", "'" & .item("AD_CODE") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("TAN_NO") <> "", "'" & .item("TAN_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("TIN_NO") <> "", "'" & .item("TIN_NO") & "'", "Null") & ""
+                        strDtMsg = strDtMsg & "@LST,"
+                        strDtMsg = strDtMsg & "@CST,"
+                        strDtMsg = strDtMsg & "@DLNO1,"
+                        strDtMsg = strDtMsg & "@DLNO2,"
+                        strDtMsg = strDtMsg & "@DLNO3,"
+                        strDtMsg = strDtMsg & "@PANo,"
+                        strDtMsg = strDtMsg & "@CentralExNo,"
+                        strDtMsg = strDtMsg & "@CEDiv,"
+                        strDtMsg = strDtMsg & "@Range,@AccountID,"
+                        strDtMsg = strDtMsg & "@IEC_NO,"
+                        strDtMsg = strDtMsg & "@HS_NO,"
+                        strDtMsg = strDtMsg & "@AD_CODE,"
+                        strDtMsg = strDtMsg & "@TAN_NO,"
+                        strDtMsg = strDtMsg & "@TIN_NO"
                         strDtMsg = strDtMsg & ")"
+                        sqlCmd.Parameters.Clear()
+                        sqlCmd.Parameters.AddWithValue("@CustomerID", strCusAccId)
+                        sqlCmd.Parameters.AddWithValue("@CustomerCode", dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"))
+                        sqlCmd.Parameters.AddWithValue("@CustomerName", dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME"))
+                        sqlCmd.Parameters.AddWithValue("@CustomerShortName", dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"))
+                        sqlCmd.Parameters.AddWithValue("@Address1", IIf(.item("BADD1") <> "", .item("BADD1"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@Address2", IIf(.item("BADD2") <> "", .item("BADD2"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@City", IIf(.item("BCITY") <> "", .item("BCITY"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@State", IIf(.item("BSTATE_ID") <> "", .item("BSTATE_ID"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@Country", IIf(.item("BCOUNTRY_ID") <> "", .item("BCOUNTRY_ID"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@Phone", IIf(.item("BTEL_NO") <> "", .item("BTEL_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@Fax", IIf(.item("BFAX_NO") <> "", .item("BFAX_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@Email", IIf(.item("BEMAIL") <> "", .item("BEMAIL"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@PIN", IIf(.item("BPIN") <> "", .item("BPIN"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@LST", IIf(.item("LST") <> "", .item("LST"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CST", IIf(.item("CST") <> "", .item("CST"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@DLNO1", IIf(.item("DLN") <> "", .item("DLN"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@DLNO2", IIf(.ITEM("DLN1") <> "", .ITEM("DLN1"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@DLNO3", IIf(.ITEM("DLN2") <> "", .ITEM("DLN2"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@PANo", IIf(.ITEM("PAN_NO") <> "", .ITEM("PAN_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CentralExNo", IIf(.ITEM("CE_NO") <> "", .ITEM("CE_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CEDiv", IIf(.ITEM("CE_DIVISION") <> "", .ITEM("CE_DIVISION"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@Range", IIf(.ITEM("RANGE") <> "", .ITEM("RANGE"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@AccountID", gStrMainAccountID)
+                        sqlCmd.Parameters.AddWithValue("@IEC_NO", IIf(.item("IEC_NO") <> "", .item("IEC_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@HS_NO", IIf(.item("HS_NO") <> "", .item("HS_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@AD_CODE", IIf(.item("AD_CODE") <> "", .item("AD_CODE"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@TAN_NO", IIf(.item("TAN_NO") <> "", .item("TAN_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@TIN_NO", IIf(.item("TIN_NO") <> "", .item("TIN_NO"), DBNull.Value))
                         With sqlCmd
                             .CommandType = CommandType.Text
                             .CommandText = strDtMsg
@@ -148,29 +177,51 @@ Partial Public Class dsCustomer
 
                     strDtMsg = "INSERT INTO ComCustomerloc (CustomerID,LocationID,SND_ACC_ID,"
                     strDtMsg = strDtMsg & "Address1,Address2,Address3,City,State,Country,Phone,Fax,Email,PIN,LST,CST,DLNO1,DLNO2,DLNO3,PANo,CentralExNo,CEDiv,Range) VALUES( "
-                    strDtMsg = strDtMsg & "'" & strCusAccId & "',"
-                    strDtMsg = strDtMsg & "'" & strLocationID & "',"
-                    strDtMsg = strDtMsg & "'" & strSndAccId & "',"
-                    strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & ReplaceQuote(.item("BADD1"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & ReplaceQuote(.item("BADD2"), False) & "'", "Null") & ",'-',"
-                    strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & ReplaceQuote(.item("BCITY"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & ReplaceQuote(.item("BSTATE_ID"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("BCOUNTRY_ID"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & ReplaceQuote(.item("BTEL_NO"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & ReplaceQuote(.item("BFAX_NO"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & ReplaceQuote(.item("BEMAIL"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & ReplaceQuote(.item("BPIN"), False) & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("LST") <> "", "'" & .item("LST") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("CST") <> "", "'" & .item("CST") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.item("DLN") <> "", "'" & .item("DLN") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.ITEM("DLN1") <> "", "'" & .ITEM("DLN1") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.ITEM("DLN2") <> "", "'" & .ITEM("DLN2") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.ITEM("PAN_NO") <> "", "'" & .ITEM("PAN_NO") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.ITEM("CE_NO") <> "", "'" & .ITEM("CE_NO") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.ITEM("CE_DIVISION") <> "", "'" & .ITEM("CE_DIVISION") & "'", "Null") & ","
-                    strDtMsg = strDtMsg & IIf(.ITEM("RANGE") <> "", "'" & .ITEM("RANGE") & "'", "Null") & ""
+                    strDtMsg = strDtMsg & "@CustomerID,"
+                    strDtMsg = strDtMsg & "@LocationID,"
+                    strDtMsg = strDtMsg & "@SND_ACC_ID,"
+                    strDtMsg = strDtMsg & "@Address1,"
+                    strDtMsg = strDtMsg & "@Address2,'-',"
+                    strDtMsg = strDtMsg & "@City,"
+                    strDtMsg = strDtMsg & "@State,"
+                    strDtMsg = strDtMsg & "@Country,"
+                    strDtMsg = strDtMsg & "@Phone,"
+                    strDtMsg = strDtMsg & "@Fax,"
+                    strDtMsg = strDtMsg & "@Email,"
+                    strDtMsg = strDtMsg & "@PIN,"
+                    strDtMsg = strDtMsg & "@LST,"
+                    strDtMsg = strDtMsg & "@CST,"
+                    strDtMsg = strDtMsg & "@DLNO1,"
+                    strDtMsg = strDtMsg & "@DLNO2,"
+                    strDtMsg = strDtMsg & "@DLNO3,"
+                    strDtMsg = strDtMsg & "@PANo,"
+                    strDtMsg = strDtMsg & "@CentralExNo,"
+                    strDtMsg = strDtMsg & "@CEDiv,"
+                    strDtMsg = strDtMsg & "@Range"
                     strDtMsg = strDtMsg & ")"
 
+                    sqlCmd.Parameters.Clear()
+                    sqlCmd.Parameters.AddWithValue("@CustomerID", strCusAccId)
+                    sqlCmd.Parameters.AddWithValue("@LocationID", strLocationID)
+                    sqlCmd.Parameters.AddWithValue("@SND_ACC_ID", strSndAccId)
+                    sqlCmd.Parameters.AddWithValue("@Address1", IIf(.item("BADD1") <> "", .item("BADD1"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@Address2", IIf(.item("BADD2") <> "", .item("BADD2"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@City", IIf(.item("BCITY") <> "", .item("BCITY"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@State", IIf(.item("BSTATE_ID") <> "", .item("BSTATE_ID"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@Country", IIf(.item("BCOUNTRY_ID") <> "", .item("BCOUNTRY_ID"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@Phone", IIf(.item("BTEL_NO") <> "", .item("BTEL_NO"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@Fax", IIf(.item("BFAX_NO") <> "", .item("BFAX_NO"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@Email", IIf(.item("BEMAIL") <> "", .item("BEMAIL"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@PIN", IIf(.item("BPIN") <> "", .item("BPIN"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@LST", IIf(.item("LST") <> "", .item("LST"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@CST", IIf(.item("CST") <> "", .item("CST"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@DLNO1", IIf(.item("DLN") <> "", .item("DLN"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@DLNO2", IIf(.ITEM("DLN1") <> "", .ITEM("DLN1"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@DLNO3", IIf(.ITEM("DLN2") <> "", .ITEM("DLN2"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@PANo", IIf(.ITEM("PAN_NO") <> "", .ITEM("PAN_NO"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@CentralExNo", IIf(.ITEM("CE_NO") <> "", .ITEM("CE_NO"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@CEDiv", IIf(.ITEM("CE_DIVISION") <> "", .ITEM("CE_DIVISION"), DBNull.Value))
+                    sqlCmd.Parameters.AddWithValue("@Range", IIf(.ITEM("RANGE") <> "", .ITEM("RANGE"), DBNull.Value))
                     With sqlCmd
                         .CommandType = CommandType.Text
                         .CommandText = strDtMsg
@@ -188,52 +239,86 @@ Partial Public Class dsCustomer
                         strDtMsg = ""
 
                         strDtMsg = "INSERT INTO SndAccounts (LOC_ID,COM_ID,ACC_ID, ACC_CODE, ACC_NAME, ACC_TYPE,START_DATE, OP_BAL,OL_BAL, ACC_ADDR_ID, LST, CST, DLN, TAX_BASE, PAN_NO, CE_NO, CE_DIVISION, RANGE,CHEQUE_DEPOSIT_PERIOD,LEDGER_POSTING_PERIOD,DLN1,LST_VALID_UPTO,CST_VALID_UPTO,DLN_VALID_UPTO,DLN1_VALID_UPTO,DLN2_VALID_UPTO,DLN2,ISCREDIT,CASH_DISC,TRADE_DISC,ISTAX_DISC,SP_DISC,CUST_SUB_TYPE,IEC_NO,HS_NO,AD_CODE,TAN_NO,TIN_NO) VALUES("
-                        strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
-                        strDtMsg = strDtMsg & "'" & objDataSet.Tables(0).Rows(j).Item("COM_ID") & "',"
-                        strDtMsg = strDtMsg & "'" & strSndAccId & "',"
-                        strDtMsg = strDtMsg & "'" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"), False) & "',"
-                        strDtMsg = strDtMsg & "'" & ReplaceQuote(dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME"), False) & "',"
+                        strDtMsg = strDtMsg & "@LOC_ID,"
+                        strDtMsg = strDtMsg & "@COM_ID,"
+                        strDtMsg = strDtMsg & "@ACC_ID,"
+                        strDtMsg = strDtMsg & "@ACC_CODE,"
+                        strDtMsg = strDtMsg & "@ACC_NAME,"
                         strDtMsg = strDtMsg & "'D'," & DateInDBFormat(dtStartDate, True) & ","
                         strDtMsg = strDtMsg & "0,"
                         strDtMsg = strDtMsg & "0,"
-                        strDtMsg = strDtMsg & "'" & strBillTo & "',"
-                        strDtMsg = strDtMsg & IIf(.item("LST") <> "", "'" & .item("LST") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("CST") <> "", "'" & .item("CST") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DLN") <> "", "'" & .item("DLN") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(dsLocDtls.Tables("Loc").Rows(i).Item("TAX_BASE") <> "", "'" & dsLocDtls.Tables("Loc").Rows(i).Item("TAX_BASE") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("PAN_NO") <> "", "'" & .ITEM("PAN_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("CE_NO") <> "", "'" & .ITEM("CE_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("CE_DIVISION") <> "", "'" & .ITEM("CE_DIVISION") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("RANGE") <> "", "'" & .ITEM("RANGE") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(dsLocDtls.Tables("Loc").Rows(i).Item("DEP_PERIOD") <> "", "'" & dsLocDtls.Tables("Loc").Rows(i).Item("DEP_PERIOD") & "'", 0) & ","
-                        strDtMsg = strDtMsg & IIf(dsLocDtls.Tables("Loc").Rows(i).Item("CLR_PERIOD") <> "", "'" & dsLocDtls.Tables("Loc").Rows(i).Item("CLR_PERIOD") & "'", 0) & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("DLN1") <> "", "'" & .ITEM("DLN1") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("LST_VALID") <> "", "" & DateInDBFormatFromDDMMYYYY(.ITEM("LST_VALID")) & "", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("CST_VALID") <> "", "" & DateInDBFormatFromDDMMYYYY(.ITEM("CST_VALID")) & "", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("DLN_VALID") <> "", "" & DateInDBFormatFromDDMMYYYY(.ITEM("DLN_VALID")) & "", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("DLN1_VALID") <> "", "" & DateInDBFormatFromDDMMYYYY(.ITEM("DLN1_VALID")) & "", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("DLN2_VALID") <> "", "" & DateInDBFormatFromDDMMYYYY(.ITEM("DLN2_VALID")) & "", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.ITEM("DLN2") <> "", "'" & .ITEM("DLN2") & "'", "Null") & ",0, "
-                        strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("CASH_DISC") & "',"
-                        strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("TRADE_DISC") & "',"
-                        strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("TAX_DISC") & "',"
-                        strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("SP_DISC") & "',"
+                        strDtMsg = strDtMsg & "@ACC_ADDR_ID,"
+                        strDtMsg = strDtMsg & "@LST,"
+                        strDtMsg = strDtMsg & "@CST,"
+                        strDtMsg = strDtMsg & "@DLN,"
+                        strDtMsg = strDtMsg & "@TAX_BASE,"
+                        strDtMsg = strDtMsg & "@PAN_NO,"
+                        strDtMsg = strDtMsg & "@CE_NO,"
+                        strDtMsg = strDtMsg & "@CE_DIVISION,"
+                        strDtMsg = strDtMsg & "@RANGE,"
+                        strDtMsg = strDtMsg & "@CHEQUE_DEPOSIT_PERIOD,"
+                        strDtMsg = strDtMsg & "@LEDGER_POSTING_PERIOD,"
+                        strDtMsg = strDtMsg & "@DLN1,"
+                        strDtMsg = strDtMsg & "@LST_VALID_UPTO,"
+                        strDtMsg = strDtMsg & "@CST_VALID_UPTO,"
+                        strDtMsg = strDtMsg & "@DLN_VALID_UPTO,"
+                        strDtMsg = strDtMsg & "@DLN1_VALID_UPTO,"
+                        strDtMsg = strDtMsg & "@DLN2_VALID_UPTO,"
+                        strDtMsg = strDtMsg & "@DLN2,0, "
+                        strDtMsg = strDtMsg & "@CASH_DISC,"
+                        strDtMsg = strDtMsg & "@TRADE_DISC,"
+                        strDtMsg = strDtMsg & "@ISTAX_DISC,"
+                        strDtMsg = strDtMsg & "@SP_DISC,"
                         If dsLocDtls.Tables("Loc").Rows(i).Item("CUST_SUBTYPE_ID") = "" Then
                             strDtMsg = strDtMsg & " NULL,"
                         Else
-                            strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("CUST_SUBTYPE_ID") & "',"
+                            strDtMsg = strDtMsg & "@CUST_SUB_TYPE,"
                         End If
 
 
-                        strDtMsg = strDtMsg & IIf(.item("IEC_NO") <> "", "'" & .item("IEC_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("HS_NO") <> "", "'" & .item("HS_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("AD_CODE") <> "", "'" & .item("AD_CODE") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("TAN_NO") <> "", "'" & .item("TAN_NO") & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("TIN_NO") <> "", "'" & .item("TIN_NO") & "'", "Null") & ""
+                        strDtMsg = strDtMsg & "@IEC_NO,"
+                        strDtMsg = strDtMsg & "@HS_NO,"
+                        strDtMsg = strDtMsg & "@AD_CODE,"
+                        strDtMsg = strDtMsg & "@TAN_NO,"
+                        strDtMsg = strDtMsg & "@TIN_NO"
 
 
                         strDtMsg = strDtMsg & ")"
 
+                        sqlCmd.Parameters.Clear()
+                        sqlCmd.Parameters.AddWithValue("@LOC_ID", Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")))
+                        sqlCmd.Parameters.AddWithValue("@COM_ID", IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")))
+                        sqlCmd.Parameters.AddWithValue("@ACC_ID", strSndAccId)
+                        sqlCmd.Parameters.AddWithValue("@ACC_CODE", dsLocDtls.Tables("Loc").Rows(i).Item("ACC_CODE"))
+                        sqlCmd.Parameters.AddWithValue("@ACC_NAME", dsLocDtls.Tables("Loc").Rows(i).Item("ACC_NAME"))
+                        sqlCmd.Parameters.AddWithValue("@ACC_ADDR_ID", strBillTo)
+                        sqlCmd.Parameters.AddWithValue("@LST", IIf(.item("LST") <> "", .item("LST"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CST", IIf(.item("CST") <> "", .item("CST"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@DLN", IIf(.item("DLN") <> "", .item("DLN"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@TAX_BASE", IIf(dsLocDtls.Tables("Loc").Rows(i).Item("TAX_BASE") <> "", dsLocDtls.Tables("Loc").Rows(i).Item("TAX_BASE"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@PAN_NO", IIf(.ITEM("PAN_NO") <> "", .ITEM("PAN_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CE_NO", IIf(.ITEM("CE_NO") <> "", .ITEM("CE_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CE_DIVISION", IIf(.ITEM("CE_DIVISION") <> "", .ITEM("CE_DIVISION"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@RANGE", IIf(.ITEM("RANGE") <> "", .ITEM("RANGE"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CHEQUE_DEPOSIT_PERIOD", IIf(dsLocDtls.Tables("Loc").Rows(i).Item("DEP_PERIOD") <> "", dsLocDtls.Tables("Loc").Rows(i).Item("DEP_PERIOD"), 0))
+                        sqlCmd.Parameters.AddWithValue("@LEDGER_POSTING_PERIOD", IIf(dsLocDtls.Tables("Loc").Rows(i).Item("CLR_PERIOD") <> "", dsLocDtls.Tables("Loc").Rows(i).Item("CLR_PERIOD"), 0))
+                        sqlCmd.Parameters.AddWithValue("@DLN1", IIf(.ITEM("DLN1") <> "", .ITEM("DLN1"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@LST_VALID_UPTO", IIf(Trim(DateInDBFormatFromDDMMYYYY(.ITEM("LST_VALID"))) = "NULL", DBNull.Value, Replace(DateInDBFormatFromDDMMYYYY(.ITEM("LST_VALID")), "'", "")))
+                        sqlCmd.Parameters.AddWithValue("@CST_VALID_UPTO", IIf(Trim(DateInDBFormatFromDDMMYYYY(.ITEM("CST_VALID"))) = "NULL", DBNull.Value, Replace(DateInDBFormatFromDDMMYYYY(.ITEM("CST_VALID")), "'", "")))
+                        sqlCmd.Parameters.AddWithValue("@DLN_VALID_UPTO", IIf(Trim(DateInDBFormatFromDDMMYYYY(.ITEM("DLN_VALID"))) = "NULL", DBNull.Value, Replace(DateInDBFormatFromDDMMYYYY(.ITEM("DLN_VALID")), "'", "")))
+                        sqlCmd.Parameters.AddWithValue("@DLN1_VALID_UPTO", IIf(Trim(DateInDBFormatFromDDMMYYYY(.ITEM("DLN1_VALID"))) = "NULL", DBNull.Value, Replace(DateInDBFormatFromDDMMYYYY(.ITEM("DLN1_VALID")), "'", "")))
+                        sqlCmd.Parameters.AddWithValue("@DLN2_VALID_UPTO", IIf(Trim(DateInDBFormatFromDDMMYYYY(.ITEM("DLN2_VALID"))) = "NULL", DBNull.Value, Replace(DateInDBFormatFromDDMMYYYY(.ITEM("DLN2_VALID")), "'", "")))
+                        sqlCmd.Parameters.AddWithValue("@DLN2", IIf(.ITEM("DLN2") <> "", .ITEM("DLN2"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CASH_DISC", dsLocDtls.Tables("Loc").Rows(i).Item("CASH_DISC"))
+                        sqlCmd.Parameters.AddWithValue("@TRADE_DISC", dsLocDtls.Tables("Loc").Rows(i).Item("TRADE_DISC"))
+                        sqlCmd.Parameters.AddWithValue("@ISTAX_DISC", dsLocDtls.Tables("Loc").Rows(i).Item("TAX_DISC"))
+                        sqlCmd.Parameters.AddWithValue("@SP_DISC", dsLocDtls.Tables("Loc").Rows(i).Item("SP_DISC"))
+                        sqlCmd.Parameters.AddWithValue("@CUST_SUB_TYPE", dsLocDtls.Tables("Loc").Rows(i).Item("CUST_SUBTYPE_ID"))
+                        sqlCmd.Parameters.AddWithValue("@IEC_NO", IIf(.item("IEC_NO") <> "", .item("IEC_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@HS_NO", IIf(.item("HS_NO") <> "", .item("HS_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@AD_CODE", IIf(.item("AD_CODE") <> "", .item("AD_CODE"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@TAN_NO", IIf(.item("TAN_NO") <> "", .item("TAN_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@TIN_NO", IIf(.item("TIN_NO") <> "", .item("TIN_NO"), DBNull.Value))
                         With sqlCmd
                             .CommandType = CommandType.Text
                             .CommandText = strDtMsg
@@ -257,21 +342,36 @@ Partial Public Class dsCustomer
                         'Updating DELIVERY Address
                         strDtMsg = Space(5)
                         strDtMsg = "INSERT INTO SndAccountsAddress (LOC_ID,COM_ID, ACC_ID, ACC_ADDR_ID, PERSON, ADD1, ADD2, CITY, STATE_ID,COUNTRY_ID,PIN, TEL_NO, FAX_NO, EMAIL_ID, URL) VALUES("
-                        strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
-                        strDtMsg = strDtMsg & "'" & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
-                        strDtMsg = strDtMsg & "'" & strSndAccId & "',"
+                        strDtMsg = strDtMsg & "@LOC_ID,"
+                        strDtMsg = strDtMsg & "@COM_ID,"
+                        strDtMsg = strDtMsg & "@ACC_ID,"
                         strDtMsg = strDtMsg & "'D',"
-                        strDtMsg = strDtMsg & IIf(.item("DPERSON") <> "", "'" & ReplaceQuote(.item("DPERSON"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DADD1") <> "", "'" & ReplaceQuote(.item("DADD1"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DADD2") <> "", "'" & ReplaceQuote(.item("DADD2"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DCITY") <> "", "'" & ReplaceQuote(.item("DCITY"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DSTATE_ID") <> "", "'" & ReplaceQuote(.item("DSTATE_ID"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("DCOUNTRY_ID"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DPIN") <> "", "'" & ReplaceQuote(.item("DPIN"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DTEL_NO") <> "", "'" & ReplaceQuote(.item("DTEL_NO"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DFAX_NO") <> "", "'" & ReplaceQuote(.item("DFAX_NO"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DEMAIL") <> "", "'" & ReplaceQuote(.item("DEMAIL"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("DURL") <> "", "'" & ReplaceQuote(.item("DURL"), False) & "'", "Null") & ")"
+                        strDtMsg = strDtMsg & "@PERSON,"
+                        strDtMsg = strDtMsg & "@ADD1,"
+                        strDtMsg = strDtMsg & "@ADD2,"
+                        strDtMsg = strDtMsg & "@CITY,"
+                        strDtMsg = strDtMsg & "@STATE_ID,"
+                        strDtMsg = strDtMsg & "@COUNTRY_ID,"
+                        strDtMsg = strDtMsg & "@PIN,"
+                        strDtMsg = strDtMsg & "@TEL_NO,"
+                        strDtMsg = strDtMsg & "@FAX_NO,"
+                        strDtMsg = strDtMsg & "@EMAIL_ID,"
+                        strDtMsg = strDtMsg & "@URL)"
+                        sqlCmd.Parameters.Clear()
+                        sqlCmd.Parameters.AddWithValue("@LOC_ID", Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")))
+                        sqlCmd.Parameters.AddWithValue("@COM_ID", IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")))
+                        sqlCmd.Parameters.AddWithValue("@ACC_ID", strSndAccId)
+                        sqlCmd.Parameters.AddWithValue("@PERSON", IIf(.item("DPERSON") <> "", .item("DPERSON"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@ADD1", IIf(.item("DADD1") <> "", .item("DADD1"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@ADD2", IIf(.item("DADD2") <> "", .item("DADD2"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CITY", IIf(.item("DCITY") <> "", .item("DCITY"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@STATE_ID", IIf(.item("DSTATE_ID") <> "", .item("DSTATE_ID"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@COUNTRY_ID", IIf(.item("DCOUNTRY_ID") <> "", .item("DCOUNTRY_ID"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@PIN", IIf(.item("DPIN") <> "", .item("DPIN"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@TEL_NO", IIf(.item("DTEL_NO") <> "", .item("DTEL_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@FAX_NO", IIf(.item("DFAX_NO") <> "", .item("DFAX_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@EMAIL_ID", IIf(.item("DEMAIL") <> "", .item("DEMAIL"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@URL", IIf(.item("DURL") <> "", .item("DURL"), DBNull.Value))
                         With sqlCmd
                             .CommandType = CommandType.Text
                             .CommandText = strDtMsg
@@ -291,22 +391,37 @@ Partial Public Class dsCustomer
 
                         strDtMsg = Space(5)
                         strDtMsg = "INSERT INTO SndAccountsAddress (LOC_ID,COM_ID, ACC_ID, ACC_ADDR_ID, PERSON, ADD1, ADD2, CITY, STATE_ID,COUNTRY_ID,PIN, TEL_NO, FAX_NO, EMAIL_ID, URL) VALUES("
-                        strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
-                        strDtMsg = strDtMsg & "'" & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
-                        strDtMsg = strDtMsg & "'" & strSndAccId & "',"
+                        strDtMsg = strDtMsg & "@LOC_ID,"
+                        strDtMsg = strDtMsg & "@COM_ID,"
+                        strDtMsg = strDtMsg & "@ACC_ID,"
                         strDtMsg = strDtMsg & "'B',"
-                        strDtMsg = strDtMsg & IIf(.item("BPERSON") <> "", "'" & ReplaceQuote(.item("BPERSON"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BADD1") <> "", "'" & ReplaceQuote(.item("BADD1"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BADD2") <> "", "'" & ReplaceQuote(.item("BADD2"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BCITY") <> "", "'" & ReplaceQuote(.item("BCITY"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BSTATE_ID") <> "", "'" & ReplaceQuote(.item("BSTATE_ID"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BCOUNTRY_ID") <> "", "'" & ReplaceQuote(.item("BCOUNTRY_ID"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BPIN") <> "", "'" & ReplaceQuote(.item("BPIN"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BTEL_NO") <> "", "'" & ReplaceQuote(.item("BTEL_NO"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BFAX_NO") <> "", "'" & ReplaceQuote(.item("BFAX_NO"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BEMAIL") <> "", "'" & ReplaceQuote(.item("BEMAIL"), False) & "'", "Null") & ","
-                        strDtMsg = strDtMsg & IIf(.item("BURL") <> "", "'" & ReplaceQuote(.item("BURL"), False) & "'", "Null") & ")"
+                        strDtMsg = strDtMsg & "@PERSON,"
+                        strDtMsg = strDtMsg & "@ADD1,"
+                        strDtMsg = strDtMsg & "@ADD2,"
+                        strDtMsg = strDtMsg & "@CITY,"
+                        strDtMsg = strDtMsg & "@STATE_ID,"
+                        strDtMsg = strDtMsg & "@COUNTRY_ID,"
+                        strDtMsg = strDtMsg & "@PIN,"
+                        strDtMsg = strDtMsg & "@TEL_NO,"
+                        strDtMsg = strDtMsg & "@FAX_NO,"
+                        strDtMsg = strDtMsg & "@EMAIL_ID,"
+                        strDtMsg = strDtMsg & "@URL)"
 
+                        sqlCmd.Parameters.Clear()
+                        sqlCmd.Parameters.AddWithValue("@LOC_ID", Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")))
+                        sqlCmd.Parameters.AddWithValue("@COM_ID", IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")))
+                        sqlCmd.Parameters.AddWithValue("@ACC_ID", strSndAccId)
+                        sqlCmd.Parameters.AddWithValue("@PERSON", IIf(.item("BPERSON") <> "", .item("BPERSON"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@ADD1", IIf(.item("BADD1") <> "", .item("BADD1"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@ADD2", IIf(.item("BADD2") <> "", .item("BADD2"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@CITY", IIf(.item("BCITY") <> "", .item("BCITY"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@STATE_ID", IIf(.item("BSTATE_ID") <> "", .item("BSTATE_ID"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@COUNTRY_ID", IIf(.item("BCOUNTRY_ID") <> "", .item("BCOUNTRY_ID"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@PIN", IIf(.item("BPIN") <> "", .item("BPIN"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@TEL_NO", IIf(.item("BTEL_NO") <> "", .item("BTEL_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@FAX_NO", IIf(.item("BFAX_NO") <> "", .item("BFAX_NO"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@EMAIL_ID", IIf(.item("BEMAIL") <> "", .item("BEMAIL"), DBNull.Value))
+                        sqlCmd.Parameters.AddWithValue("@URL", IIf(.item("BURL") <> "", .item("BURL"), DBNull.Value))
                         With sqlCmd
                             .CommandType = CommandType.Text
                             .CommandText = strDtMsg
@@ -321,23 +436,34 @@ Partial Public Class dsCustomer
                         For k = 0 To .rows.count - 1
                             If Not IsDBNull(.Rows(k).Item("Lob_Id")) AndAlso .Rows(k).Item("Lob_Id") <> "" Then
                                 strDtMsg = "INSERT INTO SndAccountLimit (LOC_ID,COM_ID,ACC_ID, LOB_ID, CUST_TYPE_ID, CUST_CREDIT_LIMIT, CUST_MIN_DESP_LIMIT, CUST_MAX_INV_LIMIT, CUST_CREDIT_DAYS, CUST_MKTH_ANAL_ID, OCTROI,OVERDUE_INTEREST ,CQ_DD ,OP_BAL,OL_BAL,ISACTIVE,TRANSPORTER_ID,BANK_ACC_ID) VALUES("
-                                strDtMsg = strDtMsg & "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")) & "',"
-                                strDtMsg = strDtMsg & "'" & IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")) & "',"
-                                strDtMsg = strDtMsg & "'" & strSndAccId & "',"
-                                strDtMsg = strDtMsg & "'" & IIf(IsDBNull(.Rows(k).Item("Lob_Id")), "", .Rows(k).Item("Lob_Id")) & "',"
-                                strDtMsg = strDtMsg & "'" & dsLocDtls.Tables("Loc").Rows(i).Item("CUSTTYPE_ID") & "',"
+                                strDtMsg = strDtMsg & "@LOC_ID,"
+                                strDtMsg = strDtMsg & "@COM_ID,"
+                                strDtMsg = strDtMsg & "@ACC_ID,"
+                                strDtMsg = strDtMsg & "@LOB_ID,"
+                                strDtMsg = strDtMsg & "@CUST_TYPE_ID,"
                                 strDtMsg = strDtMsg & IIf(.rows(k).ITEM("CUST_CREDIT_LIMIT") > 0, Val(.rows(k).ITEM("CUST_CREDIT_LIMIT")), 0) & ","
                                 strDtMsg = strDtMsg & IIf(.rows(k).ITEM("CUST_MIN_DESP_LIMIT") > 0, Val(.rows(k).ITEM("CUST_MIN_DESP_LIMIT")), 0) & ","
                                 strDtMsg = strDtMsg & IIf(.rows(k).ITEM("CUST_MAX_DESP_LIMIT") > 0, Val(.rows(k).ITEM("CUST_MAX_DESP_LIMIT")), 0) & ","
                                 strDtMsg = strDtMsg & IIf(.rows(k).ITEM("CUST_CREDIT_DAYS") > 0, Val(.rows(k).ITEM("CUST_CREDIT_DAYS")), 0) & ","
-                                strDtMsg = strDtMsg & IIf(.rows(k).ITEM("CUST_MKTH_ANAL_ID") <> "", "'" & .rows(k).ITEM("CUST_MKTH_ANAL_ID") & "'", "Null") & ",0,0,'"
-                                strDtMsg = strDtMsg & dsAddress.Tables(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")).rows(0).ITEM("payment_mode") & "',"
+                                strDtMsg = strDtMsg & "@CUST_MKTH_ANAL_ID,0,0,"
+                                strDtMsg = strDtMsg & "@CQ_DD,"
                                 strDtMsg = strDtMsg & "0,"
                                 strDtMsg = strDtMsg & "0,"
-                                strDtMsg = strDtMsg & "'" & .rows(k).ITEM("ACTIVE") & "',"
-                                strDtMsg = strDtMsg & IIf(dsLocDtls.Tables("Loc").Rows(i).Item("TRANSPORTER_ID") <> "", "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("TRANSPORTER_ID")) & "'", "Null") & ","
-                                strDtMsg = strDtMsg & IIf(dsLocDtls.Tables("Loc").Rows(i).Item("BANK_ACC_ID") <> "NULL", "'" & Trim(dsLocDtls.Tables("Loc").Rows(i).Item("BANK_ACC_ID")) & "'", "Null") & ")"
+                                strDtMsg = strDtMsg & "@ISACTIVE,"
+                                strDtMsg = strDtMsg & "@TRANSPORTER_ID,"
+                                strDtMsg = strDtMsg & "@BANK_ACC_ID)"
 
+                                sqlCmd.Parameters.Clear()
+                                sqlCmd.Parameters.AddWithValue("@LOC_ID", Trim(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")))
+                                sqlCmd.Parameters.AddWithValue("@COM_ID", IIf(IsDBNull(objDataSet.Tables(0).Rows(j).Item("COM_ID")), "", objDataSet.Tables(0).Rows(j).Item("COM_ID")))
+                                sqlCmd.Parameters.AddWithValue("@ACC_ID", strSndAccId)
+                                sqlCmd.Parameters.AddWithValue("@LOB_ID", IIf(IsDBNull(.Rows(k).Item("Lob_Id")), "", .Rows(k).Item("Lob_Id")))
+                                sqlCmd.Parameters.AddWithValue("@CUST_TYPE_ID", dsLocDtls.Tables("Loc").Rows(i).Item("CUSTTYPE_ID"))
+                                sqlCmd.Parameters.AddWithValue("@CUST_MKTH_ANAL_ID", IIf(.rows(k).ITEM("CUST_MKTH_ANAL_ID") <> "", .rows(k).ITEM("CUST_MKTH_ANAL_ID"), DBNull.Value))
+                                sqlCmd.Parameters.AddWithValue("@CQ_DD", dsAddress.Tables(dsLocDtls.Tables("Loc").Rows(i).Item("LOC_ID")).rows(0).ITEM("payment_mode"))
+                                sqlCmd.Parameters.AddWithValue("@ISACTIVE", .rows(k).ITEM("ACTIVE"))
+                                sqlCmd.Parameters.AddWithValue("@TRANSPORTER_ID", IIf(dsLocDtls.Tables("Loc").Rows(i).Item("TRANSPORTER_ID") <> "", Trim(dsLocDtls.Tables("Loc").Rows(i).Item("TRANSPORTER_ID")), DBNull.Value))
+                                sqlCmd.Parameters.AddWithValue("@BANK_ACC_ID", IIf(dsLocDtls.Tables("Loc").Rows(i).Item("BANK_ACC_ID") <> "NULL", Trim(dsLocDtls.Tables("Loc").Rows(i).Item("BANK_ACC_ID")), DBNull.Value))
                                 With sqlCmd
                                     .CommandType = CommandType.Text
                                     .CommandText = strDtMsg
