@@ -162,6 +162,25 @@ Public Class MastersAlternateProductTests
         Assert.Equal(2.5D, CDec(row("Quantity")))
         Assert.Equal(1, CInt(row("Priority")))
     End Sub
+
+    <Fact>
+    Public Sub SavesBackOpenedAlternatesThatHaveNoStandard()
+        Dim stage = Guid.NewGuid(), input = MastersRows.NewProduct(company), alternate = MastersRows.NewProduct(company)
+        Db.Execute("INSERT INTO BOMStage (BOMStageID) VALUES (@p0)", stage)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType) VALUES (@p0, @p1, @p2, 'INPUT')", Guid.NewGuid(), stage, input)
+        Dim ds As New DataSet
+        Dim table = ds.Tables.Add("AltProduct")
+        For Each column In {"ProductID", "StandardID", "Quantity", "Priority"}
+            table.Columns.Add(column)
+        Next
+        table.Rows.Add(alternate.ToString(), "", "3", "1")
+        alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString())
+        Dim opened = alternates.OpenAlt(stage.ToString(), input.ToString(), "")
+        Assert.Equal("Updated Successfully", alternates.UpdateAlternateProducts(opened, input.ToString(), stage.ToString()))
+        Dim row = alternates.OpenAlt(stage.ToString(), input.ToString(), "").Tables("AltProduct").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(alternate.ToString(), CStr(row("ProductID")).ToLower())
+        Assert.True(IsDBNull(row("StandardID")))
+    End Sub
 End Class
 
 <Collection("Database")>
