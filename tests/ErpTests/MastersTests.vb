@@ -490,6 +490,22 @@ Public Class MastersUserRightsTests
     End Sub
 
     <Fact>
+    Public Sub FindsUsersWithoutTheirPasswords()
+        Dim user = MastersRows.Code(), location = Guid.NewGuid()
+        Db.Execute("INSERT INTO comLocMstr (LocationID, Code, LocName, CompanyID) VALUES (@p0, 'L', 'Loc', @p1)", location, company)
+        userRights.CmdSave_Click(Screen(user, location, Guid.NewGuid(), "N"))
+        Dim find As New DataSet
+        Dim table = find.Tables.Add("ToFind")
+        For Each column In {"UserID", "FirstName", "MiddleName", "LastName", "FullName", "Designation", "Department", "Title", "Email"}
+            table.Columns.Add(column)
+        Next
+        table.Rows.Add(user, "", "", "", "", "", "", "", "")
+        Dim results = userRights.cmdFind_Click(find).Tables("FindResults")
+        Assert.Equal(user, results.Rows.Cast(Of DataRow).Single()("UserID"))
+        Assert.False(results.Columns.Contains("Pwd"))
+    End Sub
+
+    <Fact>
     Public Sub ChangesPasswordOnlyWithTheOldOne()
         Dim user = MastersRows.Code()
         Db.Execute("INSERT INTO comUserMstr (UserID, Pwd) VALUES (@p0, 'old')", user)
