@@ -822,6 +822,22 @@ Public Class MastersCustomerTests
     End Sub
 
     <Fact>
+    Public Sub EditsACustomerWhoseExciseDivisionHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("Quill Traders", "", "Pune")
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Dim customer = Db.Query("SELECT CustomerID FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0).ToString()
+        ds = Screen("Quill Traders", accId, "Pune")
+        ds(2).Tables(loc).Rows(0)("CE_DIVISION") = "Collector's Division"
+        ds(2).Tables(loc).Rows(0)("LST_VALID") = "15/01/2026"
+        Assert.Equal("Customer Code  Updated.", New dsCustomer().UpdateData(ds(0), ds(1), ds(2), customer, "127.0.0.1"))
+        Assert.Equal("Collector's Division", Db.Query("SELECT CEDiv FROM comCustomerMstr WHERE CustomerID = @p0", New Guid(customer)).Rows(0)(0))
+        Dim account = Db.Query("SELECT CE_DIVISION, LST_VALID_UPTO FROM SndAccounts WHERE ACC_ID = @p0", accId).Rows(0)
+        Assert.Equal("Collector's Division", account("CE_DIVISION"))
+        Assert.Equal(#1/15/2026#, account("LST_VALID_UPTO"))
+    End Sub
+
+    <Fact>
     Public Sub ACustomerAtAnUnknownDepotIsNotSaved()
         Db.Execute("INSERT INTO SndHoLocation (COM_ID, LOC_ID, LOC_NAME) VALUES (@p0, @p1, 'Depot')", com, loc)
         Dim ds = Screen("Qwerty Traders", "", "Pune")
