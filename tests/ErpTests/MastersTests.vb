@@ -838,6 +838,24 @@ Public Class MastersCustomerTests
     End Sub
 
     <Fact>
+    Public Sub OpensTheAccountAtANewDepotWhenTheExciseDivisionHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("Quill Stores", "", "Pune")
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Dim customer = Db.Query("SELECT CustomerID FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0).ToString()
+        Dim second = New MastersCustomerTests()
+        second.NewSndLocation()
+        ds = second.Screen("Quill Stores", "", "Nagpur")
+        ds(2).Tables(second.loc).Rows(0)("CE_DIVISION") = "Collector's Division"
+        Assert.Equal("Customer Code  Updated.", New dsCustomer().UpdateData(ds(0), ds(1), ds(2), customer, "127.0.0.1"))
+        Dim opened = Db.Query("SELECT SND_ACC_ID, CEDiv FROM comCustomerLoc WHERE CustomerID = @p0 AND SND_ACC_ID <> @p1", New Guid(customer), accId).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("Collector's Division", opened("CEDiv"))
+        Dim account = Db.Query("SELECT CE_DIVISION, LST_VALID_UPTO FROM SndAccounts WHERE ACC_ID = @p0", opened("SND_ACC_ID")).Rows(0)
+        Assert.Equal("Collector's Division", account("CE_DIVISION"))
+        Assert.Equal(#12/31/2025#, account("LST_VALID_UPTO"))
+    End Sub
+
+    <Fact>
     Public Sub ACustomerAtAnUnknownDepotIsNotSaved()
         Db.Execute("INSERT INTO SndHoLocation (COM_ID, LOC_ID, LOC_NAME) VALUES (@p0, @p1, 'Depot')", com, loc)
         Dim ds = Screen("Qwerty Traders", "", "Pune")
