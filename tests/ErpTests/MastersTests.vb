@@ -806,6 +806,7 @@ Public Class MastersCustomerTests
         Dim opened = Db.Query("SELECT SND_ACC_ID, City FROM comCustomerLoc WHERE CustomerID = @p0 AND SND_ACC_ID <> @p1", New Guid(customer), accId).Rows.Cast(Of DataRow).Single()
         Assert.Equal("Nagpur", opened("City"))
         Assert.Equal(second.loc, Db.Query("SELECT LOC_ID FROM SndAccounts WHERE ACC_ID = @p0", opened("SND_ACC_ID")).Rows(0)(0))
+        Assert.Equal(#5/6/2024#, Db.Query("SELECT START_DATE FROM SndAccounts WHERE ACC_ID = @p0", opened("SND_ACC_ID")).Rows(0)(0))
         Assert.Single(New dsCustomer().GetCustomerList(second.com, second.loc, "").Tables("List").Rows)
     End Sub
 
