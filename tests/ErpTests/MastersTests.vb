@@ -823,6 +823,16 @@ Public Class MastersCustomerTests
     End Sub
 
     <Fact>
+    Public Sub SavesACustomerWhoseExciseDivisionHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("Quill Traders", "", "Pune")
+        ds(2).Tables(loc).Rows(0)("CE_DIVISION") = "Collector's Division"
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Assert.Equal("Collector's Division", Db.Query("SELECT CE_DIVISION FROM SndAccounts WHERE ACC_ID = @p0", accId).Rows(0)(0))
+        Assert.Equal("Collector's Division", Db.Query("SELECT CEDiv FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub EditsACustomerWhoseExciseDivisionHasAQuote()
         NewSndLocation()
         Dim ds = Screen("Quill Traders", "", "Pune")
