@@ -83,20 +83,28 @@ Partial Public Class dsGRN
                 lstrSQLString = " "
                 lstrSQLString = " INSERT INTO Document (DocumentID,CompanyID,LocationID,LOBID,YearID,DocumentType"
                 lstrSQLString = lstrSQLString & " ,DocumentDate,DocumentNumber,UserDocumentNumber,CurrencyID,ExchangeRate,Remarks,PreparedBy, PreparedDate,ApprovedBy, ApprovedDate,CreatedBy) VALUES("
-                lstrSQLString = lstrSQLString & " '" & lstrDocumentID & "', '" & .Item("CompanyID") & "','" & .Item("LocationID") & "',"
-                lstrSQLString = lstrSQLString & " '" & .Item("LobID") & "',"
-                lstrSQLString = lstrSQLString & " '" & .Item("YearID") & "','GRN',"
+                lstrSQLString = lstrSQLString & " '" & lstrDocumentID & "', @CompanyID, @LocationID,"
+                lstrSQLString = lstrSQLString & " @LobID,"
+                lstrSQLString = lstrSQLString & " @YearID,'GRN',"
                 lstrSQLString = lstrSQLString & " '" & CDate(.Item("DocumentDate")).ToString("MM/dd/yyyy") & "',"
                 lstrSQLString = lstrSQLString & miGRNNumber & " ,"
                 lstrSQLString = lstrSQLString & " '" & Trim(lstrDocumentNO) & "' ,"
-                lstrSQLString = lstrSQLString & " '" & .Item("CurrencyID") & "', 1 "
-                lstrSQLString = lstrSQLString & ",'" & .Item("Remarks") & "'"
-                lstrSQLString = lstrSQLString & ", '" & .Item("User") & "'"
+                lstrSQLString = lstrSQLString & " @CurrencyID, 1 "
+                lstrSQLString = lstrSQLString & ",@Remarks"
+                lstrSQLString = lstrSQLString & ", @User"
                 lstrSQLString = lstrSQLString & ",'" & CDate(.Item("LoginDate")).ToString("MM/dd/yyyy") & "' "
-                lstrSQLString = lstrSQLString & ", '" & .Item("User") & "'"
+                lstrSQLString = lstrSQLString & ", @User"
                 lstrSQLString = lstrSQLString & ",'" & CDate(.Item("LoginDate")).ToString("MM/dd/yyyy") & "'"
-                lstrSQLString = lstrSQLString & ", '" & .Item("UserID") & "'"
+                lstrSQLString = lstrSQLString & ", @UserID"
                 lstrSQLString = lstrSQLString & " )"
+                cmd.Parameters.AddWithValue("@CompanyID", .Item("CompanyID").ToString)
+                cmd.Parameters.AddWithValue("@LocationID", .Item("LocationID").ToString)
+                cmd.Parameters.AddWithValue("@LobID", .Item("LobID").ToString)
+                cmd.Parameters.AddWithValue("@YearID", .Item("YearID").ToString)
+                cmd.Parameters.AddWithValue("@CurrencyID", .Item("CurrencyID").ToString)
+                cmd.Parameters.AddWithValue("@Remarks", .Item("Remarks").ToString)
+                cmd.Parameters.AddWithValue("@User", .Item("User").ToString)
+                cmd.Parameters.AddWithValue("@UserID", .Item("UserID").ToString)
             End With
 
             'Execute Insert Query
@@ -106,6 +114,7 @@ Partial Public Class dsGRN
                 .CommandText = lstrSQLString
                 .Transaction = ltran
                 .ExecuteNonQuery()
+                .Parameters.Clear()
             End With
 
             lstrSQLString = ""
