@@ -73,9 +73,9 @@ Partial Public Class dsGRN
                 strInsertDocument = strInsertDocument & " '" & strCurrencyID & "', "
                 strInsertDocument = strInsertDocument & " '" & dblExchangeRate & "', "
                 strInsertDocument = strInsertDocument & " @Remarks,"
-                strInsertDocument = strInsertDocument & " '" & Trim(.Item("User")) & "',"
+                strInsertDocument = strInsertDocument & " @User,"
                 strInsertDocument = strInsertDocument & " '" & CDate(.Item("LoginDate")).ToString("MM/dd/yyyy") & "',"
-                strInsertDocument = strInsertDocument & " '" & Trim(.Item("UserID")) & "'"
+                strInsertDocument = strInsertDocument & " @UserID"
                 strInsertDocument = strInsertDocument & " )"
 
                 '------Save Record In Document Table-----------------
@@ -85,6 +85,8 @@ Partial Public Class dsGRN
                     .CommandText = strInsertDocument
                     .Transaction = SqlTrans
                     .Parameters.AddWithValue("@Remarks", DsInsert.Tables("Document").Rows(0).Item("Remarks").ToString)
+                    .Parameters.AddWithValue("@User", Trim(DsInsert.Tables("Document").Rows(0).Item("User")))
+                    .Parameters.AddWithValue("@UserID", Trim(DsInsert.Tables("Document").Rows(0).Item("UserID")))
                     .ExecuteNonQuery()
                     .Parameters.Clear()
 
