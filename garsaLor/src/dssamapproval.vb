@@ -261,7 +261,7 @@ Public Class dsSAMApproval
                             sleString = dsFaCommon.InsertfaGeneralLedger("GLDR", strNewFinDocID, .Item("D2AccountID").ToString, CDbl(.Item("Amt")), 0, "SJV for " & strDocType, sqlCommand, strLocID, "0", "")
                         End If
                         If IsDBNull(.Item("C2AccountID")) = False Then
-                            sleString = dsFaCommon.InsertfaGeneralLedger("GLDR", strNewFinDocID, .Item("C2AccountID").ToString, CDbl(.Item("Amt")), 0, "SJV for " & strDocType, sqlCommand, strLocID, "0", "")
+                            sleString = dsFaCommon.InsertfaGeneralLedger("GLDR", strNewFinDocID, .Item("C2AccountID").ToString, CDbl(0), .Item("Amt"), "SJV for " & strDocType, sqlCommand, strLocID, "0", "")
                         End If
                     Else
                         sleString = dsFaCommon.InsertfaGeneralLedger("GLDR", strNewFinDocID, .Item("D1AccountID").ToString, CDbl(0), .Item("Amt"), "SJV for " & strDocType, sqlCommand, strLocID, "0", "")
@@ -270,7 +270,7 @@ Public Class dsSAMApproval
                             sleString = dsFaCommon.InsertfaGeneralLedger("GLDR", strNewFinDocID, .Item("D2AccountID").ToString, CDbl(0), .Item("Amt"), "SJV for " & strDocType, sqlCommand, strLocID, "0", "")
                         End If
                         If IsDBNull(.Item("C2AccountID")) = False Then
-                            sleString = dsFaCommon.InsertfaGeneralLedger("GLDR", strNewFinDocID, .Item("C2AccountID").ToString, CDbl(0), .Item("Amt"), "SJV for " & strDocType, sqlCommand, strLocID, "0", "")
+                            sleString = dsFaCommon.InsertfaGeneralLedger("GLDR", strNewFinDocID, .Item("C2AccountID").ToString, CDbl(.Item("Amt")), 0, "SJV for " & strDocType, sqlCommand, strLocID, "0", "")
                         End If
                     End If
 
@@ -301,7 +301,7 @@ Public Class dsSAMApproval
                 Case "SAV"
 
                     SleString = ""
-                    SleString = " UPDATE ProductionDocument SET Status = 'Approved'"
+                    SleString = " UPDATE ProductionDocument SET Status = 'Rejected'"
                     SleString = SleString & " Where ProductionDocument.DocumentID = @DocID "
                     With sqlCommand
                         .Connection = cn
@@ -311,9 +311,8 @@ Public Class dsSAMApproval
                         .ExecuteNonQuery()
                     End With
                     SleString = ""
-                    SleString = SleString & " Update ProductAr set LandedRate = SamData.NewRate "
-                    SleString = SleString & " from SamData,ProductionDocument where SamData.DocumentID = ProductionDocument.DocumentID and "
-                    SleString = SleString & " SamData.ProductArID = ProductAr.ProductArID and ProductionDocument.DocumentID = @DocID"
+                    SleString = SleString & " UPDATE DOCUMENT SET Status = 'Cancelled'"
+                    SleString = SleString & " WHERE DOCUMENT.DOCUMENTID=@DocID "
                     With sqlCommand
                         .Connection = cn
                         .CommandType = CommandType.Text
@@ -322,9 +321,11 @@ Public Class dsSAMApproval
                         .ExecuteNonQuery()
                     End With
 
+                    'Release the ProductAr allocated qty
                     SleString = ""
-                    SleString = SleString & " UPDATE DOCUMENT SET APPROVEDBY = @User"
-                    SleString = SleString & " WHERE DOCUMENT.DOCUMENTID=@DocID "
+                    SleString = SleString & " UPDATE Productar SET Allocatedqty = AllocatedQty-(samdata.bookqty-samdata.AvailableQty)"
+                    SleString = SleString & " from samdata inner join productar on samdata.productarid=productar.productarid"
+                    SleString = SleString & " where (samdata.bookqty-samdata.AvailableQty)>0 and Samdata.DOCUMENTID=@DocID "
                     With sqlCommand
                         .Connection = cn
                         .CommandType = CommandType.Text
