@@ -689,6 +689,24 @@ Public Class StoresGrnTests
         Assert.Equal(Db.Query("SELECT AccountID FROM GRNData WHERE DocumentID = @p0", document).Rows(0)(0), line("SupplierID"))
     End Sub
 
+    <Fact>
+    Public Sub ReceivesStockTransferWhoseRemarksHoldAQuote()
+        Dim company = NewId(), location = LocationOf(company), year = NewId(), definition = NewId(), store = NewStore(location), product = NewProduct(), challan = NewId(), stmIn = "22516CFC-E42B-4C26-9AFD-D5D40F63B752"
+        Db.Execute("INSERT INTO comYearMstr (YearPK, FinYear, LocationID) VALUES (@p0, '2425', @p1)", year, location)
+        Db.Execute("INSERT INTO GRNDefination (GRNDefinationID, Name, GRNTypeID, GrnPrefix, grnsamplingapprovalreqd) VALUES (@p0, 'Transfer', @p1, 'GT', 'True')", definition, New Guid(stmIn))
+        Db.Execute("UPDATE ProductType SET Prefix = 'RM' WHERE ProductTypeID = @p0", ProductTypeOf(product))
+        Db.Execute("INSERT INTO DeliveryChallan (DeliveryChallanID, DocumentID) VALUES (@p0, @p1)", NewId(), challan)
+        Dim data = ReceiptData(company, location, year, definition, NewId(), store, product, "")
+        data.Tables("Document").Columns.Add("CurrencyID") : data.Tables("GRNDetails").Columns.Add("InTransitID")
+        data.Tables("Document").Rows(0)("CurrencyID") = NewId().ToString() : data.Tables("Document").Rows(0)("Remarks") = "Sent by O'Brien"
+        data.Tables("GRNDetails").Rows(0)("InTransitID") = challan.ToString()
+        Dim line = data.Tables("GRNProduct").Rows(0)
+        line("ManufacturerID") = "Null" : line("MfgDate") = DateSerial(1899, 12, 31) : line("ExpBBU") = DateSerial(1899, 12, 31)
+        Dim grnNo = grn.InsertSTMData(data, #4/1/2024#, stmIn)
+        Dim header = Db.Query("SELECT Remarks, CompanyID, PreparedBy, CreatedBy, PreparedDate FROM Document WHERE UserDocumentNumber = @p0 AND LocationID = @p1", grnNo, location).Rows(0)
+        Assert.Equal({"Sent by O'Brien", company, "stores", "u1", #4/1/2024#}, header.ItemArray)
+    End Sub
+
     ''' <summary>A goods receipt of 10 against an order of 100 with 40 received; returns the GRN's document id and the order line.</summary>
     Private Function ReceiptAgainstOrder(location As Guid, ByRef orderLine As Guid, Optional ByRef data As DataSet = Nothing, Optional arRequired As Boolean = True) As Guid
         Dim company = CType(Db.Query("SELECT CompanyID FROM comLocMstr WHERE LocationID = @p0", location).Rows(0)(0), Guid)
