@@ -690,6 +690,20 @@ Public Class StoresGrnTests
     End Sub
 
     <Fact>
+    Public Sub ReceivesGoodsEnteredByUserWhoseNameHoldsAQuote()
+        Dim company = NewId(), location = LocationOf(company), year = NewId(), definition = NewId(), product = NewProduct(), typeId = NewId()
+        Db.Execute("INSERT INTO comYearMstr (YearPK, FinYear, LocationID) VALUES (@p0, '2425', @p1)", year, location)
+        Db.Execute("INSERT INTO GRNDefination (GRNDefinationID, Name, GRNTypeID, GrnPrefix) VALUES (@p0, 'Purchase', @p1, 'GP')", definition, typeId)
+        Db.Execute("INSERT INTO Currency (CurrencyID, Code, Name, CompanyID, [DEFAULT]) VALUES (@p0, 'INR', 'Rupee', @p1, 'Y')", NewId(), company)
+        Db.Execute("UPDATE ProductType SET Prefix = 'RM' WHERE ProductTypeID = @p0", ProductTypeOf(product))
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, IsArRequired) VALUES (@p0, @p1, 1)", NewId(), product)
+        Dim data = ReceiptData(company, location, year, definition, NewId(), NewStore(location), product, "")
+        data.Tables("Document").Rows(0)("User") = "D'Souza"
+        Dim grnNo = grn.InsertData(data, #4/1/2024#, typeId.ToString(), "")
+        Assert.Equal({"D'Souza", "u1"}, Db.Query("SELECT PreparedBy, CreatedBy FROM Document WHERE UserDocumentNumber = @p0 AND LocationID = @p1", grnNo, location).Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
     Public Sub ReceivesStockTransferWhoseRemarksHoldAQuote()
         Dim company = NewId(), location = LocationOf(company), year = NewId(), definition = NewId(), store = NewStore(location), product = NewProduct(), challan = NewId(), stmIn = "22516CFC-E42B-4C26-9AFD-D5D40F63B752"
         Db.Execute("INSERT INTO comYearMstr (YearPK, FinYear, LocationID) VALUES (@p0, '2425', @p1)", year, location)
