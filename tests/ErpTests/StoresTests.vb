@@ -584,6 +584,19 @@ Public Class StoresSamApprovalTests
         Assert.Equal("Cancelled", Db.Query("SELECT Status FROM Document WHERE DocumentID = @p0", document).Rows(0)(0))
         Assert.Equal(6D, CDec(Db.Query("SELECT AllocatedQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
     End Sub
+
+    <Fact>
+    Public Sub RejectsRevaluationAndKeepsTheLotRate()
+        Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location, 10D)
+        Dim document = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, DocumentType, LocationID) VALUES (@p0, 'SAV', @p1)", document, location)
+        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, Status) VALUES (@p0, @p1, 'NEW')", NewId(), document)
+        Db.Execute("INSERT INTO SamData (SamDataID, DocumentID, ProductID, ProductArID, NewRate) VALUES (@p0, @p1, @p2, @p3, 12.5)", NewId(), document, product, lot)
+        Assert.Equal("", approval.RejectData(document.ToString(), "SAV", "boss", #7/5/2024#))
+        Assert.Equal(10D, CDec(Db.Query("SELECT LandedRate FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
+        Assert.Equal("Rejected", Db.Query("SELECT Status FROM ProductionDocument WHERE DocumentID = @p0", document).Rows(0)(0))
+        Assert.Equal({"Cancelled", DBNull.Value}, Db.Query("SELECT Status, ApprovedBy FROM Document WHERE DocumentID = @p0", document).Rows(0).ItemArray)
+    End Sub
 End Class
 
 <Collection("Database")>
