@@ -575,6 +575,24 @@ Public Class StoresSamApprovalTests
     End Sub
 
     <Fact>
+    Public Sub PostsSecondAccountPairOfTheMappingAsDebitAndCredit()
+        Dim company = NewId(), location = LocationOf(company), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
+        Dim document = SavedAdjustment(location, store, product, lot, 9D, 5D)
+        Dim debit = NewId(), credit = NewId(), debit2 = NewId(), credit2 = NewId()
+        Db.Execute("INSERT INTO FaInvAccountMapping (D1AccountID, C1AccountId, D2AccountID, C2AccountId, ProductTypeID, Doc_type) VALUES (@p0, @p1, @p2, @p3, @p4, 'SAQ')", debit, credit, debit2, credit2, ProductTypeOf(product))
+        Db.Execute("INSERT INTO faChartOfAccounts (AccountID, AccountCode, AccountName, AccountType) VALUES (@p0, 'INV', 'Inventory', 'GLDR'), (@p1, 'ADJ', 'Adjustment', 'GLDR'), (@p2, 'INV2', 'Inventory 2', 'GLDR'), (@p3, 'ADJ2', 'Adjustment 2', 'GLDR')", debit, credit, debit2, credit2)
+        Db.Execute("INSERT INTO comMonthMstr (YearPeriodID, YearPK, PeriodID, FromDate, Upto_Date, LocationID) VALUES (@p0, @p1, 1, '2024-07-01', '2024-07-31', @p2)", NewId(), NewId(), location)
+        Using connection As New System.Data.SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP")), command = connection.CreateCommand()
+            connection.Open()
+            command.Transaction = connection.BeginTransaction()
+            approval.InsertfaDetails(document.ToString(), "SAQ", location.ToString(), "07/05/2024", "boss", command, connection)
+            command.Transaction.Commit()
+        End Using
+        Dim ledger = Db.Query("SELECT AccountID, Debit, Credit FROM faGeneralLedger WHERE AccountID = @p0", credit2).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({0D, 8D}, {CDec(ledger("Debit")), CDec(ledger("Credit"))})
+    End Sub
+
+    <Fact>
     Public Sub RejectsAdjustmentAndReleasesAllocatedShortage()
         Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
         Db.Execute("UPDATE ProductAr SET AllocatedQty = 10 WHERE ProductArID = @p0", lot)
