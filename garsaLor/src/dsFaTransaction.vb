@@ -910,7 +910,7 @@ Public Class dsFaTransaction
                 strSql = strSql & " inner join ProductType on ProductType.ProductTypeID=Product.ProductTypeID"
                 strSql = strSql & " inner join grndefination on GRNDefination.GrnDefinationID=GRNData.GRNDefinationID"
                 strSql = strSql & " inner join Stock on Stock.DocumentID=GRNData.DocumentID and Stock.ProductID=Product.ProductID"
-                strSql = strSql & " inner join Productar on Productar.ProductArID=Productar.ProductArID "
+                strSql = strSql & " inner join Productar on Productar.ProductArID=Stock.ProductArID "
                 strSql = strSql & " where (faGrnItem.DocumentID = @DocumentID)"
                 strSql = strSql & " group by faGrnItem.DocumentID,  GRNDefination.PurchaseAccountID," _
                 & "ProductType.Name,Document.LocationID"
@@ -935,7 +935,7 @@ Public Class dsFaTransaction
                 strSql = strSql & " inner join ProductType on ProductType.ProductTypeID=Product.ProductTypeID"
                 strSql = strSql & " inner join grndefination on GRNDefination.GrnDefinationID=GRNData.GRNDefinationID"
                 strSql = strSql & " inner join Stock on Stock.DocumentID=GRNData.DocumentID and Stock.ProductID=Product.ProductID"
-                strSql = strSql & " inner join Productar on Productar.ProductArID=Productar.ProductArID "
+                strSql = strSql & " inner join Productar on Productar.ProductArID=Stock.ProductArID "
                 strSql = strSql & " where (faGrnItem.DocumentID = @DocumentID)"
                 strSql = strSql & " group by faGrnItem.DocumentID,  ProductType.Name,Document.LocationID" _
                  & ",ProductType.InvCntlAccountID"
