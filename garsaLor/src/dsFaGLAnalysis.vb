@@ -192,9 +192,10 @@ Public Class dsFaGLAnalysis
             If strIsQuery = "Y" Then
                 With dtlsCmd
                     .CommandType = CommandType.Text
-                    strSqlQuery = strSqlQuery.Replace("@GroupCode" & strLevel, StrGrpCode)
+                    strSqlQuery = strSqlQuery.Replace("'@GroupCode" & strLevel & "'", "@GroupCode" & strLevel)
                     .CommandText = strSqlQuery
                     .Connection = dtlsCon
+                    .Parameters.AddWithValue("@GroupCode" & strLevel, ParamText(StrGrpCode))
                 End With
 
                 If Not IsNothing(dtlsCmd.Connection) Then
