@@ -637,6 +637,15 @@ Public Class FinanceGLAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub RunsGroupQueryForCodeWithApostrophe()
+        Dim root = "O'" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Db.Execute("INSERT INTO faGroup (GroupCode, GroupName, LevelInTree, IsDeleted, isQuery) VALUES (@p0, @p0, 0, 0, 'N')", root)
+        Dim child = NewChild(root)
+        Dim query = "SELECT GroupCode FROM faGroup WHERE ParentCode = '@GroupCode1'"
+        Assert.Equal(child, analysis.GetAnal(root, "Y", query, "1").Tables("Query1").Rows.Cast(Of DataRow).Single()("GroupCode"))
+    End Sub
+
+    <Fact>
     Public Sub ReadsTdsOfLedgerLine()
         Dim location = NewLocation(), supplier = NewAccount("SUPP"), tds = Guid.NewGuid()
         Dim doc = NewDocument("PB", location)
