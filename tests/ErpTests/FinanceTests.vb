@@ -1214,6 +1214,23 @@ Public Class FinancePurchaseBookingTests
     End Sub
 
     <Fact>
+    Public Sub VoucheringReceiptBookingPostsItsLotAtLandedRate()
+        Dim o = NewOrder(), purchase = NewAccount("GLDR"), inventory = NewAccount("GLDR"), definition = Guid.NewGuid()
+        Dim grn = NewReceipt(o)
+        Db.Execute("INSERT INTO GRNDefination (GRNDefinationID, Name, Code, PurchaseAccountID) VALUES (@p0, 'Goods', 'G', @p1)", definition, purchase)
+        Db.Execute("UPDATE GRNData SET GRNDefinationID = @p0 WHERE DocumentID = @p1", definition, grn)
+        Db.Execute("UPDATE ProductType SET InvCntlAccountID = @p0 WHERE ProductTypeID = (SELECT ProductTypeID FROM Product WHERE ProductID = @p1)", inventory, o.Product)
+        Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, ApprovedQty, LandedRate, Status) SELECT ProductArID, @p0, ProductID, 10, 5, 'Approved' FROM Stock WHERE DocumentID = @p1", o.Location, grn)
+        Db.Execute("INSERT INTO ProductAr (ProductArID, LocationID, ProductID, ApprovedQty, LandedRate, Status) VALUES (NEWID(), @p0, @p1, 4, 7, 'Approved')", o.Location, o.Product)
+        booking.CmdSave_Click(BookingSet(o, 0, "PBGR", grn), False, "", "L", "", 3)
+        Dim docId = Scalar("SELECT DocumentID FROM faGrnItem WHERE StockDocumentID = @p0", grn).ToString()
+        WithParameter("FaInvPosting", "True", Sub() Call New dsFaTransaction().ChangeStatus(StatusSet(o, docId, "PBGR"), "V"))
+        Dim sjvLine = "SELECT GL.Debit + GL.Credit FROM faDocuments D INNER JOIN faGeneralLedger GL ON GL.DocumentID = D.DocumentID WHERE D.DocType = 'SJV' AND D.RefID = @p0 AND GL.AccountID = @p1"
+        Assert.Equal(50D, CDec(Scalar(sjvLine, New Guid(docId), purchase)))
+        Assert.Equal(50D, CDec(Scalar(sjvLine, New Guid(docId), inventory)))
+    End Sub
+
+    <Fact>
     Public Sub FindsBookingsOfSupplier()
         Dim o = NewOrder()
         booking.CmdSave_Click(BookingSet(o, 0), False, "", "L", "", 3)
