@@ -43,7 +43,8 @@ Partial Public Class dsBPRApprove
 
             If objDStmp.Tables("QCParameter").Rows.Count > 0 Then
                 dblLOD_fld = 0
-                dblAssay_fld = 0
+                ' Starting at 1 leaves the quantity unscaled when no usable assay is found.
+                dblAssay_fld = 1
                 ' The parameter i is reused as the loop counter. Since it is ByVal, the caller's
                 ' value is unaffected.
                 For i = 0 To (objDStmp.Tables("QCParameter").Rows.Count - 1)
