@@ -1463,6 +1463,19 @@ Public Class ProductionBprApproveTests
         Dim allocated = exploded.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
         Assert.Equal({lot.ToString() & "=5", altLot.ToString() & "=3", lot.ToString() & "=1"}, allocated)
     End Sub
+
+    <Fact>
+    Public Sub ScalesNeedOfALotWithLodButNoAssay()
+        Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM"), lod = NewId()
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        Db.Execute("UPDATE BOMStageProduct SET IsReqQCCal = 1 WHERE BOMStageProductID = @p0", AddInput(packStage, carton, 2D))
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Dim lot = NewLot(location, carton, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Db.Execute("INSERT INTO Parameter (ParameterID, Code, Name) VALUES (@p0, 'LOD', 'Loss on drying')", lod)
+        Db.Execute("INSERT INTO ProductArQCParameterValue (ProductArQCParameterValueID, ProductArID, ProductQCParameterID, QCParameterValue) VALUES (NEWID(), @p0, @p1, 2)", lot, lod)
+        Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
+        Assert.Equal(9.18D, CDec(exploded.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+    End Sub
 End Class
 
 <Collection("Database")>
