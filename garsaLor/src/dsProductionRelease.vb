@@ -232,8 +232,8 @@ Public Class dsProductionRelease
             If dstForm.Tables("Approve").DefaultView.Count > 0 Then
                 CreateSampleDocument(dstForm, cnAdmin, tmptrans, cmdTemp, gstrUserID)
             End If
-            ' CreateSampleDocument sets its own 'Sampling' filter and throws if that view is
-            ' empty. This filter only decides whether the call runs.
+            ' CreateSampleDocument writes the rows this filter leaves, so the approved rows get
+            ' their own sample document.
             dstForm.Tables("Approve").DefaultView.RowFilter = "Status = 'Approved'"
             If dstForm.Tables("Approve").DefaultView.Count > 0 Then
                 CreateSampleDocument(dstForm, cnAdmin, tmptrans, cmdTemp, gstrUserID)
@@ -813,10 +813,10 @@ Public Class dsProductionRelease
     End Sub
 
     ''' <summary>
-    ''' Writes one SPL Document, then an out-only StockWip entry of SampleQty for each
-    ''' 'Sampling' row, against the next BOM stage. It runs inside the caller's transaction. The
-    ''' Document is inserted before the row check, so an empty view throws and the caller's
-    ''' rollback removes the Document.
+    ''' Writes one SPL Document, then an out-only StockWip entry of SampleQty for each row of
+    ''' the Approve view as the caller filtered it ('Sampling' or 'Approved'), against the next BOM
+    ''' stage. It runs inside the caller's transaction. The Document is inserted before the row
+    ''' check, so an empty view throws and the caller's rollback removes the Document.
     ''' </summary>
     Private Sub CreateSampleDocument(ByVal dstData As DataSet, ByVal ObjConn As SqlClient.SqlConnection, ByVal sqltrans As SqlClient.SqlTransaction, ByVal sqlcmd As SqlClient.SqlCommand, ByVal gstrUserID As String)
         Dim mData As dsMiscelleanous
@@ -885,7 +885,6 @@ Public Class dsProductionRelease
                 .ExecuteNonQuery()
             End With
 
-            dstData.Tables("Approve").DefaultView.RowFilter = "Status = 'Sampling'"
             If dstData.Tables("Approve").DefaultView.Count = 0 Then
                 Throw New ApplicationException("Error while creating sampling document")
             End If
