@@ -1171,6 +1171,20 @@ Public Class ProductionReleaseTests
     End Sub
 
     <Fact>
+    Public Sub ApprovesDeclaredStageTakingItsSampleOnce()
+        Dim order As Guid, stageLine = DeclaredStage(order)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 95)", stage, NewProduct("Wet " & Tag(), "SF"))
+        NewStore(location, "6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A07")
+        Dim data = Form("BMR")
+        Into(data, Table("Approve", "ProductionOrderStageID", "ProductionOrderID", "Status", "SampleQty", "BomID", "BomStageID", "StageOrder", "PlantID")) _
+            .Rows.Add(stageLine.ToString(), order.ToString(), "Approved", "2", bom.ToString(), stage.ToString(), "1", plant.ToString())
+        Dim errors As String = ""
+        release.cmdApprove_Click(data, "", errors, "tester")
+        Assert.Equal("Approved", Db.Query("SELECT Status FROM ProductionOrderStage WHERE ProductionOrderStageID = @p0", stageLine).Rows(0)(0))
+        Assert.Equal(2D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'S'", order).Rows.Cast(Of DataRow).Single()(0)))
+    End Sub
+
+    <Fact>
     Public Sub ApprovesTransferredPacks()
         Dim pack = NewProduct("Pack " & Tag(), "FG"), store = NewStore(location), stock = NewId()
         Dim lot = NewLot(location, pack, store, "AR" & Tag(), 0D)
