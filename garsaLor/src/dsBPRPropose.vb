@@ -772,6 +772,10 @@ Public Class dsBPRPropose
 
 			End If
 		Catch Ex As Exception
+		Finally
+			If Connection.State = ConnectionState.Open Then
+				Connection.Close()
+			End If
 		End Try
 	End Sub
 
