@@ -565,7 +565,7 @@ Public Class dsBOM
                 ObjCmd.Parameters.Clear()
                 ObjCmd.Parameters.AddWithValue("@ControlNo", IIf(Not Trim(.Item("ControlNo")) = "", AsText(.Item("ControlNo")), ""))
                 ObjCmd.Parameters.AddWithValue("@RecordNo", IIf(Not Trim(.Item("RecordNo")) = "", AsText(.Item("RecordNo")), ""))
-                ObjCmd.Parameters.AddWithValue("@RecordDate", IIf(Not Trim(.Item("RecordDate")) = "", CDate(.Item("RecordDate")).ToString("MM/dd/yyyy"), DBNull.Value))
+                ObjCmd.Parameters.AddWithValue("@RecordDate", If(Not Trim(.Item("RecordDate")) = "", CObj(CDate(.Item("RecordDate")).ToString("MM/dd/yyyy")), DBNull.Value))
                 ObjCmd.Parameters.AddWithValue("@SuperRecordNo", IIf(Not Trim(.Item("SuperRecordNo")) = "", AsText(.Item("SuperRecordNo")), ""))
                 ObjCmd.Parameters.AddWithValue("@StandardYeild", IIf(Not Trim(.Item("StandardYeild")) = "", AsText(.Item("StandardYeild")), "0"))
                 ObjCmd.Parameters.AddWithValue("@RnDNumber", AsText(.Item("RnDNumber")))
