@@ -676,6 +676,26 @@ Public Class ProductionBomTests
     End Sub
 
     <Fact>
+    Public Sub EditsBomClearingItsRecordDate()
+        Dim code = Tag()
+        boms.InsertData(Entry(code), Stages("5"))
+        Dim bom = Db.Query("SELECT BomID FROM BOM WHERE Code = @p0", code).Rows(0)(0).ToString()
+        Dim edit = Entry(code)
+        edit.Tables("Hdr").Columns.Add("BomID")
+        edit.Tables("Hdr").Rows(0)("BomID") = bom
+        edit.Tables("Hdr").Rows(0)("RecordDate") = ""
+        edit.Tables("Details").Columns.Add("BomStageID")
+        Dim lines = Stages("5")
+        lines.Tables("Stages").Columns.Add("DetailBOMID")
+        lines.Tables("Stages").Rows(0)("DetailBOMID") = bom
+        lines.Tables("StagesProd").Columns.Add("BOMID")
+        lines.Tables("StagesProd").Rows(0)("BOMID") = bom
+        lines.Tables("Altproduct").Columns.Add("BOMStageID")
+        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
+        Assert.Equal(DBNull.Value, Db.Query("SELECT RecordDate FROM BOM WHERE BomID = @p0", bom).Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub ApprovesBomThenCancelsIt()
         Dim code = Tag()
         boms.InsertData(Entry(code), Stages("5"))
