@@ -673,8 +673,21 @@ Public Class dsExportOrderProcess
 
                 strSalesInvoicNo = dsInvoiceHeader.Tables("Header").Rows(0)("InvoiceID")
                 strOrderRefID = dsInvoiceHeader.Tables("Header").Rows(0)("DocumentID")
+                sqlCmd.Parameters.AddWithValue("@DocumentID", strOrderRefID)
+                sqlCmd.Parameters.AddWithValue("@InvoiceID", strSalesInvoicNo)
+                sqlCmd.Parameters.AddWithValue("@OrderID", "" & .Item("OrderID"))
+                sqlCmd.Parameters.AddWithValue("@CompanyID", "" & .Item("CompanyID"))
+                sqlCmd.Parameters.AddWithValue("@LocationID", "" & .Item("LocationID"))
+                sqlCmd.Parameters.AddWithValue("@LobID", "" & .Item("LobID"))
+                sqlCmd.Parameters.AddWithValue("@YearID", "" & .Item("YearID"))
+                sqlCmd.Parameters.AddWithValue("@MonthID", "" & .Item("MonthID"))
+                sqlCmd.Parameters.AddWithValue("@DocumentType", "" & .Item("DocumentType"))
+                sqlCmd.Parameters.AddWithValue("@DocumentDate", Format(.Item("DocumentDate"), "MM/dd/yyyy"))
+                sqlCmd.Parameters.AddWithValue("@CurrencyID", "" & .Item("CurrencyID"))
+                sqlCmd.Parameters.AddWithValue("@ExchangeRate", "" & .Item("ExchangeRate"))
+                sqlCmd.Parameters.AddWithValue("@UserID", "" & .Item("UserID"))
                 'Updating Document Table For Document ID
-                strSQLQuery = "Update Document set Status='N' where DocumentID='" & strOrderRefID & "'"
+                strSQLQuery = "Update Document set Status='N' where DocumentID=@DocumentID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
@@ -685,18 +698,18 @@ Public Class dsExportOrderProcess
                 strSQLQuery = strSQLQuery & " (DocumentID,CompanyID,LocationID,LOBID,YearID,DocumentType,DocumentDate,DocumentNumber,UserDocumentNumber, "
                 strSQLQuery = strSQLQuery & " DueDate,CurrencyID,ExchangeRate,Remarks,Status,Preparedby,PreparedDate,SysDate,CreatedBy,ReferenceID) "
                 strSQLQuery = strSQLQuery & " VALUES ( '" & strInvoiceNumber & "',"
-                strSQLQuery = strSQLQuery & "'" & .Item("CompanyID") & "',"
-                strSQLQuery = strSQLQuery & "'" & .Item("LocationID") & "',"
-                strSQLQuery = strSQLQuery & "'" & .Item("LobID") & "',"
-                strSQLQuery = strSQLQuery & "'" & .Item("YearID") & "',"
-                strSQLQuery = strSQLQuery & "'" & .Item("DocumentType") & "',"
-                strSQLQuery = strSQLQuery & "'" & Format(.Item("DocumentDate"), "MM/dd/yyyy") & "',"
+                strSQLQuery = strSQLQuery & "@CompanyID,"
+                strSQLQuery = strSQLQuery & "@LocationID,"
+                strSQLQuery = strSQLQuery & "@LobID,"
+                strSQLQuery = strSQLQuery & "@YearID,"
+                strSQLQuery = strSQLQuery & "@DocumentType,"
+                strSQLQuery = strSQLQuery & "@DocumentDate,"
                 strSQLQuery = strSQLQuery & "'" & strDocumentNumber & "',"
                 strSQLQuery = strSQLQuery & "'" & strDocumentNumber & "',NULL,"
-                strSQLQuery = strSQLQuery & "'" & .Item("CurrencyID") & "',"
-                strSQLQuery = strSQLQuery & "'" & .Item("ExchangeRate") & "','Reverse Export Invoice','Y',"
-                strSQLQuery = strSQLQuery & "'" & .Item("UserID") & "','" & Format(.Item("DocumentDate"), "MM/dd/yyyy") & "',"
-                strSQLQuery = strSQLQuery & " getdate(),'" & .Item("UserID") & "','" & strOrderRefID & "') "
+                strSQLQuery = strSQLQuery & "@CurrencyID,"
+                strSQLQuery = strSQLQuery & "@ExchangeRate,'Reverse Export Invoice','Y',"
+                strSQLQuery = strSQLQuery & "@UserID,@DocumentDate,"
+                strSQLQuery = strSQLQuery & " getdate(),@UserID,@DocumentID) "
 
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
@@ -720,7 +733,7 @@ Public Class dsExportOrderProcess
                 strSQLQuery = strSQLQuery & " ,Port_Discharge,Final_Destination,Airway_BillNO,Bill_Date,Country,Prod_Register"
                 strSQLQuery = strSQLQuery & " ,Letter_Credit_No,Container_NO,Seal_NO,Shipping_Mark,Box_Name,Payment_Term,Drawback_No,Terms_Shipment,LC_No,LC_Date,Insurance"
                 strSQLQuery = strSQLQuery & " ,Nett_Weight,Gross_Weight,HS_Code,PALLETS"
-                strSQLQuery = strSQLQuery & " from ExpInvoice where InvoiceID='" & strSalesInvoicNo & "'"
+                strSQLQuery = strSQLQuery & " from ExpInvoice where InvoiceID=@InvoiceID"
 
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
@@ -728,7 +741,7 @@ Public Class dsExportOrderProcess
                 sqlCmd.ExecuteNonQuery()
 
 
-                strSQLQuery = "Select * from ExpInvoiceData where InvoiceID='" & strSalesInvoicNo & "'"
+                strSQLQuery = "Select * from ExpInvoiceData where InvoiceID=@InvoiceID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
@@ -752,7 +765,7 @@ Public Class dsExportOrderProcess
                     strSQLQuery = strSQLQuery & " Select '" & strInvoiceDataID & "','" & strInvoiceID & "','" & strInvoiceNumber & "',"
                     strSQLQuery = strSQLQuery & " ProductID,BatchNo,MfgDate,ExpiryDate,Qty,Rate,From_Packages,To_Packages,KIND_PACKAGING,Dimension From ExpInvoiceData "
 
-                    strSQLQuery = strSQLQuery & " Where ExpInvoiceData.InvoiceID='" & strSalesInvoicNo & "'"
+                    strSQLQuery = strSQLQuery & " Where ExpInvoiceData.InvoiceID=@InvoiceID"
                     strSQLQuery = strSQLQuery & " And ExpInvoiceData.ProductID='" & drDetails("ProductId").ToString & "'"
                     strSQLQuery = strSQLQuery & " And ExpInvoiceData.BatchNo='" & drDetails("BatchNo") & "'"
 
@@ -772,7 +785,7 @@ Public Class dsExportOrderProcess
                 ' Reversing the Stock Entries..!!!
 
 
-                strSQLQuery = "Select * from Stock where DocumentID='" & strOrderRefID & "'"
+                strSQLQuery = "Select * from Stock where DocumentID=@DocumentID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
@@ -795,7 +808,7 @@ Public Class dsExportOrderProcess
                     strSQLQuery = strSQLQuery & "'" & strInvoiceNumber & "',"
                     strSQLQuery = strSQLQuery & " ProductID, StandardID, ProductArID, Batch, StoreID, AccountID, OutQuantity,InQuantity,  "
                     strSQLQuery = strSQLQuery & " Source, Cost, ReasonID, Status, IsPosted, RefQuantity, LCostFactor"
-                    strSQLQuery = strSQLQuery & " from stock where stockid='" & dsDetails.Tables("Details").Rows(intStoRowCount)("StockID").ToString & "' and DocumentID='" & strOrderRefID & "'"
+                    strSQLQuery = strSQLQuery & " from stock where stockid='" & dsDetails.Tables("Details").Rows(intStoRowCount)("StockID").ToString & "' and DocumentID=@DocumentID"
                     sqlCmd.CommandText = strSQLQuery
                     sqlCmd.Connection = sqlDBConnection
                     sqlCmd.Transaction = sqlTrans
@@ -803,7 +816,7 @@ Public Class dsExportOrderProcess
 
                     'updating sales order details docqty ,invqty
                     strSQLQuery = "Update ExpSalesOrderDtls Set Inv_Qty=isnull(Inv_Qty,0) - " & Val(dsDetails.Tables("Details").Rows(intStoRowCount)("OutQuantity")) & ""
-                    strSQLQuery = strSQLQuery & " where DocumentID='" & dsInvoiceHeader.Tables("Header").Rows(0)("OrderID") & "' and ProductID='" & dsDetails.Tables("Details").Rows(intStoRowCount)("ProductID").ToString & "' "
+                    strSQLQuery = strSQLQuery & " where DocumentID=@OrderID and ProductID='" & dsDetails.Tables("Details").Rows(intStoRowCount)("ProductID").ToString & "' "
                     sqlCmd.CommandText = strSQLQuery
                     sqlCmd.Connection = sqlDBConnection
                     sqlCmd.Transaction = sqlTrans
@@ -812,7 +825,7 @@ Public Class dsExportOrderProcess
 
                 '-- Update Sales Order Status
                 strSQLQuery = "Select sum(Qty) -sum(Inv_qty) as Qty from ExpSalesOrderDtls "
-                strSQLQuery = strSQLQuery & " Where DocumentID='" & dsInvoiceHeader.Tables("Header").Rows(0)("OrderID") & "' group by DocumentID"
+                strSQLQuery = strSQLQuery & " Where DocumentID=@OrderID group by DocumentID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
@@ -821,7 +834,7 @@ Public Class dsExportOrderProcess
 
                 'Reset Detail Freeqty
                 strSQLQuery = "Update ExpSalesOrderDtls set Free_Inv_Qty=0"
-                strSQLQuery = strSQLQuery & " Where DocumentID='" & dsInvoiceHeader.Tables("Header").Rows(0)("OrderID") & "'"
+                strSQLQuery = strSQLQuery & " Where DocumentID=@OrderID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
@@ -831,7 +844,7 @@ Public Class dsExportOrderProcess
                 'Update the Order Status
 
                 strSQLQuery = "Update ExpSalesOrder set Status='P'"
-                strSQLQuery = strSQLQuery & " Where DocumentID='" & dsInvoiceHeader.Tables("Header").Rows(0)("OrderID") & "'"
+                strSQLQuery = strSQLQuery & " Where DocumentID=@OrderID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
@@ -848,8 +861,8 @@ Public Class dsExportOrderProcess
                 strSQLQuery = strSQLQuery & " SystemDate,IsPDC,CompanyID,LocationID,YearID,MonthID,isRecurring,SND_DOC_ID) Values ("
 
                 strSQLQuery = strSQLQuery & " '" & strNewGeneralLedgerID & "',"
-                strSQLQuery = strSQLQuery & " '" & strDocumentNumber & "','" & Format(.Item("DocumentDate"), "MM/dd/yyyy") & "','RSBCU','" & strDocumentNumber & "','" & Format(.Item("DocumentDate"), "MM/dd/yyyy") & "',NULL,"
-                strSQLQuery = strSQLQuery & " 'Reverse Export Invoice','V','" & .Item("UserID") & "',getdate(),'N','" & .Item("CompanyID") & "','" & .Item("LocationID") & "','" & .Item("YearID") & "','" & .Item("MonthID") & "','N','" & strInvoiceNumber & "')"
+                strSQLQuery = strSQLQuery & " '" & strDocumentNumber & "',@DocumentDate,'RSBCU','" & strDocumentNumber & "',@DocumentDate,NULL,"
+                strSQLQuery = strSQLQuery & " 'Reverse Export Invoice','V',@UserID,getdate(),'N',@CompanyID,@LocationID,@YearID,@MonthID,'N','" & strInvoiceNumber & "')"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
@@ -858,14 +871,14 @@ Public Class dsExportOrderProcess
                 strSQLQuery = "Insert Into ExpTaxData"
                 strSQLQuery = strSQLQuery & " (TaxID,DocumentID,Element_ID,Seq_ID,Ele_Position,Effect,Ele_Rate,Based_On,Ele_Value)  "
                 strSQLQuery = strSQLQuery & " Select newid(),'" & strInvoiceNumber & "',Element_ID,Seq_ID,Ele_Position,Effect,Ele_Rate,Based_On,Ele_Value "
-                strSQLQuery = strSQLQuery & " From ExpTaxData where DocumentID='" & strOrderRefID & "'"
+                strSQLQuery = strSQLQuery & " From ExpTaxData where DocumentID=@DocumentID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
                 sqlCmd.ExecuteNonQuery()
 
 
-                strSQLQuery = " update fadocuments set status='X',RevDocID ='" & strNewGeneralLedgerID.ToString & "' where SND_DOC_ID='" & strOrderRefID & "' and RevDocID is NULL"
+                strSQLQuery = " update fadocuments set status='X',RevDocID ='" & strNewGeneralLedgerID.ToString & "' where SND_DOC_ID=@DocumentID and RevDocID is NULL"
                 sqlCmd.CommandType = CommandType.Text
                 sqlCmd.CommandText = strSQLQuery
                 dsFaCommon.checkConnectionInTransaction(sqlCmd)
@@ -878,13 +891,13 @@ Public Class dsExportOrderProcess
                 strSQLQuery = strSQLQuery & " Select newid(),'" & strNewGeneralLedgerID & "',Credit,Debit,AccountType,"
                 strSQLQuery = strSQLQuery & " AccountID, faGeneralLedger.LocationID, faGeneralLedger.Narration, SeqNo, isContraEntry, MainAccountID from faGeneralLedger"
                 strSQLQuery = strSQLQuery & " Inner join faDocuments on faGeneralLedger.DocumentID=faDocuments.DocumentID "
-                strSQLQuery = strSQLQuery & " and faDocuments.SND_DOC_ID='" & strOrderRefID & "'"
+                strSQLQuery = strSQLQuery & " and faDocuments.SND_DOC_ID=@DocumentID"
                 sqlCmd.CommandText = strSQLQuery
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
                 sqlCmd.ExecuteNonQuery()
 
-                sqlCmd.CommandText = "Select FaGroupID from comLineOfBusiness where LOBID='" & .Item("LobID") & "'"
+                sqlCmd.CommandText = "Select FaGroupID from comLineOfBusiness where LOBID=@LobID"
                 sqlCmd.Connection = sqlDBConnection
                 sqlCmd.Transaction = sqlTrans
                 Dim strMainGroupCode As String = sqlCmd.ExecuteScalar.ToString
