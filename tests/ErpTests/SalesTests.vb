@@ -1189,6 +1189,18 @@ Public Class SalesExportOrderProcessTests
     End Sub
 
     <Fact>
+    Public Sub ReversesInvoiceForAUserWithAnApostrophe()
+        Dim sale As New ExportSale
+        sale.Invoice(4)
+        Dim invoice = sale.Invoices().Rows(0)
+        Dim data = Header(sale, invoice)
+        data.Tables("Header").Rows(0)("UserID") = "o'brien"
+        Assert.Equal("Invoice Reversed Successfully", process.ReverseInvoice(data, "127.0.0.1"))
+        Dim reversal = Db.Query("SELECT PreparedBy, DocumentDate FROM Document WHERE ReferenceID = @p0", invoice("DocumentID").ToString()).Rows(0)
+        Assert.Equal({"o'brien", "2024-08-20"}, {reversal("PreparedBy").ToString(), CDate(reversal("DocumentDate")).ToString("yyyy-MM-dd")})
+    End Sub
+
+    <Fact>
     Public Sub GivesReportConnection()
         Assert.Equal(DatabaseFixture.ConnectionString("ERP"), process.ReportConnection())
         Assert.NotNull(process.ReportCredentials().Tables("comParameter"))
