@@ -208,8 +208,9 @@ Public Class dsQuotationDetails
                 .CommandType = CommandType.Text
                 .CommandText = strSqlindentstatus
                 .Parameters.Clear()
-                ' Reads the indent ID from the last product row the loop visited, so table 1 must
-                ' hold at least one row and all its rows are taken to belong to the same indent.
+                ' Reads the indent ID from the last product row the loop visited, or from table 0
+                ' when table 1 has no rows; all product rows are taken to belong to the same indent.
+                If dr Is Nothing Then dr = DsStatusUpdate.Tables(0).Rows(0)
                 .Parameters.AddWithValue("@PurchaseIndentID", dr("PurchaseIndentID"))
                 .Transaction = trns
                 .ExecuteNonQuery()
