@@ -468,6 +468,18 @@ Public Class PurchaseQuotationDetailsTests
         Assert.Equal("Closed", Scalar("SELECT Status FROM PurchaseIndent WHERE PurchaseIndentID = @p0", indent))
         Assert.Equal("Closed", Scalar("SELECT Status FROM PurchaseIndentProduct WHERE PurchaseIndentProductID = @p0", line))
     End Sub
+
+    <Fact>
+    Public Sub ClosesIndentWithNoLinesListed()
+        Dim indent = NewId()
+        Db.Execute("INSERT INTO PurchaseIndent (PurchaseIndentID, DocumentID, Status) VALUES (@p0, @p1, 'Approved')", indent, NewId())
+        Dim data As New DataSet
+        data.Tables.Add(Table("Indent", "PurchaseIndentID"))
+        data.Tables.Add(Table("Lines", "PurchaseIndentProductID", "ProductID", "PurchaseIndentID"))
+        data.Tables(0).Rows.Add(indent)
+        Assert.Equal("Document Closed  Successfully", details.Doc_Status_Update(data, "L1", NewId(), company, "2024", "admin", Date.Today, "N", ""))
+        Assert.Equal("Closed", Scalar("SELECT Status FROM PurchaseIndent WHERE PurchaseIndentID = @p0", indent))
+    End Sub
 End Class
 
 <Collection("Database")>
