@@ -162,6 +162,25 @@ Public Class MastersAlternateProductTests
         Assert.Equal(2.5D, CDec(row("Quantity")))
         Assert.Equal(1, CInt(row("Priority")))
     End Sub
+
+    <Fact>
+    Public Sub SavesBackOpenedAlternatesThatHaveNoStandard()
+        Dim stage = Guid.NewGuid(), input = MastersRows.NewProduct(company), alternate = MastersRows.NewProduct(company)
+        Db.Execute("INSERT INTO BOMStage (BOMStageID) VALUES (@p0)", stage)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType) VALUES (@p0, @p1, @p2, 'INPUT')", Guid.NewGuid(), stage, input)
+        Dim ds As New DataSet
+        Dim table = ds.Tables.Add("AltProduct")
+        For Each column In {"ProductID", "StandardID", "Quantity", "Priority"}
+            table.Columns.Add(column)
+        Next
+        table.Rows.Add(alternate.ToString(), "", "3", "1")
+        alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString())
+        Dim opened = alternates.OpenAlt(stage.ToString(), input.ToString(), "")
+        Assert.Equal("Updated Successfully", alternates.UpdateAlternateProducts(opened, input.ToString(), stage.ToString()))
+        Dim row = alternates.OpenAlt(stage.ToString(), input.ToString(), "").Tables("AltProduct").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(alternate.ToString(), CStr(row("ProductID")).ToLower())
+        Assert.True(IsDBNull(row("StandardID")))
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -471,6 +490,22 @@ Public Class MastersUserRightsTests
     End Sub
 
     <Fact>
+    Public Sub FindsUsersWithoutTheirPasswords()
+        Dim user = MastersRows.Code(), location = Guid.NewGuid()
+        Db.Execute("INSERT INTO comLocMstr (LocationID, Code, LocName, CompanyID) VALUES (@p0, 'L', 'Loc', @p1)", location, company)
+        userRights.CmdSave_Click(Screen(user, location, Guid.NewGuid(), "N"))
+        Dim find As New DataSet
+        Dim table = find.Tables.Add("ToFind")
+        For Each column In {"UserID", "FirstName", "MiddleName", "LastName", "FullName", "Designation", "Department", "Title", "Email"}
+            table.Columns.Add(column)
+        Next
+        table.Rows.Add(user, "", "", "", "", "", "", "", "")
+        Dim results = userRights.cmdFind_Click(find).Tables("FindResults")
+        Assert.Equal(user, results.Rows.Cast(Of DataRow).Single()("UserID"))
+        Assert.False(results.Columns.Contains("Pwd"))
+    End Sub
+
+    <Fact>
     Public Sub ChangesPasswordOnlyWithTheOldOne()
         Dim user = MastersRows.Code()
         Db.Execute("INSERT INTO comUserMstr (UserID, Pwd) VALUES (@p0, 'old')", user)
@@ -771,6 +806,7 @@ Public Class MastersCustomerTests
         Dim opened = Db.Query("SELECT SND_ACC_ID, City FROM comCustomerLoc WHERE CustomerID = @p0 AND SND_ACC_ID <> @p1", New Guid(customer), accId).Rows.Cast(Of DataRow).Single()
         Assert.Equal("Nagpur", opened("City"))
         Assert.Equal(second.loc, Db.Query("SELECT LOC_ID FROM SndAccounts WHERE ACC_ID = @p0", opened("SND_ACC_ID")).Rows(0)(0))
+        Assert.Equal(#5/6/2024#, Db.Query("SELECT START_DATE FROM SndAccounts WHERE ACC_ID = @p0", opened("SND_ACC_ID")).Rows(0)(0))
         Assert.Single(New dsCustomer().GetCustomerList(second.com, second.loc, "").Tables("List").Rows)
     End Sub
 
@@ -784,6 +820,50 @@ Public Class MastersCustomerTests
         Assert.Equal("Customer Code  Updated.", New dsCustomer().UpdateData(ds(0), ds(1), ds(2), customer, "127.0.0.1"))
         Assert.Equal("D'Souza & Sons", Db.Query("SELECT CustomerName FROM comCustomerMstr WHERE CustomerID = @p0", New Guid(customer)).Rows(0)(0))
         Assert.Equal({"Cuncolim's Ward", "Cuncolim's Ward"}, Db.Query("SELECT CITY FROM SndAccountsAddress WHERE ACC_ID = @p0", accId).AsEnumerable().Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub SavesACustomerWhoseExciseDivisionHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("Quill Traders", "", "Pune")
+        ds(2).Tables(loc).Rows(0)("CE_DIVISION") = "Collector's Division"
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Assert.Equal("Collector's Division", Db.Query("SELECT CE_DIVISION FROM SndAccounts WHERE ACC_ID = @p0", accId).Rows(0)(0))
+        Assert.Equal("Collector's Division", Db.Query("SELECT CEDiv FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EditsACustomerWhoseExciseDivisionHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("Quill Traders", "", "Pune")
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Dim customer = Db.Query("SELECT CustomerID FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0).ToString()
+        ds = Screen("Quill Traders", accId, "Pune")
+        ds(2).Tables(loc).Rows(0)("CE_DIVISION") = "Collector's Division"
+        ds(2).Tables(loc).Rows(0)("LST_VALID") = "15/01/2026"
+        Assert.Equal("Customer Code  Updated.", New dsCustomer().UpdateData(ds(0), ds(1), ds(2), customer, "127.0.0.1"))
+        Assert.Equal("Collector's Division", Db.Query("SELECT CEDiv FROM comCustomerMstr WHERE CustomerID = @p0", New Guid(customer)).Rows(0)(0))
+        Dim account = Db.Query("SELECT CE_DIVISION, LST_VALID_UPTO FROM SndAccounts WHERE ACC_ID = @p0", accId).Rows(0)
+        Assert.Equal("Collector's Division", account("CE_DIVISION"))
+        Assert.Equal(#1/15/2026#, account("LST_VALID_UPTO"))
+    End Sub
+
+    <Fact>
+    Public Sub OpensTheAccountAtANewDepotWhenTheExciseDivisionHasAQuote()
+        NewSndLocation()
+        Dim ds = Screen("Quill Stores", "", "Pune")
+        Dim accId = New dsCustomer().InsertData(ds(0), ds(1), ds(2), "127.0.0.1").Split(" "c)(2)
+        Dim customer = Db.Query("SELECT CustomerID FROM comCustomerLoc WHERE SND_ACC_ID = @p0", accId).Rows(0)(0).ToString()
+        Dim second = New MastersCustomerTests()
+        second.NewSndLocation()
+        ds = second.Screen("Quill Stores", "", "Nagpur")
+        ds(2).Tables(second.loc).Rows(0)("CE_DIVISION") = "Collector's Division"
+        Assert.Equal("Customer Code  Updated.", New dsCustomer().UpdateData(ds(0), ds(1), ds(2), customer, "127.0.0.1"))
+        Dim opened = Db.Query("SELECT SND_ACC_ID, CEDiv FROM comCustomerLoc WHERE CustomerID = @p0 AND SND_ACC_ID <> @p1", New Guid(customer), accId).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("Collector's Division", opened("CEDiv"))
+        Dim account = Db.Query("SELECT CE_DIVISION, LST_VALID_UPTO FROM SndAccounts WHERE ACC_ID = @p0", opened("SND_ACC_ID")).Rows(0)
+        Assert.Equal("Collector's Division", account("CE_DIVISION"))
+        Assert.Equal(#12/31/2025#, account("LST_VALID_UPTO"))
     End Sub
 
     <Fact>

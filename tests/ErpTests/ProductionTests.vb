@@ -676,6 +676,26 @@ Public Class ProductionBomTests
     End Sub
 
     <Fact>
+    Public Sub EditsBomClearingItsRecordDate()
+        Dim code = Tag()
+        boms.InsertData(Entry(code), Stages("5"))
+        Dim bom = Db.Query("SELECT BomID FROM BOM WHERE Code = @p0", code).Rows(0)(0).ToString()
+        Dim edit = Entry(code)
+        edit.Tables("Hdr").Columns.Add("BomID")
+        edit.Tables("Hdr").Rows(0)("BomID") = bom
+        edit.Tables("Hdr").Rows(0)("RecordDate") = ""
+        edit.Tables("Details").Columns.Add("BomStageID")
+        Dim lines = Stages("5")
+        lines.Tables("Stages").Columns.Add("DetailBOMID")
+        lines.Tables("Stages").Rows(0)("DetailBOMID") = bom
+        lines.Tables("StagesProd").Columns.Add("BOMID")
+        lines.Tables("StagesProd").Rows(0)("BOMID") = bom
+        lines.Tables("Altproduct").Columns.Add("BOMStageID")
+        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
+        Assert.Equal(DBNull.Value, Db.Query("SELECT RecordDate FROM BOM WHERE BomID = @p0", bom).Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub ApprovesBomThenCancelsIt()
         Dim code = Tag()
         boms.InsertData(Entry(code), Stages("5"))
@@ -1171,6 +1191,20 @@ Public Class ProductionReleaseTests
     End Sub
 
     <Fact>
+    Public Sub ApprovesDeclaredStageTakingItsSampleOnce()
+        Dim order As Guid, stageLine = DeclaredStage(order)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 95)", stage, NewProduct("Wet " & Tag(), "SF"))
+        NewStore(location, "6A1F3C52-8E47-4B0D-9C21-3F5E7D9B1A07")
+        Dim data = Form("BMR")
+        Into(data, Table("Approve", "ProductionOrderStageID", "ProductionOrderID", "Status", "SampleQty", "BomID", "BomStageID", "StageOrder", "PlantID")) _
+            .Rows.Add(stageLine.ToString(), order.ToString(), "Approved", "2", bom.ToString(), stage.ToString(), "1", plant.ToString())
+        Dim errors As String = ""
+        release.cmdApprove_Click(data, "", errors, "tester")
+        Assert.Equal("Approved", Db.Query("SELECT Status FROM ProductionOrderStage WHERE ProductionOrderStageID = @p0", stageLine).Rows(0)(0))
+        Assert.Equal(2D, CDec(Db.Query("SELECT OutQuantity FROM StockWip WHERE ProductionOrderID = @p0 AND Source = 'S'", order).Rows.Cast(Of DataRow).Single()(0)))
+    End Sub
+
+    <Fact>
     Public Sub ApprovesTransferredPacks()
         Dim pack = NewProduct("Pack " & Tag(), "FG"), store = NewStore(location), stock = NewId()
         Dim lot = NewLot(location, pack, store, "AR" & Tag(), 0D)
@@ -1462,6 +1496,19 @@ Public Class ProductionBprApproveTests
         Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
         Dim allocated = exploded.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
         Assert.Equal({lot.ToString() & "=5", altLot.ToString() & "=3", lot.ToString() & "=1"}, allocated)
+    End Sub
+
+    <Fact>
+    Public Sub ScalesNeedOfALotWithLodButNoAssay()
+        Dim order As Guid, line = PackingLine(45, order), carton = NewProduct("Carton " & Tag(), "PM"), lod = NewId()
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, RoundOffValue) VALUES (NEWID(), @p0, 0)", carton)
+        Db.Execute("UPDATE BOMStageProduct SET IsReqQCCal = 1 WHERE BOMStageProductID = @p0", AddInput(packStage, carton, 2D))
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType, Quantity) VALUES (NEWID(), @p0, @p1, 'Output', 10)", packStage, pack)
+        Dim lot = NewLot(location, carton, NewStore(location, PlantStore), "AR" & Tag(), 50D)
+        Db.Execute("INSERT INTO Parameter (ParameterID, Code, Name) VALUES (@p0, 'LOD', 'Loss on drying')", lod)
+        Db.Execute("INSERT INTO ProductArQCParameterValue (ProductArQCParameterValueID, ProductArID, ProductQCParameterID, QCParameterValue) VALUES (NEWID(), @p0, @p1, 2)", lot, lod)
+        Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
+        Assert.Equal(9.18D, CDec(exploded.Tables("BMRAllocation").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
     End Sub
 End Class
 

@@ -575,6 +575,24 @@ Public Class StoresSamApprovalTests
     End Sub
 
     <Fact>
+    Public Sub PostsSecondAccountPairOfTheMappingAsDebitAndCredit()
+        Dim company = NewId(), location = LocationOf(company), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
+        Dim document = SavedAdjustment(location, store, product, lot, 9D, 5D)
+        Dim debit = NewId(), credit = NewId(), debit2 = NewId(), credit2 = NewId()
+        Db.Execute("INSERT INTO FaInvAccountMapping (D1AccountID, C1AccountId, D2AccountID, C2AccountId, ProductTypeID, Doc_type) VALUES (@p0, @p1, @p2, @p3, @p4, 'SAQ')", debit, credit, debit2, credit2, ProductTypeOf(product))
+        Db.Execute("INSERT INTO faChartOfAccounts (AccountID, AccountCode, AccountName, AccountType) VALUES (@p0, 'INV', 'Inventory', 'GLDR'), (@p1, 'ADJ', 'Adjustment', 'GLDR'), (@p2, 'INV2', 'Inventory 2', 'GLDR'), (@p3, 'ADJ2', 'Adjustment 2', 'GLDR')", debit, credit, debit2, credit2)
+        Db.Execute("INSERT INTO comMonthMstr (YearPeriodID, YearPK, PeriodID, FromDate, Upto_Date, LocationID) VALUES (@p0, @p1, 1, '2024-07-01', '2024-07-31', @p2)", NewId(), NewId(), location)
+        Using connection As New System.Data.SqlClient.SqlConnection(DatabaseFixture.ConnectionString("ERP")), command = connection.CreateCommand()
+            connection.Open()
+            command.Transaction = connection.BeginTransaction()
+            approval.InsertfaDetails(document.ToString(), "SAQ", location.ToString(), "07/05/2024", "boss", command, connection)
+            command.Transaction.Commit()
+        End Using
+        Dim ledger = Db.Query("SELECT AccountID, Debit, Credit FROM faGeneralLedger WHERE AccountID = @p0", credit2).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({0D, 8D}, {CDec(ledger("Debit")), CDec(ledger("Credit"))})
+    End Sub
+
+    <Fact>
     Public Sub RejectsAdjustmentAndReleasesAllocatedShortage()
         Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
         Db.Execute("UPDATE ProductAr SET AllocatedQty = 10 WHERE ProductArID = @p0", lot)
@@ -583,6 +601,19 @@ Public Class StoresSamApprovalTests
         Assert.Equal("Rejected", Db.Query("SELECT Status FROM ProductionDocument WHERE DocumentID = @p0", document).Rows(0)(0))
         Assert.Equal("Cancelled", Db.Query("SELECT Status FROM Document WHERE DocumentID = @p0", document).Rows(0)(0))
         Assert.Equal(6D, CDec(Db.Query("SELECT AllocatedQty FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub RejectsRevaluationAndKeepsTheLotRate()
+        Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location, 10D)
+        Dim document = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, DocumentType, LocationID) VALUES (@p0, 'SAV', @p1)", document, location)
+        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, Status) VALUES (@p0, @p1, 'NEW')", NewId(), document)
+        Db.Execute("INSERT INTO SamData (SamDataID, DocumentID, ProductID, ProductArID, NewRate) VALUES (@p0, @p1, @p2, @p3, 12.5)", NewId(), document, product, lot)
+        Assert.Equal("", approval.RejectData(document.ToString(), "SAV", "boss", #7/5/2024#))
+        Assert.Equal(10D, CDec(Db.Query("SELECT LandedRate FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
+        Assert.Equal("Rejected", Db.Query("SELECT Status FROM ProductionDocument WHERE DocumentID = @p0", document).Rows(0)(0))
+        Assert.Equal({"Cancelled", DBNull.Value}, Db.Query("SELECT Status, ApprovedBy FROM Document WHERE DocumentID = @p0", document).Rows(0).ItemArray)
     End Sub
 End Class
 
@@ -687,6 +718,38 @@ Public Class StoresGrnTests
         Assert.Equal({"L2024-RM-0001", "Sampling", "Sampling", "Sampling"}, {line("ArNumber"), line("LotStatus"), line("Status"), line("PurchaseStatus")})
         Assert.Equal(25D, CDec(line("LandedRate")))
         Assert.Equal(Db.Query("SELECT AccountID FROM GRNData WHERE DocumentID = @p0", document).Rows(0)(0), line("SupplierID"))
+    End Sub
+
+    <Fact>
+    Public Sub ReceivesGoodsEnteredByUserWhoseNameHoldsAQuote()
+        Dim company = NewId(), location = LocationOf(company), year = NewId(), definition = NewId(), product = NewProduct(), typeId = NewId()
+        Db.Execute("INSERT INTO comYearMstr (YearPK, FinYear, LocationID) VALUES (@p0, '2425', @p1)", year, location)
+        Db.Execute("INSERT INTO GRNDefination (GRNDefinationID, Name, GRNTypeID, GrnPrefix) VALUES (@p0, 'Purchase', @p1, 'GP')", definition, typeId)
+        Db.Execute("INSERT INTO Currency (CurrencyID, Code, Name, CompanyID, [DEFAULT]) VALUES (@p0, 'INR', 'Rupee', @p1, 'Y')", NewId(), company)
+        Db.Execute("UPDATE ProductType SET Prefix = 'RM' WHERE ProductTypeID = @p0", ProductTypeOf(product))
+        Db.Execute("INSERT INTO ProductMaterial (ProductMaterialID, ProductID, IsArRequired) VALUES (@p0, @p1, 1)", NewId(), product)
+        Dim data = ReceiptData(company, location, year, definition, NewId(), NewStore(location), product, "")
+        data.Tables("Document").Rows(0)("User") = "D'Souza"
+        Dim grnNo = grn.InsertData(data, #4/1/2024#, typeId.ToString(), "")
+        Assert.Equal({"D'Souza", "u1"}, Db.Query("SELECT PreparedBy, CreatedBy FROM Document WHERE UserDocumentNumber = @p0 AND LocationID = @p1", grnNo, location).Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub ReceivesStockTransferWhoseRemarksHoldAQuote()
+        Dim company = NewId(), location = LocationOf(company), year = NewId(), definition = NewId(), store = NewStore(location), product = NewProduct(), challan = NewId(), stmIn = "22516CFC-E42B-4C26-9AFD-D5D40F63B752"
+        Db.Execute("INSERT INTO comYearMstr (YearPK, FinYear, LocationID) VALUES (@p0, '2425', @p1)", year, location)
+        Db.Execute("INSERT INTO GRNDefination (GRNDefinationID, Name, GRNTypeID, GrnPrefix, grnsamplingapprovalreqd) VALUES (@p0, 'Transfer', @p1, 'GT', 'True')", definition, New Guid(stmIn))
+        Db.Execute("UPDATE ProductType SET Prefix = 'RM' WHERE ProductTypeID = @p0", ProductTypeOf(product))
+        Db.Execute("INSERT INTO DeliveryChallan (DeliveryChallanID, DocumentID) VALUES (@p0, @p1)", NewId(), challan)
+        Dim data = ReceiptData(company, location, year, definition, NewId(), store, product, "")
+        data.Tables("Document").Columns.Add("CurrencyID") : data.Tables("GRNDetails").Columns.Add("InTransitID")
+        data.Tables("Document").Rows(0)("CurrencyID") = NewId().ToString() : data.Tables("Document").Rows(0)("Remarks") = "Sent by O'Brien"
+        data.Tables("GRNDetails").Rows(0)("InTransitID") = challan.ToString()
+        Dim line = data.Tables("GRNProduct").Rows(0)
+        line("ManufacturerID") = "Null" : line("MfgDate") = DateSerial(1899, 12, 31) : line("ExpBBU") = DateSerial(1899, 12, 31)
+        Dim grnNo = grn.InsertSTMData(data, #4/1/2024#, stmIn)
+        Dim header = Db.Query("SELECT Remarks, CompanyID, PreparedBy, CreatedBy, PreparedDate FROM Document WHERE UserDocumentNumber = @p0 AND LocationID = @p1", grnNo, location).Rows(0)
+        Assert.Equal({"Sent by O'Brien", company, "stores", "u1", #4/1/2024#}, header.ItemArray)
     End Sub
 
     ''' <summary>A goods receipt of 10 against an order of 100 with 40 received; returns the GRN's document id and the order line.</summary>
