@@ -231,7 +231,7 @@ Public Class dsBPRPropose
 				.Parameters.AddWithValue("@ProductionOrderID", If(ProductionorderID, ""))
 				.Parameters.AddWithValue("@PackID", If(PackID, ""))
 				.Parameters.AddWithValue("@BomID", If(BomID, ""))
-				retValue = .ExecuteScalar.ToString
+				retValue = Convert.ToString(.ExecuteScalar)
 			End With
 			StrValue = retValue
 
@@ -1290,12 +1290,13 @@ Public Class dsBPRPropose
 				End With
 			End If
 
-			If DsDetails.Tables("Pack").Rows.Count > 0 Then
+			For i = 0 To DsDetails.Tables("Pack").Rows.Count - 1
 				If Not DsDetails.Tables("Pack").Rows(i)("NoOfPacks") = "" Then
-					With DsDetails.Tables("Pack").Rows(0)
+					With DsDetails.Tables("Pack").Rows(i)
 						ProductionorderProductID = C_Miscelleanous.GetNewID(Connection, DBTRANS)
 						StrQuery = " INSERT INTO [ProductionOrderProduct] ([ProductionOrderProductID], [ProductionOrderID], [ProductID], [BomId], [PlanQuantity], [Status], [DocumentID], [Remarks]) Values("
 						StrQuery &= " '" & Trim(ProductionorderProductID) & "', @ProductionOrderID, @PackID,@BomID, @PlanQuantity, 'New','" & strDOcumentID & "',@Remarks ) "
+						cmdInsert.Parameters.Clear()
 						cmdInsert.Parameters.AddWithValue("@ProductionOrderID", Trim(.Item("ID")))
 						cmdInsert.Parameters.AddWithValue("@PackID", Trim(.Item("PackID")))
 						cmdInsert.Parameters.AddWithValue("@BomID", Trim(.Item("BomID")))
@@ -1311,7 +1312,7 @@ Public Class dsBPRPropose
 						.ExecuteNonQuery()
 					End With
 				End If
-			End If
+			Next
 
 			With DsDetails.Tables("Document").Rows(0)
 			End With
