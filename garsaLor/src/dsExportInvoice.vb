@@ -824,10 +824,11 @@ Public Class dsExportInvoice
                             'Taxable Value
                             'FOB Value
                             DblValue = Val(dsProducts.Tables("Product").Compute("Sum(Cost)", ""))
-                            ' Element 01 is the summed cost times the exchange rate, rounded to a
-                            ' whole amount. For example, 100.3 at rate 80 gives 8024.
-                            dsEle.Tables("Element").Rows(intRows).Item("ELE_VALUE") = Math.Round(DblValue * Val(dsOrderHeader.Tables("OrdExcRate").Rows(0).Item("Exchange_rate")))
-                            DblOrigAmt = Math.Round(DblValue * Val(dsOrderHeader.Tables("OrdExcRate").Rows(0).Item("Exchange_rate")))
+                            ' Element 01 is the summed cost times the exchange rate, rounded to 2
+                            ' decimals, as the customer debit is. For example, 100.01 at rate 80 gives
+                            ' 8000.80.
+                            dsEle.Tables("Element").Rows(intRows).Item("ELE_VALUE") = Math.Round(DblValue * Val(dsOrderHeader.Tables("OrdExcRate").Rows(0).Item("Exchange_rate")), 2)
+                            DblOrigAmt = Math.Round(DblValue * Val(dsOrderHeader.Tables("OrdExcRate").Rows(0).Item("Exchange_rate")), 2)
                         Case "28"
                             'WOT
                             dsEle.Tables("Element").Rows(intRows).Item("EFFECT") = "A"
