@@ -1385,6 +1385,22 @@ Public Class ProductionBprProposeTests
         Db.Execute("INSERT INTO ProductionOrderStage (ProductionOrderStageID, ProductionOrderID, BOMStageID, ProductonQuantity, EquivalentQuantity, SampleQty) VALUES (NEWID(), @p0, @p1, 100, 95, 5)", order, stage)
         Assert.Equal(90D, CDec(propose.cmdViewClick(company.ToString(), location.ToString(), order.ToString()).Tables("BMR").Rows.Cast(Of DataRow).Single()("TotalQty")))
     End Sub
+
+    <Fact>
+    Public Sub ProposesEveryPackLineOfTheBatch()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved"), other = NewProduct("Pack " & Tag(), "FG")
+        Dim data = Proposal(order, "40")
+        data.Tables("Pack").Rows.Add(order.ToString(), order.ToString(), "", other.ToString(), packBom.ToString(), "20", "second", "New")
+        Dim errors As String = ""
+        propose.InsertData(data, "", errors)
+        Assert.Equal(2, propose.OpenBPR(company.ToString(), location.ToString(), "", "").Tables("Document").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub GivesNoStatusForAPackNotProposed()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved")
+        Assert.Equal("", propose.Status(pack.ToString(), packBom.ToString(), order.ToString()))
+    End Sub
 End Class
 
 <Collection("Database")>
