@@ -137,7 +137,7 @@ Public MustInherit Class SalesRows
             Order = export.FillSalesOrder(Customer.ToString()).Tables("SalesOrder").Rows(0)("DocumentID").ToString()
         End Sub
 
-        Public Function Invoice(quantity As Integer) As String
+        Public Function Invoice(quantity As Integer, Optional rate As String = "5") As String
             Dim h = Table("Header", "CompanyID", "LocationID", "DocumentType", "YearID", "DocumentDate", "OrderID", "LobID", "UserID", "AccountID", "Bill_Base", "Cust_Type", "Cr_Days", "MonthID", "LOC_ID")
             h.Columns("DocumentDate").DataType = GetType(Date)
             h.Rows.Add(Company.ToString(), Location.ToString(), "EXIN", Year.ToString(), InvoiceDate, Order, Lob.ToString(), "admin", Customer.ToString(), "FOB", "EXP", "30", Month.ToString(), SndLocation)
@@ -146,7 +146,7 @@ Public MustInherit Class SalesRows
             d.Columns("ExpDate").DataType = GetType(Date)
             d.Columns("InvQty").DataType = GetType(Double)
             d.Columns("Alct_Free_Qty").DataType = GetType(Double)
-            d.Rows.Add(Product.ToString(), "Prod", "X1", #1/1/2024#, #12/31/2026#, quantity, 0, "5", "9")
+            d.Rows.Add(Product.ToString(), "Prod", "X1", #1/1/2024#, #12/31/2026#, quantity, 0, rate, "9")
             Return New dsExportInvoice().InsertInvoice(Wrap(h), Wrap(d), "127.0.0.1")
         End Function
 
@@ -1118,6 +1118,14 @@ Public Class SalesExportInvoiceTests
         sale.Invoice(4)
         Assert.Equal(4D, CDec(Db.Query("SELECT SUM(s.OutQuantity) FROM Stock s INNER JOIN ExpInvoice e ON e.DocumentID = s.DocumentID WHERE e.OrderID = @p0", sale.Order).Rows(0)(0)))
         Assert.Equal(4D, CDec(Db.Query("SELECT Inv_Qty FROM ExpSalesOrderDtls WHERE DocumentID = @p0", sale.Order).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceAtARateWithCentsBalancesItsJournal()
+        Dim sale As New ExportSale
+        sale.Invoice(3, "5.01")
+        Assert.Equal(0D, CDec(Db.Query("SELECT SUM(g.Debit) - SUM(g.Credit) FROM faGeneralLedger g INNER JOIN faDocuments f ON f.DocumentID = g.DocumentID " &
+                                       "INNER JOIN ExpInvoice e ON e.DocumentID = f.SND_DOC_ID WHERE e.OrderID = @p0", sale.Order).Rows(0)(0)))
     End Sub
 End Class
 
