@@ -117,7 +117,7 @@ Public Class dsBMRPropose
                 .Parameters.AddWithValue("@ProductionOrderID", If(ProductionorderID, ""))
                 .Parameters.AddWithValue("@PackID", If(PackID, ""))
                 .Parameters.AddWithValue("@BomID", If(BomID, ""))
-                StrStatus = .ExecuteScalar().ToString
+                StrStatus = Convert.ToString(.ExecuteScalar())
             End With
             Status = StrStatus
         Catch ExpErr As Exception
