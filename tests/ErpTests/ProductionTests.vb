@@ -364,6 +364,11 @@ Public Class ProductionBmrProposeTests
         Assert.Single(propose.FrmEmail_Load().Tables("Email").Select("UserID = '" & user & "'"))
         Assert.Single(bpr.FrmEmail_Load().Tables("Email").Select("UserID = '" & user & "'"))
     End Sub
+
+    <Fact>
+    Public Sub GivesNoStatusForAPackNotProposed()
+        Assert.Equal("", propose.Status(NewId().ToString(), NewId().ToString(), NewId().ToString()))
+    End Sub
 End Class
 
 <Collection("Database")>
