@@ -619,6 +619,23 @@ Public Class ProductionBmrReviewTests
         Assert.Equal("Sampling", received("Status"))
         Assert.Equal(12D, CDec(received("InQuantity")))
     End Sub
+
+    <Fact>
+    Public Sub TakesReservedAlternatesInTurnUntilCovered()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), store = NewStore(location, PlantStore), lots As New List(Of Guid)
+        Dim line = AddInput(stage, item, 5D)
+        For Each reserved In {3D, 20D, 20D}
+            Dim alternate = NewProduct("Alt " & Tag()), lot = NewLot(location, alternate, store, "AR" & Tag(), 50D), reserve = NewId()
+            Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, @p2)", line, alternate, lots.Count + 1)
+            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, @p2)", reserve, lot, reserved)
+            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
+            lots.Add(lot)
+        Next
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Dim allocated = result.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
+        Assert.Equal({lots(0).ToString() & "=3", lots(1).ToString() & "=2"}, allocated)
+        Assert.Equal(5D, CDec(result.Tables("Shortage").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+    End Sub
 End Class
 
 <Collection("Database")>
