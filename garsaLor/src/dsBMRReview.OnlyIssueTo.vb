@@ -68,6 +68,9 @@ Partial Public Class dsBMRReview
             ' are used.
             If Not IsNothing(ObjConn) Then
                 SqlDa.SelectCommand = SQlCmd
+                ' Fill adds rows to an existing table, so it is cleared first and holds only this
+                ' item's lots.
+                If DsDetails.Tables.Contains("ProductArRev") Then DsDetails.Tables("ProductArRev").Clear()
                 SqlDa.Fill(DsDetails, "ProductArRev")
             End If
 
