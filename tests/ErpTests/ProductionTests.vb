@@ -636,6 +636,21 @@ Public Class ProductionBmrReviewTests
         Assert.Equal({lots(0).ToString() & "=3", lots(1).ToString() & "=2"}, allocated)
         Assert.Equal(5D, CDec(result.Tables("Shortage").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
     End Sub
+
+    <Fact>
+    Public Sub AllocatesEachLineFromItsOwnReservedLot()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), store = NewStore(location, PlantStore), lots As New List(Of Guid)
+        For Each quantity In {5D, 7D}
+            Dim item = NewProduct("Raw " & Tag()), lot = NewLot(location, item, store, "AR" & Tag(), 50D), reserve = NewId()
+            AddInput(stage, item, quantity, lots.Count + 1)
+            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 10)", reserve, lot)
+            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, product)
+            lots.Add(lot)
+        Next
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Dim allocated = result.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
+        Assert.Equal({lots(0).ToString() & "=5", lots(1).ToString() & "=7"}, allocated)
+    End Sub
 End Class
 
 <Collection("Database")>
