@@ -187,10 +187,9 @@ Public Class dsISTM
 
     End Function
 
-    Friend Function mGenerateID(ByVal strCode As String, ByVal FieldName As String, ByVal TableName As String, ByVal Prefix As String, ByVal CodeLength As Integer, Optional ByVal intIsSystem As Integer = 0) As String
+    Friend Function mGenerateID(ByVal myConnection As SqlConnection, ByVal objSqlTrans As SqlTransaction, ByVal strCode As String, ByVal FieldName As String, ByVal TableName As String, ByVal Prefix As String, ByVal CodeLength As Integer, Optional ByVal intIsSystem As Integer = 0) As String
         Dim Strsql As String
         Dim Anyvalue As Long
-        Dim myConnection As SqlConnection
         Dim m_dstGet As DataSet
         Dim m_dstTables As DataSet
         Dim clsException As System.Exception = Nothing
@@ -202,9 +201,6 @@ Public Class dsISTM
 
         Dim cmdGen As New SqlClient.SqlCommand
         Dim dasclsLogin As New SqlClient.SqlDataAdapter
-        Dim objdba As New DataBaseAccessSystem
-
-        myConnection = objdba.dbConnection_SND_POSTING
 
         Try
             If intIsSystem <> 1 Then
@@ -216,6 +212,7 @@ Public Class dsISTM
             With cmdGen
                 .CommandType = CommandType.Text
                 .Connection = myConnection
+                .Transaction = objSqlTrans
                 .CommandText = Strsql
             End With
             dasclsLogin.SelectCommand = cmdGen
@@ -259,16 +256,10 @@ Public Class dsISTM
             clsException = excCls
         End Try
 
-        If Not myConnection.State = ConnectionState.Open Then
-        Else
-            myConnection.Close()
-
-        End If
         myConnection = Nothing
         m_dstTables = Nothing
         m_dstGet = Nothing
         cmdGen = Nothing
-        objdba = Nothing
         If Not clsException Is Nothing Then
             Throw New ApplicationException(clsException.Message & vbNewLine & _
                                            TypeName(Me) & ":" & _
@@ -317,7 +308,7 @@ Public Class dsISTM
                 strProdCode = cmdSndTransfer.ExecuteScalar.ToString
 
                 If strProdCode = "" Then
-                    strProdCode = mGenerateID(strProdCode, "Prod_ID", "SndHoProduct", "", 18)
+                    strProdCode = mGenerateID(myConnection, objSqlTrans, strProdCode, "Prod_ID", "SndHoProduct", "", 18)
 
                     sSQLPROD = " Select * from Product where ProductID =" & dstForm.Tables("Product").Rows(i)("ItemID").ToString & ""
 
@@ -711,17 +702,6 @@ Public Class dsISTM
         Dim strSNDPosting As String
 
         Try
-            'For SND posting
-            If DsDetails.Tables("Document").Rows(0)("ToStoreID") = "60A7FA60-F81C-4F5D-9484-C6C6FE557256" Then
-                strSNDPosting = CmdsndTransfer_Click_Qty(DsDetails, myConnection, Sqltran)
-                If Not strSNDPosting = "Saved" Then
-                    InsertData = strSNDPosting
-                    Sqltran.Rollback()
-                    Sqltran = Nothing
-                    Exit Try
-                End If
-            End If
-
             'Document
             If DsDetails.Tables("Document").Rows.Count > 0 Then
                 dtDocNo = dsMiscellaneous.Get_Doc_ID(myConnection, Sqltran, DsDetails.Tables("Document").Rows(0)("CompanyID"), DsDetails.Tables("Document").Rows(0)("LocationID"), DsDetails.Tables("Document").Rows(0)("DocumentType"), DsDetails.Tables("Document").Rows(0)("YearID"), DsDetails.Tables("Document").Rows(0)("DocumentDate"), "", "", "")
@@ -905,6 +885,17 @@ Public Class dsISTM
                     End If
                     dsarTo = Nothing
                 Next
+            End If
+
+            'For SND posting
+            If DsDetails.Tables("Document").Rows(0)("ToStoreID") = "60A7FA60-F81C-4F5D-9484-C6C6FE557256" Then
+                strSNDPosting = CmdsndTransfer_Click_Qty(DsDetails, myConnection, Sqltran)
+                If Not strSNDPosting = "Saved" Then
+                    InsertData = strSNDPosting
+                    Sqltran.Rollback()
+                    Sqltran = Nothing
+                    Exit Try
+                End If
             End If
 
             Sqltran.Commit()
