@@ -145,6 +145,8 @@ Public Class dsProductionApprove
         ' BeginTransaction needs an open connection, so dbConnection has to return one that is
         ' already open.
         Dim SqlTrans As SqlTransaction = objCon.BeginTransaction(IsolationLevel.ReadCommitted)
+        Dim SqlTrans_SND As SqlTransaction = DbAccess.dbConnection_SND_POSTING.BeginTransaction
+        Dim objSndConn As SqlConnection = SqlTrans_SND.Connection
         Dim objex As Exception = Nothing
         Try
 
@@ -156,9 +158,10 @@ Public Class dsProductionApprove
 
                 For i = 0 To DsInsert.Tables("Approve").Rows.Count - 1
 
-                    sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn))
+                    sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn), SqlTrans_SND)
                     If sReturnID = "" Then
                         SqlTrans.Rollback()
+                        SqlTrans_SND.Rollback()
                         sReturnVal = "Approved Failed"
                         GoTo Last
                     End If
@@ -167,17 +170,20 @@ Public Class dsProductionApprove
                 Next
             End If
             SqlTrans.Commit()
+            SqlTrans_SND.Commit()
             sReturnVal = " Approved Successfully"
         Catch Ex As Exception
             sReturnVal = "ERROR : " & Ex.Message
             SqlTrans.Rollback()
+            SqlTrans_SND.Rollback()
             objCmd = Nothing
             objex = Ex
         End Try
-' Last is reached both after a rollback in the loop and after the Try block; either way the
-' connection is closed here.
+' Last is reached both after a rollback in the loop and after the Try block; either way both
+' connections are closed here.
 Last:
         If objCon.State = ConnectionState.Open Then objCon.Close()
+        If objSndConn.State = ConnectionState.Open Then objSndConn.Close()
         objCon = Nothing
         DbAccess = Nothing
         If Not (objex Is Nothing) Then
@@ -190,7 +196,8 @@ Last:
 
     ''' <summary>
     ''' Approves the flagged rows inside one ReadCommitted transaction on the production
-    ''' database. A failing step rolls back every order of the call on that database.
+    ''' database and one on the SND database. A failing step rolls back every order of the call
+    ''' on both.
     ''' </summary>
     Public Function UpdateData(ByVal DsInsert As DataSet) As String
         Dim DbAccess As New DataBaseAccessSystem
@@ -200,6 +207,8 @@ Last:
         Dim sReturnVal As String
         objCon = DbAccess.dbConnection
         Dim SqlTrans As SqlTransaction = objCon.BeginTransaction(IsolationLevel.ReadCommitted)
+        Dim SqlTrans_SND As SqlTransaction = DbAccess.dbConnection_SND_POSTING.BeginTransaction
+        Dim objSndConn As SqlConnection = SqlTrans_SND.Connection
         Dim objex As Exception = Nothing
         Try
 
@@ -240,6 +249,7 @@ Last:
                         sReturnID = UpdateWipItem(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn))
                         If sReturnID = "" Then
                             SqlTrans.Rollback()
+                            SqlTrans_SND.Rollback()
                             sReturnVal = "Approved Failed"
                             GoTo Last
                         End If
@@ -248,6 +258,7 @@ Last:
                         sReturnID = GetCost(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn), DsInsert.Tables("Approve").Rows(i).Item("BatchNo"), DsInsert.Tables("Approve").Rows(i).Item("BatchSize"))
                         If sReturnID = "" Then
                             SqlTrans.Rollback()
+                            SqlTrans_SND.Rollback()
                             sReturnVal = "Approved Failed"
                             GoTo Last
                         End If
@@ -256,9 +267,10 @@ Last:
                         ' UpdateSNDStock reads ProductionOrder and ProductAr through this
                         ' transaction, so it sees the status and rate changes made above
                         ' before they are committed.
-                        sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn))
+                        sReturnID = UpdateSNDStock(objCon, SqlTrans, DsInsert.Tables("Approve").Rows(i).Item(sOrderColumn), SqlTrans_SND)
                         If sReturnID = "" Then
                             SqlTrans.Rollback()
+                            SqlTrans_SND.Rollback()
                             sReturnVal = "Approved Failed"
                             GoTo Last
                         End If
@@ -267,17 +279,20 @@ Last:
                 Next
             End If
             SqlTrans.Commit()
+            SqlTrans_SND.Commit()
             sReturnVal = " Approved Successfully"
         Catch Ex As Exception
             sReturnVal = "ERROR : " & Ex.Message
             SqlTrans.Rollback()
+            SqlTrans_SND.Rollback()
             objCmd = Nothing
             objex = Ex
         End Try
-' Last is reached both after a rollback in the loop and after the Try block; either way the
-' connection is closed here.
+' Last is reached both after a rollback in the loop and after the Try block; either way both
+' connections are closed here.
 Last:
         If objCon.State = ConnectionState.Open Then objCon.Close()
+        If objSndConn.State = ConnectionState.Open Then objSndConn.Close()
         objCon = Nothing
         DbAccess = Nothing
         If Not (objex Is Nothing) Then
@@ -290,7 +305,7 @@ Last:
     ''' Posts a goods receipt document and stock ledger rows for one order into the SND
     ''' database. Returns "SucessFully" or throws.
     ''' </summary>
-    Public Function UpdateSNDStock(ByVal ObjConn As SqlConnection, ByVal sqltrans As SqlTransaction, ByVal sProductionOrderId As String) As String
+    Public Function UpdateSNDStock(ByVal ObjConn As SqlConnection, ByVal sqltrans As SqlTransaction, ByVal sProductionOrderId As String, Optional ByVal SqlTrans_SND As SqlTransaction = Nothing) As String
         Dim objMisc As New dsMiscelleanous
         Dim ds As New DataSet
         Dim objAdapter As New SqlDataAdapter
@@ -299,12 +314,12 @@ Last:
         'Start for SND DB
         Dim objSndConn As SqlConnection
         Dim DbAccess As New DataBaseAccessSystem
-        objSndConn = DbAccess.dbConnection_SND_POSTING
-        ' The SND posting runs on its own connection and transaction, separate from the
-        ' caller's. It commits at the end of this method, so an order's goods receipt and
-        ' ledger rows stay in the distribution database even if the caller later rolls back
-        ' its own transaction because a later order failed.
-        Dim SqlTrans_SND As SqlTransaction = objSndConn.BeginTransaction
+        ' The SND posting runs in the caller's SND transaction when one is given, and the caller
+        ' commits or rolls it back with its own. Without one it runs on its own connection and
+        ' transaction, committed at the end of this method.
+        Dim blnOwnSND As Boolean = SqlTrans_SND Is Nothing
+        If blnOwnSND Then SqlTrans_SND = DbAccess.dbConnection_SND_POSTING.BeginTransaction
+        objSndConn = SqlTrans_SND.Connection
 
         Dim strSndDocID As String
         Dim ssql As String
@@ -400,8 +415,8 @@ Last:
                                 .Transaction = SqlTrans_SND
                             End With
                             ' A missing batch rate aborts the posting. The throw rolls back
-                            ' the SND transaction and, through the wrapped exception, the
-                            ' caller's transaction as well.
+                            ' the SND transaction, here or in the caller that passed it, and
+                            ' through the wrapped exception the caller's transaction as well.
                             If ObjCmd.ExecuteScalar = 0 Then
                                 Throw New System.ApplicationException("Please define Batch Rate in SND")
                             End If
@@ -495,17 +510,17 @@ Last:
                     End With
                 Next
             End If
-            SqlTrans_SND.Commit()
+            If blnOwnSND Then SqlTrans_SND.Commit()
             Return ("SucessFully")
 
 
         Catch ex As Exception
-            SqlTrans_SND.Rollback()
+            If blnOwnSND Then SqlTrans_SND.Rollback()
             ObjCmd = Nothing
             UpdateSNDStock = ""
             exe = ex
         Finally
-            objSndConn.Close()
+            If blnOwnSND Then objSndConn.Close()
         End Try
         If Not (exe Is Nothing) Then
             Throw (New ApplicationException(exe.Message & vbCrLf & TypeName(Me) & ":" & exe.TargetSite.Name))
