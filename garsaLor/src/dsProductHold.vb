@@ -525,10 +525,9 @@ Public Class dsProductHold
     ''' Prefix "P", CodeLength 6 and highest code "P00041" give "P00042". When the table has no
     ''' matching code, the series starts at 1.
     ''' </summary>
-    Friend Function mGenerateID(ByVal strCode As String, ByVal FieldName As String, ByVal TableName As String, ByVal Prefix As String, ByVal CodeLength As Integer, Optional ByVal intIsSystem As Integer = 0) As String
+    Friend Function mGenerateID(ByVal cn As SqlClient.SqlConnection, ByVal objtran As SqlClient.SqlTransaction, ByVal strCode As String, ByVal FieldName As String, ByVal TableName As String, ByVal Prefix As String, ByVal CodeLength As Integer, Optional ByVal intIsSystem As Integer = 0) As String
         Dim dtCodes As New DataSet
         Dim dtReference As New DataSet
-        Dim cn As SqlClient.SqlConnection
         Dim intCounter As Integer
         Dim strNewCode As String
         Dim lngLastID As Long
@@ -539,10 +538,7 @@ Public Class dsProductHold
         Dim daTemp As New SqlClient.SqlDataAdapter
 
         Dim strSQL As String
-        Dim objDBaseAccess As New DataBaseAccessSystem
         Try
-            cn = objDBaseAccess.dbConnection_SND_POSTING
-
             ' With intIsSystem = 1, rows flagged ISSYSTEM = 1 are left out of the numbering.
             If intIsSystem <> 1 Then
                 ' FieldName, TableName and Prefix are placed straight into the SQL text, so a
@@ -560,6 +556,7 @@ Public Class dsProductHold
             With cmdTemp
                 .CommandType = CommandType.Text
                 .Connection = cn
+                .Transaction = objtran
                 .CommandText = strSQL
             End With
             daTemp.SelectCommand = cmdTemp
@@ -609,11 +606,9 @@ Public Class dsProductHold
             exError = objException
         End Try
 
-        If cn.State = ConnectionState.Open Then cn.Close()
         cn = Nothing
         dtCodes = Nothing
         dtReference = Nothing
-        objDBaseAccess = Nothing
 
         daTemp = Nothing
 
@@ -675,7 +670,7 @@ Public Class dsProductHold
                     If strProduct = "" Then
                         ' Product IDs on the SND side are 18 characters long, and the next one
                         ' follows the highest existing Prod_ID.
-                        strProduct = mGenerateID(strProduct, "Prod_ID", "SndHoProduct", "", 18, 0)
+                        strProduct = mGenerateID(objSQLConnection_SND, objSQLTransaction_SND, strProduct, "Prod_ID", "SndHoProduct", "", 18, 0)
                         strSQL = " Select * from Product where ProductID = @ProductID"
                         objSQLCommand.CommandText = strSQL
                         objSQLCommand.Parameters.Clear()
@@ -817,12 +812,12 @@ Public Class dsProductHold
                         .Transaction = objSQLTransaction_SND
                     End With
                     ' A batch with no rate row stops the whole run. Work for earlier rows, and any
-                    ' SndHoProduct row just created for this one, is committed on both databases,
+                    ' SndHoProduct row just created for this one, is rolled back on both databases,
                     ' this message is returned and later rows are skipped. No other path assigns
                     ' the result, so a caller sees Nothing when every row was posted.
                     If objSQLCommand_SND.ExecuteScalar = 0 Then
-                        objSQLTransaction.Commit()
-                        objSQLTransaction_SND.Commit()
+                        objSQLTransaction.Rollback()
+                        objSQLTransaction_SND.Rollback()
                         CmdsndTransfer_Click_Qty = "Please define Batch Rate in SND"
                         Exit Try
                     Else
@@ -930,7 +925,11 @@ Public Class dsProductHold
         If objSQLConnection.State = ConnectionState.Open Then
             objSQLConnection.Close()
         End If
+        If objSQLConnection_SND.State = ConnectionState.Open Then
+            objSQLConnection_SND.Close()
+        End If
         objSQLConnection = Nothing
+        objSQLConnection_SND = Nothing
         objDBAccess = Nothing
         objSQLCommand = Nothing
         objSQLTransaction = Nothing
