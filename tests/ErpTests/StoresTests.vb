@@ -426,6 +426,49 @@ Public Class StoresIstmTests
         Dim balance = Function(store As Guid) New dsPhysical().cmdView_Click(store.ToString(), "", location.ToString()).Tables("Stock").AsEnumerable().Sum(Function(r) CDec(r("BalQty")))
         Assert.Equal({4D, 6D}, {balance(source), balance(target)})
     End Sub
+
+    ''' <summary>A transfer of one unit of a new lot of each product into the store whose transfers post to SND, each lot rated in SND under the id given for it.</summary>
+    Private Function SndTransfer(products() As Guid, sndIds() As String) As DataSet
+        Dim company = NewId(), location = LocationOf(company), store = NewStore(location), sndLocation = Tag().Substring(0, 8)
+        Db.Execute("UPDATE comLocMstr SET SND_LOC_ID = @p1 WHERE LocationID = @p0", location, sndLocation)
+        Db.Execute("INSERT INTO comCompanyMstr (CompanyID, CompanyName) SELECT @p0, 'Company' WHERE NOT EXISTS (SELECT * FROM comCompanyMstr)", company)
+        Snd("INSERT INTO SndHOLocation (LOC_ID, LOC_ACC_ID, COM_ID, LOC_STATE) VALUES (@p0, 'ACC1', 'C1', 'MH')", sndLocation)
+        Snd("INSERT INTO sndhoaccountingyear (Year_ID, year_begin, year_end) SELECT 'Y2425', '2024-04-01', '2025-03-31' WHERE NOT EXISTS (SELECT * FROM sndhoaccountingyear WHERE Year_ID = 'Y2425')")
+        Dim document = DocumentTable(company, location, store, "IST", #10/7/2024#), lines = Table("Product", "ItemID", "ArID", "ArNumber", "Quantity")
+        document.Columns.Add("ToStoreID")
+        document.Rows(0)("ToStoreID") = "60A7FA60-F81C-4F5D-9484-C6C6FE557256"
+        For i = 0 To products.Length - 1
+            Dim lot = NewLot(products(i), store, location), arNumber = Db.Query("SELECT ArNumber FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)
+            Db.Execute("UPDATE ProductAr SET MfgDate = '2024-01-15', ExpiryDate = '2026-01-14' WHERE ProductArID = @p0", lot)
+            Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4) VALUES (@p0, @p1, @p2, 'MH', 1)", sndIds(i), sndLocation, arNumber)
+            lines.Rows.Add(Quoted(products(i)), Quoted(lot), arNumber, "1")
+        Next
+        Return DataSetOf(document, lines)
+    End Function
+
+    <Fact>
+    Public Sub PostsNothingToSndWhenTheTransferIsRefused()
+        Dim product = NewProduct(), sndProduct = "P" & Tag()
+        Db.Execute("UPDATE Product SET SND_PROD_ID = @p1 WHERE ProductID = @p0", product, sndProduct)
+        Dim data = SndTransfer({product}, {sndProduct}), document = data.Tables("Document").Rows(0)
+        ' A transfer to another store dated a day later leaves the SND one back-dated, and so refused.
+        document("ToStoreID") = NewStore(New Guid(document("LocationID").ToString())).ToString()
+        document("DocumentDate") = #10/8/2024#
+        istm.InsertData(data)
+        document("ToStoreID") = "60A7FA60-F81C-4F5D-9484-C6C6FE557256"
+        document("DocumentDate") = #10/7/2024#
+        Assert.Throws(Of ApplicationException)(Function() istm.InsertData(data))
+        Assert.Empty(Snd("SELECT * FROM sndStockLedger WHERE PROD_ID = @p0", sndProduct).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub PostsTwoProductsNewToSndUnderIdsOfTheirOwn()
+        ' A product new to SND takes the id after the highest one there.
+        Dim last = Snd("SELECT PROD_ID FROM SndHoProduct").AsEnumerable().Select(Function(r) CLng(r(0))).DefaultIfEmpty(0).Max()
+        Dim ids = {(last + 1).ToString("D18"), (last + 2).ToString("D18")}
+        Assert.Equal("Document No.  1 Inserted Successfully", istm.InsertData(SndTransfer({NewProduct(), NewProduct()}, ids)))
+        Assert.Equal(2, Snd("SELECT * FROM sndStockLedger WHERE PROD_ID IN (@p0, @p1)", ids(0), ids(1)).Rows.Count)
+    End Sub
 End Class
 
 <Collection("Database")>
