@@ -1177,6 +1177,33 @@ Public Class ProductionApproveTests
         Assert.Equal(12D, CDec(Snd("SELECT IN_QTY FROM sndStockLedger WHERE PROD_ID = @p0 AND LOC_ID = @p1", sndProduct, sndLocation).Rows(0)(0)))
         Assert.Single(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0 AND DOC_TYPE = 'TGRN'", sndLocation).Rows)
     End Sub
+
+    <Fact>
+    Public Sub PostsNothingToSalesStockWhenALaterBatchFails()
+        Dim sndLocation = Tag(), sndProduct = Tag(), lob = NewId(), bsr = NewId(), pack = NewProduct("Pack " & Tag(), "PM"), data As New DataSet
+        Db.Execute("INSERT INTO comCompanyMstr (CompanyID, CompanyName, Snd_Com_Id) VALUES (@p0, 'Maker', @p1)", company, Tag())
+        Db.Execute("INSERT INTO comLocMstr (LocationID, LocName, CompanyID, SND_LOC_ID) VALUES (@p0, 'Plant', @p1, @p2)", location, company, sndLocation)
+        Db.Execute("INSERT INTO comLineOfBusiness (LOBID, LOBNAME, snd_lob_ID) VALUES (@p0, 'Pharma', @p1)", lob, Tag())
+        Db.Execute("UPDATE Product SET ProductTypeID = '50CCFEEB-EDBE-11D7-8C65-0008A141D63A', SND_PROD_ID = @p1, LOBID = @p2 WHERE ProductID = @p0", pack, sndProduct, lob)
+        Db.Execute("INSERT INTO PTNType (PTNTypeID, Name) VALUES (@p0, 'BSR TRANSFER')", bsr)
+        Snd("INSERT INTO SndHOLocation (LOC_ID, LOC_ACC_ID, COM_ID, LOC_STATE) VALUES (@p0, 'ACC1', 'C1', 'MH')", sndLocation)
+        Snd("INSERT INTO sndhoaccountingyear (Year_ID, year_begin, year_end) VALUES ('2324', '2023-04-01', '2024-03-31')")
+        Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4) VALUES (@p0, @p1, 'B1', 'MH', 7)", sndProduct, sndLocation)
+        Dim approving = Into(data, Table("Approve", "ProdOrdId", "yn", "BatchNo", "BatchSize"))
+        ' The second batch's packs have no rate in SND, so its posting fails after the first one's.
+        For Each packBatch In {"B1", "B2"}
+            Dim order = NewOrder(company, location, plant, product, bom, "BMR", "PrdnEnd"), lot = NewLot(location, pack, NewStore(location), "AR" & Tag(), 12D), transfer = NewId(), stock = NewId()
+            Db.Execute("UPDATE ProductAr SET BatchNo = @p1 WHERE ProductArID = @p0", lot, packBatch)
+            Db.Execute("UPDATE ProductionOrder SET ManufacturingDate = '2024-01-10', ExpiryDate = '2025-12-31' WHERE ProductionOrderID = @p0", order)
+            Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate) VALUES (@p0, @p1, @p2, 'PTN', '2024-01-18')", transfer, company, location)
+            Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID, Status) VALUES (NEWID(), @p0, @p1, 'Updated')", transfer, order)
+            Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, ProductArID, InQuantity, OutQuantity) VALUES (@p0, @p1, @p2, @p3, 12, 0)", stock, transfer, pack, lot)
+            Db.Execute("INSERT INTO PTNData (PTNDataID, PtnTypeID, DocumentID, StockID, ProductID, Quantity) VALUES (NEWID(), @p0, @p1, @p2, @p3, 12)", bsr, transfer, stock, pack)
+            approving.Rows.Add(order.ToString(), "Y", Db.Query("SELECT BatchNo FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0), "100")
+        Next
+        Assert.Throws(Of ApplicationException)(Function() approve.UpdateData(data))
+        Assert.Empty(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0", sndLocation).Rows)
+    End Sub
 End Class
 
 <Collection("Database")>
