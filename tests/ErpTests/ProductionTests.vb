@@ -1348,6 +1348,38 @@ Public Class ProductionHoldTests
         Assert.Equal(4D, CDec(Snd("SELECT IN_QTY FROM sndStockLedger WHERE PROD_ID = @p0 AND LOC_ID = @p1", sndProduct, sndLocation).Rows(0)(0)))
         Assert.Single(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0 AND DOC_TYPE = 'TGRN'", sndLocation).Rows)
     End Sub
+
+    ''' <summary>The SND transfer rows of a release of 4 of each lot, SND given the location and a rate for each lot under the SND product id given for it (none for Nothing).</summary>
+    Private Function SndRelease(lots() As Guid, sndIds() As String) As DataSet
+        Dim sndLocation = Tag(), data As New DataSet, rows = Into(data, Table("HoldRelease", "ProductID", "ProductArID", "locationID", "DOC_DATE", "Arnumber", "HoldRelease"))
+        Db.Execute("INSERT INTO comLocMstr (LocationID, LocName, SND_LOC_ID) VALUES (@p0, 'Depot', @p1)", location, sndLocation)
+        Snd("INSERT INTO SndHOLocation (LOC_ID, LOC_ACC_ID, COM_ID, LOC_STATE) VALUES (@p0, 'ACC1', 'C1', 'MH')", sndLocation)
+        Snd("INSERT INTO sndhoaccountingyear (Year_ID, year_begin, year_end) VALUES ('2324', '2023-04-01', '2024-03-31')")
+        For i = 0 To lots.Length - 1
+            Dim held = Db.Query("SELECT ProductID, ArNumber FROM ProductAr WHERE ProductArID = @p0", lots(i)).Rows(0)
+            Db.Execute("UPDATE ProductAr SET MfgDate = '2023-12-01', ExpiryDate = '2025-11-30' WHERE ProductArID = @p0", lots(i))
+            If sndIds(i) IsNot Nothing Then Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4) VALUES (@p0, @p1, @p2, 'MH', 7)", sndIds(i), sndLocation, held("ArNumber"))
+            rows.Rows.Add(held("ProductID").ToString(), lots(i).ToString(), location.ToString(), #1/20/2024#, held("ArNumber"), 4)
+        Next
+        Return data
+    End Function
+
+    <Fact>
+    Public Sub PostsNothingToSalesStockWhenALaterBatchHasNoRate()
+        Dim sndProduct = Tag(), unrated = NewLot(location, item, store, "AR" & Tag(), 10D)
+        Db.Execute("UPDATE Product SET SND_PROD_ID = @p1 WHERE ProductID = @p0", item, sndProduct)
+        Assert.Equal("Please define Batch Rate in SND", holds.CmdsndTransfer_Click_Qty(SndRelease({lot, unrated}, {sndProduct, Nothing})))
+        Assert.Empty(Snd("SELECT * FROM sndStockLedger WHERE PROD_ID = @p0", sndProduct).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub PostsTwoProductsNewToSalesStockUnderIdsOfTheirOwn()
+        ' A product new to SND takes the id after the highest one there.
+        Dim last = Snd("SELECT PROD_ID FROM SndHoProduct").AsEnumerable().Select(Function(r) CLng(r(0))).DefaultIfEmpty(0).Max()
+        Dim ids = {(last + 1).ToString("D18"), (last + 2).ToString("D18")}
+        holds.CmdsndTransfer_Click_Qty(SndRelease({lot, NewLot(location, NewProduct("Item " & Tag()), store, "AR" & Tag(), 10D)}, ids))
+        Assert.Equal(2, Snd("SELECT * FROM sndStockLedger WHERE PROD_ID IN (@p0, @p1)", ids(0), ids(1)).Rows.Count)
+    End Sub
 End Class
 
 <Collection("Database")>
