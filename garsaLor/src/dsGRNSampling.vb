@@ -608,7 +608,7 @@ Public Class dsGRNSampling
                         End If
                         objCom.Parameters.AddWithValue("@SamplingQty", dblSampleQty)
                         ' A blank batch is stored as NULL, not as an empty string.
-                        If IsDBNull(.Item("Batch")) Or .Item("Batch") = "" Then
+                        If IsDBNull(.Item("Batch")) OrElse .Item("Batch") = "" Then
                             objCom.Parameters.AddWithValue("@BatchNo", DBNull.Value)
                         Else
                             objCom.Parameters.AddWithValue("@BatchNo", SqlText(.Item("Batch")))
