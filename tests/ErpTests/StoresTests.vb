@@ -1229,6 +1229,15 @@ Public Class StoresGrnSamplingTests
         Assert.Equal(3D, CDec(Db.Query("SELECT ReSamplingQty FROM ProductAr WHERE ArNumber = @p0", "LOT" & grnNo).Rows(0)(0)))
         Assert.Empty(sampling.FillGrid(location.ToString(), #4/3/2024#, "", grnNo, DateSerial(1899, 12, 31), True, "").Tables("FillGridData").Rows)
     End Sub
+
+    <Fact>
+    Public Sub SamplesReceiptLineWithoutBatch()
+        Dim company = NewId(), location = LocationOf(company), store = NewStore(location), product = SampledProduct(), grnNo = Tag()
+        Db.Execute("UPDATE Stock SET Batch = NULL WHERE StockID = @p0", NewReceipt(location, store, product, grnNo))
+        Dim grid = sampling.FillGrid(location.ToString(), #4/2/2024#, "", grnNo, DateSerial(1899, 12, 31), False, "")
+        Assert.Equal("Data Updated Sucessfully", sampling.UpdateData(0, grid, location.ToString(), "L", "", "2024", #4/2/2024#, "/", "qa", company.ToString(), NewId().ToString()))
+        Assert.Equal(DBNull.Value, Db.Query("SELECT BatchNo FROM ProductAr WHERE ArNumber = @p0", "LOT" & grnNo).Rows(0)(0))
+    End Sub
 End Class
 
 <Collection("Database")>
