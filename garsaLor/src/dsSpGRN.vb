@@ -1125,6 +1125,9 @@ Public Class dsSpGRN
             ' the same value as a real rate of 0.
             repException = ex
         End Try
+        If sqlConn.State = ConnectionState.Open Then
+            sqlConn.Close()
+        End If
         Return dblrate
     End Function
 
