@@ -943,6 +943,14 @@ Public Class SalesGrnTests
         Dim row = Db.Query("SELECT bookqty, AvailableQty, Rate FROM SamData WHERE ProductArID = @p0", ar).Rows.Cast(Of DataRow).Single()
         Assert.Equal("5|4|2", String.Format("{0:0}|{1:0}|{2:0}", row("bookqty"), row("AvailableQty"), row("Rate")))
     End Sub
+
+    <Fact>
+    Public Sub LooksUpNABatchRateRepeatedly()
+        AddBatch("N/A", 7D)
+        For lookup = 1 To 200
+            Assert.Equal(7.0, grn.GetNABatchDetails(product.ToString()))
+        Next
+    End Sub
 End Class
 
 <Collection("Database")>
