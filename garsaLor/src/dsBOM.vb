@@ -742,7 +742,7 @@ Public Class dsBOM
 
                                         With dsStageDetails.Tables("Altproduct").DefaultView(c)
                                             ObjCmd.Parameters.AddWithValue("@ProductID", Trim(AsText(.Item("ProductID"))))
-                                            If .Item("StandardID") = "" Then
+                                            If IsDBNull(.Item("StandardID")) OrElse .Item("StandardID") = "" Then
                                                 ObjCmd.Parameters.AddWithValue("@StandardID", DBNull.Value)
                                             Else
                                                 ObjCmd.Parameters.AddWithValue("@StandardID", Trim(AsText(.Item("StandardID"))))
@@ -886,10 +886,10 @@ Public Class dsBOM
             End If
             BOMisUnique = True
 
-            objDR.Close()
+            If Not objDR Is Nothing Then objDR.Close()
             objCmd = Nothing
         Catch Exp As Exception
-            objDR.Close()
+            If Not objDR Is Nothing Then objDR.Close()
             objCmd = Nothing
             objException = Exp
 
