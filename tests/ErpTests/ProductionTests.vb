@@ -743,6 +743,13 @@ Public Class ProductionBomTests
         boms.CmdDelete_Click(bom)
         Assert.Equal("Cancel", Db.Query("SELECT Status FROM BOM WHERE BomID = @p0", bom).Rows(0)(0))
     End Sub
+
+    <Fact>
+    Public Sub SavesBomEnteredWithoutACode()
+        Dim code = Tag(), entered = Entry(code)
+        entered.Tables("Hdr").Rows(0)("BomCode") = ""
+        Assert.Equal("BOM: Bom " & code & " Inserted Successfully", boms.InsertData(entered, Stages("5")))
+    End Sub
 End Class
 
 <Collection("Database")>
