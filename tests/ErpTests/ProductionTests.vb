@@ -750,6 +750,31 @@ Public Class ProductionBomTests
         entered.Tables("Hdr").Rows(0)("BomCode") = ""
         Assert.Equal("BOM: Bom " & code & " Inserted Successfully", boms.InsertData(entered, Stages("5")))
     End Sub
+
+    <Fact>
+    Public Sub EditsBomWhoseAlternateHasNoStandard()
+        Dim code = Tag()
+        boms.InsertData(Entry(code), Stages("5"))
+        Dim bom = Db.Query("SELECT BomID FROM BOM WHERE Code = @p0", code).Rows(0)(0).ToString()
+        Dim stageId = boms.OpenBOM("BomID = '" & bom & "'").Tables("Stages").Rows(0)("BomStageID")
+        Dim alternate As New DataSet
+        Into(alternate, Table("AltProduct", "ProductID", "StandardID", "Quantity", "Priority")).Rows.Add(NewProduct("Alt " & Tag()).ToString(), "", "3", "1")
+        Call New dsAlternateProduct().UpdateAlternateProducts(alternate, item.ToString(), stageId)
+        Dim edit = Entry(code)
+        edit.Tables("Hdr").Columns.Add("BomID")
+        edit.Tables("Hdr").Rows(0)("BomID") = bom
+        edit.Tables("Details").Columns.Add("BomStageID")
+        edit.Tables("Details").Rows(0)("BomStageID") = stageId
+        Dim lines = Stages("5")
+        lines.Tables("Stages").Columns.Add("DetailBOMID")
+        lines.Tables("Stages").Rows(0)("DetailBOMID") = bom
+        lines.Tables("StagesProd").Columns.Add("BOMID")
+        lines.Tables("StagesProd").Rows(0)("BOMID") = bom
+        lines.Tables.Remove("Altproduct")
+        lines.Tables.Add(boms.OpenBOM("BomID = '" & bom & "'").Tables("Altproduct").Copy())
+        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
+        Assert.True(IsDBNull(boms.OpenBOM("BomID = '" & bom & "'").Tables("Altproduct").Rows.Cast(Of DataRow).Single()("StandardID")))
+    End Sub
 End Class
 
 <Collection("Database")>
