@@ -364,6 +364,11 @@ Public Class ProductionBmrProposeTests
         Assert.Single(propose.FrmEmail_Load().Tables("Email").Select("UserID = '" & user & "'"))
         Assert.Single(bpr.FrmEmail_Load().Tables("Email").Select("UserID = '" & user & "'"))
     End Sub
+
+    <Fact>
+    Public Sub GivesNoStatusForAPackNotProposed()
+        Assert.Equal("", propose.Status(NewId().ToString(), NewId().ToString(), NewId().ToString()))
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -614,6 +619,38 @@ Public Class ProductionBmrReviewTests
         Assert.Equal("Sampling", received("Status"))
         Assert.Equal(12D, CDec(received("InQuantity")))
     End Sub
+
+    <Fact>
+    Public Sub TakesReservedAlternatesInTurnUntilCovered()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), store = NewStore(location, PlantStore), lots As New List(Of Guid)
+        Dim line = AddInput(stage, item, 5D)
+        For Each reserved In {3D, 20D, 20D}
+            Dim alternate = NewProduct("Alt " & Tag()), lot = NewLot(location, alternate, store, "AR" & Tag(), 50D), reserve = NewId()
+            Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, @p2)", line, alternate, lots.Count + 1)
+            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, @p2)", reserve, lot, reserved)
+            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
+            lots.Add(lot)
+        Next
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Dim allocated = result.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
+        Assert.Equal({lots(0).ToString() & "=3", lots(1).ToString() & "=2"}, allocated)
+        Assert.Equal(5D, CDec(result.Tables("Shortage").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
+    End Sub
+
+    <Fact>
+    Public Sub AllocatesEachLineFromItsOwnReservedLot()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), store = NewStore(location, PlantStore), lots As New List(Of Guid)
+        For Each quantity In {5D, 7D}
+            Dim item = NewProduct("Raw " & Tag()), lot = NewLot(location, item, store, "AR" & Tag(), 50D), reserve = NewId()
+            AddInput(stage, item, quantity, lots.Count + 1)
+            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 10)", reserve, lot)
+            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, product)
+            lots.Add(lot)
+        Next
+        Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
+        Dim allocated = result.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()
+        Assert.Equal({lots(0).ToString() & "=5", lots(1).ToString() & "=7"}, allocated)
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -705,6 +742,38 @@ Public Class ProductionBomTests
         Assert.True(boms.AllowEdit(bom))
         boms.CmdDelete_Click(bom)
         Assert.Equal("Cancel", Db.Query("SELECT Status FROM BOM WHERE BomID = @p0", bom).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SavesBomEnteredWithoutACode()
+        Dim code = Tag(), entered = Entry(code)
+        entered.Tables("Hdr").Rows(0)("BomCode") = ""
+        Assert.Equal("BOM: Bom " & code & " Inserted Successfully", boms.InsertData(entered, Stages("5")))
+    End Sub
+
+    <Fact>
+    Public Sub EditsBomWhoseAlternateHasNoStandard()
+        Dim code = Tag()
+        boms.InsertData(Entry(code), Stages("5"))
+        Dim bom = Db.Query("SELECT BomID FROM BOM WHERE Code = @p0", code).Rows(0)(0).ToString()
+        Dim stageId = boms.OpenBOM("BomID = '" & bom & "'").Tables("Stages").Rows(0)("BomStageID")
+        Dim alternate As New DataSet
+        Into(alternate, Table("AltProduct", "ProductID", "StandardID", "Quantity", "Priority")).Rows.Add(NewProduct("Alt " & Tag()).ToString(), "", "3", "1")
+        Call New dsAlternateProduct().UpdateAlternateProducts(alternate, item.ToString(), stageId)
+        Dim edit = Entry(code)
+        edit.Tables("Hdr").Columns.Add("BomID")
+        edit.Tables("Hdr").Rows(0)("BomID") = bom
+        edit.Tables("Details").Columns.Add("BomStageID")
+        edit.Tables("Details").Rows(0)("BomStageID") = stageId
+        Dim lines = Stages("5")
+        lines.Tables("Stages").Columns.Add("DetailBOMID")
+        lines.Tables("Stages").Rows(0)("DetailBOMID") = bom
+        lines.Tables("StagesProd").Columns.Add("BOMID")
+        lines.Tables("StagesProd").Rows(0)("BOMID") = bom
+        lines.Tables.Remove("Altproduct")
+        lines.Tables.Add(boms.OpenBOM("BomID = '" & bom & "'").Tables("Altproduct").Copy())
+        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
+        Assert.True(IsDBNull(boms.OpenBOM("BomID = '" & bom & "'").Tables("Altproduct").Rows.Cast(Of DataRow).Single()("StandardID")))
     End Sub
 End Class
 
@@ -1140,6 +1209,33 @@ Public Class ProductionApproveTests
         Assert.Equal(12D, CDec(Snd("SELECT IN_QTY FROM sndStockLedger WHERE PROD_ID = @p0 AND LOC_ID = @p1", sndProduct, sndLocation).Rows(0)(0)))
         Assert.Single(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0 AND DOC_TYPE = 'TGRN'", sndLocation).Rows)
     End Sub
+
+    <Fact>
+    Public Sub PostsNothingToSalesStockWhenALaterBatchFails()
+        Dim sndLocation = Tag(), sndProduct = Tag(), lob = NewId(), bsr = NewId(), pack = NewProduct("Pack " & Tag(), "PM"), data As New DataSet
+        Db.Execute("INSERT INTO comCompanyMstr (CompanyID, CompanyName, Snd_Com_Id) VALUES (@p0, 'Maker', @p1)", company, Tag())
+        Db.Execute("INSERT INTO comLocMstr (LocationID, LocName, CompanyID, SND_LOC_ID) VALUES (@p0, 'Plant', @p1, @p2)", location, company, sndLocation)
+        Db.Execute("INSERT INTO comLineOfBusiness (LOBID, LOBNAME, snd_lob_ID) VALUES (@p0, 'Pharma', @p1)", lob, Tag())
+        Db.Execute("UPDATE Product SET ProductTypeID = '50CCFEEB-EDBE-11D7-8C65-0008A141D63A', SND_PROD_ID = @p1, LOBID = @p2 WHERE ProductID = @p0", pack, sndProduct, lob)
+        Db.Execute("INSERT INTO PTNType (PTNTypeID, Name) VALUES (@p0, 'BSR TRANSFER')", bsr)
+        Snd("INSERT INTO SndHOLocation (LOC_ID, LOC_ACC_ID, COM_ID, LOC_STATE) VALUES (@p0, 'ACC1', 'C1', 'MH')", sndLocation)
+        Snd("INSERT INTO sndhoaccountingyear (Year_ID, year_begin, year_end) VALUES ('2324', '2023-04-01', '2024-03-31')")
+        Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4) VALUES (@p0, @p1, 'B1', 'MH', 7)", sndProduct, sndLocation)
+        Dim approving = Into(data, Table("Approve", "ProdOrdId", "yn", "BatchNo", "BatchSize"))
+        ' The second batch's packs have no rate in SND, so its posting fails after the first one's.
+        For Each packBatch In {"B1", "B2"}
+            Dim order = NewOrder(company, location, plant, product, bom, "BMR", "PrdnEnd"), lot = NewLot(location, pack, NewStore(location), "AR" & Tag(), 12D), transfer = NewId(), stock = NewId()
+            Db.Execute("UPDATE ProductAr SET BatchNo = @p1 WHERE ProductArID = @p0", lot, packBatch)
+            Db.Execute("UPDATE ProductionOrder SET ManufacturingDate = '2024-01-10', ExpiryDate = '2025-12-31' WHERE ProductionOrderID = @p0", order)
+            Db.Execute("INSERT INTO Document (DocumentID, CompanyID, LocationID, DocumentType, DocumentDate) VALUES (@p0, @p1, @p2, 'PTN', '2024-01-18')", transfer, company, location)
+            Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, ProductionOrderID, Status) VALUES (NEWID(), @p0, @p1, 'Updated')", transfer, order)
+            Db.Execute("INSERT INTO Stock (StockID, DocumentID, ProductID, ProductArID, InQuantity, OutQuantity) VALUES (@p0, @p1, @p2, @p3, 12, 0)", stock, transfer, pack, lot)
+            Db.Execute("INSERT INTO PTNData (PTNDataID, PtnTypeID, DocumentID, StockID, ProductID, Quantity) VALUES (NEWID(), @p0, @p1, @p2, @p3, 12)", bsr, transfer, stock, pack)
+            approving.Rows.Add(order.ToString(), "Y", Db.Query("SELECT BatchNo FROM ProductionOrder WHERE ProductionOrderID = @p0", order).Rows(0)(0), "100")
+        Next
+        Assert.Throws(Of ApplicationException)(Function() approve.UpdateData(data))
+        Assert.Empty(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0", sndLocation).Rows)
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -1284,6 +1380,38 @@ Public Class ProductionHoldTests
         Assert.Equal(4D, CDec(Snd("SELECT IN_QTY FROM sndStockLedger WHERE PROD_ID = @p0 AND LOC_ID = @p1", sndProduct, sndLocation).Rows(0)(0)))
         Assert.Single(Snd("SELECT * FROM SNDDOCUMENT WHERE LOC_ID = @p0 AND DOC_TYPE = 'TGRN'", sndLocation).Rows)
     End Sub
+
+    ''' <summary>The SND transfer rows of a release of 4 of each lot, SND given the location and a rate for each lot under the SND product id given for it (none for Nothing).</summary>
+    Private Function SndRelease(lots() As Guid, sndIds() As String) As DataSet
+        Dim sndLocation = Tag(), data As New DataSet, rows = Into(data, Table("HoldRelease", "ProductID", "ProductArID", "locationID", "DOC_DATE", "Arnumber", "HoldRelease"))
+        Db.Execute("INSERT INTO comLocMstr (LocationID, LocName, SND_LOC_ID) VALUES (@p0, 'Depot', @p1)", location, sndLocation)
+        Snd("INSERT INTO SndHOLocation (LOC_ID, LOC_ACC_ID, COM_ID, LOC_STATE) VALUES (@p0, 'ACC1', 'C1', 'MH')", sndLocation)
+        Snd("INSERT INTO sndhoaccountingyear (Year_ID, year_begin, year_end) VALUES ('2324', '2023-04-01', '2024-03-31')")
+        For i = 0 To lots.Length - 1
+            Dim held = Db.Query("SELECT ProductID, ArNumber FROM ProductAr WHERE ProductArID = @p0", lots(i)).Rows(0)
+            Db.Execute("UPDATE ProductAr SET MfgDate = '2023-12-01', ExpiryDate = '2025-11-30' WHERE ProductArID = @p0", lots(i))
+            If sndIds(i) IsNot Nothing Then Snd("INSERT INTO SndBatchRate (prod_ID, loc_ID, BATCH_ID, STATE_ID, RATE4) VALUES (@p0, @p1, @p2, 'MH', 7)", sndIds(i), sndLocation, held("ArNumber"))
+            rows.Rows.Add(held("ProductID").ToString(), lots(i).ToString(), location.ToString(), #1/20/2024#, held("ArNumber"), 4)
+        Next
+        Return data
+    End Function
+
+    <Fact>
+    Public Sub PostsNothingToSalesStockWhenALaterBatchHasNoRate()
+        Dim sndProduct = Tag(), unrated = NewLot(location, item, store, "AR" & Tag(), 10D)
+        Db.Execute("UPDATE Product SET SND_PROD_ID = @p1 WHERE ProductID = @p0", item, sndProduct)
+        Assert.Equal("Please define Batch Rate in SND", holds.CmdsndTransfer_Click_Qty(SndRelease({lot, unrated}, {sndProduct, Nothing})))
+        Assert.Empty(Snd("SELECT * FROM sndStockLedger WHERE PROD_ID = @p0", sndProduct).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub PostsTwoProductsNewToSalesStockUnderIdsOfTheirOwn()
+        ' A product new to SND takes the id after the highest one there.
+        Dim last = Snd("SELECT PROD_ID FROM SndHoProduct").AsEnumerable().Select(Function(r) CLng(r(0))).DefaultIfEmpty(0).Max()
+        Dim ids = {(last + 1).ToString("D18"), (last + 2).ToString("D18")}
+        holds.CmdsndTransfer_Click_Qty(SndRelease({lot, NewLot(location, NewProduct("Item " & Tag()), store, "AR" & Tag(), 10D)}, ids))
+        Assert.Equal(2, Snd("SELECT * FROM sndStockLedger WHERE PROD_ID IN (@p0, @p1)", ids(0), ids(1)).Rows.Count)
+    End Sub
 End Class
 
 <Collection("Database")>
@@ -1384,6 +1512,22 @@ Public Class ProductionBprProposeTests
         Assert.Equal(9D, CDec(needs("Quantity")))
         Db.Execute("INSERT INTO ProductionOrderStage (ProductionOrderStageID, ProductionOrderID, BOMStageID, ProductonQuantity, EquivalentQuantity, SampleQty) VALUES (NEWID(), @p0, @p1, 100, 95, 5)", order, stage)
         Assert.Equal(90D, CDec(propose.cmdViewClick(company.ToString(), location.ToString(), order.ToString()).Tables("BMR").Rows.Cast(Of DataRow).Single()("TotalQty")))
+    End Sub
+
+    <Fact>
+    Public Sub ProposesEveryPackLineOfTheBatch()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved"), other = NewProduct("Pack " & Tag(), "FG")
+        Dim data = Proposal(order, "40")
+        data.Tables("Pack").Rows.Add(order.ToString(), order.ToString(), "", other.ToString(), packBom.ToString(), "20", "second", "New")
+        Dim errors As String = ""
+        propose.InsertData(data, "", errors)
+        Assert.Equal(2, propose.OpenBPR(company.ToString(), location.ToString(), "", "").Tables("Document").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub GivesNoStatusForAPackNotProposed()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR", "Approved")
+        Assert.Equal("", propose.Status(pack.ToString(), packBom.ToString(), order.ToString()))
     End Sub
 End Class
 
