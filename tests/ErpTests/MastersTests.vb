@@ -132,6 +132,18 @@ Public Class MastersAlternateProductTests
     Private ReadOnly alternates As New dsAlternateProduct
     Private ReadOnly company As Guid = Guid.NewGuid()
 
+    ''' <summary>Makes a stage with the input as its line; returns an empty alternates table for it.</summary>
+    Private Shared Function StageWithInput(stage As Guid, input As Guid) As DataSet
+        Db.Execute("INSERT INTO BOMStage (BOMStageID) VALUES (@p0)", stage)
+        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType) VALUES (@p0, @p1, @p2, 'INPUT')", Guid.NewGuid(), stage, input)
+        Dim ds As New DataSet
+        Dim table = ds.Tables.Add("AltProduct")
+        For Each column In {"ProductID", "StandardID", "Quantity", "Priority"}
+            table.Columns.Add(column)
+        Next
+        Return ds
+    End Function
+
     <Fact>
     Public Sub ListsProductsAndTheirStandards()
         Dim product = MastersRows.NewProduct(company), standard = Guid.NewGuid()
@@ -145,13 +157,7 @@ Public Class MastersAlternateProductTests
     <Fact>
     Public Sub ReplacesAndOpensAlternatesOfAStageInput()
         Dim stage = Guid.NewGuid(), input = MastersRows.NewProduct(company), alternate = MastersRows.NewProduct(company)
-        Db.Execute("INSERT INTO BOMStage (BOMStageID) VALUES (@p0)", stage)
-        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType) VALUES (@p0, @p1, @p2, 'INPUT')", Guid.NewGuid(), stage, input)
-        Dim ds As New DataSet
-        Dim table = ds.Tables.Add("AltProduct")
-        For Each column In {"ProductID", "StandardID", "Quantity", "Priority"}
-            table.Columns.Add(column)
-        Next
+        Dim ds = StageWithInput(stage, input), table = ds.Tables("AltProduct")
         table.Rows.Add(MastersRows.NewProduct(company).ToString(), "", "1", "2")
         alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString())
         table.Rows.Clear()
@@ -166,13 +172,7 @@ Public Class MastersAlternateProductTests
     <Fact>
     Public Sub SavesBackOpenedAlternatesThatHaveNoStandard()
         Dim stage = Guid.NewGuid(), input = MastersRows.NewProduct(company), alternate = MastersRows.NewProduct(company)
-        Db.Execute("INSERT INTO BOMStage (BOMStageID) VALUES (@p0)", stage)
-        Db.Execute("INSERT INTO BOMStageProduct (BOMStageProductID, BOMStageID, ProductID, MovementType) VALUES (@p0, @p1, @p2, 'INPUT')", Guid.NewGuid(), stage, input)
-        Dim ds As New DataSet
-        Dim table = ds.Tables.Add("AltProduct")
-        For Each column In {"ProductID", "StandardID", "Quantity", "Priority"}
-            table.Columns.Add(column)
-        Next
+        Dim ds = StageWithInput(stage, input), table = ds.Tables("AltProduct")
         table.Rows.Add(alternate.ToString(), "", "3", "1")
         alternates.UpdateAlternateProducts(ds, input.ToString(), stage.ToString())
         Dim opened = alternates.OpenAlt(stage.ToString(), input.ToString(), "")

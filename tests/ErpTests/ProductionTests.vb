@@ -96,6 +96,13 @@ Friend Module ProductionRows
         Return id
     End Function
 
+    ''' <summary>Reserves a quantity of a lot for a product; no screen of the project writes reservations.</summary>
+    Public Sub Reserve(lot As Guid, forProduct As Guid, quantity As Decimal)
+        Dim id = NewId()
+        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, @p2)", id, lot, quantity)
+        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", id, forProduct)
+    End Sub
+
     ''' <summary>The issue screen's lines as its material ticket and pick list print them (user in table Document).</summary>
     Public Function TicketLines(user As String) As DataSet
         Dim data As New DataSet
@@ -567,11 +574,10 @@ Public Class ProductionBmrReviewTests
 
     <Fact>
     Public Sub AllocatesLotReservedForTheProductFirst()
-        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), reserve = NewId()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag())
         AddInput(stage, item, 5D)
         Dim lot = NewLot(location, item, NewStore(location, PlantStore), "AR" & Tag(), 50D)
-        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 3)", reserve, lot)
-        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, product)
+        Reserve(lot, product, 3D)
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
         Assert.Equal({3D, 2D}, result.Tables("BMRAllocation").AsEnumerable().Select(Function(r) CDec(r("AllocatedQty"))).ToArray())
         Assert.Equal(5D, CDec(result.Tables("Shortage").Rows.Cast(Of DataRow).Single()("AllocatedQty")))
@@ -588,7 +594,7 @@ Public Class ProductionBmrReviewTests
 
     <Fact>
     Public Sub LogsReservedAlternateLotExpiringBeforeTheBatch()
-        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), alternate = NewProduct("Alt " & Tag()), reserve = NewId()
+        Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), alternate = NewProduct("Alt " & Tag())
         Db.Execute("UPDATE ProductionOrder SET ExpiryDate = '2025-06-30' WHERE ProductionOrderID = @p0", order)
         Dim first = NewProduct("Raw " & Tag()), store = NewStore(location, PlantStore)
         AddInput(stage, first, 2D)
@@ -597,12 +603,10 @@ Public Class ProductionBmrReviewTests
         Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, 1)", line, alternate)
         Dim lot = NewLot(location, alternate, NewStore(location), "AR" & Tag(), 50D)
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2025-01-31', Hold = 0 WHERE ProductArID = @p0", lot)
-        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", reserve, lot)
-        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
-        Dim valid = NewLot(location, alternate, store, "AR" & Tag(), 50D), held = NewId()
+        Reserve(lot, item, 20D)
+        Dim valid = NewLot(location, alternate, store, "AR" & Tag(), 50D)
         Db.Execute("UPDATE ProductAr SET ExpiryDate = '2030-01-31', Hold = 0 WHERE ProductArID = @p0", valid)
-        Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 20)", held, valid)
-        Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", held, item)
+        Reserve(valid, item, 20D)
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
         Dim logged = result.Tables("BMRAllocationLog").Select("LogData = 'Below Expiry : Expiry date of the product is 30/06/2025 and the expiry date of the item is 31/01/2025'")
         Assert.Equal(lot.ToString(), logged.Single()("ProductArID").ToString(), True)
@@ -625,10 +629,9 @@ Public Class ProductionBmrReviewTests
         Dim order = NewOrder(company, location, plant, product, bom, "BMR"), item = NewProduct("Raw " & Tag()), store = NewStore(location, PlantStore), lots As New List(Of Guid)
         Dim line = AddInput(stage, item, 5D)
         For Each reserved In {3D, 20D, 20D}
-            Dim alternate = NewProduct("Alt " & Tag()), lot = NewLot(location, alternate, store, "AR" & Tag(), 50D), reserve = NewId()
+            Dim alternate = NewProduct("Alt " & Tag()), lot = NewLot(location, alternate, store, "AR" & Tag(), 50D)
             Db.Execute("INSERT INTO BOMStageAlternateProduct (BOMStageAlternateProductID, BOMStageProductID, ProductID, Quantity, Priority) VALUES (NEWID(), @p0, @p1, 5, @p2)", line, alternate, lots.Count + 1)
-            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, @p2)", reserve, lot, reserved)
-            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, item)
+            Reserve(lot, item, reserved)
             lots.Add(lot)
         Next
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
@@ -641,10 +644,9 @@ Public Class ProductionBmrReviewTests
     Public Sub AllocatesEachLineFromItsOwnReservedLot()
         Dim order = NewOrder(company, location, plant, product, bom, "BMR"), store = NewStore(location, PlantStore), lots As New List(Of Guid)
         For Each quantity In {5D, 7D}
-            Dim item = NewProduct("Raw " & Tag()), lot = NewLot(location, item, store, "AR" & Tag(), 50D), reserve = NewId()
+            Dim item = NewProduct("Raw " & Tag()), lot = NewLot(location, item, store, "AR" & Tag(), 50D)
             AddInput(stage, item, quantity, lots.Count + 1)
-            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, 10)", reserve, lot)
-            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, product)
+            Reserve(lot, product, 10D)
             lots.Add(lot)
         Next
         Dim result = New dsBMRReview().ExplodeBom("", location.ToString(), #1/20/2024#, "'" & order.ToString() & "'")
@@ -679,6 +681,25 @@ Public Class ProductionBomTests
         Return data
     End Function
 
+    ' The header and lines of a saved BOM, as they go back to UpdateData.
+    Private Function EditedEntry(code As String, bom As String) As DataSet
+        Dim data = Entry(code)
+        data.Tables("Hdr").Columns.Add("BomID")
+        data.Tables("Hdr").Rows(0)("BomID") = bom
+        data.Tables("Details").Columns.Add("BomStageID")
+        Return data
+    End Function
+
+    Private Function EditedStages(quantity As String, bom As String) As DataSet
+        Dim data = Stages(quantity)
+        data.Tables("Stages").Columns.Add("DetailBOMID")
+        data.Tables("Stages").Rows(0)("DetailBOMID") = bom
+        data.Tables("StagesProd").Columns.Add("BOMID")
+        data.Tables("StagesProd").Rows(0)("BOMID") = bom
+        data.Tables("Altproduct").Columns.Add("BOMStageID")
+        Return data
+    End Function
+
     <Fact>
     Public Sub SavesBomWithStagesAndRefusesItsCodeTwice()
         Dim code = Tag()
@@ -696,17 +717,7 @@ Public Class ProductionBomTests
         Dim code = Tag()
         boms.InsertData(Entry(code), Stages("5"))
         Dim bom = Db.Query("SELECT BomID FROM BOM WHERE Code = @p0", code).Rows(0)(0).ToString()
-        Dim edit = Entry(code)
-        edit.Tables("Hdr").Columns.Add("BomID")
-        edit.Tables("Hdr").Rows(0)("BomID") = bom
-        edit.Tables("Details").Columns.Add("BomStageID")
-        Dim lines = Stages("7")
-        lines.Tables("Stages").Columns.Add("DetailBOMID")
-        lines.Tables("Stages").Rows(0)("DetailBOMID") = bom
-        lines.Tables("StagesProd").Columns.Add("BOMID")
-        lines.Tables("StagesProd").Rows(0)("BOMID") = bom
-        lines.Tables("Altproduct").Columns.Add("BOMStageID")
-        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
+        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(EditedEntry(code, bom), EditedStages("7", bom)))
         Dim saved = boms.OpenBOM("BomID = '" & bom & "'")
         Assert.Equal(7D, CDec(saved.Tables("StageProduct").Rows.Cast(Of DataRow).Single()("Quantity")))
         Assert.Equal({95D, 5D}, {CDec(saved.Tables("Stages").Rows(0)("StandardPotency")), CDec(saved.Tables("Stages").Rows(0)("FillVolume"))})
@@ -717,18 +728,9 @@ Public Class ProductionBomTests
         Dim code = Tag()
         boms.InsertData(Entry(code), Stages("5"))
         Dim bom = Db.Query("SELECT BomID FROM BOM WHERE Code = @p0", code).Rows(0)(0).ToString()
-        Dim edit = Entry(code)
-        edit.Tables("Hdr").Columns.Add("BomID")
-        edit.Tables("Hdr").Rows(0)("BomID") = bom
+        Dim edit = EditedEntry(code, bom)
         edit.Tables("Hdr").Rows(0)("RecordDate") = ""
-        edit.Tables("Details").Columns.Add("BomStageID")
-        Dim lines = Stages("5")
-        lines.Tables("Stages").Columns.Add("DetailBOMID")
-        lines.Tables("Stages").Rows(0)("DetailBOMID") = bom
-        lines.Tables("StagesProd").Columns.Add("BOMID")
-        lines.Tables("StagesProd").Rows(0)("BOMID") = bom
-        lines.Tables("Altproduct").Columns.Add("BOMStageID")
-        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
+        Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, EditedStages("5", bom)))
         Assert.Equal(DBNull.Value, Db.Query("SELECT RecordDate FROM BOM WHERE BomID = @p0", bom).Rows(0)(0))
     End Sub
 
@@ -760,16 +762,9 @@ Public Class ProductionBomTests
         Dim alternate As New DataSet
         Into(alternate, Table("AltProduct", "ProductID", "StandardID", "Quantity", "Priority")).Rows.Add(NewProduct("Alt " & Tag()).ToString(), "", "3", "1")
         Call New dsAlternateProduct().UpdateAlternateProducts(alternate, item.ToString(), stageId)
-        Dim edit = Entry(code)
-        edit.Tables("Hdr").Columns.Add("BomID")
-        edit.Tables("Hdr").Rows(0)("BomID") = bom
-        edit.Tables("Details").Columns.Add("BomStageID")
+        Dim edit = EditedEntry(code, bom)
         edit.Tables("Details").Rows(0)("BomStageID") = stageId
-        Dim lines = Stages("5")
-        lines.Tables("Stages").Columns.Add("DetailBOMID")
-        lines.Tables("Stages").Rows(0)("DetailBOMID") = bom
-        lines.Tables("StagesProd").Columns.Add("BOMID")
-        lines.Tables("StagesProd").Rows(0)("BOMID") = bom
+        Dim lines = EditedStages("5", bom)
         lines.Tables.Remove("Altproduct")
         lines.Tables.Add(boms.OpenBOM("BomID = '" & bom & "'").Tables("Altproduct").Copy())
         Assert.Equal("BOM Code: " & code & " Updated Successfully", boms.UpdateData(edit, lines))
@@ -1633,9 +1628,7 @@ Public Class ProductionBprApproveTests
         Dim store = NewStore(location, PlantStore), lot = NewLot(location, carton, store, "AR" & Tag(), 50D), altLot = NewLot(location, alternate, store, "AR" & Tag(), 50D)
         ' A lot of the item is reserved for the pack, a lot of its alternate for the item.
         For Each reserved In {New With {.Lot = lot, .Qty = 5D, .For = pack}, New With {.Lot = altLot, .Qty = 3D, .For = carton}}
-            Dim reserve = NewId()
-            Db.Execute("INSERT INTO ProductArReserve (ProductArReserveID, ProductArID, ReservQty) VALUES (@p0, @p1, @p2)", reserve, reserved.Lot, reserved.Qty)
-            Db.Execute("INSERT INTO ProductArReserveDetails (ProductArReserveID, ProductID) VALUES (@p0, @p1)", reserve, reserved.For)
+            Reserve(reserved.Lot, reserved.For, reserved.Qty)
         Next
         Dim exploded As DataSet = approve.ExplodeBom("", location.ToString(), #1/20/2024#, "'" & line.ToString() & "'")
         Dim allocated = exploded.Tables("BMRAllocation").AsEnumerable().Select(Function(r) r("ProductArID").ToString().ToLower() & "=" & CDec(r("AllocatedQty")).ToString("0")).ToArray()

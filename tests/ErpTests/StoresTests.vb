@@ -572,6 +572,15 @@ Public Class StoresSamApprovalTests
         Return CType(Db.Query("SELECT DocumentID FROM SamData WHERE ProductArID = @p0", lot).Rows(0)(0), Guid)
     End Function
 
+    ''' <summary>A new revaluation of the lot to a rate of 12.5: returns its document id.</summary>
+    Private Shared Function Revaluation(location As Guid, product As Guid, lot As Guid) As Guid
+        Dim document = NewId()
+        Db.Execute("INSERT INTO Document (DocumentID, DocumentType, LocationID) VALUES (@p0, 'SAV', @p1)", document, location)
+        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, Status) VALUES (@p0, @p1, 'NEW')", NewId(), document)
+        Db.Execute("INSERT INTO SamData (SamDataID, DocumentID, ProductID, ProductArID, NewRate) VALUES (@p0, @p1, @p2, @p3, 12.5)", NewId(), document, product, lot)
+        Return document
+    End Function
+
     <Fact>
     Public Sub OpensNewAdjustmentsAndApprovesOne()
         Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location)
@@ -589,10 +598,7 @@ Public Class StoresSamApprovalTests
     <Fact>
     Public Sub ApprovesRevaluationAtItsNewRate()
         Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location, 10D)
-        Dim document = NewId()
-        Db.Execute("INSERT INTO Document (DocumentID, DocumentType, LocationID) VALUES (@p0, 'SAV', @p1)", document, location)
-        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, Status) VALUES (@p0, @p1, 'NEW')", NewId(), document)
-        Db.Execute("INSERT INTO SamData (SamDataID, DocumentID, ProductID, ProductArID, NewRate) VALUES (@p0, @p1, @p2, @p3, 12.5)", NewId(), document, product, lot)
+        Dim document = Revaluation(location, product, lot)
         Assert.Equal("", approval.UpdateData(document.ToString(), "SAV", "boss", #7/5/2024#))
         Assert.Equal(12.5D, CDec(Db.Query("SELECT LandedRate FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
         Assert.Equal("boss", Db.Query("SELECT ApprovedBy FROM Document WHERE DocumentID = @p0", document).Rows(0)(0))
@@ -649,10 +655,7 @@ Public Class StoresSamApprovalTests
     <Fact>
     Public Sub RejectsRevaluationAndKeepsTheLotRate()
         Dim location = NewId(), store = NewStore(location), product = NewProduct(), lot = NewLot(product, store, location, 10D)
-        Dim document = NewId()
-        Db.Execute("INSERT INTO Document (DocumentID, DocumentType, LocationID) VALUES (@p0, 'SAV', @p1)", document, location)
-        Db.Execute("INSERT INTO ProductionDocument (ProductionDocumentID, DocumentID, Status) VALUES (@p0, @p1, 'NEW')", NewId(), document)
-        Db.Execute("INSERT INTO SamData (SamDataID, DocumentID, ProductID, ProductArID, NewRate) VALUES (@p0, @p1, @p2, @p3, 12.5)", NewId(), document, product, lot)
+        Dim document = Revaluation(location, product, lot)
         Assert.Equal("", approval.RejectData(document.ToString(), "SAV", "boss", #7/5/2024#))
         Assert.Equal(10D, CDec(Db.Query("SELECT LandedRate FROM ProductAr WHERE ProductArID = @p0", lot).Rows(0)(0)))
         Assert.Equal("Rejected", Db.Query("SELECT Status FROM ProductionDocument WHERE DocumentID = @p0", document).Rows(0)(0))
